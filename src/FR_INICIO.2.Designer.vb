@@ -1,0 +1,4 @@
+Partial Class FR_INICIO
+    Inherits System.Windows.Forms.Form
+
+End Class
