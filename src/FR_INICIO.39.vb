@@ -6,12 +6,6 @@ Imports Newtonsoft.Json
 #End If
 Partial Public Class FR_INICIO
     Inherits System.Windows.Forms.Form
-#Region " Código generado por el Diseñador de Windows Forms "
-
-    Friend WithEvents Nueva As System.Windows.Forms.Button
-    Friend WithEvents Buscar_Empresa As System.Windows.Forms.Button
-    Friend WithEvents Abriendo As System.Windows.Forms.Label
-#End Region
     ''' <summary>
     ''' Upgrades the schema one step: marks the version in progress, adds columns to ART and CLI and
     ''' the table PUB, then stores the new version.

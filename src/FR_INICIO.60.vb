@@ -9,7 +9,6 @@ Imports Meltavia.Comun_Publico
 Imports System.Drawing.Printing
 Imports SelectPdf
 Imports System.Drawing.Imaging
-Imports Interop.EpelOcx
 Imports System.Data.OleDb
 Imports System.ServiceProcess
 Imports Newtonsoft.Json.Linq

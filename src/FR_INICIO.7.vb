@@ -2,7 +2,6 @@ Imports System.Data.OleDb
 Imports System.IO
 Imports CrystalDecisions.CrystalReports.Engine
 Imports CrystalDecisions.Shared
-Imports Interop.EpelOcx
 
 Partial Public Class FR_INICIO
     Inherits System.Windows.Forms.Form

@@ -7,10 +7,7 @@ Imports Meltavia.FR_LPRO
 
 Partial Public Class FR_MANT
     'REPOSITORIO 
-    Private Ultimo_Txt,
-            Ultimo_Txt_Clickeado,
-            Texto_Tecleado,
-            Last_Texto_Tecleado As String
+    Private Ultimo_Txt As String
 
     Private Sub Text_KeyDown(sender As Object, e As KeyEventArgs)
         Dim Inserta As Boolean = False

@@ -11,9 +11,6 @@ Partial Public Class FR_MANT
 #Enable Warning IDE1006 ' Estilos de nombres
 #Disable Warning IDE1006 ' Estilos de nombres
 #Enable Warning IDE1006 ' Estilos de nombres
-    Private ColorF_Disable As String
-    Private ColorL_Enable As String
-    Private ColorF_Enable As String
     Private Sub Text_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs)
 
         Dim T As MiTextbox, Alfa As String

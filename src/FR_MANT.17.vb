@@ -5,23 +5,12 @@ Imports System.Threading.Thread
 Partial Public Class FR_MANT
   Inherits System.Windows.Forms.Form
 
-  Private MTxt() As MiTextbox, MLbl() As MiLabel,
-  Campos As DataTable,
-  Ultima_Row_Lista As Integer, Lista As MiDataGrid, ListaDs As DataSet,
-  Grid() As MiDataGrid, GridDs() As DataSet,
-  Pantalla As String, IdPantalla As Short, Cuando_Ha_Borrado As Date
+  Private MTxt() As MiTextbox,
+  Campos As DataTable
 
-  Public Tab As TabControl, Tabs As Short,
-  Fic As String
+  Public Tab As TabControl
 
-  Private Lfic As Short,
-  Saliendo As Boolean, Cancela_Bot As Boolean,
-  Permite_ActivaTab_Teclado As Boolean, Textos_En_Pestaña1 As Boolean,
-  Pantalla_Limpia As Boolean,
-  Datos_ok As Boolean, Procesando_Acciones As Boolean,
-  Fila_Frm() As DataRow, Select_Actual As String, Ultimo_Txt As String,
-  Es_Alta As Boolean, Es_Modi As Boolean, Enviable As Boolean, Buscando As Boolean, Imprimiendo As Boolean,
-  No_Enfoque As Boolean, No_Enfoque1 As Boolean
+  Private Lfic As Short
 
   '------------------------------------------------------------------------------------------------------------------------------------------------------------------
   '-------------------      TECLAS CURSOR   -----------------------------TECLAS CURSOR  -----------------------------------------TECLAS CURSOR   ----------------

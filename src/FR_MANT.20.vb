@@ -15,7 +15,6 @@ Imports System.Windows.Forms
 Imports System.Web.UI.WebControls
 Imports System.Web
 Imports System.Math
-Imports Interop
 Imports Newtonsoft.Json.Linq
 Imports Newtonsoft.Json
 Imports System.Net.Mail
@@ -24,7 +23,6 @@ Imports Braletro.Herramientas_BD
 Partial Public Class FR_MANT
 	Inherits System.Windows.Forms.Form
 
-    Public Fic_Logicos As String
 
     Private Sub Bajas(ByVal WaccBot As String, ByVal Vacio_Docu As Boolean, ByVal NoPregunta As Boolean)
         Dim W, Wlin As Short

@@ -1,7 +1,6 @@
 Imports Meltavia.Select_Stat
 Imports Meltavia.Version7
 Imports MimeKit
-Imports Interop.EpelOcx
 Imports System.Runtime.InteropServices
 Imports System.Net.Mail
 Imports System.Security.Cryptography

@@ -18,17 +18,7 @@ Imports Newtonsoft.Json
 Partial Public Class FR_MANT
     Inherits Form
 
-    Dim Campos As DataTable,
-        Campos_Grid() As DataTable
-    Dim Abriendo_Otra As Boolean,
-        Ha_Enfocado_Txt_En_Txt_Acd As Boolean,
-        Procesando_Txt_Acd As Boolean,
-        Cancela_Accion As Boolean,
-        Procesando_Txt_Acd_Nombre As String,
-        Ha_Grabado As Boolean,
-        Buscando As Boolean,
-        No_Enfoque,
-        No_Enfoque1 As Boolean
+    Dim Abriendo_Otra As Boolean
 
 
     ''' <summary>

@@ -139,9 +139,4 @@ Partial Public Class FR_MANT
         MsgBox("Puede usar ahora la opción 'Actualiza Costes según Contab. y Horas Trabajadores' para actualizar los tiempos en los escandallos estándar.")
     End Sub
 
-    Private Shared Function Texto_Sql(ByVal Valor As Object) As String
-        ' Single quotes are doubled for SQL string literals. Null input gives an empty string.
-        Return Convert.ToString(Valor).Replace("'", "''")
-    End Function
-
 End Class

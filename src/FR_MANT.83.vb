@@ -4,13 +4,6 @@ Imports Meltavia.Version7
 Partial Public Class FR_MANT
     Inherits System.Windows.Forms.Form
 
-    ''' <summary>
-    ''' Doubles single quotes so a value can sit inside a quoted SQL literal, e.g. a'b becomes a''b.
-    ''' </summary>
-    Private Function Texto_Sql(ByVal Dato As Object) As String
-        Return Convert.ToString(Dato).Replace("'", "''")
-    End Function
-
     Private Sub Cambia_Tipo_Albaran_Cliente_01(ByVal Fecha As String, ByVal Doc As String, ByVal Tip As String, ByVal Num As String)
         Dim Path As String
         Dim DS, DS1 As DataSet

@@ -218,14 +218,6 @@ Partial Public Class FR_MANT
     End Sub
 
     ''' <summary>
-    ''' Doubles single quotes for use inside a quoted SQL literal. Nothing or DBNull becomes an
-    ''' empty string.
-    ''' </summary>
-    Private Shared Function Texto_Sql(V As Object) As String
-        Return Replace(Convert.ToString(V), "'", "''")
-    End Function
-
-    ''' <summary>
     ''' Invariant culture fixes the decimal point whatever the regional settings, and Float accepts
     ''' exponents: "1E1" gives "10".
     ''' </summary>
