@@ -83,6 +83,7 @@ Partial Public Class FR_MANT
             For W_Numcamp = 1 To W_NumColumnas
                 W_Txtcol = New FormattableTextBoxColumn
                 W_Txtcol.NombreGrid = W_Datarow("NOMLIS")
+                AddHandler W_Txtcol.SetCellFormat, AddressOf FormatGridRow
                 W_Col_Titulo = ""
                 W_Numcol = W_Numcol + 1
                 If W_Numcol <= UBound(W_Campos) Then

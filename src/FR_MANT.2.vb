@@ -871,6 +871,7 @@ Partial Public Class FR_MANT
                     For i = 1 To UBound(CamposLis)
                         Dim TSColumn As New FormattableTextBoxColumn
                         TSColumn.NombreGrid = "LISTA"
+                        AddHandler TSColumn.SetCellFormat, AddressOf FormatGridRow
                         Pars_A_LAred = ""
                         j = j + 1
                         Pars_A_LAred = CamposNse(j)
