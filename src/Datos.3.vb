@@ -17,7 +17,7 @@ Imports System.Drawing.Imaging
 Partial Module Datos
 
 
-   Sub Sql(Sentencia As String, ConnStr As String, Optional ByRef Ok As Boolean = False, Optional ByRef AvisaError As Boolean = True)
+   Sub Sql(Sentencia As String, Optional ConnStr As String = "", Optional ByRef Ok As Boolean = False, Optional ByRef AvisaError As Boolean = True)
 
 
       If InStr(Sentencia, "[GENERA_CNN_SERVIDORCN].") > 0 Then

@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 
 Partial Module Datos
 
-    Public Sub Graba(Fic As String, ByVal Campos As DataRow, Alta_Modif_Solomodif As String, Cnn_Str As String, Optional ByRef Ha_grabado As Boolean = False, Optional ByRef Datos_Ant As Object = "", Optional Modificados As String = "", Optional Fic_Logicos As String = "", Optional Campos_A_Eliminar As String = "", Optional Nombre_Empresa As String = "")
+    Public Sub Graba(Fic As String, ByVal Campos As DataRow, Optional Alta_Modif_Solomodif As String = "O", Optional Cnn_Str As String = "", Optional ByRef Ha_grabado As Boolean = False, Optional ByRef Datos_Ant As Object = "", Optional Modificados As String = "", Optional Fic_Logicos As String = "", Optional Campos_A_Eliminar As String = "", Optional Nombre_Empresa As String = "")
 
         Dim da As New SqlCommand
         Dim ds As New DataSet

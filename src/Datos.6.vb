@@ -125,7 +125,7 @@ Partial Module Datos
 
     Public Sub Guarda_Imagen(ByRef Werr As Boolean, Tabla As String, CamposClave As String, CampoImagen As String, Condicion As String, Fichero As String)
         Dim PB As PictureBox
-        If Fichero = "" And Clipboard.GetDataObject().GetDataPresent(DataFormats.Bitmap) Then
+        If Fichero = "" AndAlso Clipboard.GetDataObject().GetDataPresent(DataFormats.Bitmap) Then
             PB = New PictureBox
             PB.Image = Clipboard.GetDataObject().GetData(DataFormats.Bitmap)
             Dim Cm As New SqlCommand("UPDATE " + Tabla + " SET " + CampoImagen + " = @BLOBData WHERE " + Condicion, ConexionSQL)

@@ -98,7 +98,7 @@ Partial Module Datos
 
 #Region "EJECUTA UNA LISTA DE INSTRUCCIONES SQL"
 
-    Sub Ejecuta_Instrucciones_Sql(ByVal Instrucciones As String, ByVal ConnStr As String)
+    Sub Ejecuta_Instrucciones_Sql(ByVal Instrucciones As String, Optional ByVal ConnStr As String = "")
         Dim Arraysql(), Linea As String
         ' Intento is set once and never reset, so the retry limits below count failures across the
         ' whole list, not per statement.

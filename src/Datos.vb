@@ -30,7 +30,7 @@ Partial Module Datos
     End Sub
 
 
-    Public Function Sel(ByVal Query As String, ByVal Parametros As String, ByVal ConnStr As String, ByVal Coge_Ram As Boolean, Optional ByRef Ha_grabado As Boolean = False, Optional ByRef Datos_Ant As Object = "", Optional ByVal Modificados As String = "", Optional No_Cambies_Comillas As Boolean = False) As DataSet
+    Public Function Sel(ByVal Query As String, Optional ByVal Parametros As String = "", Optional ByVal ConnStr As String = "", Optional ByVal Coge_Ram As Boolean = False, Optional ByRef Ha_grabado As Boolean = False, Optional ByRef Datos_Ant As Object = "", Optional ByVal Modificados As String = "", Optional No_Cambies_Comillas As Boolean = False) As DataSet
 
         Dim T2 As Integer
         Dim CTIni As Integer

@@ -42,8 +42,7 @@ Partial Public Class FR_INICIO
             Dim ssl As String
             If SqlServer Then
                 ' On SQL Server, adding a nullable column with DEFAULT fills existing rows with
-                ' NULL. Only later inserts get 0. DECIMAL with no precision is DECIMAL(18,0)
-                ' there, so it stores no fractions.
+                ' NULL. Only later inserts get 0.
                 ssl = "ALTER TABLE ARA ADD PSCPARA DECIMAL DEFAULT 0"
                 Sql(Arregla_Sql(ssl))
                 ssl = "ALTER TABLE ARA ADD PSPPARA DECIMAL DEFAULT 0"

@@ -65,7 +65,7 @@ Partial Public Class FR_INICIO
         xVersion = Mid(MiVersion, 3, 3) + 1
         ' Format pads back to three digits, so "009" plus 1 gives "010". From "999" it gives
         ' "1000", and the version grows to six characters.
-        xVersion = Mid(MiVersion, 1, 2) & Format(xVersion, "000")
+        xVersion = Mid(MiVersion, 1, 2) & Format(Val(xVersion), "000")
 
 
         ' The X prefix marks this step as started. It stays in VER until the closing update, so a
@@ -106,7 +106,7 @@ Partial Public Class FR_INICIO
 
         Dim xVersion As String
         xVersion = Mid(MiVersion, 3, 3) + 1
-        xVersion = Mid(MiVersion, 1, 2) & Format(xVersion, "000")
+        xVersion = Mid(MiVersion, 1, 2) & Format(Val(xVersion), "000")
 
 
         Sql("UPDATE VERSION SET VER = 'X" & MiVersion & "'")
@@ -136,7 +136,7 @@ Partial Public Class FR_INICIO
 
         Dim xVersion As String
         xVersion = Mid(MiVersion, 3, 3) + 1
-        xVersion = Mid(MiVersion, 1, 2) & Format(xVersion, "000")
+        xVersion = Mid(MiVersion, 1, 2) & Format(Val(xVersion), "000")
 
         Dim xSql As String
         Sql("UPDATE VERSION SET VER = 'X" & MiVersion & "'")
@@ -176,7 +176,7 @@ Partial Public Class FR_INICIO
 
         Dim xVersion As String
         xVersion = Mid(MiVersion, 3, 3) + 1
-        xVersion = Mid(MiVersion, 1, 2) & Format(xVersion, "000")
+        xVersion = Mid(MiVersion, 1, 2) & Format(Val(xVersion), "000")
 
         Dim xSql As String
         Sql("UPDATE VERSION SET VER = 'X" & MiVersion & "'")
@@ -207,7 +207,7 @@ Partial Public Class FR_INICIO
 
         Dim xVersion As String
         xVersion = Mid(MiVersion, 3, 3) + 1
-        xVersion = Mid(MiVersion, 1, 2) & Format(xVersion, "000")
+        xVersion = Mid(MiVersion, 1, 2) & Format(Val(xVersion), "000")
 
 
         Sql("UPDATE VERSION SET VER = 'X" & MiVersion & "'")
@@ -232,7 +232,7 @@ Partial Public Class FR_INICIO
 
         Dim xVersion As String
         xVersion = Mid(MiVersion, 3, 3) + 1
-        xVersion = Mid(MiVersion, 1, 2) & Format(xVersion, "000")
+        xVersion = Mid(MiVersion, 1, 2) & Format(Val(xVersion), "000")
 
         Dim xSql As String
         Dim i As Integer
@@ -269,7 +269,7 @@ Partial Public Class FR_INICIO
 
         Dim xVersion As String
         xVersion = Mid(MiVersion, 3, 3) + 1
-        xVersion = Mid(MiVersion, 1, 2) & Format(xVersion, "000")
+        xVersion = Mid(MiVersion, 1, 2) & Format(Val(xVersion), "000")
 
         Dim xSql As String
         Sql("UPDATE VERSION SET VER = 'X" & MiVersion & "'")
@@ -300,7 +300,7 @@ Partial Public Class FR_INICIO
 
         Dim xVersion As String
         xVersion = Mid(MiVersion, 3, 3) + 1
-        xVersion = Mid(MiVersion, 1, 2) & Format(xVersion, "000")
+        xVersion = Mid(MiVersion, 1, 2) & Format(Val(xVersion), "000")
 
         Dim xSql As String
         Sql("UPDATE VERSION SET VER = 'X" & MiVersion & "'")
@@ -334,7 +334,7 @@ Partial Public Class FR_INICIO
 
         Dim xVersion As String
         xVersion = Mid(MiVersion, 3, 3) + 1
-        xVersion = Mid(MiVersion, 1, 2) & Format(xVersion, "000")
+        xVersion = Mid(MiVersion, 1, 2) & Format(Val(xVersion), "000")
 
         Dim xSql As String
         Sql("UPDATE VERSION SET VER = 'X" & MiVersion & "'")
@@ -364,7 +364,7 @@ Partial Public Class FR_INICIO
 
         Dim xVersion As String
         xVersion = Mid(MiVersion, 3, 3) + 1
-        xVersion = Mid(MiVersion, 1, 2) & Format(xVersion, "000")
+        xVersion = Mid(MiVersion, 1, 2) & Format(Val(xVersion), "000")
 
         Dim xSql As String
         Sql("UPDATE VERSION SET VER = 'X" & MiVersion & "'")
@@ -415,7 +415,7 @@ Partial Public Class FR_INICIO
 
         Dim xVersion As String
         xVersion = Mid(MiVersion, 3, 3) + 1
-        xVersion = Mid(MiVersion, 1, 2) & Format(xVersion, "000")
+        xVersion = Mid(MiVersion, 1, 2) & Format(Val(xVersion), "000")
 
         Dim xSql As String
 
@@ -448,7 +448,7 @@ Partial Public Class FR_INICIO
 
         Dim xVersion As String
         xVersion = Mid(MiVersion, 3, 3) + 1
-        xVersion = Mid(MiVersion, 1, 2) & Format(xVersion, "000")
+        xVersion = Mid(MiVersion, 1, 2) & Format(Val(xVersion), "000")
 
         Dim xSql As String
 

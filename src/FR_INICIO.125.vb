@@ -155,8 +155,6 @@ Partial Public Class FR_INICIO
         ' new version is recorded.
         If Iniciando7 Then On Error Resume Next ' Para el iniciando
 
-        ' As written, with no precision or scale, SQL Server reads DECIMAL as DECIMAL(18,0), which
-        ' keeps no decimal places.
         Sql = "ALTER TABLE DMO ADD HUMDMO DECIMAL"
         Sql = Arregla_Sql(Sql)
         error_al_ejecutar = False : no_mostrar_error_respuesta = True

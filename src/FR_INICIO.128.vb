@@ -29,7 +29,7 @@ Partial Public Class FR_INICIO
 
         ' The X prefix is stored before any schema change. If the step stops partway, VER holds
         ' the X-marked old number rather than either plain version.
-        Dim SQL As String = "UPDATE VERSION SET VER = 'X" & MiVersion & "'" : Sql(SQL, "", False, True)
+        Dim SQL As String = "UPDATE VERSION SET VER = 'X" & MiVersion & "'" : Datos.Sql(SQL, "", False, True)
         Depura("Actualizando versión " & MiVersion & " a " & MiVersionNueva & " " & Datos_Catalogo_Usuario(), False)
 
         Abriendo.Text = "(" & Glo_Catalogo & ") Actualizando versión " & MiVersion & " a " & MiVersionNueva & ". Espere..."
@@ -42,21 +42,21 @@ Partial Public Class FR_INICIO
         ' is not set, an error leaves the method early and VER keeps its X mark.
         If Iniciando7 Then On Error Resume Next
 
-        SQL = "ALTER TABLE ART ADD COM3ART DECIMAL" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE ART ADD COM3ART DECIMAL" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
-        SQL = "ALTER TABLE ART ADD ALQART DECIMAL" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE ART ADD ALQART DECIMAL" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
-        SQL = "ALTER TABLE DRC ADD AodDrc CHAR(1)" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE DPC ADD AodDpc CHAR(1)" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE DAC ADD AodDac CHAR(1)" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE DFC ADD AodDfc CHAR(1)" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE DRC ADD AodDrc CHAR(1)" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE DPC ADD AodDpc CHAR(1)" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE DAC ADD AodDac CHAR(1)" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE DFC ADD AodDfc CHAR(1)" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
         ' MiVersion must be updated before the next step runs, because each step computes its own
         ' target from it. Running the steps in sequence depends on this assignment.
         MiVersion = MiVersionNueva
 
         ' VER is cleared of its X mark only here, after every schema statement has run.
-        SQL = "UPDATE VERSION SET VER = '" & MiVersionNueva & "'" : Sql(SQL, "", False, True)
+        SQL = "UPDATE VERSION SET VER = '" & MiVersionNueva & "'" : Datos.Sql(SQL, "", False, True)
 
         Abriendo.Text = "Nueva versión " & MiVersionNueva & " actualizada"
         Application.DoEvents()
@@ -66,7 +66,7 @@ Partial Public Class FR_INICIO
     Public Sub Version_192_193()
         Dim MiVersionNueva As String = Mid(MiVersion, 1, 2) & Format(CInt(Val(Mid(MiVersion, 3, 3)) + 1), "000")
 
-        Dim SQL As String = "UPDATE VERSION SET VER = 'X" & MiVersion & "'" : Sql(SQL, "", False, True)
+        Dim SQL As String = "UPDATE VERSION SET VER = 'X" & MiVersion & "'" : Datos.Sql(SQL, "", False, True)
         Depura("Actualizando versión " & MiVersion & " a " & MiVersionNueva & " " & Datos_Catalogo_Usuario(), False)
 
         Abriendo.Text = "(" & Glo_Catalogo & ") Actualizando versión " & MiVersion & " a " & MiVersionNueva & ". Espere..."
@@ -74,28 +74,28 @@ Partial Public Class FR_INICIO
 
         If Iniciando7 Then On Error Resume Next
 
-        SQL = "ALTER TABLE ART ADD CLIART INT" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE ART ADD CLIART INT" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
-        SQL = "ALTER TABLE CFP ADD FAC1CFP DECIMAL" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE CFP ADD FAC1CFP DECIMAL" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
-        SQL = "ALTER TABLE VEI ADD AVIVEI MEMO" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE VEI ADD AVIVEI MEMO" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
-        SQL = "ALTER TABLE DRC ADD Com3Drc DECIMAL" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE DPC ADD Com3Dpc DECIMAL" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE DAC ADD Com3Dac DECIMAL" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE DFC ADD Com3Dfc DECIMAL" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE DRC ADD Com3Drc DECIMAL" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE DPC ADD Com3Dpc DECIMAL" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE DAC ADD Com3Dac DECIMAL" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE DFC ADD Com3Dfc DECIMAL" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
         ' These statements change the type of existing e-mail columns to CHAR(50) rather than
         ' adding new ones.
-        SQL = "ALTER TABLE AGE ALTER COLUMN EMAAGE CHAR(50)" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE CLI ALTER COLUMN EMACLI CHAR(50)" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE DIE ALTER COLUMN EMADIE CHAR(50)" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE PRO ALTER COLUMN EMAPRO CHAR(50)" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE DIP ALTER COLUMN EMADIP CHAR(50)" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE AGE ALTER COLUMN EMAAGE CHAR(50)" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE CLI ALTER COLUMN EMACLI CHAR(50)" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE DIE ALTER COLUMN EMADIE CHAR(50)" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE PRO ALTER COLUMN EMAPRO CHAR(50)" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE DIP ALTER COLUMN EMADIP CHAR(50)" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
         MiVersion = MiVersionNueva
 
-        SQL = "UPDATE VERSION SET VER = '" & MiVersionNueva & "'" : Sql(SQL, "", False, True)
+        SQL = "UPDATE VERSION SET VER = '" & MiVersionNueva & "'" : Datos.Sql(SQL, "", False, True)
 
         Abriendo.Text = "Nueva versión " & MiVersionNueva & " actualizada"
         Application.DoEvents()
@@ -105,7 +105,7 @@ Partial Public Class FR_INICIO
     Public Sub Version_191_192()
         Dim MiVersionNueva As String = Mid(MiVersion, 1, 2) & Format(CInt(Val(Mid(MiVersion, 3, 3)) + 1), "000")
 
-        Dim SQL As String = "UPDATE VERSION SET VER = 'X" & MiVersion & "'" : Sql(SQL, "", False, True)
+        Dim SQL As String = "UPDATE VERSION SET VER = 'X" & MiVersion & "'" : Datos.Sql(SQL, "", False, True)
         Depura("Actualizando versión " & MiVersion & " a " & MiVersionNueva & " " & Datos_Catalogo_Usuario(), False)
 
         Abriendo.Text = "(" & Glo_Catalogo & ") Actualizando versión " & MiVersion & " a " & MiVersionNueva & ". Espere..."
@@ -113,20 +113,20 @@ Partial Public Class FR_INICIO
 
         If Iniciando7 Then On Error Resume Next
 
-        SQL = "ALTER TABLE CRC ADD GESTCRC INT" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE CRC ADD GESTCRC INT" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
         ' Rows that already exist get 0 instead of null in the new column.
-        SQL = "UPDATE CRC SET GESTCRC = 0" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "UPDATE CRC SET GESTCRC = 0" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
-        SQL = "ALTER TABLE DF1 ADD PVPDF1 DECIMAL" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE DF2 ADD PVPDF2 DECIMAL" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE DF1 ADD PVPDF1 DECIMAL" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE DF2 ADD PVPDF2 DECIMAL" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
         ' Copies PV1ART into the new price column of every DF1 and DF2 row whose code matches an
         ' ART row. Rows with no matching article keep a null price.
-        SQL = "UPDATE DF1,ART SET PVPDF1 = PV1ART WHERE CODDF1 = CODART" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "UPDATE DF2,ART SET PVPDF2 = PV1ART WHERE CODDF2 = CODART" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "UPDATE DF1,ART SET PVPDF1 = PV1ART WHERE CODDF1 = CODART" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "UPDATE DF2,ART SET PVPDF2 = PV1ART WHERE CODDF2 = CODART" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
         MiVersion = MiVersionNueva
 
-        SQL = "UPDATE VERSION SET VER = '" & MiVersionNueva & "'" : Sql(SQL, "", False, True)
+        SQL = "UPDATE VERSION SET VER = '" & MiVersionNueva & "'" : Datos.Sql(SQL, "", False, True)
 
         Abriendo.Text = "Nueva versión " & MiVersionNueva & " actualizada"
         Application.DoEvents()
@@ -136,7 +136,7 @@ Partial Public Class FR_INICIO
     Public Sub Version_190_191()
         Dim MiVersionNueva As String = Mid(MiVersion, 1, 2) & Format(CInt(Val(Mid(MiVersion, 3, 3)) + 1), "000")
 
-        Dim SQL As String = "UPDATE VERSION SET VER = 'X" & MiVersion & "'" : Sql(SQL, "", False, True)
+        Dim SQL As String = "UPDATE VERSION SET VER = 'X" & MiVersion & "'" : Datos.Sql(SQL, "", False, True)
         Depura("Actualizando versión " & MiVersion & " a " & MiVersionNueva & " " & Datos_Catalogo_Usuario(), False)
 
         Abriendo.Text = "(" & Glo_Catalogo & ") Actualizando versión " & MiVersion & " a " & MiVersionNueva & ". Espere..."
@@ -144,11 +144,11 @@ Partial Public Class FR_INICIO
 
         If Iniciando7 Then On Error Resume Next
 
-        SQL = "ALTER TABLE DDCTC ADD CANDDCTC INT" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE DDCTC ADD CANDDCTC INT" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
         MiVersion = MiVersionNueva
 
-        SQL = "UPDATE VERSION SET VER = '" & MiVersionNueva & "'" : Sql(SQL, "", False, True)
+        SQL = "UPDATE VERSION SET VER = '" & MiVersionNueva & "'" : Datos.Sql(SQL, "", False, True)
 
         Abriendo.Text = "Nueva versión " & MiVersionNueva & " actualizada"
         Application.DoEvents()
@@ -158,7 +158,7 @@ Partial Public Class FR_INICIO
     Public Sub Version_189_190()
         Dim MiVersionNueva As String = Mid(MiVersion, 1, 2) & Format(CInt(Val(Mid(MiVersion, 3, 3)) + 1), "000")
 
-        Dim SQL As String = "UPDATE VERSION SET VER = 'X" & MiVersion & "'" : Sql(SQL, "", False, True)
+        Dim SQL As String = "UPDATE VERSION SET VER = 'X" & MiVersion & "'" : Datos.Sql(SQL, "", False, True)
         Depura("Actualizando versión " & MiVersion & " a " & MiVersionNueva & " " & Datos_Catalogo_Usuario(), False)
 
         Abriendo.Text = "(" & Glo_Catalogo & ") Actualizando versión " & MiVersion & " a " & MiVersionNueva & ". Espere..."
@@ -166,14 +166,14 @@ Partial Public Class FR_INICIO
 
         If Iniciando7 Then On Error Resume Next
 
-        SQL = "ALTER TABLE Crc ADD RetenCrc DECIMAL" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE Cpc ADD RetenCpc DECIMAL" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE Cac ADD RetenCac DECIMAL" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE Cfc ADD RetenCfc DECIMAL" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE Crc ADD RetenCrc DECIMAL" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE Cpc ADD RetenCpc DECIMAL" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE Cac ADD RetenCac DECIMAL" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE Cfc ADD RetenCfc DECIMAL" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
         MiVersion = MiVersionNueva
 
-        SQL = "UPDATE VERSION SET VER = '" & MiVersionNueva & "'" : Sql(SQL, "", False, True)
+        SQL = "UPDATE VERSION SET VER = '" & MiVersionNueva & "'" : Datos.Sql(SQL, "", False, True)
 
         Abriendo.Text = "Nueva versión " & MiVersionNueva & " actualizada"
         Application.DoEvents()
@@ -183,7 +183,7 @@ Partial Public Class FR_INICIO
     Public Sub Version_188_189()
         Dim MiVersionNueva As String = Mid(MiVersion, 1, 2) & Format(CInt(Val(Mid(MiVersion, 3, 3)) + 1), "000")
 
-        Dim SQL As String = "UPDATE VERSION SET VER = 'X" & MiVersion & "'" : Sql(SQL, "", False, True)
+        Dim SQL As String = "UPDATE VERSION SET VER = 'X" & MiVersion & "'" : Datos.Sql(SQL, "", False, True)
         Depura("Actualizando versión " & MiVersion & " a " & MiVersionNueva & " " & Datos_Catalogo_Usuario(), False)
 
         Abriendo.Text = "(" & Glo_Catalogo & ") Actualizando versión " & MiVersion & " a " & MiVersionNueva & ". Espere..."
@@ -191,20 +191,20 @@ Partial Public Class FR_INICIO
 
         If Iniciando7 Then On Error Resume Next
 
-        SQL = "ALTER TABLE CRC ADD FECCANCRC DATE" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE CRC ADD FECCANCRC DATE" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
         ' These two columns were added by Version_187_188 and are dropped here before their
         ' replacements are added. Their data is not copied into the new columns, so it is lost.
-        SQL = "ALTER TABLE CDCTC DROP COLUMN SUMPORCDCTC" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE CDCTC DROP COLUMN IMPPORCDCTC" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE CDCTC DROP COLUMN SUMPORCDCTC" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE CDCTC DROP COLUMN IMPPORCDCTC" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
 
-        SQL = "ALTER TABLE CDCTC ADD SUMAPCDCTC CHAR(1)" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE CDCTC ADD IMPOPCDCTC DECIMAL" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE CDCTC ADD SUMAPCDCTC CHAR(1)" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE CDCTC ADD IMPOPCDCTC DECIMAL" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
         MiVersion = MiVersionNueva
 
-        SQL = "UPDATE VERSION SET VER = '" & MiVersionNueva & "'" : Sql(SQL, "", False, True)
+        SQL = "UPDATE VERSION SET VER = '" & MiVersionNueva & "'" : Datos.Sql(SQL, "", False, True)
 
         Abriendo.Text = "Nueva versión " & MiVersionNueva & " actualizada"
         Application.DoEvents()
@@ -214,7 +214,7 @@ Partial Public Class FR_INICIO
     Public Sub Version_187_188()
         Dim MiVersionNueva As String = Mid(MiVersion, 1, 2) & Format(CInt(Val(Mid(MiVersion, 3, 3)) + 1), "000")
 
-        Dim SQL As String = "UPDATE VERSION SET VER = 'X" & MiVersion & "'" : Sql(SQL, "", False, True)
+        Dim SQL As String = "UPDATE VERSION SET VER = 'X" & MiVersion & "'" : Datos.Sql(SQL, "", False, True)
         Depura("Actualizando versión " & MiVersion & " a " & MiVersionNueva & " " & Datos_Catalogo_Usuario(), False)
 
         Abriendo.Text = "(" & Glo_Catalogo & ") Actualizando versión " & MiVersion & " a " & MiVersionNueva & ". Espere..."
@@ -222,18 +222,18 @@ Partial Public Class FR_INICIO
 
         If Iniciando7 Then On Error Resume Next
 
-        SQL = "ALTER TABLE DRC ADD OriDrc DECIMAL" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE DPC ADD OriDpc DECIMAL" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE DAC ADD OriDac DECIMAL" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE DFC ADD OriDfc DECIMAL" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE DRC ADD OriDrc DECIMAL" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE DPC ADD OriDpc DECIMAL" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE DAC ADD OriDac DECIMAL" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE DFC ADD OriDfc DECIMAL" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
 
-        SQL = "ALTER TABLE CDCTC ADD SUMPORCDCTC CHAR(1)" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE CDCTC ADD IMPPORCDCTC DECIMAL" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE CDCTC ADD SUMPORCDCTC CHAR(1)" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE CDCTC ADD IMPPORCDCTC DECIMAL" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
         MiVersion = MiVersionNueva
 
-        SQL = "UPDATE VERSION SET VER = '" & MiVersionNueva & "'" : Sql(SQL, "", False, True)
+        SQL = "UPDATE VERSION SET VER = '" & MiVersionNueva & "'" : Datos.Sql(SQL, "", False, True)
 
         Abriendo.Text = "Nueva versión " & MiVersionNueva & " actualizada"
         Application.DoEvents()
@@ -243,7 +243,7 @@ Partial Public Class FR_INICIO
     Public Sub Version_186_187()
         Dim MiVersionNueva As String = Mid(MiVersion, 1, 2) & Format(CInt(Val(Mid(MiVersion, 3, 3)) + 1), "000")
 
-        Dim SQL As String = "UPDATE VERSION SET VER = 'X" & MiVersion & "'" : Sql(SQL, "", False, True)
+        Dim SQL As String = "UPDATE VERSION SET VER = 'X" & MiVersion & "'" : Datos.Sql(SQL, "", False, True)
         Depura("Actualizando versión " & MiVersion & " a " & MiVersionNueva & " " & Datos_Catalogo_Usuario(), False)
 
         Abriendo.Text = "(" & Glo_Catalogo & ") Actualizando versión " & MiVersion & " a " & MiVersionNueva & ". Espere..."
@@ -253,16 +253,16 @@ Partial Public Class FR_INICIO
 
         ' These parameter rows are stored under the user value XTODOS and are sent without
         ' Arregla_Sql. Running this step again inserts them again unless PAR rejects duplicates.
-        SQL = "INSERT INTO PAR (CODPAR,USUPAR,VALPAR,NOMPAR) VALUES ('LISTPVSN','XTODOS','S','Listar ticket al finalizar (S/N)')" : Sql(SQL, "", False, True)
-        SQL = "INSERT INTO PAR (CODPAR,USUPAR,VALPAR,NOMPAR) VALUES ('VISCOM','XTODOS','1','Puerto Comm del visor')" : Sql(SQL, "", False, True)
+        SQL = "INSERT INTO PAR (CODPAR,USUPAR,VALPAR,NOMPAR) VALUES ('LISTPVSN','XTODOS','S','Listar ticket al finalizar (S/N)')" : Datos.Sql(SQL, "", False, True)
+        SQL = "INSERT INTO PAR (CODPAR,USUPAR,VALPAR,NOMPAR) VALUES ('VISCOM','XTODOS','1','Puerto Comm del visor')" : Datos.Sql(SQL, "", False, True)
         ' The LISTPVAUT parameter is removed outright, and its stored value is not carried over to
         ' LISTPVSN.
-        SQL = "DELETE FROM PAR WHERE CODPAR = 'LISTPVAUT'" : Sql(SQL, "", False, True)
+        SQL = "DELETE FROM PAR WHERE CODPAR = 'LISTPVAUT'" : Datos.Sql(SQL, "", False, True)
 
         MiVersion = MiVersionNueva
 
 
-        SQL = "UPDATE VERSION SET VER = '" & MiVersionNueva & "'" : Sql(SQL, "", False, True)
+        SQL = "UPDATE VERSION SET VER = '" & MiVersionNueva & "'" : Datos.Sql(SQL, "", False, True)
 
         Abriendo.Text = "Nueva versión " & MiVersionNueva & " actualizada"
         Application.DoEvents()
@@ -272,7 +272,7 @@ Partial Public Class FR_INICIO
     Public Sub Version_185_186()
         Dim MiVersionNueva As String = Mid(MiVersion, 1, 2) & Format(CInt(Val(Mid(MiVersion, 3, 3)) + 1), "000")
 
-        Dim SQL As String = "UPDATE VERSION SET VER = 'X" & MiVersion & "'" : Sql(SQL, "", False, True)
+        Dim SQL As String = "UPDATE VERSION SET VER = 'X" & MiVersion & "'" : Datos.Sql(SQL, "", False, True)
         Depura("Actualizando versión " & MiVersion & " a " & MiVersionNueva & " " & Datos_Catalogo_Usuario(), False)
 
         Abriendo.Text = "(" & Glo_Catalogo & ") Actualizando versión " & MiVersion & " a " & MiVersionNueva & ". Espere..."
@@ -280,11 +280,11 @@ Partial Public Class FR_INICIO
 
         If Iniciando7 Then On Error Resume Next
 
-        SQL = "ALTER TABLE CFA ADD COSCFA DECIMAL" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE CFA ADD COSCFA DECIMAL" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
         MiVersion = MiVersionNueva
 
-        SQL = "UPDATE VERSION SET VER = '" & MiVersionNueva & "'" : Sql(SQL, "", False, True)
+        SQL = "UPDATE VERSION SET VER = '" & MiVersionNueva & "'" : Datos.Sql(SQL, "", False, True)
 
         Abriendo.Text = "Nueva versión " & MiVersionNueva & " actualizada"
         Application.DoEvents()
@@ -294,7 +294,7 @@ Partial Public Class FR_INICIO
     Public Sub Version_184_185()
         Dim MiVersionNueva As String = Mid(MiVersion, 1, 2) & Format(CInt(Val(Mid(MiVersion, 3, 3)) + 1), "000")
 
-        Dim SQL As String = "UPDATE VERSION SET VER = 'X" & MiVersion & "'" : Sql(SQL, "", False, True)
+        Dim SQL As String = "UPDATE VERSION SET VER = 'X" & MiVersion & "'" : Datos.Sql(SQL, "", False, True)
         Depura("Actualizando versión " & MiVersion & " a " & MiVersionNueva & " " & Datos_Catalogo_Usuario(), False)
 
         Abriendo.Text = "(" & Glo_Catalogo & ") Actualizando versión " & MiVersion & " a " & MiVersionNueva & ". Espere..."
@@ -302,12 +302,12 @@ Partial Public Class FR_INICIO
 
         If Iniciando7 Then On Error Resume Next
 
-        SQL = "ALTER TABLE DRC ADD Lo1Drc CHAR(15)" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE DPC ADD Lo1Dpc CHAR(15)" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE DAC ADD Lo1Dac CHAR(15)" : Sql(Arregla_Sql(SQL), "", False, True)
-        SQL = "ALTER TABLE DFC ADD Lo1Dfc CHAR(15)" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE DRC ADD Lo1Drc CHAR(15)" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE DPC ADD Lo1Dpc CHAR(15)" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE DAC ADD Lo1Dac CHAR(15)" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE DFC ADD Lo1Dfc CHAR(15)" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
-        SQL = "ALTER TABLE ARL ADD UPCARL DECIMAL" : Sql(Arregla_Sql(SQL), "", False, True)
+        SQL = "ALTER TABLE ARL ADD UPCARL DECIMAL" : Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
         ' CLP holds several coded rows per CLICLP value. Each row has three phone fields, a memo
         ' and an e-mail field.
@@ -321,13 +321,13 @@ Partial Public Class FR_INICIO
             " TE3CLP CHAR(15) , " & _
             " OBSCLP MEMO , " & _
             " EMACLP CHAR(40) )  "
-        Sql(Arregla_Sql(SQL), "", False, True)
+        Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
         ' Only one CLP row is allowed per CLICLP and CODCLP pair, and inserting a duplicate pair
         ' fails. The index must come after the table is created. This statement and the CREATE
         ' INDEX below are sent without Arregla_Sql.
         SQL = "CREATE UNIQUE INDEX [I_CLP] ON [CLP]([CLICLP],[CODCLP])"
-        Sql(SQL, "", False, True)
+        Datos.Sql(SQL, "", False, True)
 
         ' PRP has the same layout as CLP, keyed by PROPRP instead of CLICLP.
         SQL = "CREATE TABLE PRP ( PROPRP DECIMAL, " & _
@@ -340,15 +340,15 @@ Partial Public Class FR_INICIO
             " TE3PRP CHAR(15) , " & _
             " OBSPRP MEMO , " & _
             " EMAPRP CHAR(40) )  "
-        Sql(Arregla_Sql(SQL), "", False, True)
+        Datos.Sql(Arregla_Sql(SQL), "", False, True)
 
         ' Same rule as I_CLP: only one PRP row per PROPRP and CODPRP pair.
         SQL = "CREATE UNIQUE INDEX [I_PRP] ON [PRP]([PROPRP],[CODPRP])"
-        Sql(SQL, "", False, True)
+        Datos.Sql(SQL, "", False, True)
 
         MiVersion = MiVersionNueva
 
-        SQL = "UPDATE VERSION SET VER = '" & MiVersionNueva & "'" : Sql(SQL, "", False, True)
+        SQL = "UPDATE VERSION SET VER = '" & MiVersionNueva & "'" : Datos.Sql(SQL, "", False, True)
 
         Abriendo.Text = "Nueva versión " & MiVersionNueva & " actualizada"
         Application.DoEvents()

@@ -1,5 +1,4 @@
 Imports System.Windows.Forms
-Imports Microsoft.SqlServer.Server
 Imports System.Data.SqlClient
 Imports CrystalDecisions.CrystalReports.Engine
 Imports CrystalDecisions.ReportSource

@@ -254,8 +254,6 @@ Partial Public Class FR_INICIO
         End If
         Dim Sql As String
         If SqlServer Then
-            ' On SQL Server, DECIMAL without a precision means DECIMAL(18,0), so these columns
-            ' keep no fractional digits.
             Sql = "ALTER TABLE DES ADD DPESDES DECIMAL NOT NULL DEFAULT 0"
             Datos.Sql(Arregla_Sql(Sql), "", False, True)
             Sql = "ALTER TABLE DES ADD HPESDES DECIMAL NOT NULL DEFAULT 0"

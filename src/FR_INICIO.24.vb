@@ -30,7 +30,6 @@ Partial Public Class FR_INICIO
 
     Dim Sq As String
 
-    ' On SQL Server a bare DECIMAL is DECIMAL(18,0), which holds no decimal places.
     Sq = "ALTER TABLE CRP ADD DUAIIVCRP DECIMAL"
     Call Sql(Arregla_Sql((Sq)), "", False, True)
 

@@ -167,8 +167,6 @@ Partial Public Class FR_INICIO
 
 
         Dim sqlF As String
-        ' With no precision, SQL Server takes DECIMAL as DECIMAL(18,0), which holds whole numbers
-        ' only.
         sqlF = "ALTER TABLE DAS ADD DEBDAS DECIMAL"
         Sql(Arregla_Sql(sqlF), "", False, True)
 

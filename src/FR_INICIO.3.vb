@@ -197,10 +197,12 @@ Partial Public Class FR_INICIO
         Dim Nomb As String = ""
         Dim i As Integer
         Dim bar As Integer = 0
-        For i = Len(BuscaEmpresa.FileName) To 1 Step -1
-            If Mid(BuscaEmpresa.FileName, i, 1) = "\" Then bar = bar + 1
-            If bar = 1 Then Paht = Mid(BuscaEmpresa.FileName, i, 1) & Paht
-            If bar >= 2 Then Nomb = Mid(BuscaEmpresa.FileName, i, 1) & Nomb
+        ' The dialog may give the path with "/" (as on this machine); the folders are cut at "\".
+        Dim Fichero As String = Replace(BuscaEmpresa.FileName, "/", "\")
+        For i = Len(Fichero) To 1 Step -1
+            If Mid(Fichero, i, 1) = "\" Then bar = bar + 1
+            If bar = 1 Then Paht = Mid(Fichero, i, 1) & Paht
+            If bar >= 2 Then Nomb = Mid(Fichero, i, 1) & Nomb
         Next
         Application.DoEvents()
         Empresa_Ok(Paht, Nomb)

@@ -10,7 +10,6 @@ Imports Meltavia.Datos
 Imports Meltavia.Comun_Consultas
 Imports Gma.QrCodeNet.Encoding
 Imports System.Drawing.Imaging
-Imports Microsoft.Graph.Models
 Imports Microsoft.Graph.Models.ExternalConnectors
 Imports Parameter = System.Data.OleDb.OleDbParameter
 Imports Meltavia.FR_INICIO

@@ -632,6 +632,8 @@ Partial Public Class FR_INICIO
             Carga_Cfg(True, Existe_Emp)
 
             If Not Existe_Emp Then
+                ' The login was refused, so closing the form now ends the program again.
+                Conexión_erronea = True
                 Glo_Usu = ""
                 USUARIO.Enabled = True
                 PASSWORD.Enabled = True

@@ -122,9 +122,12 @@ Partial Public Class FR_INICIO
             Exit Sub
         End If
         ' The SQLDATOS folder goes on the same drive as the company folder, e.g.
-        ' "c:\SOFYSDAT\ACME" gives "C:". A path without a drive letter aborts.
+        ' "c:\SOFYSDAT\ACME" gives "C:"; a folder under the program's drive AppDrive gives AppDrive.
+        ' Any other path aborts.
         If Mid(Directorio, 2, 2) = ":\" Then
             Glo_Unidad = UCase(Mid(Directorio, 1, 2))
+        ElseIf InStr(Directorio, AppDrive & "\") = 1 Then
+            Glo_Unidad = AppDrive
         Else
             Glo_Unidad = ""
         End If

@@ -121,8 +121,6 @@ Partial Public Class FR_INICIO
             ' Because the new column is NOT NULL with a DEFAULT, existing rows are filled with 'U'
             ' when the column is added.
             Sql(Arregla_Sql("ALTER TABLE DMO ADD KOUDMO CHAR(1) NOT NULL DEFAULT 'U'"), "", False, True)
-            ' DECIMAL without precision is DECIMAL(18,0) in SQL Server, so TOTDMO holds whole
-            ' numbers and the product below is stored rounded.
             Sql(Arregla_Sql("ALTER TABLE DMO ADD TOTDMO DECIMAL NOT NULL DEFAULT 0"), "", False, True)
             ' TR_DMO_UPD is disabled so the bulk fill of TOTDMO does not fire it for every row. It
             ' must be re-enabled afterwards, so keep the ENABLE after the UPDATE.

@@ -1,7 +1,6 @@
 Imports CrystalDecisions.CrystalReports.Engine
 Imports CrystalDecisions.Shared
 Imports System.Web.HttpUtility
-Imports Gma.QrCodeNet.Encoding
 Imports Gma.QrCodeNet.Encoding.Windows.Forms
 Imports System.ServiceProcess
 Imports System.Data.SqlClient

@@ -65,10 +65,10 @@ Partial Public Class FR_INICIO
         ' first.
         If (Not Glo_Desarrollo And Not Glo_DesarrolloBraletro) OrElse (MsgBoxResult.Yes = MsgBox("¿Deseas buscar posibles conexiones ahora en todos los SOFYSSQL.TXT (puede tardar...)?", MsgBoxStyle.Question + MsgBoxStyle.YesNo + MsgBoxStyle.Critical)) Then
             ' The folder is created so that the recursive search always has a root to walk.
-            If Not Existe_dir("C:\SOFYSDAT", False) Then
-                MkDir("C:\SOFYSDAT")
+            If Not Existe_dir(AppDrive & "\SOFYSDAT", False) Then
+                MkDir(AppDrive & "\SOFYSDAT")
             End If
-            Lista_Ficheros_Recursiva("C:\SOFYSDAT", "SOFYSSQL.TXT", LISTA_FICHEROS, -1, "", False)
+            Lista_Ficheros_Recursiva(AppDrive & "\SOFYSDAT", "SOFYSSQL.TXT", LISTA_FICHEROS, -1, "", False)
 
             Candidata = ""
             Dim x As Short
@@ -222,12 +222,13 @@ Partial Public Class FR_INICIO
     End Sub
 
     ''' <summary>
-    ''' And binds tighter than Or here. Examples that return True: "\\srv\SOFYSDAT" and "C:\data|x".
+    ''' And binds tighter than Or here. Examples that return True: "\\srv\SOFYSDAT", "C:\data|x"
+    ''' and a folder on the program's drive AppDrive, such as "DEMO|/MELTAVIA\SOFYSDAT\DEMO".
     ''' </summary>
     Private Function Es_Empresa(Tira As String) As Boolean
         If UCase(Tira) = "SOFYSDAT" Then
             Es_Empresa = True
-        ElseIf InStr(Tira, "\\") > 0 And InStr(UCase(Tira), "SOFYSDAT") > 0 Or InStr(Tira, ":\") > 0 And InStr(Tira, "|") > 0 Then
+        ElseIf InStr(Tira, "\\") > 0 And InStr(UCase(Tira), "SOFYSDAT") > 0 Or InStr(Tira, ":\") > 0 And InStr(Tira, "|") > 0 Or InStr(UCase(Tira), "|" & UCase(AppDrive) & "\") > 0 Then
             Es_Empresa = True
         Else
             Es_Empresa = False

@@ -50,8 +50,6 @@ Partial Public Class FR_INICIO
             sql = Arregla_Sql(sql)
             Datos.Sql(sql, "", False, True)
 
-            ' A bare DECIMAL on SQL Server is DECIMAL(18,0), so GREFPA and PDEBCO hold whole
-            ' numbers only.
             sql = "ALTER TABLE FPA ADD GREFPA DECIMAL NOT NULL DEFAULT 0"
             sql = Arregla_Sql(sql)
             Datos.Sql(sql, "", False, True)

@@ -40,7 +40,7 @@ Partial Public Class FR_INICIO
         Datos.Sql(Sql, "", False, True)
 
         ' On SQL Server, DEFAULT without WITH VALUES only fills rows inserted later, so existing
-        ' rows get NULL. Plain DECIMAL there is DECIMAL(18,0), which holds whole numbers only.
+        ' rows get NULL.
         If SqlServer Then
             Sql = "ALTER TABLE ART ADD UNICAJART DECIMAL DEFAULT 1"
             Sql = Arregla_Sql(Sql)

@@ -108,8 +108,7 @@ Partial Public Class FR_INICIO
                       "   ALTER TABLE [DCO] WITH NOCHECK ADD CONSTRAINT [I_DCO] PRIMARY KEY CLUSTERED ([CCODCO],[LINDCO]) ON [PRIMARY] END", "", False, True)
         End If
         If SqlServer Then
-            ' On SQL Server, DECIMAL without precision is DECIMAL(18,0), so these columns hold
-            ' whole numbers only. DEFAULT 0 gives existing rows 0.
+            ' DEFAULT 0 gives existing rows 0.
             CAMPO = "ALTER TABLE DHO ADD DT1DHO DECIMAL DEFAULT 0"
             Datos.Sql(Arregla_Sql(CAMPO), "", False, True)
             CAMPO = "ALTER TABLE DHO ADD DT2DHO DECIMAL DEFAULT 0"

@@ -163,8 +163,6 @@ Partial Public Class FR_INICIO
 
         Texto = "ALTER TABLE DPAR ADD ARTCESDPAR VARCHAR(15)"
         Sql(Arregla_Sql(Texto), "", False, True)
-        ' Plain DECIMAL takes the engine's default precision. On SQL Server that is DECIMAL(18,0),
-        ' which stores no fractional part.
         Texto = "ALTER TABLE DPAR ADD CANCESDPAR DECIMAL"
         Sql(Arregla_Sql(Texto), "", False, True)
 

@@ -7,7 +7,7 @@ Partial Public Class FR_MANT
     Inherits System.Windows.Forms.Form
 
 
-    Private Sub Selecciona(No_Selec As Boolean, Wcond As String, Cond_Forzado As String, Cond_Tambien As String, Parametros As String)
+    Private Sub Selecciona(No_Selec As Boolean, Wcond As String, Optional Cond_Forzado As String = "", Optional Cond_Tambien As String = "", Optional Parametros As String = "")
 
 
         Dim Of1, Of2 As String

@@ -73,7 +73,7 @@ Partial Public Class FR_MANT
     End Sub
 
 
-    Public Sub Actualiza_Grid(ByVal Num_Grid As Short, ByVal Haz_Acciones As Boolean, ByVal Cond_Forzado As String, ByVal Actualiza_Manual As Boolean)
+    Public Sub Actualiza_Grid(ByVal Num_Grid As Short, Optional ByVal Haz_Acciones As Boolean = True, Optional ByVal Cond_Forzado As String = "", Optional ByVal Actualiza_Manual As Boolean = True)
         Dim A As String
         Dim Select_Where As String, Columnas As String, Condi As String, Orden As String
         Dim Lista_Distinct As Boolean

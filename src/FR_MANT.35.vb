@@ -153,7 +153,7 @@ Partial Public Class FR_MANT
 #End Region
 
 #Region "Inicializa Pantalla"
-    Private Sub Scr_Init(ByVal Refresca_Grids As Boolean, ByVal Moviendo_Lista As Boolean)
+    Private Sub Scr_Init(ByVal Refresca_Grids As Boolean, Optional ByVal Moviendo_Lista As Boolean = False)
         ' paso 1 borrar cajas de texto y radio buttons
         Dim Con1 As Short
         Dim Con2 As Short

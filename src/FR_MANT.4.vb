@@ -198,7 +198,7 @@ Partial Public Class FR_MANT
 
             ' A U-CAL screen closes itself while M-CPC-PORT is open with its CODDPC field
             ' editable.
-            If IForm("M-CPC-PORT") <> -1 AndAlso Pantalla = "U-CAL" And Not Forms(IForm("M-CPC-PORT")).Panta.Texto("CODDPC").ReadOnly Then
+            If IForm("M-CPC-PORT") <> -1 AndAlso Pantalla = "U-CAL" AndAlso Not Forms(IForm("M-CPC-PORT")).Panta.Texto("CODDPC").ReadOnly Then
                 Me.Close()
                 Exit Sub
             End If

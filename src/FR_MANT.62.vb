@@ -668,7 +668,7 @@ Partial Public Class FR_MANT
                 If Existe_fic(FicEx, False) Then Kill(FicEx)
                 ' Headers pair with the column list by position. A change to one needs the same
                 ' change to the other.
-                Exporta_A_Excel("", "Artículo,EAN,Descripción,Envase,Precio,Descuento,Fecha Mod.,Iva", FicEx, Abre_Excel, Mi_Ds, "ARTL06,EANL06,ENVL06,DESL06,PREL06,DT1L06,FMODCLNL06,PIVAL06")
+                Exporta_A_Excel("", "Artículo,EAN,Descripción,Envase,Precio,Descuento,Fecha Mod.,Iva", FicEx, Abre_Excel, Mi_Ds, "ARTL06,EANL06,DESL06,ENVL06,PREL06,DT1L06,FMODCLNL06,PIVAL06")
 
             End If
         End If

@@ -546,7 +546,7 @@ Partial Public Class FR_MANT
     ''' point-of-sale screen with a company, then a warning, then demo mode, then development, then
     ''' LORDATEC, and finally the default.
     ''' </summary>
-    Public Sub Titulo_Pantalla(ByVal Accion As String)
+    Public Sub Titulo_Pantalla(Optional ByVal Accion As String = "")
 
         If Mid(Glo_Usu, 1, 6) = "TAREAS" Then ' Pantalla Solicitud de Servicios
 

@@ -28,4 +28,27 @@ Public Class MiDataGrid
     Public Tab As Short
     Public TabOrd As Integer
 
+    ' The screens bind a grid by setting DataSource and then DataMember. Mono's DataGrid, given a
+    ' new DataSource before its DataMember, drops the column styles of the grid's table style; so
+    ' DataSource is kept until DataMember arrives and both are bound in one step.
+    Private Fuente As Object
+
+    Public Shadows Property DataSource As Object
+        Get
+            Return MyBase.DataSource
+        End Get
+        Set(ByVal Valor As Object)
+            Fuente = Valor
+        End Set
+    End Property
+
+    Public Shadows Property DataMember As String
+        Get
+            Return MyBase.DataMember
+        End Get
+        Set(ByVal Valor As String)
+            MyBase.SetDataBinding(Fuente, Valor)
+        End Set
+    End Property
+
 End Class

@@ -5,7 +5,7 @@
 Public Class MiTextbox
     Inherits System.Windows.Forms.TextBox
 
-    Public Nombre As String = ""
+    Public Property Nombre As String = ""
     Public Caption As String = ""
     Public Lis As String = ""
     Public Tip As String = ""
@@ -22,9 +22,9 @@ Public Class MiTextbox
     Public Miv As String = ""
     Public Mav As String = ""
     Public Opt As String = ""
-    Public En1 As String = ""
+    Public Property En1 As String = ""
     Public En2 As String = ""
-    Public En3 As String = ""
+    Public Property En3 As String = ""
     Public En4 As String = ""
     Public Wi1 As String = ""
     Public Wi2 As String = ""

@@ -257,8 +257,6 @@ Partial Public Class FR_INICIO
         If Iniciando7 Then On Error Resume Next
 
         Dim Sq$
-        ' On SQL Server a bare DECIMAL is DECIMAL(18,0), so IMPDECLA stores whole numbers only.
-        ' The same applies to IMP3POR in Version_1157_1158.
         Sq = "CREATE TABLE DECLA ( " &
         "MODDECLA VARCHAR(5) NOT NULL , " & " EJEDECLA CHAR(4) NOT NULL , " & " PERDECLA VARCHAR(3) NOT NULL , " & " CASDECLA VARCHAR(5) NOT NULL , " & " IMPDECLA DECIMAL , OBSDECLA VARCHAR(150)  )"
         Datos.Sql(Arregla_Sql(Sq), "", False, True)

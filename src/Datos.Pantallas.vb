@@ -1,0 +1,40 @@
+''' <summary>The reads the screens make: their lists and records, and the empty rows of a table.</summary>
+Partial Module Datos
+
+    ''' <summary>
+    ''' Reads "SELECT Columnas FROM Tablas [WHERE Condicion] Orden" (Orden brings its own ORDER BY)
+    ''' into a DataSet whose table is "Table". Fic_Logicos "logical|physical|..." renames tables in
+    ''' Tablas. Ultima_Select gets the statement sent.
+    ''' </summary>
+    Public Function Lee_Datos(ByVal Tablas As String, ByVal Columnas As String, ByVal Condicion As String, ByVal Parametros As String, ByVal Orden As String, ByVal Cnn As String, ByVal Fic_Logicos As String, ByRef Ultima_Select As String) As DataSet
+        Dim Sentencia As String
+        Dim Pares() As String
+
+        If Cadena(Fic_Logicos) <> "" Then
+            Pares = Get_Campos(Fic_Logicos)
+            For I As Integer = 1 To UBound(Pares) - 1 Step 2
+                Tablas = Replace(Tablas, Pares(I), Pares(I + 1))
+            Next
+        End If
+        If Trim(Cadena(Columnas)) = "" Then Columnas = "*"
+        Sentencia = "SELECT " & Trim(Columnas) & " FROM " & Tablas
+        If Trim(Cadena(Condicion)) <> "" Then Sentencia = Sentencia & " WHERE " & Condicion
+        Sentencia = Sentencia & Cadena(Orden)
+        Ultima_Select = Sentencia
+        Return Sel(Sentencia, Parametros, Cadena(Cnn), False)
+    End Function
+
+    ''' <summary>Keeps in Ds_Fic an empty table with the columns of company table Fic, so New_row can give rows of it.</summary>
+    Public Sub Carga_Row_Vacia(ByVal Fic As String)
+        Dim Ds As DataSet = Sel("SELECT * FROM " & Fic & " WHERE 1 = 0", "", "", False)
+        If Ds.Tables.Count = 0 Then Exit Sub
+        Ds.Tables(0).TableName = Fic
+        For Each Col As DataColumn In Ds.Tables(0).Columns
+            Col.ReadOnly = False
+            Col.AllowDBNull = True
+        Next
+        If Ds_Fic.Tables.IndexOf(Fic) <> -1 Then Ds_Fic.Tables.Remove(Fic)
+        Ds_Fic.Tables.Add(Ds.Tables(0).Copy)
+    End Sub
+
+End Module
