@@ -12,7 +12,7 @@ Module Bizerba
         Dim RegArt As DataRow, Reg As DataRow, Br As System.Diagnostics.Process
         Dim SI As String
 
-        Dim DirWin2 As String = "C:\BIZERBA\BALANZAS\"       'EL DE COMUNICACIONES
+        Dim DirWin2 As String = AppDrive & "\BIZERBA\BALANZAS\"       'EL DE COMUNICACIONES
 
         Dim PV As Double, D1 As Double, D2 As Double, D3 As Double, D4 As Double, MostrarDto As Boolean
         Dim Kilos As Double, ok3 As Boolean
@@ -152,15 +152,15 @@ Module Bizerba
 
             ' The batch file is written only when missing. It passes the per-scale config path as
             ' %1.
-            If Not Existe_fic("C:\BIZERBA\BALANZAS\BIZERBASOFYS.BAT", False) Then
-                FileOpen(1, "C:\BIZERBA\BALANZAS\BIZERBASOFYS.BAT", OpenMode.Output)
-                PrintLine(1, "C:\BIZERBA\BALANZAS\bizerba.exe -config %1")
+            If Not Existe_fic(AppDrive & "\BIZERBA\BALANZAS\BIZERBASOFYS.BAT", False) Then
+                FileOpen(1, AppDrive & "\BIZERBA\BALANZAS\BIZERBASOFYS.BAT", OpenMode.Output)
+                PrintLine(1, AppDrive & "\BIZERBA\BALANZAS\bizerba.exe -config %1")
                 FileClose(1)
 
             End If
             Br = New System.Diagnostics.Process()
-            Br.StartInfo.FileName = "C:\BIZERBA\BALANZAS\BIZERBASOFYS.BAT"
-            Br.StartInfo.Arguments = "C:\BIZERBA\BALANZAS\BIZERBA" & Reg.Item("CODBAL") & ".XML"
+            Br.StartInfo.FileName = AppDrive & "\BIZERBA\BALANZAS\BIZERBASOFYS.BAT"
+            Br.StartInfo.Arguments = AppDrive & "\BIZERBA\BALANZAS\BIZERBA" & Reg.Item("CODBAL") & ".XML"
             Br.StartInfo.WindowStyle = ProcessWindowStyle.Normal
             Br.Start()
             I = 1
@@ -217,7 +217,7 @@ Module Bizerba
         Dim Rs2 As DataSet, Rs3 As DataSet, Rs4 As DataSet
         Dim Reg As DataRow, RegArt As DataRow, RegFam As DataRow, Br As System.Diagnostics.Process
 
-        DirWin2 = "C:\BIZERBA\BALANZAS\"
+        DirWin2 = AppDrive & "\BIZERBA\BALANZAS\"
 
         Rs2 = Sel("SELECT * FROM BAL WHERE MODBAL = 'BIZERBA' AND ACTBAL = 'S' " & Construct(BalIni & ":" & BalFin, "CODBAL", "A", False), "", "", False, False, "", "", False)
         For Each Reg In Rs2.Tables(0).Rows
@@ -259,8 +259,8 @@ Module Bizerba
                 FileClose(1)
 
                 Br = New System.Diagnostics.Process()
-                Br.StartInfo.FileName = "C:\BIZERBA\BALANZAS\BIZERBASOFYS.BAT"
-                Br.StartInfo.Arguments = "C:\BIZERBA\BALANZAS\BIZERBA" & Reg.Item("CODBAL") & ".XML"
+                Br.StartInfo.FileName = AppDrive & "\BIZERBA\BALANZAS\BIZERBASOFYS.BAT"
+                Br.StartInfo.Arguments = AppDrive & "\BIZERBA\BALANZAS\BIZERBA" & Reg.Item("CODBAL") & ".XML"
                 Br.StartInfo.WindowStyle = ProcessWindowStyle.Normal
                 Br.Start()
 
@@ -395,7 +395,7 @@ Module Bizerba
         Dim ok As Boolean, ok2 As Boolean, NumCob As Short, Cta_Cje As String
         Dim Reg4 As DataRow, Br As System.Diagnostics.Process
 
-        DirWin2 = "C:\BIZERBA\BALANZAS\"                       'EL DE COMUNICACIONES
+        DirWin2 = AppDrive & "\BIZERBA\BALANZAS\"                       'EL DE COMUNICACIONES
 
         Call Informe("*** RECOGER TICKETS ***", True, True)
         ' The article-to-material list is loaded once. It is used to pick lots for articles made
@@ -459,17 +459,17 @@ Module Bizerba
                     End Try
                     FileClose(1)
                     Depura("Llamada a recuperación de tickets", False)
-                    If Not Existe_fic("C:\BIZERBA\BALANZAS\BIZERBASOFYS.BAT", False) Then
+                    If Not Existe_fic(AppDrive & "\BIZERBA\BALANZAS\BIZERBASOFYS.BAT", False) Then
 
-                        FileOpen(1, "C:\BIZERBA\BALANZAS\BIZERBASOFYS.BAT", OpenMode.Output)
-                        PrintLine(1, "C:\BIZERBA\BALANZAS\bizerba.exe -config %1")
+                        FileOpen(1, AppDrive & "\BIZERBA\BALANZAS\BIZERBASOFYS.BAT", OpenMode.Output)
+                        PrintLine(1, AppDrive & "\BIZERBA\BALANZAS\bizerba.exe -config %1")
                         FileClose(1)
 
                     End If
 
                     Br = New System.Diagnostics.Process()
-                    Br.StartInfo.FileName = "C:\BIZERBA\BALANZAS\BIZERBASOFYS.BAT"
-                    Br.StartInfo.Arguments = "C:\BIZERBA\BALANZAS\BIZERBA" & Reg2.Item("CODBAL") & ".XML"
+                    Br.StartInfo.FileName = AppDrive & "\BIZERBA\BALANZAS\BIZERBASOFYS.BAT"
+                    Br.StartInfo.Arguments = AppDrive & "\BIZERBA\BALANZAS\BIZERBA" & Reg2.Item("CODBAL") & ".XML"
                     Br.StartInfo.WindowStyle = ProcessWindowStyle.Normal
                     Br.Start()
 
@@ -1113,9 +1113,9 @@ Module Bizerba
 
         Dim reader As System.IO.StreamReader
 
-        Dim nuevafichero = "C:\BIZERBA\BALANZAS\BIZERBA_BRALETRO.XML"
+        Dim nuevafichero = AppDrive & "\BIZERBA\BALANZAS\BIZERBA_BRALETRO.XML"
 
-        Dim ficherofinal = "C:\BIZERBA\BALANZAS\BIZERBA.XML"
+        Dim ficherofinal = AppDrive & "\BIZERBA\BALANZAS\BIZERBA.XML"
 
         If Not Existe_fic(nuevafichero, False) Then
             MsgBox("AVISO: Es necesario el fichero " & nuevafichero & vbCrLf & "Póngase en contacto con el servicio técnico de Braletro Informática")
@@ -1156,7 +1156,7 @@ Module Bizerba
         WPathH = WPath
         If XCh.ChildNodes.Count > 0 Then
             For Each hijo In XCh.ChildNodes
-                If UCase(hijo.Value) = "C:\BIZERBA\BALANZAS\TICKETS\" Then hijo.Value = "c:\bizerba\balanzas\tickets\BALANZA" & Balanza & "\"
+                If UCase(hijo.Value) = UCase(AppDrive & "\BIZERBA\BALANZAS\TICKETS\") Then hijo.Value = AppDrive & "\BIZERBA\BALANZAS\TICKETS\BALANZA" & Balanza & "\"
 
                 If UCase(hijo.Value) = "BALANZAXX" Then hijo.Value = DireccionIP
                 If UCase(hijo.Value) = "PUERTOXX" Then hijo.Value = Puerto

@@ -79,8 +79,8 @@ Partial Module Comun_Publico
         Return Right(Trim(Nombre), 3)
     End Function
 
-    ''' <summary>The files that match "folder\pattern" ("*." is a file without extension), with
-    ''' their folder, from index 1.</summary>
+    ''' <summary>The names of the files that match "folder\pattern" ("*." is a file without
+    ''' extension), without their folder, from index 1.</summary>
     Public Function Lista_Ficheros(ByVal Patron As String) As String()
         Dim Lista As New List(Of String)
         Lista.Add("")
@@ -91,7 +91,7 @@ Partial Module Comun_Publico
             Dim SinExtension As Boolean = Filtro.EndsWith(".") And Not Filtro.EndsWith("..")
             For Each F As String In Directory.GetFiles(Carpeta, If(SinExtension, Filtro.TrimEnd("."c), Filtro))
                 If SinExtension AndAlso Path.GetExtension(F) <> "" Then Continue For
-                Lista.Add(Carpeta & Path.GetFileName(F))
+                Lista.Add(Path.GetFileName(F))
             Next
         End If
         Return Lista.ToArray()
@@ -131,13 +131,15 @@ Partial Module Comun_Publico
         Return Format(File.GetLastWriteTime(Fichero), "dd/MM/yyyy HH:mm:ss")
     End Function
 
-    ''' <summary>A size or position of a screen designed at OrigenX by OrigenY pixels, scaled to
-    ''' this screen along X or Y. Tipo names what is scaled.</summary>
+    ''' <summary>A size or position of a screen designed at OrigenX by OrigenY pixels, scaled down
+    ''' along X or Y to a display smaller than that design; on a larger display it keeps its design
+    ''' size (a form font scaled above 50 is what the screens read as a regional-settings fault).
+    ''' Tipo names what is scaled.</summary>
     Public Function Resolu(ByVal Medida As Object, ByVal Eje As String, ByVal OrigenX As Integer, ByVal OrigenY As Integer, Optional ByVal Tipo As String = "") As Integer
         Dim V As Double = Valor(Medida)
         If UCase(Eje) = "X" Then
-            If OrigenX > 0 Then V = V * Ancho_Pantalla / OrigenX
-        ElseIf OrigenY > 0 Then
+            If OrigenX > Ancho_Pantalla Then V = V * Ancho_Pantalla / OrigenX
+        ElseIf OrigenY > Alto_Pantalla Then
             V = V * Alto_Pantalla / OrigenY
         End If
         Return CInt(Math.Round(V))

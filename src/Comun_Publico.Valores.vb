@@ -72,9 +72,28 @@ Partial Module Comun_Publico
         Return CStr(Dato)
     End Function
 
-    ''' <summary>The fields of a "|" list, from index 1.</summary>
+    ''' <summary>The fields of a "|" list, from index 1. A "|" between a "(" and its ")" belongs to its
+    ''' field, so an action such as (FUN-ASIGNACION=A|B) stays whole within the list that carries it;
+    ''' a "(" that no ")" closes (a CONTXT prefix that the caller closes) protects nothing.</summary>
     Public Function Get_Campos(ByVal Texto As Object) As String()
-        Return Partir(Texto, "|")
+        Dim Tira As String = Cadena_Entera(Texto)
+        Dim Dentro(Tira.Length) As Integer
+        Dim Abiertos As New Stack(Of Integer)
+        For i As Integer = 0 To Tira.Length - 1
+            If Tira(i) = "("c Then
+                Abiertos.Push(i)
+            ElseIf Tira(i) = ")"c AndAlso Abiertos.Count > 0 Then
+                Dentro(Abiertos.Pop()) += 1 : Dentro(i) -= 1
+            End If
+        Next
+        Dim Campos As New List(Of String) From {""}
+        Dim Nivel, Inicio As Integer
+        For i As Integer = 0 To Tira.Length - 1
+            Nivel += Dentro(i)
+            If Tira(i) = "|"c AndAlso Nivel = 0 Then Campos.Add(Tira.Substring(Inicio, i - Inicio)) : Inicio = i + 1
+        Next
+        Campos.Add(Tira.Substring(Inicio))
+        Return Campos.ToArray()
     End Function
 
     ''' <summary>The fields of a "," list, from index 1.</summary>

@@ -140,7 +140,7 @@ Partial Module Comun_Publico
     ''' <summary>The designer's catalogue of action functions (Carga_Funciones).</summary>
     Public Funciones As DataTable
     ''' <summary>The keyboard map of the company (table TEC), loaded by Carga_Teclado.</summary>
-    Public Teclado As DataTable
+    Public Teclado As New DataTable("TECLAS")
     ''' <summary>Licence category of the program, shown in the screen title. It is no key: it
     ''' names no category that the licence check lets through.</summary>
     Public Cat_Prg As String = ""

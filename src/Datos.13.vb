@@ -191,7 +191,7 @@ Partial Module Datos
         Do While sqlread.Read
             sqlread.GetInt32(0).ToString()
             ' Create a file to hold the output.
-            Dfs = New FileStream("c:\BRALETRO-S7\art_000.rpt", FileMode.Create, FileAccess.Write)
+            Dfs = New FileStream(AppDrive & "\BRALETRO-S7\art_000.rpt", FileMode.Create, FileAccess.Write)
             DBwrite = New BinaryWriter(Dfs)
 
             ' Reset the starting byte for the new file.

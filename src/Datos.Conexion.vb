@@ -5,7 +5,7 @@ Partial Module Datos
     ''' "" the open company (SqlDatos, or its BRALETRO.MDB for an Access company);
     ''' an Access file ("CONFIG.MDB" in the program folder, "BRALETRO.MDB" in the company folder,
     ''' or a full path) in the Jet form of Cnn_Std, with Password as its database password (the
-    ''' company's own when it is protected);
+    ''' company's own when it is protected); CONFIG.MDB is catalog CONFIG when Config_Sql;
     ''' "SQLSERVER|server|catalog|user|password" (a "##" password decoded; no catalog: the server);
     ''' a connection string stays as it is.</summary>
     Public Function Genera_Cnn(Optional ByVal Origen As String = "", Optional ByVal Password As String = "") As String
@@ -25,6 +25,8 @@ Partial Module Datos
             Return Res & "Workstation ID=" & Glo_Usu
         End If
         Dim Mayus As String = UCase(S)
+        ' With the configuration in SQL Server (Config_Sql), CONFIG.MDB is its catalog CONFIG.
+        If Mayus = "CONFIG.MDB" And Config_Sql And SqlServer Then Return Conexion_Config_Sql()
         If Mayus.EndsWith(".MDB") Or Mayus.EndsWith(".ACCDB") Then
             Dim Fichero As String = S
             If InStr(S, "\") = 0 And InStr(S, "/") = 0 Then

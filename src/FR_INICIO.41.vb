@@ -524,7 +524,7 @@ End If
         Sql(Arregla_Sql("ALTER TABLE DDPTCS ALTER COLUMN MODDDPTCS VARCHAR(15) NOT NULL"), "", False, True)
         ' Changing from a fixed-length type to VARCHAR keeps the padding spaces already stored.
         ' This trim must run after the ALTER, and it has no WHERE clause, so it touches every row.
-        Sql(Arregla_Sql("UPDATE DDPTCS SET MODDDPTCS = RTrim$(MODDDPTCS)"), "", False, True)
+        Sql(Arregla_Sql("UPDATE DDPTCS SET MODDDPTCS = RTRIM(MODDDPTCS)"), "", False, True)
         '
         ' siempre debe quedar unas líneas abajo sin script (anotaciones)
         '
@@ -568,7 +568,7 @@ End If
         Sql(Arregla_Sql("ALTER TABLE DDPTC ALTER COLUMN MODDDPTC VARCHAR(15) NOT NULL"), "", False, True)
         ' Runs after the type change so the stored padding is removed from every row. The index
         ' dropped above is not recreated in this upgrade.
-        Sql(Arregla_Sql("UPDATE DDPTC SET MODDDPTC = RTrim$(MODDDPTC)"), "", False, True)
+        Sql(Arregla_Sql("UPDATE DDPTC SET MODDDPTC = RTRIM(MODDDPTC)"), "", False, True)
         '
         ' siempre debe quedar unas líneas abajo sin script (anotaciones)
         '

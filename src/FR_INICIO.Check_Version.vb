@@ -8,14 +8,18 @@ Partial Public Class FR_INICIO
     ''' this program lacks is passed over by moving MiVersion on in memory, since every step works out
     ''' its numbers from MiVersion: the next step stores the X mark and the new version. A step that
     ''' stops before its end (its version not reached) ends the upgrade there. Comprobando_Version
-    ''' stays set while the steps run.
+    ''' stays set while the steps run; Iniciando7, which the first steps set so that a database made
+    ''' from scratch goes through every step, is back as it was when they end. In the summary company
+    ''' RESUMEN an upgrade ends by making its summary views again (Version8.Crea_Views_Resumen).
     ''' </summary>
     Public Sub Check_Version()
         Dim No_Existia As Boolean
         Dim Pasos As New List(Of String)
         Dim Ultimo As Integer
         Dim Numero As Integer
+        Dim Desde As Integer
         Dim Nombre As String
+        Dim Iniciando_Antes As Boolean = Iniciando7
 
         For Each Metodo As System.Reflection.MethodInfo In Me.GetType().GetMethods()
             If Metodo.Name Like "Version_*_*" And Metodo.GetParameters().Length = 0 Then
@@ -25,9 +29,10 @@ Partial Public Class FR_INICIO
         Next
 
         Open_Version(No_Existia)
+        Desde = CInt(Val(Mid(MiVersion, 3)))
         Comprobando_Version = True
         Try
-            For Numero = CInt(Val(Mid(MiVersion, 3))) To Ultimo - 1
+            For Numero = Desde To Ultimo - 1
                 Nombre = "Version_" & Format(Numero, "00") & "_" & Format(Numero + 1, "00")
                 If Pasos.Contains(UCase(Nombre)) Then
                     CallByName(Me, Nombre, CallType.Method)
@@ -38,8 +43,12 @@ Partial Public Class FR_INICIO
                     MiVersion = Mid(MiVersion, 1, 2) & Format(Numero + 1, "000")
                 End If
             Next
+            ' A summary company (RESUMEN) shows the tables of the companies EMP.RESEMP lists through views
+            ' that name every column they had; after an upgrade those views are made again.
+            If SqlServer And Val(Mid(MiVersion, 3)) > Desde And Glo_EmpDir = "RESUMEN" Then Version8.Crea_Views_Resumen()
         Finally
             Comprobando_Version = False
+            Iniciando7 = Iniciando_Antes
         End Try
     End Sub
 

@@ -1089,6 +1089,8 @@ Partial Public Class FR_MANT
                 Mk_Enabled(True)
                 Scr_Init(True)
             End If
+            ' A touch till (with its lists of articles, families and users) gets its touch buttons.
+            If InStr(Pantalla, "TAC") > 0 AndAlso Gi.Contains("ART") AndAlso Gi.Contains("FAM") AndAlso Gi.Contains("USU") Then TpvTac_Inicio()
 
             If Tabs > 0 Then
                 Dim LineaCt, LineaMk As String

@@ -651,7 +651,7 @@ Partial Public Class FR_MANT
                 FicEx = Campos & "\TARIFA.XLS"
 
                 If Empresa("BELDERIX") And UCase(Glo_Usu) = "ANA" Then
-                    FicEx = "C:\ANA\TARIFA.XLS"
+                    FicEx = AppDrive & "\ANA\TARIFA.XLS"
                     FicEx = InputBox("Indique ubicacion", "UBICACIÓN", FicEx)
                 End If
 

@@ -391,15 +391,15 @@ Partial Public Class FR_MANT
             ' are turned off (N). It is loaded from disk once and cloned, so each PictureBox holds
             ' its own copy.
             If Dr("ISNART") <> "S" Or MiPvp = "N" Then
-                If MiImas Is Nothing Then MiImas = Image.FromFile(WsofysPath + "\BpcBot01.png")
+                If MiImas Is Nothing Then MiImas = Image.FromFile(Replace(WsofysPath + "\BpcBot01.png", "\", IO.Path.DirectorySeparatorChar))
                 MIma(NumIma).Image = MiImas.Clone
                 ' With OKAYCON, code prefixes C03, C05, C06 and C07 take their own images instead.
                 ' These are read from file each time.
                 If Empresa("OKAYCON") Then
-                    If Mid(Dr("CODART"), 1, 3) = "C03" Then MIma(NumIma).Image = Image.FromFile(WsofysPath + "\BpcBot02.png")
-                    If Mid(Dr("CODART"), 1, 3) = "C05" Then MIma(NumIma).Image = Image.FromFile(WsofysPath + "\BpcBot03.png")
-                    If Mid(Dr("CODART"), 1, 3) = "C06" Then MIma(NumIma).Image = Image.FromFile(WsofysPath + "\BpcBot04.png")
-                    If Mid(Dr("CODART"), 1, 3) = "C07" Then MIma(NumIma).Image = Image.FromFile(WsofysPath + "\BpcBot05.png")
+                    If Mid(Dr("CODART"), 1, 3) = "C03" Then MIma(NumIma).Image = Image.FromFile(Replace(WsofysPath + "\BpcBot02.png", "\", IO.Path.DirectorySeparatorChar))
+                    If Mid(Dr("CODART"), 1, 3) = "C05" Then MIma(NumIma).Image = Image.FromFile(Replace(WsofysPath + "\BpcBot03.png", "\", IO.Path.DirectorySeparatorChar))
+                    If Mid(Dr("CODART"), 1, 3) = "C06" Then MIma(NumIma).Image = Image.FromFile(Replace(WsofysPath + "\BpcBot04.png", "\", IO.Path.DirectorySeparatorChar))
+                    If Mid(Dr("CODART"), 1, 3) = "C07" Then MIma(NumIma).Image = Image.FromFile(Replace(WsofysPath + "\BpcBot05.png", "\", IO.Path.DirectorySeparatorChar))
                 End If
                 MIma(NumIma).Image = Datos_Imagen_Tpv(Pantalla, "ART", MIma(NumIma).Image, Dr("CODART"), Dr("DESART"), PvpArtTpv, "1")
                 MIma(NumIma).SizeMode = PictureBoxSizeMode.Normal
@@ -685,7 +685,7 @@ Partial Public Class FR_MANT
                 SW1 = "1"
                 Dr("ISNFAM") = "S"
 
-                If MiImas Is Nothing Then MiImas = Image.FromFile(WsofysPath + "\BpcBot01.png")
+                If MiImas Is Nothing Then MiImas = Image.FromFile(Replace(WsofysPath + "\BpcBot01.png", "\", IO.Path.DirectorySeparatorChar))
                 ImaFam = New MemoryStream()
                 MiImas.Save(ImaFam, Imaging.ImageFormat.Jpeg)
                 ArrBytes = ImaFam.ToArray

@@ -173,6 +173,21 @@ Partial Public Class FR_MANT
                 Abre_Form("TAC-TEC", False, False)
                 Glo_PantaTacTec = IForm("TAC-TEC")
 
+            Case "FIN-TECLEA="
+                ' [key]: typing on the touch keyboard ends. What its TEXTO holds goes to the field it
+                ' was opened for (Glo_TextoOriginal) on the screen it serves, the last one activated
+                ' (Glo_PantaOriginal, "ID-" and its number), and that screen gets the key (ENTER
+                ' when none is given) as if typed there.
+                Nombre = Traduce_Campos(Parametros, False)
+                If Nombre = "" Then Nombre = "ENTER"
+                I = CInt(Val(Mid(Glo_PantaOriginal, 4)))
+                If I > 0 And I <= UBound(Forms) Then
+                    If Forms(I).Panta IsNot Nothing AndAlso Not Forms(I).Panta.IsDisposed Then
+                        If Existe_Texto("TEXTO") AndAlso Forms(I).Panta.Existe_Texto(Glo_TextoOriginal) Then Forms(I).Panta.Texto(Glo_TextoOriginal).Text = TextoText("TEXTO")
+                        Forms(I).Panta.FR_Mant_Tecla(Nombre)
+                    End If
+                End If
+
             Case "CANCELABOT="
                 ' Cancels the button being pressed, with the text as the reason.
                 Nombre = Traduce_Simbolos(Traduce_Campos(Parametros, False), True)

@@ -85,8 +85,9 @@ Partial Public Class FR_MANT
                 End If
 
             Case "IMPRIMEEAN="
-                ' The labels the user has in ETX, printed with that label format.
-                Dim Ds As DataSet = Datos.Sel_Parametros("SELECT * FROM ETX WHERE USUETX = @P0", Glo_Usu)
+                ' The labels the user has in ETX, printed with that label format: each with its
+                ' article's data and the language (IDIOMA) of its customer, which the label reads.
+                Dim Ds As DataSet = Datos.Sel_Parametros("SELECT ETX.*, ART.*, IDICLI AS IDIOMA FROM ETX LEFT OUTER JOIN ART ON CODART = ARTETX LEFT OUTER JOIN CLI ON CODCLI = CLIETX WHERE USUETX = @P0 ORDER BY CODETX", Glo_Usu)
                 If Ds.Tables(0).Rows.Count > 0 Then
                     Ds_Comun = Ds
                     Etiquetadora(Trim(Traduce_Campos(Parametros, False)), "", "", "")
@@ -113,6 +114,15 @@ Partial Public Class FR_MANT
                     Aviso_Accion("No se puede copiar " & SCampos(1) & " en " & SCampos(2) & vbCrLf & ex.Message)
                     Funcion_05 = "NO"
                 End Try
+
+            Case "ENVIAR-EMA="
+                ' to|subject|body|from|server|attachments|HTML (S)|sender's name|user|password, as
+                ' Enviar_Email takes them (the mail settings are the parameters !P-EMA...): SI
+                ' when the server took the mail, NO when not.
+                SCampos = Get_Campos(Traduce_Campos(Parametros, False))
+                ReDim Preserve SCampos(10)
+                Funcion_05 = IIf(Enviar_Email(Cadena(SCampos(1)), Cadena(SCampos(2)), Cadena(SCampos(3)), Cadena(SCampos(4)), Cadena(SCampos(5)), Cadena(SCampos(6)),
+                                              Cadena(SCampos(7)), Cadena(SCampos(8)), Cadena(SCampos(9)), Cadena(SCampos(10))), "SI", "NO")
 
             Case "ABRE-EXPLO="
                 Nombre = Direccion_Web(Traduce_Campos(Parametros, False))
@@ -161,6 +171,18 @@ Partial Public Class FR_MANT
                         Bot.ForeColor = MiColor("501", "", "")
                     End If
                 Next
+
+            Case "FICHAR-CLU="
+                ' The clock-in of the employee typed in EMPLEADO, if any (clock-in screens).
+                Fichar_Empleado()
+
+            Case "FICHAR-VER="
+                ' The clock-ins the screen's lists show, read again.
+                Actualiza_Grids(False, True)
+
+            Case "TARMARCHAS="
+                ' The task monitor: the tasks read again and what the clock is doing.
+                Tareas_En_Marcha()
 
             Case Else
                 Funcion_Procesada = False

@@ -34,7 +34,7 @@ Module FtpBraletro
         Dim Patron10 As String = "*.RDL"
 
         If Comun_Publico.Glo_Desarrollo = True And Listados = False Then
-            Dim Fichero As String = "C:\PUNTONET\00_FORM11\BIN\X64\RELEASE\CYNONIA.EXE"
+            Dim Fichero As String = AppDrive & "\PUNTONET\00_FORM11\BIN\X64\RELEASE\CYNONIA.EXE"
             Dim Respuesta As MsgBoxResult = MsgBox("¿Deseas enviar " & Fichero & " " & Comun_Publico.Ultima_Modif(Fichero) & " ?", MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2)
             If Respuesta = MsgBoxResult.Yes Then
                 Envia_Abe_Braletro(IdPanta)
@@ -123,8 +123,8 @@ Module FtpBraletro
                     FileSystem.FileCopy("\\SERVIDORHP2022\COMPARTIDO\ZACT7\SERVACT7.BAT", Comun_Publico.AppDrive & "\FTPSOFYS\SERVACT7.BAT")
                 End If
             Else
-                FileSystem.FileCopy("C:\WSOFYS-7\CONFIG.MDB", Comun_Publico.AppDrive & "\ZACT7\CONFIG.MDB")
-                FileSystem.FileCopy("C:\WSOFYS-7\CONFIG.MDB", Comun_Publico.AppDrive & "\FTPSOFYS\CONFIG.MDB")
+                FileSystem.FileCopy(AppDrive & "\WSOFYS-7\CONFIG.MDB", Comun_Publico.AppDrive & "\ZACT7\CONFIG.MDB")
+                FileSystem.FileCopy(AppDrive & "\WSOFYS-7\CONFIG.MDB", Comun_Publico.AppDrive & "\FTPSOFYS\CONFIG.MDB")
                 FileSystem.FileCopy(Comun_Publico.AppDrive & "\ZACT7\SERVACT7.BAT", Comun_Publico.AppDrive & "\FTPSOFYS\SERVACT7.BAT")
             End If
 
@@ -305,9 +305,9 @@ siguiente:
         Dim fic_err As Boolean = False
 
         On Error Resume Next
-        FileSystem.Kill("C:\0\CYNONIA.ARJ")
-        FileSystem.Kill("C:\0\CYNONIA.EXE")
-        FileSystem.FileCopy("C:\PUNTONET\00_FORM11\BIN\X64\RELEASE\CYNONIA.EXE", "C:\0\CYNONIA.EXE")
+        FileSystem.Kill(AppDrive & "\0\CYNONIA.ARJ")
+        FileSystem.Kill(AppDrive & "\0\CYNONIA.EXE")
+        FileSystem.FileCopy(AppDrive & "\PUNTONET\00_FORM11\BIN\X64\RELEASE\CYNONIA.EXE", AppDrive & "\0\CYNONIA.EXE")
         On Error GoTo 0
 
         strServerName = "ftp.braletro.example"
@@ -316,10 +316,10 @@ siguiente:
 
         FtpBraletro.ConectaFtp(strServerName, strUserName, strPassword, conexionabierta, True)
 
-        FtpBraletro.Put_Fic("C:\0\CYNONIA.ARJ", "CYNONIA.ARJ", "ftp.braletro.example", "/public_html/wsofys-7", fic_err)
+        FtpBraletro.Put_Fic(AppDrive & "\0\CYNONIA.ARJ", "CYNONIA.ARJ", "ftp.braletro.example", "/public_html/wsofys-7", fic_err)
         FtpBraletro.Desconecta()
 
-        Subir_Ficheros_ConfigCLI("C:\PUNTONET\00_FORM11\BIN\X64\RELEASE", "", "CYNONIA.EXE", "", IdPanta)
+        Subir_Ficheros_ConfigCLI(AppDrive & "\PUNTONET\00_FORM11\BIN\X64\RELEASE", "", "CYNONIA.EXE", "", IdPanta)
 
         System.Windows.Forms.Cursor.Current = Cursors.Arrow
         MsgBox("***** Comunicación finalizada *****")
@@ -711,7 +711,7 @@ borrar:
 
             Dim DSC As DataSet
 
-            If Comun_Publico.Existe_fic("C:\SQLDATOS\CONFIGCLI_DATA.mdf") Then
+            If Comun_Publico.Existe_fic(AppDrive & "\SQLDATOS\CONFIGCLI_DATA.mdf") Then
                 DSC = Datos.Sel("SELECT COUNT(*) FROM CONFIGCLI..BOT")
                 If DSC.Tables(0).Rows(0).Item(0) = 0 Then
                     DSC = Datos.Sel("SELECT COUNT(*) FROM CONFIGCLI..TXT")

@@ -48,7 +48,97 @@ Public Class MiDataGrid
         End Get
         Set(ByVal Valor As String)
             MyBase.SetDataBinding(Fuente, Valor)
+            Filas_Pintadas = Filas_Enlazadas()
         End Set
     End Property
+
+    ' Mono's DataGrid doesn't add or drop its rows when rows are added to or removed from the bound
+    ' table, as the framework's grid does; the grid then binds the table again, on its current row.
+    Private Filas_Pintadas As Integer
+
+    Private Sub Sigue_La_Tabla()
+        If MyBase.DataSource Is Nothing OrElse Filas_Enlazadas() = Filas_Pintadas Then Exit Sub
+        Dim Fila As Integer = MyBase.CurrentRowIndex
+        Dim Origen As Object = MyBase.DataSource
+        Dim Miembro As String = MyBase.DataMember
+        MyBase.SetDataBinding(Nothing, Nothing)
+        MyBase.SetDataBinding(Origen, Miembro)
+        Filas_Pintadas = Filas_Enlazadas()
+        Libera_Celda()
+        If Fila > 0 And Filas_Pintadas > 0 Then Pon_Fila(Math.Min(Fila, Filas_Pintadas - 1))
+    End Sub
+
+    Public Overrides Sub Refresh()
+        Sigue_La_Tabla()
+        MyBase.Refresh()
+    End Sub
+
+    ' Mono's DataGrid leaves its current row where it was when rows of the bound table are
+    ' removed; a current row past the last one is taken, as the framework's grid does, as the last.
+    Public Shadows Property CurrentRowIndex As Integer
+        Get
+            Return Math.Min(MyBase.CurrentRowIndex, Filas_Enlazadas() - 1)
+        End Get
+        Set(ByVal Valor As Integer)
+            Sigue_La_Tabla()
+            Libera_Celda()
+            Pon_Fila(Valor)
+        End Set
+    End Property
+
+    ' Mono's DataGrid opens its cell editor on every change of row, and the editor takes the focus,
+    ' so a row chosen from code (a line added, a search) raised the grid's Enter and the screen
+    ' saved the line being edited in its texts. The framework's grid leaves the focus where it is;
+    ' while the focus is elsewhere, the editors can't take it during the change of row.
+    Private Sub Pon_Fila(ByVal Valor As Integer)
+        If ContainsFocus Then
+            MyBase.CurrentRowIndex = Valor
+            Exit Sub
+        End If
+        Dim Editores As New List(Of Control)
+        For Each Hijo As Control In Controls
+            If TypeOf Hijo Is DataGridTextBox AndAlso Hijo.Enabled Then Editores.Add(Hijo)
+        Next
+        For Each Editor In Editores
+            Editor.Enabled = False
+        Next
+        Try
+            MyBase.CurrentRowIndex = Valor
+        Finally
+            For Each Editor In Editores
+                Editor.Enabled = True
+            Next
+        End Try
+    End Sub
+
+    ' Mono's DataGrid can leave on its internal mark "setting the current cell" when a read-only
+    ' grid without rows gets a current cell; it then ignores every later change of row. The mark is
+    ' cleared before a change of row made outside a CurrentCellChanged handler.
+    Private Shared ReadOnly Marca_Mono As Reflection.FieldInfo = GetType(DataGrid).GetField("setting_current_cell", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+    Private En_Cambio_Celda As Integer
+
+    Protected Overrides Sub OnCurrentCellChanged(ByVal e As EventArgs)
+        En_Cambio_Celda += 1
+        Try
+            MyBase.OnCurrentCellChanged(e)
+        Finally
+            En_Cambio_Celda -= 1
+        End Try
+    End Sub
+
+    Private Sub Libera_Celda()
+        If Marca_Mono IsNot Nothing AndAlso En_Cambio_Celda = 0 AndAlso CBool(Marca_Mono.GetValue(Me)) Then Marca_Mono.SetValue(Me, False)
+    End Sub
+
+    Public Shadows Sub [Select](ByVal Fila As Integer)
+        Sigue_La_Tabla()
+        Fila = Math.Min(Fila, Filas_Enlazadas() - 1)
+        If Fila >= 0 Then MyBase.Select(Fila)
+    End Sub
+
+    Private Function Filas_Enlazadas() As Integer
+        If MyBase.DataSource Is Nothing OrElse BindingContext Is Nothing Then Return 0
+        Return BindingContext(MyBase.DataSource, MyBase.DataMember).Count
+    End Function
 
 End Class

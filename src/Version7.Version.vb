@@ -81,11 +81,16 @@ Partial Module Version7
         End If
     End Sub
 
-    ''' <summary>Stores a value in a company setting, adding the setting (for every user) when it is missing.</summary>
+    ''' <summary>
+    ''' Stores a value in a company setting, adding the setting (for every user) when it is missing, and
+    ''' in the settings already loaded (Par_Tab), so Par gives it from then on.
+    ''' </summary>
     Public Sub Graba_Par(ByVal Codigo As String, ByVal Valor As String)
         If Datos.Sql_Parametros("UPDATE PAR SET VALPAR = @P0 WHERE CODPAR = @P1", Valor, Codigo) = 0 Then
             Datos.Sql_Parametros("INSERT INTO PAR (USUPAR, CODPAR, NOMPAR, VALPAR) VALUES ('XTODOS', @P0, @P1, @P2)", Codigo, Codigo, Valor)
         End If
+        If Not Par_Tab.Columns.Contains(UCase(Codigo)) Then Par_Tab.Columns.Add(UCase(Codigo))
+        Par_Tab.Columns(UCase(Codigo)).Caption = Valor
     End Sub
 
     ''' <summary>

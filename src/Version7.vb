@@ -106,6 +106,7 @@ Partial Module Version7
     '--- scale of 0 to 9 ("930" is orange). "000" and an empty code give the control colour.
     Private ReadOnly Paleta As New Dictionary(Of String, Color) From {
         {"501", Color.White}, {"502", Color.FromArgb(44, 62, 80)}, {"503", Color.SteelBlue},
+        {"504", Color.Black}, {"505", Color.Gainsboro}, {"506", Color.Black}, {"507", Color.White},
         {"508", Color.Black}, {"509", Color.White}, {"510", Color.Black}, {"511", Color.LightGray},
         {"561", Color.LightYellow}, {"801", Color.LightSteelBlue}, {"802", Color.LightGreen},
         {"803", Color.AliceBlue}, {"805", Color.LightYellow}}

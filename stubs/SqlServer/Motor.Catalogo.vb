@@ -284,6 +284,7 @@ Partial Public Class Motor
                     Dim lon = rd.GetInt32(4)
                     If tipo.Nombre = "nvarchar" OrElse tipo.Nombre = "nchar" Then tipo.Longitud = If(lon < 0, -1, lon \ 2) Else tipo.Longitud = lon
                     If Not tipo.EsTexto AndAlso Not tipo.EsBinario Then tipo.Longitud = 0
+                    If tipo.Nombre = "text" OrElse tipo.Nombre = "ntext" OrElse tipo.Nombre = "image" Then tipo.Longitud = -1
                     If tipo.Nombre = "varbinary" OrElse tipo.Nombre = "binary" Then tipo.Longitud = lon
                     tipo.Precision = rd.GetInt32(5) : tipo.Escala = rd.GetInt32(6)
                     Dim col As New Columna With {.Nombre = rd.GetString(1), .Colid = rd.GetInt32(2), .Tipo = tipo, .Nulo = rd.GetInt32(7) <> 0}

@@ -36,6 +36,7 @@ Partial Public Class Motor
                 Dim tr = CType(st, TriggerStatementBody)
                 If tr.TriggerType = TriggerType.InsteadOf Then Throw New ErrorTsql(102, "Los desencadenadores INSTEAD OF no están disponibles.", True)
                 Dim t = TablaDe(E, ctx, tr.TriggerObject.Name)
+                ValidaModulo(E, ctx, tr.StatementList, Nothing, t)
                 CreaModulo(E, ctx, tr.Name, "TR", st, TypeOf st Is AlterTriggerStatement, tr.Options.Any(Function(o) o.OptionKind = TriggerOptionKind.Encryption), t)
             Case TypeOf st Is CreateFunctionStatement, TypeOf st Is AlterFunctionStatement
                 Dim f = CType(st, FunctionStatementBody)
@@ -47,9 +48,11 @@ Partial Public Class Motor
                 Else
                     Throw New ErrorTsql(102, "Las funciones con valores de tabla en línea no están disponibles.", True)
                 End If
+                ValidaModulo(E, ctx, f.StatementList, f, Nothing)
                 CreaModulo(E, ctx, f.Name, tipoF, st, TypeOf st Is AlterFunctionStatement, f.Options.Any(Function(o) o.OptionKind = FunctionOptionKind.Encryption), Nothing)
             Case TypeOf st Is CreateProcedureStatement, TypeOf st Is AlterProcedureStatement
                 Dim p = CType(st, ProcedureStatementBody)
+                ValidaModulo(E, ctx, p.StatementList, p, Nothing)
                 CreaModulo(E, ctx, p.ProcedureReference.Name, "P", st, TypeOf st Is AlterProcedureStatement, p.Options.Any(Function(o) o.OptionKind = ProcedureOptionKind.Encryption), Nothing)
             Case TypeOf st Is CreateDefaultStatement
                 Dim d = CType(st, CreateDefaultStatement)
@@ -803,6 +806,73 @@ Partial Public Class Motor
                    End Sub)
     End Sub
 
+    ''' <summary>Checks a module's statements as SQL Server does when it is created: a column that doesn't exist in a
+    ''' table that does is an error now; a table that doesn't exist yet waits until the module runs.</summary>
+    Private Sub ValidaModulo(E As EstadoSesion, ctx As Contexto, cuerpo As StatementList, cabecera As ProcedureStatementBodyBase, tabla As Objeto)
+        If cuerpo Is Nothing OrElse E.Restaurando Then Return
+        Dim c2 As New Contexto With {.Cat = ctx.Cat, .Resultados = New List(Of ResultadoSql), .Sesion = ctx.Sesion}
+        If tabla IsNot Nothing Then
+            c2.Cat = tabla.Catalogo
+            c2.Trigger = New InfoTrigger With {.Tabla = tabla, .Ins = "__I_" & Id(tabla), .Del = "__D_" & Id(tabla), .Columnas = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)}
+        End If
+        If cabecera IsNot Nothing Then
+            For Each p In cabecera.Parameters
+                Try
+                    c2.Vars(p.VariableName.Value) = New Variable With {.Tipo = Tipo(p.DataType)}
+                Catch ex As ErrorTsql
+                End Try
+            Next
+            Dim f = TryCast(cabecera, FunctionStatementBody)
+            If f IsNot Nothing AndAlso TypeOf f.ReturnType Is TableValuedFunctionReturnType Then
+                Dim b = CType(f.ReturnType, TableValuedFunctionReturnType).DeclareTableVariableBody
+                c2.Tablas(b.VariableName.Value) = New Objeto With {.Nombre = "__valida", .Tipo = "S", .Fisico = "__valida", .Indices = New List(Of Indice), .Catalogo = c2.Cat,
+                    .Columnas = b.Definition.ColumnDefinitions.Select(Function(cd) New Columna With {.Nombre = cd.ColumnIdentifier.Value, .Tipo = Tipo(cd.DataType)}).ToList()}
+            End If
+        End If
+        ValidaLista(E, c2, cuerpo.Statements)
+    End Sub
+
+    Private Sub ValidaLista(E As EstadoSesion, c2 As Contexto, sentencias As IEnumerable(Of TSqlStatement))
+        For Each st In sentencias
+            Try
+                Dim t As New Traductor(Me, E, c2, c2.Cat)
+                Select Case True
+                    Case TypeOf st Is DeclareVariableStatement
+                        For Each d In CType(st, DeclareVariableStatement).Declarations
+                            c2.Vars(d.VariableName.Value) = New Variable With {.Tipo = Tipo(d.DataType)}
+                        Next
+                    Case TypeOf st Is DeclareTableVariableStatement
+                        Dim b = CType(st, DeclareTableVariableStatement).Body
+                        c2.Tablas(b.VariableName.Value) = New Objeto With {.Nombre = "__valida", .Tipo = "S", .Fisico = "__valida", .Indices = New List(Of Indice), .Catalogo = c2.Cat,
+                            .Columnas = b.Definition.ColumnDefinitions.Select(Function(cd) New Columna With {.Nombre = cd.ColumnIdentifier.Value, .Tipo = Tipo(cd.DataType)}).ToList()}
+                    Case TypeOf st Is SelectStatement : t.Consulta(CType(st, SelectStatement).QueryExpression)
+                    Case TypeOf st Is InsertStatement : t.Insercion(CType(st, InsertStatement).InsertSpecification)
+                    Case TypeOf st Is UpdateStatement : t.Actualizacion(CType(st, UpdateStatement).UpdateSpecification)
+                    Case TypeOf st Is DeleteStatement : t.Borrado(CType(st, DeleteStatement).DeleteSpecification)
+                    Case TypeOf st Is DeclareCursorStatement : t.Consulta(CType(st, DeclareCursorStatement).CursorDefinition.Select.QueryExpression)
+                    Case TypeOf st Is SetVariableStatement
+                        Dim sv = CType(st, SetVariableStatement)
+                        If sv.Expression IsNot Nothing Then t.Suelta(sv.Expression)
+                    Case TypeOf st Is IfStatement
+                        Dim i = CType(st, IfStatement)
+                        t.Bool(i.Predicate)
+                        ValidaLista(E, c2, {i.ThenStatement})
+                        If i.ElseStatement IsNot Nothing Then ValidaLista(E, c2, {i.ElseStatement})
+                    Case TypeOf st Is WhileStatement
+                        Dim w = CType(st, WhileStatement)
+                        t.Bool(w.Predicate)
+                        ValidaLista(E, c2, {w.Statement})
+                    Case TypeOf st Is BeginEndBlockStatement
+                        ValidaLista(E, c2, CType(st, BeginEndBlockStatement).StatementList.Statements)
+                End Select
+            Catch ex As ErrorTsql When ex.Numero = 207 OrElse ex.Numero = 4104 OrElse ex.Numero = 209
+                Throw New ErrorTsql(ex.Numero, ex.Message)
+            Catch ex As ErrorTsql
+                ' Anything else (a table not made yet, a variable set up at run time) is found when the module runs.
+            End Try
+        Next
+    End Sub
+
     ''' <summary>sp_bindefault / sp_unbindefault: a CREATE DEFAULT object bound to (or freed from) a column.</summary>
     Friend Sub EnlazaDefecto(E As EstadoSesion, ctx As Contexto, defecto As String, objeto As String, enlazar As Boolean)
         Dim partes = objeto.Split("."c).Select(Function(x) x.Trim("["c, "]"c)).ToList()
@@ -858,6 +928,7 @@ Partial Public Class Motor
         Dim guion = File.ReadAllText(archivo)
         Dim s2 As New Sesion With {.Catalogo = cat.Nombre, .Usuario = "sa"}
         Dim E2 = Estado(s2)
+        E2.Restaurando = True
         Dim res As New List(Of ResultadoSql)
         Try
             Dim c2 As New Contexto With {.Cat = cat, .Resultados = res, .Sesion = s2}

@@ -165,6 +165,8 @@ Partial Public Class Motor
         Public EnUso As New HashSet(Of SqliteCommand)
         Public FirmasRegistro As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Public TablasTemporales As Integer
+        ''' <summary>Running a RESTORE's script: the objects come back as a backup holds them, without checking them again.</summary>
+        Public Restaurando As Boolean
     End Class
 
     Friend Class Variable

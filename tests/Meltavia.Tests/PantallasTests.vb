@@ -53,6 +53,11 @@ Public Class PantallasTests
                 End If
             Next
             Ejecuta("master", "RESTORE DATABASE PANTALLAS FROM DISK = '" & Guion("VACIA12.bak") & "' WITH REPLACE")
+            ' The template gives the lines' header number a decimal type (DPC.CDCDPC DECIMAL(19,6)) where
+            ' the header's NUMCPC and the other detail tables' CDC columns are integers; the screen's
+            ' line key (Condicion_Detalle) then reads "500,000000" under es-ES. Told to the template's
+            ' helper; until the template changes the test gives the column its integer type.
+            Ejecuta("PANTALLAS", "ALTER TABLE DPC ALTER COLUMN CDCDPC INT")
             Ejecuta("PANTALLAS", "INSERT INTO CLI (CODCLI, NOMCLI, POBCLI, TELCLI) VALUES (1, 'CLIENTE UNO', 'LUGO', '900')")
             Preparado = True
         End If
@@ -70,13 +75,31 @@ Public Class PantallasTests
         Carga_Teclado()
     End Sub
 
+    ''' <summary>The answer the next question of the program gets, and the messages it showed.</summary>
+    Private Respuesta As DialogResult = DialogResult.No
+    Private ReadOnly Avisos As New List(Of String)
+    Private WithEvents Reloj As New Timer With {.Interval = 100}
+
     Public Sub New()
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
         Prepara()
+        Reloj.Start()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Reloj.Dispose()
         For Each Ventana As Form In Abiertas
             If Not Ventana.IsDisposed Then Ventana.Dispose()
+        Next
+    End Sub
+
+    Private Sub Reloj_Tick(sender As Object, e As EventArgs) Handles Reloj.Tick
+        For Each Ventana As Form In Application.OpenForms.Cast(Of Form).ToArray()
+            If Ventana.Modal AndAlso Not TypeOf Ventana Is FR_MANT Then
+                Dim Texto = Ventana.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
+                Avisos.Add(If(Texto Is Nothing, Ventana.Text, CStr(Texto.GetValue(Ventana))))
+                Ventana.DialogResult = Respuesta
+            End If
         Next
     End Sub
 
@@ -92,9 +115,9 @@ Public Class PantallasTests
         Return CType(GetType(FR_MANT).GetField(Nombre, Miembro).GetValue(Panta), T)
     End Function
 
-    Private Shared Function Filas(ByVal Sentencia As String) As DataTable
+    Private Shared Function Filas(ByVal Sentencia As String, Optional ByVal Catalogo As String = "CONFIG") As DataTable
         Dim Tabla As New DataTable
-        Using Ad As New SqlDataAdapter(Sentencia, Conexion("CONFIG"))
+        Using Ad As New SqlDataAdapter(Sentencia, Conexion(Catalogo))
             Ad.Fill(Tabla)
         End Using
         Return Tabla
@@ -214,6 +237,256 @@ Public Class PantallasTests
         Panta.Dispose()
         Assert.Equal(-1, CInt(IForm("U-ACERCADE")))
         Assert.Equal("X", Forms(Id).Estado)
+    End Sub
+
+    '--- Record jobs (J21-J24). The licence server refuses every screen, so a screen opens with its
+    '--- work stopped at the licence check; these tests begin behind it: they run what the screen's
+    '--- load runs after the check, then press the buttons through the screen's own Boton_Click.
+
+    Private Sub Llama(ByVal Panta As FR_MANT, ByVal Metodo As String, ByVal ParamArray Argumentos() As Object)
+        GetType(FR_MANT).GetMethod(Metodo, Miembro).Invoke(Panta, Argumentos)
+    End Sub
+
+    Private Function Tras_La_Licencia(ByVal Pantalla As String) As FR_MANT
+        Return Tras_La_Licencia(Abre(Pantalla), "")
+    End Function
+
+    ''' <summary>
+    ''' Goes on past the check on a screen already open; Envio is the request to send a row back
+    ''' that the screen was opened with, which the check discarded and the first paint would have
+    ''' kept (FR_MANT.4.vb, Loc_Envio).
+    ''' </summary>
+    Private Function Tras_La_Licencia(ByVal Panta As FR_MANT, ByVal Envio As String) As FR_MANT
+        If Envio <> "" Then
+            GetType(FR_MANT).GetField("Loc_Envio", Miembro).SetValue(Panta, Envio)
+            GetType(FR_MANT).GetField("Enviable", Miembro).SetValue(Panta, True)
+        End If
+        Llama(Panta, "Mk_Normal")
+        Llama(Panta, "Mk_Enabled", False)
+        Llama(Panta, "Tb_Consulta")
+        Llama(Panta, "Busqueda_Defecto")
+        Llama(Panta, "Selecciona", False, "", "", "", "")
+        If Campo(Of DataSet)(Panta, "ListaDs").Tables(0).Rows.Count > 0 Then Llama(Panta, "Copy_Dt_Mk", True, False)
+        GetType(FR_MANT).GetField("Cargando", Miembro).SetValue(Panta, False)
+        Application.DoEvents()
+        Return Panta
+    End Function
+
+    Private Sub Pulsa(ByVal Panta As FR_MANT, ByVal Boton As String)
+        Llama(Panta, "Boton_Click", Panta.Boton(Boton), EventArgs.Empty)
+        Application.DoEvents()
+    End Sub
+
+    Private Shared Function Clientes() As String
+        Return String.Join(",", Filas("SELECT CODCLI, NOMCLI, POBCLI FROM CLI ORDER BY CODCLI", "PANTALLAS").Rows.Cast(Of DataRow).Select(Function(F) F(0) & "=" & RTrim(CStr(If(IsDBNull(F(1)), "", F(1)))) & "/" & RTrim(CStr(If(IsDBNull(F(2)), "", F(2))))))
+    End Function
+
+    Private Function Lista_Codigos(ByVal Panta As FR_MANT) As String
+        Return String.Join(",", Campo(Of DataSet)(Panta, "ListaDs").Tables(0).Rows.Cast(Of DataRow).Select(Function(F) CStr(F(0))))
+    End Function
+
+    Private Sub Busca(ByVal Panta As FR_MANT, ByVal Texto As String, ByVal Valor As String)
+        Pulsa(Panta, "HER-BUS")
+        Panta.Texto(Texto).Text = Valor
+        Pulsa(Panta, "HER-ACE")
+    End Sub
+
+    ''' <summary>
+    ''' J21: searching with the > : * | conditions fills the list with the rows that meet them and
+    ''' shows the first; the buttons and the + key move through them; a search that finds nothing
+    ''' says so.
+    ''' </summary>
+    <Fact>
+    Public Sub Buscar_Y_Recorrer_La_Lista()
+        Ejecuta("PANTALLAS", "DELETE FROM CLI WHERE CODCLI <> 1")
+        For Each Cliente In {"20, 'VEINTE', 'LUGO'", "21, 'VEINTIUNO', 'VIGO'", "30, 'TREINTA', 'LUGO'"}
+            Ejecuta("PANTALLAS", "INSERT INTO CLI (CODCLI, NOMCLI, POBCLI) VALUES (" & Cliente & ")")
+        Next
+        Dim Panta As FR_MANT = Tras_La_Licencia("M-CLI")
+        Assert.Equal("1,20,21,30", Lista_Codigos(Panta))
+        Assert.Equal("1", Panta.Texto("CODCLI").Text)
+
+        Busca(Panta, "CODCLI", ">20")
+        Assert.Equal("21,30", Lista_Codigos(Panta))
+        Assert.Equal("VEINTIUNO", RTrim(Panta.Texto("NOMCLI").Text))
+        Pulsa(Panta, "HER-SIG")
+        Assert.Equal("30", Panta.Texto("CODCLI").Text)
+        Pulsa(Panta, "HER-PRI")
+        Assert.Equal("21", Panta.Texto("CODCLI").Text)
+        Llama(Panta, "FR_MANT_KeyDown", Panta, New KeyEventArgs(Keys.Add))
+        Assert.Equal("30", Panta.Texto("CODCLI").Text)
+
+        Busca(Panta, "CODCLI", "20:21")
+        Assert.Equal("20,21", Lista_Codigos(Panta))
+        Busca(Panta, "POBCLI", "LUGO")
+        Assert.Equal("1,20,30", Lista_Codigos(Panta))
+        Busca(Panta, "CODCLI", "1|30")
+        Assert.Equal("1,30", Lista_Codigos(Panta))
+
+        Busca(Panta, "CODCLI", ">999")
+        Assert.Equal("", Lista_Codigos(Panta))
+        Assert.Contains("NO HAY REGISTROS", Panta.Msg2.Text)
+    End Sub
+
+    ''' <summary>
+    ''' J22: a new record is saved; a second one with the same key is refused with the screen's
+    ''' message; a change saves the field changed; cancelling a change keeps the record; a delete
+    ''' asks first and does nothing on No.
+    ''' </summary>
+    <Fact>
+    Public Sub Altas_Cambios_Y_Bajas_De_Un_Registro()
+        Ejecuta("PANTALLAS", "DELETE FROM CLI WHERE CODCLI <> 1")
+        Dim Panta As FR_MANT = Tras_La_Licencia("M-CLI")
+
+        Pulsa(Panta, "HER-ALT")
+        Panta.Texto("CODCLI").Text = "40" : Panta.Texto("NOMCLI").Text = "CUARENTA" : Panta.Texto("POBCLI").Text = "LUGO"
+        Pulsa(Panta, "HER-GRA")
+        Assert.Equal("1=CLIENTE UNO/LUGO,40=CUARENTA/LUGO", Clientes())
+
+        Panta.Texto("CODCLI").Text = "40" : Panta.Texto("NOMCLI").Text = "OTRO"
+        Pulsa(Panta, "HER-GRA")
+        Assert.Contains("Cliente 40 no se pudo grabar", Panta.Msg2.Text)
+        Assert.Equal("1=CLIENTE UNO/LUGO,40=CUARENTA/LUGO", Clientes())
+        Pulsa(Panta, "HER-CAN")
+
+        Busca(Panta, "CODCLI", "40")
+        Pulsa(Panta, "HER-MOD")
+        Panta.Texto("POBCLI").Text = "TUI"
+        Pulsa(Panta, "HER-GRA")
+        Assert.Equal("1=CLIENTE UNO/LUGO,40=CUARENTA/TUI", Clientes())
+        Pulsa(Panta, "HER-MOD")
+        Panta.Texto("POBCLI").Text = "VIGO"
+        Pulsa(Panta, "HER-CAN")
+        Assert.Equal("1=CLIENTE UNO/LUGO,40=CUARENTA/TUI", Clientes())
+        Assert.Equal("TUI", RTrim(Panta.Texto("POBCLI").Text))
+
+        Respuesta = DialogResult.No
+        Pulsa(Panta, "HER-BAJ")
+        Assert.Contains("¿Desea eliminar Cliente 40 ?", Avisos)
+        Assert.Equal("1=CLIENTE UNO/LUGO,40=CUARENTA/TUI", Clientes())
+        Respuesta = DialogResult.Yes
+        Pulsa(Panta, "HER-BAJ")
+        Assert.Equal("1=CLIENTE UNO/LUGO", Clientes())
+    End Sub
+
+    Private Shared Function Numero(ByVal Valor As Object) As String
+        Return If(IsDBNull(Valor), "NULL", CDbl(Valor).ToString())
+    End Function
+
+    Private Shared Function Lineas() As String
+        Return String.Join(",", Filas("SELECT LINDPC, CODDPC, CANDPC, PREDPC FROM DPC WHERE DOCDPC = 'PED' AND TIPDPC = '0' AND CDCDPC = 500 ORDER BY LINDPC", "PANTALLAS").Rows.Cast(Of DataRow).Select(Function(F) F(0).ToString() & ":" & RTrim(F(1).ToString()) & "x" & Numero(F(2)) & "@" & Numero(F(3))))
+    End Function
+
+    ''' <summary>Saves the line being edited as Enter on its last field does: Linea_ok, then Graba_Detalle.</summary>
+    Private Function Graba_Linea(ByVal Panta As FR_MANT) As Boolean
+        If Not CBool(GetType(FR_MANT).GetMethod("Linea_ok", Miembro).Invoke(Panta, New Object() {CShort(1)})) Then Return False
+        Return CBool(GetType(FR_MANT).GetMethod("Graba_Detalle", Miembro).Invoke(Panta, New Object() {CShort(1), True, True}))
+    End Function
+
+    Private Sub Escribe_Linea(ByVal Panta As FR_MANT, ByVal Linea As String, ByVal Articulo As String, ByVal Cantidad As String)
+        Llama(Panta, "Inserta_Linea", CShort(1))
+        Panta.Texto("LINDPC").Text = Linea
+        Panta.Texto("CODDPC").Text = Articulo
+        Llama(Panta, "Haz_Enlazas", Panta.Texto("CODDPC"), True, False)
+        Panta.Texto("CANDPC").Text = Cantidad
+    End Sub
+
+    ''' <summary>
+    ''' J23: an order and its lines: each line takes its header's key and its article's price, is
+    ''' saved on its own, and one with an article that doesn't exist is refused by its link; a line
+    ''' changed and a line deleted (after asking) reach the database; searching by an article of the
+    ''' lines finds the order; deleting the order deletes its lines.
+    ''' </summary>
+    <Fact>
+    Public Sub Un_Pedido_Con_Sus_Lineas()
+        Ejecuta("PANTALLAS", "DELETE FROM DPC")
+        Ejecuta("PANTALLAS", "DELETE FROM CPC")
+        Ejecuta("PANTALLAS", "DELETE FROM ART")
+        Ejecuta("PANTALLAS", "INSERT INTO ART (CODART, DESART, PV1ART) VALUES ('A1', 'ARTICULO UNO', 3.5)")
+        Ejecuta("PANTALLAS", "INSERT INTO ART (CODART, DESART, PV1ART) VALUES ('A2', 'ARTICULO DOS', 10)")
+        Dim Panta As FR_MANT = Tras_La_Licencia("M-CPC")
+
+        Pulsa(Panta, "HER-ALT")
+        Panta.Texto("NUMCPC").Text = "500" : Panta.Texto("FECCPC").Text = "15/12/2026" : Panta.Texto("CLICPC").Text = "1"
+        Llama(Panta, "Haz_Enlazas", Panta.Texto("CLICPC"), True, False)
+        Escribe_Linea(Panta, "1", "A1", "2")
+        Assert.Equal("500", Panta.Texto("CDCDPC").Text)
+        Assert.True(Graba_Linea(Panta))
+        Assert.Equal("1:A1x2@3,5", Lineas())
+        Escribe_Linea(Panta, "2", "ZZ", "1")
+        Assert.False(Graba_Linea(Panta))
+        Assert.Contains("debe existir en", Panta.Msg2.Text)
+        Panta.Texto("CODDPC").Text = "A2"
+        Llama(Panta, "Haz_Enlazas", Panta.Texto("CODDPC"), True, False)
+        Assert.True(Graba_Linea(Panta))
+        Pulsa(Panta, "HER-GRA")
+        Assert.Equal("PED/0/500/1", String.Join("/", Filas("SELECT DOCCPC, TIPCPC, NUMCPC, CLICPC FROM CPC", "PANTALLAS").Rows(0).ItemArray))
+        Assert.Equal("1:A1x2@3,5,2:A2x1@10", Lineas())
+        Pulsa(Panta, "HER-CAN")
+
+        Busca(Panta, "CODDPC", "A2")
+        Assert.Equal("PED", Lista_Codigos(Panta))
+        Pulsa(Panta, "HER-MOD")
+        Llama(Panta, "Mueve_Detalle", CShort(1), CShort(1), False)
+        Assert.Equal("2", Panta.Texto("LINDPC").Text)
+        Panta.Texto("CANDPC").Text = "4"
+        Assert.True(Graba_Linea(Panta))
+        Assert.Equal("1:A1x2@3,5,2:A2x4@10", Lineas())
+        Respuesta = DialogResult.Yes
+        Llama(Panta, "Bajas_Grid_Linea", "DPC", False)
+        Assert.Equal("1:A1x2@3,5", Lineas())
+        Pulsa(Panta, "HER-GRA")
+
+        Pulsa(Panta, "HER-BAJ")
+        Assert.Equal(0, Filas("SELECT * FROM CPC", "PANTALLAS").Rows.Count)
+        Assert.Equal("", Lineas())
+    End Sub
+
+    ''' <summary>
+    ''' J24: a lookup. In a new order the customer's button opens the customers' screen with the
+    ''' request to send the code back; there a customer is chosen and sent (HER-ENV); the screen
+    ''' closes and the order's screen, activated again, takes the code into CLICPC and its link
+    ''' fills the name. F4 in CLICPC presses the same button.
+    ''' </summary>
+    <Fact>
+    Public Sub Una_Consulta_Devuelve_El_Cliente_Elegido()
+        Ejecuta("PANTALLAS", "DELETE FROM CLI WHERE CODCLI <> 1")
+        Ejecuta("PANTALLAS", "INSERT INTO CLI (CODCLI, NOMCLI, POBCLI) VALUES (20, 'VEINTE', 'LUGO')")
+        Dim Pedidos As FR_MANT = Tras_La_Licencia("M-CPC")
+        Pulsa(Pedidos, "HER-ALT")
+
+        Pulsa(Pedidos, "ABRCLICPC")
+        Dim Id As Short = IForm("M-CLI")
+        Assert.NotEqual(-1, CInt(Id))
+        Dim Clientes As FR_MANT = Forms(Id).Panta
+        Abiertas.Add(Clientes)
+        ' The button's request, as ENLBOT and CAMBOT make it: this screen, the one opened, 0 (a
+        ' request), then the field to fill here and the field to take there.
+        Tras_La_Licencia(Clientes, "M-CPC|M-CLI|0|CLICPC|CODCLI")
+        Assert.True(Clientes.Boton("HER-ENV").Enabled)
+
+        Busca(Clientes, "CODCLI", "20")
+        Assert.Equal("20", Clientes.Texto("CODCLI").Text)
+        Pulsa(Clientes, "HER-ENV")
+        Assert.True(Clientes.IsDisposed)
+        Assert.Equal(-1, CInt(IForm("M-CLI")))
+        Assert.Equal("M-CPC|M-CLI|1|CLICPC|20", Comm_Envio)
+
+        Llama(Pedidos, "Procesa_Envio")
+        Assert.Equal("", Comm_Envio)
+        Assert.Equal("20", Pedidos.Texto("CLICPC").Text)
+        Llama(Pedidos, "Haz_Enlazas", Pedidos.Texto("CLICPC"), True, False)
+        Assert.Equal("VEINTE", RTrim(Pedidos.Texto("NOMCLI").Text))
+
+        ' F4 acts on the field the focus is in (Text_GotFocus records it; the test's window gets no
+        ' focus of its own under the X server it runs on).
+        Llama(Pedidos, "Text_GotFocus", Pedidos.Texto("CLICPC"), EventArgs.Empty)
+        Llama(Pedidos, "FR_MANT_KeyDown", Pedidos, New KeyEventArgs(Keys.F4))
+        Application.DoEvents()
+        Id = IForm("M-CLI")
+        Assert.NotEqual(-1, CInt(Id))
+        Abiertas.Add(Forms(Id).Panta)
+        Pulsa(Pedidos, "HER-CAN")
     End Sub
 
 End Class

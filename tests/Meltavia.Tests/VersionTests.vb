@@ -2,15 +2,26 @@ Imports System.Data.SqlClient
 
 ''' <summary>
 ''' The company template and the upgrade at login (J5, J10): a catalog restored from the template
-''' reaches the last version through Check_Version, one step after another; a version left marked X
-''' by an interrupted step is offered again; a login that finds the database up to date runs no
-''' step; Arregla_Sql adapts the steps' DDL to the engine in use. The SQL Server stand-in listens on
-''' 127.0.0.1, port MELTAVIA_SQL_PORT (1433 when unset).
+''' (VERSION 7.836) reaches the last version through Check_Version, one step after another; a version
+''' left marked X by an interrupted step is offered again; a login that finds the database up to date
+''' runs no step; the base before the first step (Datos/VACIA7000.sql) goes through the whole chain in
+''' the program's unattended mode; Arregla_Sql adapts the steps' DDL to the engine in use. The SQL
+''' Server stand-in listens on 127.0.0.1, port MELTAVIA_SQL_PORT (1433 when unset).
 ''' </summary>
 Public Class VersionTests
 
     ' The steps the first commit lacks: the chain passes from n to n + 1 without them.
     Private Shared ReadOnly Sin_Paso As Integer() = {408, 409, 410, 411, 412, 413, 414, 440, 642, 643, 644, 645, 646, 647, 648, 649, 650, 651, 652, 653, 1149}
+
+    ' The steps after the template whose own statements fail on SQL Server too: the bindings of
+    ' Version8's checks to columns that later steps add or that no step makes (837), and statements
+    ' that a constraint or default made by an earlier step refuses (894, 915, 983, 1056, 1112).
+    Private Shared ReadOnly Con_Fallo As Integer() = {837, 894, 915, 983, 1056, 1112}
+
+    Public Sub New()
+        ' The program runs with the Spanish settings (dd/MM/yyyy dates).
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
+    End Sub
 
     Private Shared Function Conexion(ByVal Catalogo As String) As String
         Dim Puerto As String = Environment.GetEnvironmentVariable("MELTAVIA_SQL_PORT")
@@ -19,11 +30,16 @@ Public Class VersionTests
     End Function
 
     Private Shared Function Plantilla() As String
+        Return Ruta_Fuente("src", "WSOFYS-7", "VACIA12.bak")
+    End Function
+
+    ''' <summary>A file of the sources, found from the tests' folder upwards.</summary>
+    Private Shared Function Ruta_Fuente(ByVal ParamArray Partes() As String) As String
         Dim Carpeta As New IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not IO.File.Exists(IO.Path.Combine(Carpeta.FullName, "src", "WSOFYS-7", "VACIA12.bak"))
+        While Not IO.File.Exists(IO.Path.Combine(Carpeta.FullName, IO.Path.Combine(Partes)))
             Carpeta = Carpeta.Parent
         End While
-        Return IO.Path.Combine(Carpeta.FullName, "src", "WSOFYS-7", "VACIA12.bak")
+        Return IO.Path.Combine(Carpeta.FullName, IO.Path.Combine(Partes))
     End Function
 
     Private Shared Function Ejecuta(ByVal Catalogo As String, ByVal Sentencia As String) As Object
@@ -33,9 +49,9 @@ Public Class VersionTests
         End Using
     End Function
 
-    ''' <summary>A new company from the template, opened by the program as the login opens one.</summary>
-    Private Shared Sub Empresa_Nueva(ByVal Catalogo As String)
-        Ejecuta("master", "RESTORE DATABASE " & Catalogo & " FROM DISK = '" & Plantilla() & "' WITH REPLACE")
+    ''' <summary>A new company from the template (or another base), opened by the program as the login opens one.</summary>
+    Private Shared Sub Empresa_Nueva(ByVal Catalogo As String, Optional ByVal Base As String = Nothing)
+        Ejecuta("master", "RESTORE DATABASE " & Catalogo & " FROM DISK = '" & If(Base, Plantilla()) & "' WITH REPLACE")
         SqlServer = True
         Glo_Catalogo = Catalogo
         SqlDatos = Conexion(Catalogo)
@@ -43,24 +59,33 @@ Public Class VersionTests
         Datos.Conecta(SqlDatos)
     End Sub
 
-    ''' <summary>Answers the program's dialogs while it runs: Yes to repeating an interrupted step, No to the rest, which it keeps.</summary>
+    ''' <summary>
+    ''' Answers the program's dialogs while it runs: an input box with Respuesta, a question about
+    ''' repeating an interrupted step with Yes, any other with No (or OK). Errores keeps the step (Paso)
+    ''' at which each failed statement asked to be tried again.
+    ''' </summary>
     Private Class Contestador
         Implements IDisposable
-        Public ReadOnly Avisos As New List(Of String)
+        Public Paso As Integer
+        Public ReadOnly Errores As New List(Of Integer)
+        Private ReadOnly Respuesta As String
         Private WithEvents Reloj As New Timer With {.Interval = 100}
-        Public Sub New()
+        Public Sub New(Optional ByVal Respuesta As String = "")
+            Me.Respuesta = Respuesta
             Reloj.Start()
         End Sub
         Private Sub Reloj_Tick(sender As Object, e As EventArgs) Handles Reloj.Tick
             For Each Ventana As Form In Application.OpenForms.Cast(Of Form).ToArray()
                 If Ventana.Modal Then
+                    Dim Entrada = Ventana.Controls.OfType(Of TextBox).FirstOrDefault()
                     Dim Campo = Ventana.GetType().GetField("msgbox_text", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
                     Dim Texto As String = If(Campo Is Nothing, Ventana.Text, CStr(Campo.GetValue(Ventana)))
-                    If Texto.Contains("versión anterior") Then
-                        Ventana.DialogResult = DialogResult.Yes
+                    If Entrada IsNot Nothing Then
+                        Entrada.Text = Respuesta
+                        Ventana.DialogResult = DialogResult.OK
                     Else
-                        Avisos.Add(Texto)
-                        Ventana.DialogResult = DialogResult.No
+                        If Texto.Contains("¿Desea reintentar?") Then Errores.Add(Paso)
+                        Ventana.DialogResult = If(Texto.Contains("versión anterior"), DialogResult.Yes, DialogResult.No)
                     End If
                 End If
             Next
@@ -70,28 +95,35 @@ Public Class VersionTests
         End Sub
     End Class
 
+    ''' <summary>The step the Abriendo label of the form shows (n + 1 while step n_n+1 runs), given to the answerer.</summary>
+    Private Shared Sub Sigue_Pasos(ByVal Inicio As FR_INICIO, ByVal Dialogos As Contestador, Optional ByVal Nuevas As List(Of Integer) = Nothing)
+        Dim Abriendo As Label = CType(GetType(FR_INICIO).GetProperty("Abriendo", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Inicio), Label)
+        AddHandler Abriendo.TextChanged, Sub()
+                                             If Abriendo.Text Like "(*) Actualizando versión 7.* a 7.*" Then Dialogos.Paso = CInt(Val(Mid(Abriendo.Text, InStrRev(Abriendo.Text, " a 7.") + 5)))
+                                             If Nuevas IsNot Nothing AndAlso Abriendo.Text Like "Nueva versión 7.* actualizada*" Then Nuevas.Add(CInt(Val(Mid(Abriendo.Text, 17))))
+                                         End Sub
+    End Sub
+
     ''' <summary>
     ''' J10: a company restored from the template whose first upgrade step was interrupted (VERSION
-    ''' X7.000) is offered the step again; accepted, every step runs once, in order, passing over
-    ''' the steps the program lacks, with its progress in the Abriendo label, and VERSION ends at
-    ''' 7.1181. The next login finds nothing to do.
+    ''' X7.836) is offered the step again; accepted, every step runs once, in order, passing over
+    ''' the step the program lacks, with its progress in the Abriendo label, and VERSION ends at
+    ''' 7.1181; a statement fails only in the steps whose own SQL fails on SQL Server too. The next
+    ''' login finds nothing to do.
     ''' </summary>
     <Fact>
     Public Sub La_Plantilla_Llega_A_La_Ultima_Version_Paso_A_Paso()
         Empresa_Nueva("VERSIONJ10")
-        Ejecuta("VERSIONJ10", "UPDATE VERSION SET VER = 'X7.000'")
+        Ejecuta("VERSIONJ10", "UPDATE VERSION SET VER = 'X7.836'")
         Dim Inicio As New FR_INICIO
-        Dim Abriendo As Label = CType(GetType(FR_INICIO).GetProperty("Abriendo", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Inicio), Label)
         Dim Nuevas As New List(Of Integer)
-        AddHandler Abriendo.TextChanged, Sub()
-                                             If Abriendo.Text Like "Nueva versión 7.* actualizada" Then Nuevas.Add(CInt(Val(Mid(Abriendo.Text, 17))))
-                                         End Sub
         Using Dialogos As New Contestador
+            Sigue_Pasos(Inicio, Dialogos, Nuevas)
             Inicio.Check_Version()
             Assert.Equal("7.1181", Trim(CStr(Ejecuta("VERSIONJ10", "SELECT VER FROM VERSION"))))
-            Dim Esperadas = Enumerable.Range(0, 1181).Where(Function(n) Not Sin_Paso.Contains(n)).Select(Function(n) n + 1).ToList()
+            Dim Esperadas = Enumerable.Range(836, 1181 - 836).Where(Function(n) Not Sin_Paso.Contains(n)).Select(Function(n) n + 1).ToList()
             Assert.Equal(Esperadas, Nuevas)
-            Assert.Empty(Dialogos.Avisos)
+            Assert.Equal(Con_Fallo, Dialogos.Errores.Distinct().ToArray())
 
             Nuevas.Clear()
             Inicio.Check_Version()
@@ -99,6 +131,88 @@ Public Class VersionTests
             Assert.Equal("7.1181", Trim(CStr(Ejecuta("VERSIONJ10", "SELECT VER FROM VERSION"))))
         End Using
         Inicio.Dispose()
+    End Sub
+
+    ''' <summary>
+    ''' The base before the first step goes through the whole chain, 7.000 to 7.1181, in the program's
+    ''' unattended mode (Ejecutando_Tarea): a failing statement asks nothing.
+    ''' </summary>
+    <Fact>
+    Public Sub La_Base_Llega_A_La_Ultima_Version_Sin_Preguntar()
+        Empresa_Nueva("VERSIONBASE", Ruta_Fuente("tests", "Meltavia.Tests", "Datos", "VACIA7000.sql"))
+        Dim Inicio As New FR_INICIO
+        Ejecutando_Tarea = True
+        Try
+            Using Dialogos As New Contestador
+                Inicio.Check_Version()
+                Assert.Empty(Dialogos.Errores)
+            End Using
+        Finally
+            Ejecutando_Tarea = False
+            Inicio.Dispose()
+        End Try
+        Assert.Equal("7.1181", Trim(CStr(Ejecuta("VERSIONBASE", "SELECT VER FROM VERSION"))))
+    End Sub
+
+    ''' <summary>
+    ''' A step that stops before its end ends the upgrade: Version_306_307 stops when it can't add
+    ''' CO1.ORDCO1, which a company at the template's version already has, so it leaves VERSION marked
+    ''' X7.306 and no later step runs.
+    ''' </summary>
+    <Fact>
+    Public Sub Un_Paso_Que_No_Termina_Detiene_La_Subida()
+        Empresa_Nueva("VERSIONPARA")
+        Ejecuta("VERSIONPARA", "UPDATE VERSION SET VER = '7.306'")
+        Dim Inicio As New FR_INICIO
+        Using Dialogos As New Contestador
+            Inicio.Check_Version()
+        End Using
+        Inicio.Dispose()
+        Assert.Equal("X7.306", Trim(CStr(Ejecuta("VERSIONPARA", "SELECT VER FROM VERSION"))))
+        Assert.Equal("7.306", MiVersion)
+    End Sub
+
+    ''' <summary>
+    ''' J5: Crear Empresa on a server restores the template (through osql) into a new catalog named after
+    ''' the folder asked for, marks it in its PAR (osql's report shows the mark), makes the folder with
+    ''' its SOFYSSQL.TXT and lists it in CONFIG.TXT.
+    ''' </summary>
+    <Fact>
+    Public Sub Crear_Empresa_Deja_La_Empresa_Lista()
+        Dim Nombre As String = "VJ5" & (Environment.TickCount Mod 10000).ToString("0000")
+        Dim Antes = New With {AppDrive, WsofysPath, .Ruta = Environment.GetEnvironmentVariable("PATH")}
+        Dim Raiz As String = IO.Path.Combine(IO.Path.GetTempPath(), "VERSIONJ5" & Nombre)
+        Try
+            AppDrive = Raiz
+            WsofysPath = AppDrive & "\WSOFYS-7"
+            IO.Directory.CreateDirectory(IO.Path.Combine(Raiz, "WSOFYS-7"))
+            For Each Fichero In New String() {"CREATE7.SQL", "VACIA12.bak"}
+                IO.File.Copy(IO.Path.Combine(IO.Path.GetDirectoryName(Plantilla()), Fichero), IO.Path.Combine(Raiz, "WSOFYS-7", Fichero))
+            Next
+            IO.File.WriteAllText(IO.Path.Combine(Raiz, "WSOFYS-7", "CONFIG.TXT"), "")
+            ' osql is the stand-in beside the sources; the report viewer only has to be there.
+            IO.File.WriteAllText(IO.Path.Combine(Raiz, "NOTEPAD"), "#!/bin/sh" & vbLf)
+            Process.Start("chmod", "+x " & IO.Path.Combine(Raiz, "NOTEPAD")).WaitForExit()
+            Dim Osql As String = IO.Path.Combine(IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(Plantilla()))), "stubs", "osql")
+            Environment.SetEnvironmentVariable("PATH", Osql & ":" & Raiz & ":" & Antes.Ruta)
+
+            Dim Inicio As New FR_INICIO
+            Using Dialogos As New Contestador(AppDrive & "\SOFYSDAT\" & Nombre)
+                Inicio.Nueva_Empresa_SqlServer("SQLSERVER|" & Split(Split(Conexion(""), "=")(1), ";")(0) & "||sa|sa")
+            End Using
+            Inicio.Dispose()
+
+            Dim Linea As String = IO.File.ReadAllText(IO.Path.Combine(Raiz, "SOFYSDAT", Nombre, "SOFYSSQL.TXT")).Trim()
+            Assert.StartsWith("SQLSERVER|127.0.0.1,", Linea)
+            Assert.Equal(Nombre, Get_Campos(Linea)(3))
+            Assert.Contains(Nombre & "|" & AppDrive & "\SOFYSDAT\" & Nombre, IO.File.ReadAllText(IO.Path.Combine(Raiz, "WSOFYS-7", "CONFIG.TXT")))
+            Assert.Equal("7.836", Trim(CStr(Ejecuta(Nombre, "SELECT VER FROM VERSION"))))
+            Assert.Contains("*** EMPRESA CREADA CORRECTAMENTE ***", IO.File.ReadAllText(IO.Path.Combine(Raiz, "WSOFYS-7", "INFORME.TXT")))
+        Finally
+            AppDrive = Antes.AppDrive
+            WsofysPath = Antes.WsofysPath
+            Environment.SetEnvironmentVariable("PATH", Antes.Ruta)
+        End Try
     End Sub
 
     ''' <summary>

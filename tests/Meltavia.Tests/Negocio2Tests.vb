@@ -1,0 +1,547 @@
+Imports System.Data.SqlClient
+Imports System.Reflection
+Imports System.Text.RegularExpressions
+
+''' <summary>
+''' The business jobs J42, J44, J46-J52 through the program's own routines, as its screens and
+''' actions reach them. Catalog NEGOCIO2 of the SQL Server stand-in (127.0.0.1, port
+''' MELTAVIA_SQL_PORT, 1433 when unset) holds the tables each job reads, written by the test.
+''' </summary>
+Public Class Negocio2Tests
+    Implements IDisposable
+
+    Private ReadOnly Carpeta As String = Path.Combine(Path.GetTempPath(), "negocio2-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly AppDrive_Antes As String = AppDrive
+    Private ReadOnly WsofysPath_Antes As String = WsofysPath
+    Private ReadOnly Glo_Path_Antes As String = Glo_Path
+
+    Private Shared Function Conexion(ByVal Catalogo As String) As String
+        Dim Puerto As String = Environment.GetEnvironmentVariable("MELTAVIA_SQL_PORT")
+        If String.IsNullOrEmpty(Puerto) Then Puerto = "1433"
+        Return "Data Source=127.0.0.1," & Puerto & ";Initial Catalog=" & Catalogo & ";User ID=sa;Password=sa;Workstation ID=ADMIN"
+    End Function
+
+    Private Shared Function E(ByVal Sentencia As String, Optional ByVal Catalogo As String = "NEGOCIO2") As Object
+        Using Cn As New SqlConnection(Conexion(Catalogo)), Cmd As New SqlCommand(Sentencia, Cn)
+            Cn.Open()
+            Return Cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    ''' <summary>The tables the jobs read and write, with the columns they use.</summary>
+    Private Shared ReadOnly Tablas As String() = {
+        "PAR (USUPAR VARCHAR(10), CODPAR VARCHAR(10), VALPAR VARCHAR(100))",
+        "ACU (DRNACU SMALLINT, NUMACU INT, DESACU VARCHAR(40))",
+        "ART (CODART VARCHAR(15) PRIMARY KEY, DESART VARCHAR(65), PV1ART DECIMAL(19,6), PV2ART DECIMAL(19,6), PV3ART DECIMAL(19,6), PV4ART DECIMAL(19,6), PV5ART DECIMAL(19,6), PV6ART DECIMAL(19,6), IVAART CHAR(1), FAMART INT, CO1ART VARCHAR(15), REDART INT, KOUART CHAR(1), TE1ART VARCHAR(100), ESTART VARCHAR(5), PESART DECIMAL(19,6), PE1ART DECIMAL(19,6), GLOART CHAR(1), AGRSNART CHAR(1), ISNART CHAR(1), IMAART VARBINARY(MAX), UPCART DECIMAL(19,6), MEDART CHAR(1), EANART VARCHAR(13), ENVART VARCHAR(15), PROART INT, UNCART DECIMAL(19,6), DT1ART DECIMAL(19,6), IOFART DATETIME, FOFART DATETIME, SUBART INT)",
+        "FAM (CODFAM INT, NOMFAM VARCHAR(40), ISNFAM CHAR(1), IMAFAM VARBINARY(MAX))",
+        "USU (CODUSU VARCHAR(10), NOMUSU VARCHAR(40), INVUSU CHAR(1))",
+        "CFGPRE (USUCFGPRE CHAR(8), CLACFGPRE CHAR(35), VALCFGPRE TEXT)",
+        "ARC (CODARC INT, FICARC VARCHAR(5), CLVARC VARCHAR(40), FECARC DATETIME, NOMARCARC VARCHAR(250), EXTARCARC VARCHAR(10), ARCARC VARBINARY(MAX))",
+        "IMA (CODIMA INT, FICIMA VARCHAR(5), CLVIMA VARCHAR(40), FECIMA DATETIME, IMAIMA VARBINARY(MAX))",
+        "BAL (CODBAL CHAR(2), DESBAL VARCHAR(40), MODBAL VARCHAR(10), ACTBAL CHAR(1), DNSBAL VARCHAR(40), PUEBAL VARCHAR(6), CLIBAL INT, PVPBAL CHAR(1), FUEBAL DATETIME, HUEBAL DECIMAL(6,2), DUEBAL VARCHAR(200), SERBAL CHAR(3), CAJBAL INT, ALMBAL INT, FURBAL DATETIME, HURBAL DECIMAL(6,2), DURBAL VARCHAR(200))",
+        "CLI (CODCLI INT PRIMARY KEY, NOMCLI VARCHAR(40), FPACLI INT, AGECLI INT, DCOCLI DECIMAL(19,6), DPPCLI DECIMAL(19,6), DESCLI DECIMAL(19,6), IVACLI CHAR(1), REQCLI CHAR(1), DIXCLI INT, BLQCLI CHAR(1), IDICLI VARCHAR(3), TARCLI INT, TTACLI INT, CIFCLI VARCHAR(20), RZSCLI VARCHAR(40))",
+        "ETX (CODETX INT, USUETX VARCHAR(10), ARTETX VARCHAR(15), CANETX DECIMAL(19,6), LOTETX VARCHAR(20), CLIETX INT)",
+        "CAC (DOCCAC CHAR(3), TIPCAC CHAR(1), NUMCAC INT, CLICAC INT, FPACAC INT, AGECAC INT, DIECAC INT, FECCAC DATETIME, HORCAC DECIMAL(6,2), ESTCAC CHAR(1), IVACAC CHAR(1), REQCAC CHAR(1), DCOCAC DECIMAL(19,6), DPPCAC DECIMAL(19,6), DESCAC DECIMAL(19,6), BRUCAC DECIMAL(19,6), IDCCAC DECIMAL(19,6), BAICAC DECIMAL(19,6), IIVCAC DECIMAL(19,6), IRECAC DECIMAL(19,6), TOTCAC DECIMAL(19,6), BA1CAC DECIMAL(19,6), IV1CAC DECIMAL(19,6), RQ1CAC DECIMAL(19,6), TXTCAC VARCHAR(60), NRECAC VARCHAR(20), EMPCAC VARCHAR(10), SERCAC CHAR(3), SRECAC VARCHAR(20), CAJCAC INT, HOECAC DECIMAL(6,2), HOFCAC DECIMAL(6,2))",
+        "DAC (DOCDAC CHAR(3), TIPDAC CHAR(1), CDCDAC INT, LINDAC INT, CODDAC VARCHAR(15), DESDAC VARCHAR(65), CANDAC DECIMAL(19,6), PREDAC DECIMAL(19,6), TOTDAC DECIMAL(19,6), ALMDAC INT, CCODAC VARCHAR(10), FASDAC VARCHAR(10), KOUDAC CHAR(1), PESDAC DECIMAL(19,6), LOTDAC VARCHAR(20), UPCDAC DECIMAL(19,6), PVPARTDAC DECIMAL(19,6), DT1ARTDAC DECIMAL(19,6), DT2ARTDAC DECIMAL(19,6), DT3ARTDAC DECIMAL(19,6))",
+        "ARA (ARTARA VARCHAR(15), ALMARA INT, LOTARA VARCHAR(20), UPCARA DECIMAL(19,6))",
+        "VI_CES_DES (ARTCES VARCHAR(15), MATDES VARCHAR(15), CFACES INT)",
+        "CES (ARTCES VARCHAR(15))",
+        "CCO (CODCCO VARCHAR(10), DESCCO VARCHAR(40), CLICCO INT)",
+        "CMED (NUMCMED INT, CCOCMED VARCHAR(10), FECCMED DATETIME, DIECMED INT)",
+        "DMED (NUMDMED INT, LINDMED INT, ARTDMED VARCHAR(15), DESDMED VARCHAR(65), CANDMED DECIMAL(19,6), PREDMED DECIMAL(19,6))",
+        "CAR (DOCCAR CHAR(3), TIPCAR CHAR(1), CDCCAR INT, NRCCAR INT, CLICAR INT, BDECAR VARCHAR(12), ESTCAR CHAR(1), FPACAR INT, AVICAR VARCHAR(60), SRECAR VARCHAR(20), FEVCAR DATETIME, IMPCAR DECIMAL(19,6), PAGCAR DECIMAL(19,6), SGACAR DECIMAL(19,6), GASCAR DECIMAL(19,6))",
+        "CFC (DOCCFC CHAR(3), TIPCFC CHAR(1), NUMCFC INT, CAMCFC DECIMAL(19,6))",
+        "CO1 (USUCO1 CHAR(8), CODCO1 INT, DOCCO1 CHAR(3), TIPCO1 CHAR(1), CDCCO1 INT, NRCCO1 INT, BDECO1 CHAR(12), IMPCO1 DECIMAL(19,6), ESTCO1 CHAR(1), ESTCCO1 CHAR(1), FPACO1 INT, AVICO1 VARCHAR(60), SRECO1 CHAR(20), CLICO1 INT, IRECO1 DECIMAL(19,6), VTOCO1 DATETIME, CONCO1 INT, CAMCO1 DECIMAL(19,6), AUTCO1 CHAR(1))"}
+
+    ''' <summary>A company NEGOCIO2 with the tables above, the counter procedure of the template
+    ''' and the keys of the tables the jobs save (as the FIC rows of the CONFIG catalog give them
+    ''' at login); the program's folders in a folder of the test's own.</summary>
+    Public Sub New()
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
+        E("IF DB_ID('NEGOCIO2') IS NOT NULL DROP DATABASE NEGOCIO2", "master")
+        E("CREATE DATABASE NEGOCIO2", "master")
+        For Each T As String In Tablas
+            E("CREATE TABLE " & T)
+        Next
+        Dim Plantilla As String = File.ReadAllText(Fichero_Datos("VACIA12.bak"))
+        Dim Inicio As Integer = Plantilla.IndexOf("CREATE PROCEDURE PA_CONTADOR_ACU")
+        E(Plantilla.Substring(Inicio, Plantilla.IndexOf(vbLf & "GO", Inicio) - Inicio))
+        E("INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'IV1', '21')")
+        E("INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'WAL', '1')")
+        AppDrive = Carpeta
+        WsofysPath = Carpeta & "\WSOFYS-7"
+        Glo_Path = Carpeta & "\SOFYSDAT\NEGOCIO2\"
+        Directory.CreateDirectory(WsofysPath)
+        Directory.CreateDirectory(Glo_Path)
+        Entra()
+    End Sub
+
+    ''' <summary>The state a login into NEGOCIO2 as ADMIN leaves.</summary>
+    Private Shared Sub Entra()
+        SqlServer = True
+        Glo_Catalogo = "NEGOCIO2"
+        Glo_Usu = "ADMIN"
+        Glo_Hoy = Format(Today, "dd/MM/yyyy")
+        SqlDatos = Conexion("NEGOCIO2")
+        Datos.Conecta(SqlDatos)
+        Ejecutando_Tarea = True
+        Avisa_Error = False
+        Get_Par(False)
+        Ds_Fic = New DataSet
+        Clv = New DataSet
+        For Each Fila As Match In Regex.Matches(File.ReadAllText(Fichero_Datos("CONFIG.SQL")), "INSERT INTO FIC \(CODFIC, CLAFIC\) VALUES \('(\w+)', '([\w|]+)'\)")
+            Dim Tabla As New DataTable(Fila.Groups(1).Value)
+            For Each Campo As String In Split(Fila.Groups(2).Value, "|")
+                Tabla.Columns.Add(Campo)
+            Next
+            Clv.Tables.Add(Tabla)
+        Next
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Ejecutando_Tarea = False
+        AppDrive = AppDrive_Antes
+        WsofysPath = WsofysPath_Antes
+        Glo_Path = Glo_Path_Antes
+        Directory.Delete(Carpeta, True)
+    End Sub
+
+    ''' <summary>A data file that ships with the program (src/WSOFYS-7).</summary>
+    Private Shared Function Fichero_Datos(ByVal Nombre As String) As String
+        Dim Raiz As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While Not File.Exists(Path.Combine(Raiz.FullName, "src", "WSOFYS-7", Nombre))
+            Raiz = Raiz.Parent
+        End While
+        Return Path.Combine(Raiz.FullName, "src", "WSOFYS-7", Nombre)
+    End Function
+
+    Private Shared Sub Llama(ByVal Panta As FR_MANT, ByVal Rutina As String, ByVal ParamArray Argumentos() As Object)
+        GetType(FR_MANT).GetMethod(Rutina, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(Panta, Argumentos)
+    End Sub
+
+    ''' <summary>Answers every dialog the program opens while it runs, and keeps its text.</summary>
+    Private Class Contestador
+        Implements IDisposable
+        Public ReadOnly Avisos As New List(Of String)
+        Private ReadOnly Respuesta As DialogResult
+        Private WithEvents Reloj As New Timer With {.Interval = 100}
+        Public Sub New(Optional ByVal Respuesta As DialogResult = DialogResult.Yes)
+            Me.Respuesta = Respuesta
+            Reloj.Start()
+        End Sub
+        Private Sub Reloj_Tick(sender As Object, e As EventArgs) Handles Reloj.Tick
+            For Each Ventana As Form In Application.OpenForms.Cast(Of Form).ToArray()
+                If Ventana.Modal Then
+                    Dim Texto = Ventana.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
+                    Avisos.Add(If(Texto Is Nothing, Ventana.Text, CStr(Texto.GetValue(Ventana))))
+                    Ventana.DialogResult = Respuesta
+                End If
+            Next
+        End Sub
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Reloj.Dispose()
+        End Sub
+    End Class
+
+    Private Shared Sub Cliente(ByVal Codigo As Integer)
+        E("INSERT INTO CLI (CODCLI, NOMCLI, FPACLI, AGECLI, DCOCLI, DPPCLI, DESCLI, IVACLI, REQCLI, DIXCLI, TARCLI, TTACLI) VALUES (" & Codigo & ", 'CLIENTE " & Codigo & "', 1, 1, 0, 0, 0, 'S', 'N', 1, 0, 0)")
+    End Sub
+
+    ''' <summary>J42: the measurements of a customer's works in a period become one delivery
+    ''' note numbered by counter 2, one line per article and price with the summed quantity, its
+    ''' reference naming the period; a second run finds that reference and makes no other.</summary>
+    <Fact>
+    Public Sub J42_Albaran_Desde_Mediciones()
+        Cliente(1)
+        E("INSERT INTO ACU (DRNACU, NUMACU, DESACU) VALUES (2, 40, 'ALBARANES')")
+        E("INSERT INTO ART (CODART, DESART, IVAART) VALUES ('A1', 'LADRILLO', '1')")
+        E("INSERT INTO CCO (CODCCO, DESCCO, CLICCO) VALUES ('OBRA1', 'OBRA UNO', 1)")
+        E("INSERT INTO CMED (NUMCMED, CCOCMED, FECCMED) VALUES (1, 'OBRA1', '10/01/2025')")
+        E("INSERT INTO CMED (NUMCMED, CCOCMED, FECCMED) VALUES (2, 'OBRA1', '20/01/2025')")
+        E("INSERT INTO CMED (NUMCMED, CCOCMED, FECCMED) VALUES (3, 'OBRA1', '20/02/2025')")
+        E("INSERT INTO DMED (NUMDMED, LINDMED, ARTDMED, CANDMED, PREDMED) VALUES (1, 10, 'A1', 3, 12.5)")
+        E("INSERT INTO DMED (NUMDMED, LINDMED, ARTDMED, CANDMED, PREDMED) VALUES (2, 10, 'A1', 2, 12.5)")
+        E("INSERT INTO DMED (NUMDMED, LINDMED, ARTDMED, CANDMED, PREDMED) VALUES (3, 10, 'A1', 7, 12.5)")
+        Using Dialogos As New Contestador, Panta As New FR_MANT
+            Llama(Panta, "Genera_Albaran_Desde_Dmed", "01/01/2025", "31/01/2025", "1", "1", "", "")
+            Llama(Panta, "Genera_Albaran_Desde_Dmed", "01/01/2025", "31/01/2025", "1", "1", "", "")
+            Assert.Contains(Dialogos.Avisos, Function(A) A.Contains("ya había sido generado"))
+        End Using
+        Assert.Equal(1, CInt(E("SELECT COUNT(*) FROM CAC")))
+        Assert.Equal("DME20250101:20250131", Trim(CStr(E("SELECT NRECAC FROM CAC WHERE NUMCAC = 41"))))
+        Assert.Equal(5D, CDec(E("SELECT CANDAC FROM DAC WHERE CDCDAC = 41 AND CCODAC = 'OBRA1'")))
+        Assert.Equal(62.5D, CDec(E("SELECT TOTDAC FROM DAC WHERE CDCDAC = 41")))
+        Assert.Equal(75.63D, CDec(E("SELECT TOTCAC FROM CAC WHERE NUMCAC = 41")))
+    End Sub
+
+    ''' <summary>J44: the action HAZ-COBROS loads the pending collections that meet its condition
+    ''' into the user's CO1 with what is still owed (amount and expenses less what was paid), then
+    ''' the pending advances of those customers; what the user had left pending is cleared first,
+    ''' and advances stay out of the first pass.</summary>
+    <Fact>
+    Public Sub J44_Carga_Los_Cobros_Pendientes()
+        Dim Recibo = Sub(Doc As String, Num As Integer, Cli As Integer, Imp As Integer, Pag As Integer, Gas As String) E("INSERT INTO CAR (DOCCAR, TIPCAR, CDCCAR, NRCCAR, CLICAR, BDECAR, ESTCAR, FPACAR, FEVCAR, IMPCAR, PAGCAR, SGACAR, GASCAR) VALUES ('" & Doc & "', '0', " & Num & ", 1, " & Cli & ", 'B1', 'P', 1, '10/03/2025', " & Imp & ", " & Pag & ", 0, " & Gas & ")")
+        Recibo("FAC", 7, 1, 100, 30, "2.5")
+        Recibo("FAC", 8, 2, 50, 0, "0")
+        Recibo("ANT", 3, 1, 0, 40, "0")
+        E("INSERT INTO CFC (DOCCFC, TIPCFC, NUMCFC, CAMCFC) VALUES ('FAC', '0', 7, 1)")
+        E("INSERT INTO CO1 (USUCO1, CODCO1, DOCCO1, ESTCCO1, IMPCO1) VALUES ('ADMIN', 1, 'FAC', 'P', 5)")
+        Using Panta As New FR_MANT
+            Panta.Procesa_Funcion("(FUN-HAZ-COBROS=ESTCAR < 'X' AND CLICAR = 1)")
+        End Using
+        Assert.Equal(2, CInt(E("SELECT COUNT(*) FROM CO1")))
+        Assert.Equal(72.5D, CDec(E("SELECT IRECO1 FROM CO1 WHERE DOCCO1 = 'FAC' AND CDCCO1 = 7")))
+        Assert.Equal(7, CInt(E("SELECT CONCO1 FROM CO1 WHERE CDCCO1 = 7")))
+        Assert.Equal(-40D, CDec(E("SELECT IRECO1 FROM CO1 WHERE DOCCO1 = 'ANT'")))
+    End Sub
+
+    ''' <summary>J46: the action IMPRIMEEAN fills the label format once per label the user has
+    ''' queued, with its article's data, in the customer's language where that format exists, and
+    ''' hands the file to the company's print command (Par IMPETIBAT; here a script that stands
+    ''' in for the printer and keeps what it is sent).</summary>
+    <Fact>
+    Public Sub J46_Etiquetas_Del_Usuario_A_La_Impresora()
+        Cliente(1)
+        Cliente(2)
+        E("UPDATE CLI SET IDICLI = 'EN' WHERE CODCLI = 2")
+        E("INSERT INTO ART (CODART, DESART, IVAART) VALUES ('A1', 'TOMATE', '1')")
+        E("INSERT INTO ETX (CODETX, USUETX, ARTETX, CANETX, LOTETX, CLIETX) VALUES (1, 'ADMIN', 'A1', 2, 'L-77', 1)")
+        E("INSERT INTO ETX (CODETX, USUETX, ARTETX, CANETX, LOTETX, CLIETX) VALUES (2, 'ADMIN', 'A1', 1, 'L-78', 2)")
+        E("INSERT INTO ETX (CODETX, USUETX, ARTETX, CANETX, LOTETX, CLIETX) VALUES (3, 'OTRO', 'A1', 1, 'L-79', 1)")
+        File.WriteAllLines(Glo_Path & "ETIQ.TXT", {"^XA", "^FD!D-DESART^FS", "^FD!D-LOTETX^FS", "^XZ"})
+        File.WriteAllLines(Glo_Path & "ETIQEN.TXT", {"^XA", "^FDLOT !D-LOTETX^FS", "^XZ"})
+        Dim Impresora As String = Path.Combine(Carpeta, "impresora.prn")
+        File.WriteAllText(Path.Combine(Carpeta, "imprime.sh"), "#!/bin/sh" & vbLf & "cat ""$(echo ""$1"" | tr '\\' /)"" >> " & Impresora & vbLf)
+        Process.Start("chmod", "+x " & Path.Combine(Carpeta, "imprime.sh")).WaitForExit()
+        E("INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'IMPETIBAT', '" & Path.Combine(Carpeta, "imprime.sh") & "')")
+        Get_Par(False)
+        Using Panta As New FR_MANT
+            Panta.Procesa_Funcion("(FUN-IMPRIMEEAN=" & Glo_Path & "ETIQ.TXT)")
+        End Using
+        Dim Espera As Date = Now.AddSeconds(10)
+        While Not File.Exists(Impresora) AndAlso Now < Espera
+            Threading.Thread.Sleep(100)
+        End While
+        Assert.Equal({"^XA", "^FDTOMATE^FS", "^FDL-77^FS", "^XZ", "^XA", "^FDLOT L-78^FS", "^XZ"}, File.ReadAllLines(Impresora))
+    End Sub
+
+    ''' <summary>A shell script of the test's folder that the program runs as its print or
+    ''' exchange command; the paths it is handed are Windows paths. An exchange program stays up
+    ''' until the program closes it, as the scale's does.</summary>
+    Private Function Guion(ByVal Nombre As String, ByVal ParamArray Lineas() As String) As String
+        Dim Fichero As String = Path.Combine(Carpeta, Nombre)
+        File.WriteAllText(Fichero, "#!/bin/sh" & vbLf & String.Join(vbLf, Lineas) & vbLf)
+        Process.Start("chmod", "+x " & Fichero).WaitForExit()
+        Return Fichero
+    End Function
+
+    ''' <summary>J47: sending the products to a Bizerba scale writes the exchange file, one line
+    ''' per article with a scale PLU (price with its VAT, in the fixed-digit form the scale reads),
+    ''' signals it and runs the exchange program (here a script in the scale's place that takes the
+    ''' files), and notes on the scale's row what was sent.</summary>
+    <Fact>
+    Public Sub J47_Envia_Los_Articulos_A_La_Balanza_Bizerba()
+        Dim Balanzas As String = Carpeta & "/BIZERBA/BALANZAS"
+        Directory.CreateDirectory(Balanzas & "/TO BIZERBA")
+        Dim Recibido As String = Path.Combine(Carpeta, "balanza01.txt")
+        Guion("BIZERBA/BALANZAS/BIZERBASOFYS.BAT", "cd " & Balanzas & "/'TO BIZERBA'", "mv Product_enviar.txt " & Recibido, "rm enviar.txt", "exec sleep 30")
+        E("INSERT INTO BAL (CODBAL, DESBAL, MODBAL, ACTBAL, DNSBAL, PUEBAL, PVPBAL) VALUES ('01', 'MOSTRADOR', 'BIZERBA', 'S', '127.0.0.1', '1025', '1')")
+        E("INSERT INTO ART (CODART, DESART, PV1ART, IVAART, FAMART, CO1ART, REDART, KOUART, TE1ART) VALUES ('A1', 'TERNERA', 10, '1', 4, 'PLU000123', 2, 'K', 'FILETE')")
+        E("INSERT INTO ART (CODART, DESART, PV1ART, IVAART, FAMART, CO1ART, REDART, KOUART, TE1ART) VALUES ('A2', 'SIN PLU', 5, '1', 4, '', 2, 'U', '')")
+        File.WriteAllText(Balanzas & "/BIZERBA01.XML", "<config/>")
+        Using Panta As New FR_MANT
+            Dim Id As Short = Forms.Nuevo("U-BIZERBA")
+            Forms(Id).Panta = Panta
+            Bizerba.Bizerba_Enviar_Datos(Id, "", "N", "01", "01")
+            Forms(Id).Estado = "X"
+        End Using
+        Assert.Equal({"0|000123|000123|1|4|0|0001210|0|0|0|0|0|0|1|0|1|FILETE|"}, File.ReadAllLines(Recibido))
+        Assert.StartsWith("Enviados 1 artículos", CStr(E("SELECT DUEBAL FROM BAL WHERE CODBAL = '01'")))
+    End Sub
+
+    ''' <summary>Runs a CONFIG script of the program (its GO lines end the batches) into CONFIG.</summary>
+    Private Shared Sub Guion_Config(ByVal Nombre As String)
+        Dim Lote As New Text.StringBuilder
+        For Each Linea As String In File.ReadAllLines(Fichero_Datos(Nombre)).Concat({"GO"})
+            If Trim(Linea).ToUpper = "GO" Then
+                If Trim(Lote.ToString) <> "" Then E(Lote.ToString, "CONFIG")
+                Lote.Clear()
+            Else
+                Lote.AppendLine(Linea)
+            End If
+        Next
+    End Sub
+
+    ''' <summary>J50: the touch till TPV-TAC builds, when it opens, a touch picture for every
+    ''' article, family and user of its lists, laid out by the company's TPVTAC parameters; a
+    ''' family's button (FUN-TPV-TACFUN=FAMACT|family) shows that family's articles only, and an
+    ''' article's picture carries the sale of that article at its price.</summary>
+    <Fact>
+    Public Sub J50_Tpv_Tactil_Por_Familias()
+        PantallasTests.Prepara()
+        Guion_Config("CONFIG.NEGOCIO2.SQL")
+        Entra()
+        Carga_Config_Pantallas()
+        File.Copy(Fichero_Datos("BpcBot01.png"), Path.Combine(WsofysPath, "BpcBot01.png"))
+        Dim Distancias As Integer() = {5, 5, 4, 3, 120, 80, 10, 10, 4, 1, 120, 80, 10, 300, 4, 1, 120, 80, 10, 400}
+        For I As Integer = 1 To 20
+            E("INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'TPVTAC" & Format(I, "000") & "', '" & Distancias(I - 1) & "')")
+        Next
+        E("INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'TPVTACPVP', '1')")
+        Get_Par(False)
+        E("INSERT INTO FAM (CODFAM, NOMFAM) VALUES (1, 'FRUTA')")
+        E("INSERT INTO FAM (CODFAM, NOMFAM) VALUES (2, 'PAN')")
+        For Each A As String In {"A1|MANZANA|1|1.5", "A2|PERA|1|2", "B1|BARRA|2|0.9"}
+            Dim C = Split(A, "|")
+            E("INSERT INTO ART (CODART, DESART, FAMART, PV1ART, KOUART) VALUES ('" & C(0) & "', '" & C(1) & "', " & C(2) & ", " & C(3) & ", 'U')")
+        Next
+        E("INSERT INTO USU (CODUSU, NOMUSU) VALUES ('ADMIN', 'ADMINISTRADOR')")
+        Dim Panta As FR_MANT = Abre_Form("TPV-TAC", False, False)
+        Try
+            Application.DoEvents()
+            ' The licence server refuses, so the screen stops loading before its lists; what the
+            ' load does next, behind the check: the lists filled and the till built.
+            Llama(Panta, "Scr_Init", True, False)
+            Llama(Panta, "TpvTac_Inicio")
+            Dim Dibujos = Panta.Controls.OfType(Of TabControl).Single().TabPages(0).Controls.OfType(Of PictureBox).ToDictionary(Function(P) P.Name)
+            Assert.Equal({"ART00000010101", "ART00000010102", "ART00000020101"}, Dibujos.Keys.Where(Function(N) N.StartsWith("ART")).OrderBy(Function(N) N))
+            Panta.Procesa_Funcion("(FUN-TPV-TACFUN=FAMACT|2)")
+            Assert.True(Dibujos("ART00000020101").Visible)
+            Assert.False(Dibujos("ART00000010101").Visible)
+            Dim Barra As MiButton = Panta.Controls.OfType(Of TabControl).Single().TabPages(0).Controls.OfType(Of MiButton).Single(Function(B) B.Nombre = "ART00000020101")
+            Assert.Equal("B1", Barra.Def)
+            Assert.Contains("(FUN-ASIGNACION=CODDAC|B1)", Barra.Acc)
+            Assert.Contains("(FUN-ASIGNACION=PV1ART|0.9", Replace(Barra.Acc, ",", "."))
+        Finally
+            Panta.Close()
+            Panta.Dispose()
+        End Try
+    End Sub
+
+    ''' <summary>A mail server on this machine for one session: it takes what it is sent and
+    ''' keeps the envelope and the message.</summary>
+    Private Class Servidor_Correo
+        Private ReadOnly Escucha As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Private ReadOnly Hilo As Threading.Thread
+        Public ReadOnly Recibido As New Text.StringBuilder
+        Public ReadOnly Property Puerto As Integer
+            Get
+                Return CType(Escucha.LocalEndpoint, Net.IPEndPoint).Port
+            End Get
+        End Property
+        Public Sub New()
+            Escucha.Start()
+            Hilo = New Threading.Thread(AddressOf Atiende) With {.IsBackground = True}
+            Hilo.Start()
+        End Sub
+        Private Sub Atiende()
+            Using Cliente = Escucha.AcceptTcpClient(), Flujo = Cliente.GetStream(), Lector As New StreamReader(Flujo), Escritor As New StreamWriter(Flujo) With {.AutoFlush = True, .NewLine = vbCrLf}
+                Escritor.WriteLine("220 correo")
+                Dim Datos As Boolean = False
+                Do
+                    Dim Linea As String = Lector.ReadLine()
+                    If Linea Is Nothing Then Exit Do
+                    SyncLock Recibido
+                        Recibido.AppendLine(Linea)
+                    End SyncLock
+                    If Datos Then
+                        If Linea = "." Then Datos = False : Escritor.WriteLine("250 aceptado")
+                    ElseIf Linea.StartsWith("DATA") Then
+                        Datos = True : Escritor.WriteLine("354 adelante")
+                    ElseIf Linea.StartsWith("QUIT") Then
+                        Escritor.WriteLine("221 adios") : Exit Do
+                    Else
+                        Escritor.WriteLine("250 vale")
+                    End If
+                Loop
+            End Using
+            Escucha.Stop()
+        End Sub
+        Public Function Texto() As String
+            Hilo.Join(5000)
+            Return Recibido.ToString()
+        End Function
+    End Class
+
+    ''' <summary>J49: the action ENVIAR-EMA sends the mail through the server its parameters
+    ''' name (those of the company's mail settings !P-EMA...): sender, address, subject and body,
+    ''' its #NL# a line break, reach the server, and the action answers SI.</summary>
+    <Fact>
+    Public Sub J49_Enviar_Email_Desde_Una_Accion()
+        Dim Correo As New Servidor_Correo
+        E("INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'EMASMTP', '127.0.0.1:" & Correo.Puerto & "')")
+        E("INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'EMAEMAIL', 'ventas@empresa.example')")
+        Get_Par(False)
+        Dim Respuesta As String
+        Using Panta As New FR_MANT
+            Respuesta = Panta.Procesa_Funcion("(FUN-ENVIAR-EMA=cliente@cliente.example|Su pedido|Enviado hoy#NL#Gracias|!P-EMAEMAIL|!P-EMASMTP||N|Ventas||)")
+        End Using
+        Dim Texto As String = Correo.Texto()
+        Assert.Equal("SI", Respuesta)
+        Assert.Contains("MAIL FROM:<ventas@empresa.example>", Texto)
+        Assert.Contains("RCPT TO:<cliente@cliente.example>", Texto)
+        Assert.Contains("Subject: Su pedido", Texto)
+        Assert.Contains("Enviado hoy" & vbLf & "Gracias", Texto)
+    End Sub
+
+    ''' <summary>Bizerba tickets left in the scale's folder (Comprueba "S": the scale is not
+    ''' called): each becomes a ticket note numbered by counter 2, dated and timed from the
+    ''' scale's stamp, its seller the scale and operator; unit lines take their units, weighed
+    ''' lines their grams as kilos, prices come in cents; what the scale's total differs from the
+    ''' lines (prices with VAT) goes into a CUADRE TICKET line. The file is kept as .bak, and the
+    ''' same ticket read again is not taken twice.</summary>
+    <Fact>
+    Public Sub Bizerba_Tickets_De_La_Balanza_A_Albaranes()
+        Dim Tickets As String = Carpeta & "/BIZERBA/BALANZAS/TICKETS/BALANZA01"
+        Directory.CreateDirectory(Tickets)
+        File.WriteAllText(Carpeta & "/BIZERBA/BALANZAS/BIZERBA_BRALETRO.XML", "<config><ip>BALANZAXX</ip><puerto>PUERTOXX</puerto></config>")
+        Cliente(1)
+        E("INSERT INTO ACU (DRNACU, NUMACU, DESACU) VALUES (2, 200, 'ALBARANES')")
+        E("INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'IVAPREC', 'I')")
+        Get_Par(False)
+        E("INSERT INTO BAL (CODBAL, DESBAL, MODBAL, ACTBAL, DNSBAL, PUEBAL, PVPBAL, SERBAL, CAJBAL, ALMBAL) VALUES ('01', 'MOSTRADOR', 'BIZERBA', 'S', '127.0.0.1', '1025', '1', '', 1, 1)")
+        For Each A As String In {"A1|HUEVOS|7.5|U", "A2|TERNERA|2|K"}
+            Dim C = Split(A, "|")
+            E("INSERT INTO ART (CODART, DESART, PV1ART, PV2ART, PV3ART, PV4ART, PV5ART, PV6ART, IVAART, FAMART, PROART, UNCART, DT1ART, UPCART, GLOART, MEDART, KOUART, TE1ART) VALUES ('" & C(0) & "', '" & C(1) & "', " & C(2) & ", 0, 0, 0, 0, 0, '1', 1, 0, 0, 0, 0, 'N', '" & C(3) & "', '" & C(3) & "', '')")
+        Next
+        Dim Ticket As String() = {"1|||T0001||5|1|||||1751|||||202501101030|202501101031|||", "2||||||A1||2|0|750|1500|0|||||||", "2||||||A2||0|1250|200|250|0|||||||", "10000"}
+        File.WriteAllLines(Tickets & "/T0001", Ticket)
+        Using Dialogos As New Contestador, Panta As New FR_MANT
+            Dim Id As Short = Forms.Nuevo("U-BIZERBA")
+            Forms(Id).Panta = Panta
+            Bizerba.Bizerba_Recoger_Tickets(Id, "01", "01", "S")
+            File.WriteAllLines(Tickets & "/T0002", Ticket)
+            ' Each run keeps its copy of the files in a folder named by the second it starts.
+            Threading.Thread.Sleep(1100)
+            Bizerba.Bizerba_Recoger_Tickets(Id, "01", "01", "S")
+            Forms(Id).Estado = "X"
+        End Using
+        Assert.Equal(1, CInt(E("SELECT COUNT(*) FROM CAC WHERE DOCCAC = 'TIC'")))
+        Assert.Equal("1|10/01/2025|10.3|T0001|01005|17.51", CStr(E("SELECT CAST(CLICAC AS VARCHAR) + '|' + CONVERT(VARCHAR, FECCAC, 103) + '|' + CAST(CAST(HORCAC AS FLOAT) AS VARCHAR) + '|' + SRECAC + '|' + EMPCAC + '|' + CAST(CAST(TOTCAC AS FLOAT) AS VARCHAR) FROM CAC WHERE NUMCAC = 201")))
+        Assert.Equal(15D, CDec(E("SELECT TOTDAC FROM DAC WHERE CDCDAC = 201 AND CODDAC = 'A1' AND CANDAC = 2")))
+        Assert.Equal(2.5D, CDec(E("SELECT TOTDAC FROM DAC WHERE CDCDAC = 201 AND CODDAC = 'A2' AND PESDAC = 1.25 AND KOUDAC = 'K'")))
+        Assert.Equal(0.01D, CDec(E("SELECT PREDAC FROM DAC WHERE CDCDAC = 201 AND DESDAC = 'CUADRE TICKET'")))
+        Assert.True(File.Exists(Tickets & "/T0001.bak"))
+        Assert.True(File.Exists(Tickets & "/T0002.bak"))
+    End Sub
+
+    ''' <summary>J51: a file attached to a record is kept in ARC under the next code, with the
+    ''' table and key it belongs to and its extension, and comes back byte for byte (the extension
+    ''' added to a name given without one).</summary>
+    <Fact>
+    Public Sub J51_Archivo_Guardado_En_La_Base_Y_Recuperado()
+        Dim Contenido As Byte() = Enumerable.Range(0, 300).Select(Function(I) CByte(I Mod 256)).ToArray()
+        File.WriteAllBytes(Path.Combine(Carpeta, "contrato.pdf"), Contenido)
+        E("INSERT INTO ARC (CODARC, FICARC, CLVARC) VALUES (4, 'ART', 'A1')")
+        Dim Werr As Boolean
+        Datos.Guarda_Archivo(Werr, 0, "CLI", "1", Carpeta & "\contrato.pdf")
+        Assert.Equal("CLI|1|pdf", CStr(E("SELECT FICARC + '|' + CLVARC + '|' + EXTARCARC FROM ARC WHERE CODARC = 5")))
+        Using Dialogos As New Contestador
+            Datos.Recupera_Archivo(5, Carpeta & "\copia")
+        End Using
+        Assert.Equal(Contenido, File.ReadAllBytes(Path.Combine(Carpeta, "copia.pdf")))
+    End Sub
+
+    ''' <summary>A script file runs statement by statement, each ended by a GO line: lines that
+    ''' start with -- are left out, EMPRESA becomes the company's catalog, and a statement that
+    ''' fails is shown and skipped while the ones after it still run.</summary>
+    <Fact>
+    Public Sub Ejecuta_Fichero_Sql_Sigue_Tras_Un_Error()
+        Cliente(1)
+        File.WriteAllLines(Path.Combine(Carpeta, "guion.sql"), {"-- nombre de la empresa", "UPDATE CLI SET NOMCLI = 'EMPRESA'", "WHERE CODCLI = 1", "GO",
+                                                               "INSERT INTO NO_EXISTE VALUES (1)", "GO", "INSERT INTO ART (CODART, DESART) VALUES ('Z1', 'DESPUES')", "GO"})
+        Using Dialogos As New Contestador, Panta As New FR_MANT
+            Dim Id As Short = Forms.Nuevo("U-GUION")
+            Forms(Id).Panta = Panta
+            Datos.Ejecuta_Fichero_Sql(Carpeta & "\guion.sql", Id, False, "")
+            Forms(Id).Estado = "X"
+            Assert.Single(Dialogos.Avisos, Function(A) A.Contains("NO_EXISTE"))
+        End Using
+        Assert.Equal("NEGOCIO2", CStr(E("SELECT NOMCLI FROM CLI WHERE CODCLI = 1")))
+        Assert.Equal("DESPUES", CStr(E("SELECT DESART FROM ART WHERE CODART = 'Z1'")))
+    End Sub
+
+    ''' <summary>J48: the company's data go to the FTP channel's /datos as one ARJ archive made
+    ''' by the program folder's ARJ, and come back from it into the company folder. The vendor's
+    ''' FTP server can't be had: the routines use the FTP session they find open (ConectaFtp
+    ''' keeps one), here one to the test FTP server (127.0.0.1:2121, tv/tv, root
+    ''' /tmp/meltavia-ftp, started by .ci/test). ARJ is Debian's arj, behind a script that takes
+    ''' the Windows paths the program hands it.</summary>
+    <Fact>
+    Public Sub J48_Copia_De_Los_Datos_Por_El_Canal_Ftp()
+        Glo_EmpDir = "NEGOCIO2"
+        Glo_PathSin = Carpeta & "\SOFYSDAT\NEGOCIO2"
+        File.WriteAllText(Glo_Path & "DATOS.TXT", "hola")
+        Directory.CreateDirectory("/tmp/meltavia-ftp/datos")
+        File.Delete("/tmp/meltavia-ftp/datos/negocio2.arj")
+        Guion("WSOFYS-7/ARJ", "op=$1; arc=$(echo ""$2"" | tr '\\' /); shift 2", "set -- $(echo ""$*"" | tr '\\' /)",
+              "case $op in A) exec arj a -y ""$arc.ARJ"" ""$@"" >/dev/null ;; E) exec arj e -y ""$arc.ARJ"" ""$1/"" >/dev/null ;; esac")
+        Dim Abierta As Boolean
+        Using Dialogos As New Contestador
+            FtpBraletro.Abre_Internet(False)
+            FtpBraletro.ConectaFtp("127.0.0.1", "tv", "tv", Abierta, False)
+            FtpBraletro.Envia_Datos7("")
+            Assert.True(File.Exists("/tmp/meltavia-ftp/datos/negocio2.arj"))
+            File.Delete(Glo_Path & "DATOS.TXT")
+            File.Delete(WsofysPath & "/NEGOCIO2.ARJ")
+            FtpBraletro.Abre_Internet(False)
+            FtpBraletro.ConectaFtp("127.0.0.1", "tv", "tv", Abierta, False)
+            FtpBraletro.Recibe_Datos7()
+            Dim Espera As Date = Now.AddSeconds(10)
+            While Not File.Exists(Glo_Path & "DATOS.TXT") AndAlso Now < Espera
+                Threading.Thread.Sleep(100)
+            End While
+            Assert.Contains("Comunicación finalizada", Dialogos.Avisos)
+        End Using
+        Assert.Equal("hola", File.ReadAllText(Glo_Path & "DATOS.TXT"))
+    End Sub
+
+    ''' <summary>A picture from a file goes into the image column of the record the condition
+    ''' names, and is read back from it as an image; a record without one reads as a failure.</summary>
+    <Fact>
+    Public Sub Imagen_Guardada_En_El_Registro_Y_Leida()
+        E("INSERT INTO ART (CODART, DESART) VALUES ('A1', 'CON FOTO')")
+        E("INSERT INTO ART (CODART, DESART) VALUES ('A2', 'SIN FOTO')")
+        Using Foto As New Drawing.Bitmap(40, 30)
+            Foto.Save(Path.Combine(Carpeta, "foto.png"), Drawing.Imaging.ImageFormat.Png)
+        End Using
+        Dim Werr As Boolean
+        Datos.Guarda_Imagen(Werr, "ART", "CODART", "IMAART", "CODART = 'A1'", Carpeta & "\foto.png")
+        Dim Imagen As Drawing.Image = Nothing
+        Datos.Carga_Imagen(Werr, "ART", "CODART", "IMAART", "CODART = 'A1'", Imagen)
+        Assert.False(Werr)
+        Assert.Equal(New Drawing.Size(40, 30), Imagen.Size)
+        Datos.Carga_Imagen(Werr, "ART", "CODART", "IMAART", "CODART = 'A2'", Imagen)
+        Assert.True(Werr)
+    End Sub
+
+    ''' <summary>J52: bringing tables from another company's database (a login other than sa
+    ''' copies row by row through the program's own save): the tables named are emptied and
+    ''' refilled with the other company's rows; the others stay as they were.</summary>
+    <Fact>
+    Public Sub J52_Trasvase_De_Tablas_Desde_Otra_Empresa()
+        E("IF DB_ID('NEGOCIO2B') IS NOT NULL DROP DATABASE NEGOCIO2B", "master")
+        E("CREATE DATABASE NEGOCIO2B", "master")
+        For Each T As String In Tablas.Where(Function(D) D.StartsWith("CLI ") Or D.StartsWith("ART "))
+            E("CREATE TABLE " & T, "NEGOCIO2B")
+        Next
+        E("INSERT INTO CLI (CODCLI, NOMCLI, IVACLI) VALUES (7, 'SIETE', 'S')", "NEGOCIO2B")
+        E("INSERT INTO CLI (CODCLI, NOMCLI, IVACLI) VALUES (8, 'OCHO', 'N')", "NEGOCIO2B")
+        E("INSERT INTO ART (CODART, DESART) VALUES ('B1', 'DE LA OTRA')", "NEGOCIO2B")
+        Cliente(1)
+        E("INSERT INTO ART (CODART, DESART) VALUES ('A1', 'PROPIO')")
+        Glo_SqlUser = "ADMIN"
+        Dim Puerto As String = Environment.GetEnvironmentVariable("MELTAVIA_SQL_PORT")
+        If String.IsNullOrEmpty(Puerto) Then Puerto = "1433"
+        Using Panta As New FR_MANT
+            Dim Id As Short = Forms.Nuevo("U-TRASVASE")
+            Forms(Id).Panta = Panta
+            Datos.Trasvase_Sql_Sql_Automatico_Dest_Loc(Id, "SQLSERVER|127.0.0.1," & Puerto & "|NEGOCIO2B|sa|sa", "CLI")
+            Forms(Id).Estado = "X"
+        End Using
+        Assert.Equal(15, CInt(E("SELECT SUM(CODCLI) FROM CLI")))
+        Assert.Equal("OCHO N", CStr(E("SELECT NOMCLI + ' ' + IVACLI FROM CLI WHERE CODCLI = 8")))
+        Assert.Equal("PROPIO", CStr(E("SELECT DESART FROM ART")))
+    End Sub
+
+End Class

@@ -1,0 +1,577 @@
+Imports System.Data.SqlClient
+Imports System.Reflection
+
+''' <summary>
+''' The screen engine's other jobs (J26-J30): the keyboard map, the function keys and the touch
+''' keyboard; printing; the clock of the screens with the scheduled tasks, the clock-in screens and
+''' the task monitor; the calendar, the traffic lights and the messages between screens; the copy
+''' of a screen. Screens come from CONFIG.SQL and CONFIG.RELOJ.SQL in catalog CONFIG, the company is
+''' catalog RELOJ of the SQL Server stand-in (127.0.0.1, port MELTAVIA_SQL_PORT, 1433 when unset).
+''' The licence server refuses every screen, so the tests begin behind the check: they drive the
+''' built screen's own routines and enable what they press.
+''' </summary>
+Public Class RelojTests
+    Implements IDisposable
+
+    Private Const Miembro As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
+    Private Shared Preparado As Boolean
+    Private Shared ReadOnly Carpeta As String = IO.Path.Combine(IO.Path.GetTempPath(), "RelojTests")
+    Private ReadOnly Abiertas As New List(Of Form)
+    Private ReadOnly Cultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+
+    Private Shared Function Conexion(ByVal Catalogo As String) As String
+        Dim Puerto As String = Environment.GetEnvironmentVariable("MELTAVIA_SQL_PORT")
+        If String.IsNullOrEmpty(Puerto) Then Puerto = "1433"
+        Return "Data Source=127.0.0.1," & Puerto & ";Initial Catalog=" & Catalogo & ";User ID=sa;Password=sa;Workstation ID=RELOJ"
+    End Function
+
+    Private Shared Sub Ejecuta(ByVal Catalogo As String, ByVal Sentencia As String)
+        Using Cn As New SqlConnection(Conexion(Catalogo)), Cmd As New SqlCommand(Sentencia, Cn)
+            Cn.Open()
+            Cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    Private Shared Function Lee(ByVal Catalogo As String, ByVal Sentencia As String) As DataTable
+        Dim Tabla As New DataTable
+        Using Ad As New SqlDataAdapter(Sentencia, Conexion(Catalogo))
+            Ad.Fill(Tabla)
+        End Using
+        Return Tabla
+    End Function
+
+    ''' <summary>Runs a script of src/WSOFYS-7 into a catalog, batch by batch (GO).</summary>
+    Private Shared Sub Carga_Guion(ByVal Catalogo As String, ByVal Fichero As String)
+        Dim Dir As New IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While Not IO.File.Exists(IO.Path.Combine(Dir.FullName, "src", "WSOFYS-7", Fichero))
+            Dir = Dir.Parent
+        End While
+        Dim Lote As New Text.StringBuilder
+        For Each Linea As String In IO.File.ReadAllLines(IO.Path.Combine(Dir.FullName, "src", "WSOFYS-7", Fichero)).Concat({"GO"})
+            If Trim(Linea).ToUpper = "GO" Then
+                If Trim(Lote.ToString) <> "" Then Ejecuta(Catalogo, Lote.ToString)
+                Lote.Clear()
+            Else
+                Lote.AppendLine(Linea)
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' CONFIG with this part's screens (CONFIG.SQL first when the catalog lacks it), the company
+    ''' catalog RELOJ with the tables the jobs read as the upgrade steps leave them, and the state a
+    ''' login into it as ADMIN leaves (its keyboard map loaded).
+    ''' </summary>
+    Public Sub New()
+        Dim Con_Pantallas As Boolean
+        Try
+            Con_Pantallas = Lee("CONFIG", "SELECT COUNT(*) FROM FRM WHERE NOMFRM = 'U-TAC-CLU'").Rows(0)(0) > 0
+        Catch ex As SqlException
+            Ejecuta("master", "IF DB_ID('CONFIG') IS NOT NULL DROP DATABASE CONFIG")
+            Ejecuta("master", "CREATE DATABASE CONFIG")
+            Carga_Guion("CONFIG", "CONFIG.SQL")
+        End Try
+        If Not Con_Pantallas Or Not Preparado Then Carga_Guion("CONFIG", "CONFIG.RELOJ.SQL")
+        If Not Preparado Then
+            Ejecuta("master", "IF DB_ID('RELOJ') IS NOT NULL DROP DATABASE RELOJ")
+            Ejecuta("master", "CREATE DATABASE RELOJ")
+            Ejecuta("RELOJ", "CREATE TABLE USU (CODUSU VARCHAR(10) PRIMARY KEY, PASUSU VARCHAR(20), INVUSU CHAR(1))")
+            Ejecuta("RELOJ", "CREATE TABLE PAR (USUPAR VARCHAR(10), CODPAR VARCHAR(10), VALPAR VARCHAR(100))")
+            Ejecuta("RELOJ", "CREATE TABLE CFGPRE (USUCFGPRE CHAR(8), CLACFGPRE CHAR(35), VALCFGPRE VARCHAR(4000))")
+            Ejecuta("RELOJ", "CREATE TABLE CLI (CODCLI INT PRIMARY KEY, NOMCLI VARCHAR(40), POBCLI VARCHAR(30), TELCLI VARCHAR(15))")
+            Ejecuta("RELOJ", "CREATE TABLE CFGTAR (USUCFGTAR CHAR(10), NOMCFGTAR CHAR(35), ACCCFGTAR TEXT, SEMCFGTAR CHAR(1), FEICFGTAR DATETIME, FEFCFGTAR DATETIME, " &
+                             "CONCFGTAR DECIMAL(19,6), DIACFGTAR INT, FULCFGTAR DATETIME, HULCFGTAR DECIMAL(19,6), HINCFGTAR DECIMAL(19,6), HFICFGTAR DECIMAL(19,6), " &
+                             "CADCFGTAR DECIMAL(19,6), ACTCFGTAR CHAR(1), PRGCFGTAR TEXT, DESCFGTAR VARCHAR(150))")
+            Ejecuta("RELOJ", "CREATE TABLE CFGSEM (CODCFGSEM CHAR(10), DESCFGSEM CHAR(60), CONCFGSEM TEXT, AMACFGSEM DECIMAL(19,6), ROJCFGSEM DECIMAL(19,6), ACCCFGSEM TEXT, MENCFGSEM CHAR(250))")
+            Ejecuta("RELOJ", "CREATE TABLE CTS (CODCTS DECIMAL(19,6), ACCCTS CHAR(15), USUCTS CHAR(8), HORCTS CHAR(25), TXTCTS CHAR(250))")
+            Ejecuta("RELOJ", "CREATE TABLE POB (CPTPOB VARCHAR(200), ESTPOB CHAR(1), FEEPOB DATETIME, TE1POB VARCHAR(200), TE2POB VARCHAR(200), TE3POB VARCHAR(200), USUPOB CHAR(10))")
+            Ejecuta("RELOJ", "CREATE TABLE VCLI (CLIVCLI INT NOT NULL, LINVCLI INT NOT NULL, FECVCLI DATETIME, HORVCLI VARCHAR(5), PRIMARY KEY (CLIVCLI, LINVCLI))")
+            Ejecuta("RELOJ", "CREATE VIEW CAL AS SELECT FECVCLI AS FECCAL, COUNT(*) AS TOTVIS FROM VCLI GROUP BY FECVCLI")
+            Ejecuta("RELOJ", "CREATE VIEW VCLITOT AS SELECT FECVCLI, HORVCLI, NOMCLI FROM VCLI INNER JOIN CLI ON CODCLI = CLIVCLI")
+            Ejecuta("RELOJ", "INSERT INTO USU (CODUSU, PASUSU, INVUSU) VALUES ('ADMIN', 'ADMIN', 'N')")
+            Ejecuta("RELOJ", "INSERT INTO USU (CODUSU, PASUSU, INVUSU) VALUES ('1234', '1234', 'N')")
+            IO.Directory.CreateDirectory(Carpeta)
+            Preparado = True
+        End If
+        For Each Tabla As String In {"CLI", "CFGTAR", "CFGSEM", "CTS", "POB", "PAR", "VCLI"}
+            Ejecuta("RELOJ", "DELETE FROM " & Tabla)
+        Next
+        Ejecuta("RELOJ", "INSERT INTO CLI (CODCLI, NOMCLI, POBCLI) VALUES (1, 'CLIENTE UNO', 'LUGO')")
+        Ejecuta("RELOJ", "INSERT INTO CLI (CODCLI, NOMCLI, POBCLI) VALUES (2, 'CLIENTE DOS', 'SORIA')")
+        ' Spanish dates, with the decimal point and thousands comma the program asks the regional
+        ' settings for.
+        Dim Espanol As New Globalization.CultureInfo("es-ES")
+        Espanol.NumberFormat.NumberDecimalSeparator = "."
+        Espanol.NumberFormat.NumberGroupSeparator = ","
+        Threading.Thread.CurrentThread.CurrentCulture = Espanol
+        SqlServer = True
+        Config_Sql = True
+        Glo_Catalogo = "RELOJ"
+        Glo_Usu = "ADMIN"
+        Glo_Path = Carpeta & "/"
+        SqlDatos = Conexion("RELOJ")
+        Datos.Conecta(SqlDatos)
+        Config_ConnSql = ""
+        WsofysPath = Carpeta
+        Pantalla_Inicial = "PRINCIPAL"
+        Ejecutando_Tarea = False
+        Comm_Envio = ""
+        Comm_Par5 = ""
+        Num_Tareas = 0 : Ultima_Tarea = "" : Proxima_Tarea = "" : Minutos_Faltan_Tarea = 0
+        Get_Par(True)
+        Carga_Tareas()
+        Carga_Teclado()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Ejecutando_Tarea = False
+        Carga_Iconos(False)
+        For Each Ventana As Form In Abiertas
+            If Not Ventana.IsDisposed Then Ventana.Dispose()
+        Next
+        Threading.Thread.CurrentThread.CurrentCulture = Cultura
+    End Sub
+
+    ''' <summary>Opens a screen as the program does; the licence refused it, so it is left as a
+    ''' licensed load leaves it (not unlicensed, loaded) and its first paint runs.</summary>
+    Private Function Abre(ByVal Pantalla As String) As FR_MANT
+        Dim Panta As FR_MANT = Abre_Form(Pantalla, False, False)
+        Abiertas.Add(Panta)
+        GetType(FR_MANT).GetField("Sin_Licencia", Miembro).SetValue(Panta, False)
+        GetType(FR_MANT).GetField("Cargando", Miembro).SetValue(Panta, False)
+        Application.DoEvents()
+        Return Panta
+    End Function
+
+    Private Shared Function Llama(ByVal Panta As Object, ByVal Rutina As String, ByVal ParamArray Argumentos() As Object) As Object
+        Return Panta.GetType().GetMethod(Rutina, Miembro).Invoke(Panta, Argumentos)
+    End Function
+
+    Private Shared Function Campo(Of T)(ByVal Panta As FR_MANT, ByVal Nombre As String) As T
+        Return CType(GetType(FR_MANT).GetField(Nombre, Miembro).GetValue(Panta), T)
+    End Function
+
+    ''' <summary>A key pressed on the screen, with its modifiers.</summary>
+    Private Shared Sub Tecla(ByVal Panta As FR_MANT, ByVal Teclas As Keys)
+        Llama(Panta, "FR_MANT_KeyDown", Panta, New KeyEventArgs(Teclas))
+    End Sub
+
+    ''' <summary>A tick of the screen's clock.</summary>
+    Private Shared Sub Tic(ByVal Panta As FR_MANT)
+        Llama(Panta, "Reloj_Tick", Panta, EventArgs.Empty)
+    End Sub
+
+    ''' <summary>Presses a button of the screen as an action list does (BOT-), behind the licence
+    ''' check that left it disabled.</summary>
+    Private Shared Sub Pulsa(ByVal Panta As FR_MANT, ByVal Nombre As String)
+        Panta.Boton(Nombre).Enabled = True
+        Panta.Procesa_Acciones("(BOT-" & Nombre & ")")
+    End Sub
+
+    ''' <summary>
+    ''' J26: the keyboard map. FUN-CARGATECLA gives keys actions in the screen's own copy of the
+    ''' login's map (Teclado); a key pressed alone or with Ctrl runs its own, and the login's map
+    ''' and the other screens keep theirs.
+    ''' </summary>
+    <Fact>
+    Public Sub Las_Teclas_Del_Mapa_Ejecutan_Su_Accion()
+        Dim Panta As FR_MANT = Abre("M-CLI")
+        Panta.Procesa_Funcion("(FUN-CARGATECLA=F3|(FUN-ASIGNACION=NOMCLI|TECLA F3)|CTR+F3|(FUN-ASIGNACION=POBCLI|CONTROL F3))")
+
+        Tecla(Panta, Keys.F3)
+        Assert.Equal("TECLA F3", Panta.TextoText("NOMCLI"))
+        Assert.Equal("", Panta.TextoText("POBCLI"))
+        Tecla(Panta, Keys.F3 Or Keys.Control)
+        Assert.Equal("CONTROL F3", Panta.TextoText("POBCLI"))
+
+        Assert.Equal("", Teclado.Columns("F3").Caption)
+        Dim Otra As FR_MANT = Abre("U-PIST-CLU")
+        Assert.Equal("", Campo(Of DataTable)(Otra, "Teclas").Columns("F3").Caption)
+    End Sub
+
+    ''' <summary>
+    ''' The function keys press the screen's standard buttons: F7 starts adding a customer (Altas),
+    ''' F6 cancels it; a button the licence left disabled takes no key.
+    ''' </summary>
+    <Fact>
+    Public Sub Las_Teclas_De_Funcion_Pulsan_Los_Botones()
+        Dim Panta As FR_MANT = Abre("M-CLI")
+        Tecla(Panta, Keys.F7)
+        Assert.False(Campo(Of Boolean)(Panta, "Es_Alta"))
+
+        Panta.Boton("HER-ALT").Enabled = True
+        Tecla(Panta, Keys.F7)
+        Assert.True(Campo(Of Boolean)(Panta, "Es_Alta"))
+        Assert.StartsWith("Clientes - Altas", Panta.Text)
+        Panta.Boton("HER-CAN").Enabled = True
+        Tecla(Panta, Keys.F6)
+        Assert.False(Campo(Of Boolean)(Panta, "Es_Alta"))
+    End Sub
+
+    ''' <summary>
+    ''' The touch keyboard (parameter TECTAC): a double click on a field opens TAC-TEC; its keys
+    ''' write there, and Intro takes the text to the field and presses Enter on it: the barcode
+    ''' clock-in screen records the employee typed.
+    ''' </summary>
+    <Fact>
+    Public Sub El_Teclado_Tactil_Escribe_En_El_Campo_Que_Lo_Abre()
+        Ejecuta("RELOJ", "INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'TECTAC', 'S')")
+        Get_Par(True)
+        Dim Panta As FR_MANT = Abre("U-PIST-CLU")
+        Llama(Panta, "FR_MANT_Activated", Panta, EventArgs.Empty)
+        Llama(Panta, "Text_GotFocus", Panta.Texto("EMPLEADO"), EventArgs.Empty)
+        Llama(Panta, "Text_DoubleClick", Panta.Texto("EMPLEADO"), EventArgs.Empty)
+        Assert.Equal("TAC-TEC", Forms(Glo_PantaTacTec).Nombre)
+        Dim Tactil As FR_MANT = Forms(Glo_PantaTacTec).Panta
+        Abiertas.Add(Tactil)
+
+        For Each Digito As String In {"1", "2", "3", "4"}
+            Pulsa(Tactil, "TEC" & Digito)
+        Next
+        Assert.Equal("1234", Tactil.TextoText("TEXTO"))
+        Pulsa(Tactil, "TECINTRO")
+
+        Dim Fichajes As DataTable = Lee("RELOJ", "SELECT USUCTS, TXTCTS FROM CTS")
+        Assert.Equal("1234", Trim(Fichajes.Rows.Cast(Of DataRow).Single()("USUCTS")))
+        Assert.StartsWith("ENTRADA 1234", Fichajes.Rows(0)("TXTCTS"))
+    End Sub
+
+    ''' <summary>
+    ''' J27: printing a customer. Ctrl+I (HER-IM1) prints the record on screen with report CLI_010:
+    ''' its row goes to the company's LISTADOS folder; Ctrl+P (HER-IMP) prints what a search finds.
+    ''' </summary>
+    <Fact>
+    Public Sub Imprime_La_Ficha_Y_Lo_Que_Se_Busca()
+        Dim Listados As String = IO.Path.Combine(Carpeta, "LISTADOS")
+        If IO.Directory.Exists(Listados) Then IO.Directory.Delete(Listados, True)
+        Dim Panta As FR_MANT = Abre("M-CLI")
+        Pulsa(Panta, "HER-BUS")
+        Pulsa(Panta, "HER-ACE")
+        Panta.Procesa_Acciones("(BOT-HER-ULT)")
+        Assert.Equal("2", Panta.TextoText("CODCLI"))
+
+        Panta.Boton("HER-IM1").Enabled = True
+        Tecla(Panta, Keys.I Or Keys.Control)
+        Dim Ficha As String = IO.Directory.GetFiles(Listados, "CLI_010_*.CSV").Single()
+        Assert.Equal({"CODCLI;NOMCLI;POBCLI;TELCLI", "2;CLIENTE DOS;SORIA;"}, IO.File.ReadAllLines(Ficha))
+
+        Panta.Boton("HER-IMP").Enabled = True
+        Tecla(Panta, Keys.P Or Keys.Control)
+        Panta.Texto("POBCLI").Text = "LUGO"
+        Pulsa(Panta, "HER-ACE")
+        Dim Listado As String = IO.Directory.GetFiles(Listados, "CLI_*.CSV").Single(Function(F) Not F.Contains("_010_"))
+        Assert.Equal({"CODCLI;NOMCLI;POBCLI;TELCLI", "1;CLIENTE UNO;LUGO;"}, IO.File.ReadAllLines(Listado))
+    End Sub
+
+    ''' <summary>A task of CFGTAR for the user, active, due now: every weekday of a range that holds
+    ''' today, all day, every minute, last run yesterday.</summary>
+    Private Shared Sub Tarea(ByVal Usuario As String, ByVal Nombre As String, ByVal Acciones As String, Optional ByVal Cambios As String = "")
+        Ejecuta("RELOJ", "INSERT INTO CFGTAR (USUCFGTAR, NOMCFGTAR, ACCCFGTAR, SEMCFGTAR, FEICFGTAR, FEFCFGTAR, CONCFGTAR, DIACFGTAR, FULCFGTAR, HULCFGTAR, HINCFGTAR, HFICFGTAR, CADCFGTAR, ACTCFGTAR) " &
+                         "VALUES ('" & Usuario & "', '" & Nombre & "', '" & Replace(Acciones, "'", "''") & "', 'T', '01/01/2000', '31/12/2099', 0, 0, '" & Format(Today.AddDays(-1), "dd/MM/yyyy") & "', 10, 0, 23.59, 1, 'S')")
+        If Cambios <> "" Then Ejecuta("RELOJ", "UPDATE CFGTAR SET " & Cambios & " WHERE NOMCFGTAR = '" & Nombre & "'")
+    End Sub
+
+    ''' <summary>
+    ''' J28: a task user's start screen runs his due task on its clock's tick: the actions run with
+    ''' FULCFGTAR replaced by the last day it ran, the task records today, the hour and one run
+    ''' more, and the title shows the tasks done.
+    ''' </summary>
+    <Fact>
+    Public Sub El_Reloj_Ejecuta_La_Tarea_Que_Toca()
+        Tarea("TAREAS1", "APUNTA", "(FUN-INSTRUCSQL=INSERT INTO CTS (CODCTS, ACCCTS, TXTCTS) VALUES (1, 'TAREA', 'FULCFGTAR'))")
+        Glo_Usu = "TAREAS1"
+        Carga_Tareas()
+        Dim Panta As FR_MANT = Abre("PRINCIPAL")
+        Tic(Panta)
+
+        Assert.Equal(CStr(Today.AddDays(-1)), Trim(Lee("RELOJ", "SELECT TXTCTS FROM CTS WHERE ACCCTS = 'TAREA'").Rows(0)(0)))
+        Dim Fila As DataRow = Lee("RELOJ", "SELECT FULCFGTAR, HULCFGTAR, CONCFGTAR FROM CFGTAR").Rows(0)
+        Assert.Equal(Today, CDate(Fila("FULCFGTAR")))
+        Assert.Equal(1D, CDec(Fila("CONCFGTAR")))
+        Assert.InRange(Segundos(Fila("HULCFGTAR")), Segundos(Now.Hour + Now.Minute / 100) - 60, Segundos(Now.Hour + Now.Minute / 100 + Now.Second / 10000) + 1)
+        Assert.StartsWith("(RELOJ - TAREAS1) > Tareas 001   Última : APUNTA", Panta.Text)
+    End Sub
+
+    ''' <summary>
+    ''' The scheduler's rules: a task waits outside its weekday, its date range, its hours and its
+    ''' day of the month, while its cadence has not passed since today's run, and while another task
+    ''' runs; one that says it was not done is not recorded as run.
+    ''' </summary>
+    <Theory>
+    <InlineData("SEMCFGTAR = 'X'", False)>
+    <InlineData("FEFCFGTAR = '01/01/2001'", False)>
+    <InlineData("HINCFGTAR = 24.10, HFICFGTAR = 24.50", False)>
+    <InlineData("DIACFGTAR = 32", False)>
+    <InlineData("CADCFGTAR = 30, FULCFGTAR = GETDATE()", False)>
+    <InlineData("", False)>
+    <InlineData("ACCCFGTAR = '(FUN-INSTRUCSQL=INSERT INTO CTS (CODCTS, ACCCTS) VALUES (1, ''TAREA''))(FUN-ASIGNACION=!O-PAR5|TAREA NO REALIZADA)'", True)>
+    Public Sub La_Tarea_Espera_Si_No_Le_Toca(ByVal Cambios As String, ByVal Corre As Boolean)
+        If Cambios.StartsWith("SEMCFGTAR") Then Cambios = "SEMCFGTAR = '" & Mid("LMXJVSD", Weekday(Today.AddDays(1), FirstDayOfWeek.Monday), 1) & "'"
+        If Cambios.StartsWith("HINCFGTAR") Then Cambios = "HINCFGTAR = " & (Now.Hour + 1) & ".10, HFICFGTAR = " & (Now.Hour + 1) & ".50"
+        If Cambios.StartsWith("DIACFGTAR") Then Cambios = "DIACFGTAR = " & Today.AddDays(1).Day
+        If Cambios.StartsWith("CADCFGTAR") Then Cambios = "CADCFGTAR = 30, FULCFGTAR = '" & Format(Today, "dd/MM/yyyy") & "', HULCFGTAR = " & Str(Now.Hour + Now.Minute / 100)
+        Tarea("ADMIN", "APUNTA", "(FUN-INSTRUCSQL=INSERT INTO CTS (CODCTS, ACCCTS) VALUES (1, 'TAREA'))", Cambios)
+        Carga_Tareas()
+        Dim Panta As FR_MANT = Abre("PRINCIPAL")
+        Ejecutando_Tarea = (Cambios = "")
+        Comm_Par5 = ""
+        Tic(Panta)
+        Ejecutando_Tarea = False
+
+        Assert.Equal(If(Corre, 1, 0), Lee("RELOJ", "SELECT * FROM CTS WHERE ACCCTS = 'TAREA'").Rows.Count)
+        Assert.Equal(0D, CDec(Lee("RELOJ", "SELECT CONCFGTAR FROM CFGTAR").Rows(0)(0)))
+    End Sub
+
+    ''' <summary>
+    ''' The touch clock-in screen: each tick records the employee typed (an ENTRADA, then a
+    ''' SALIDA), refuses one USU lacks, and counts down; at zero the screen leaves.
+    ''' </summary>
+    <Fact>
+    Public Sub La_Pantalla_De_Fichar_Ficha_Y_Se_Cierra()
+        Dim Panta As FR_MANT = Abre("U-TAC-CLU")
+        Panta.Texto("CONTADOR").Text = "4"
+        Panta.Texto("EMPLEADO").Text = "1234"
+        Tic(Panta)
+        Assert.Equal("", Panta.TextoText("EMPLEADO"))
+        Assert.StartsWith("ENTRADA 1234", Panta.TextoText("ULTIMO"))
+        Panta.Texto("EMPLEADO").Text = "1234"
+        Tic(Panta)
+        Assert.StartsWith("SALIDA 1234", Panta.TextoText("ULTIMO"))
+        Assert.Equal({"ENTRADA", "SALIDA"}, Lee("RELOJ", "SELECT TXTCTS FROM CTS WHERE ACCCTS = 'FICHAJE' AND USUCTS = '1234' ORDER BY CODCTS").Rows.Cast(Of DataRow).Select(Function(F) Split(CStr(F(0)))(0)))
+
+        Panta.Texto("EMPLEADO").Text = "NADIE"
+        Tic(Panta)
+        Assert.Equal("Empleado NADIE desconocido", Panta.TextoText("ULTIMO"))
+        Assert.Equal("1", Panta.TextoText("CONTADOR"))
+        Tic(Panta)
+        Assert.True(Panta.IsDisposed)
+        Assert.Equal(2, Lee("RELOJ", "SELECT * FROM CTS").Rows.Count)
+    End Sub
+
+    ''' <summary>
+    ''' The barcode clock-in screen's clock shows the time, hides the buttons that change it, and
+    ''' reads again the day's clock-ins its list shows (FUN-FICHAR-VER).
+    ''' </summary>
+    <Fact>
+    Public Sub La_Pantalla_Del_Lector_Muestra_Los_Fichajes_Del_Dia()
+        Ejecuta("RELOJ", "INSERT INTO CTS (CODCTS, ACCCTS, USUCTS, HORCTS, TXTCTS) VALUES (1, 'FICHAJE', '1234', '" & Format(Today, "dd/MM/yyyy") & " 08:00:00', 'ENTRADA')")
+        Ejecuta("RELOJ", "INSERT INTO CTS (CODCTS, ACCCTS, USUCTS, HORCTS, TXTCTS) VALUES (2, 'FICHAJE', '1234', '" & Format(Today.AddDays(-1), "dd/MM/yyyy") & " 08:00:00', 'ENTRADA')")
+        Ejecuta("RELOJ", "INSERT INTO CTS (CODCTS, ACCCTS, USUCTS, HORCTS, TXTCTS) VALUES (3, 'TIEMPOS', '1234', '" & Format(Today, "dd/MM/yyyy") & " 08:00:00', 'ENTRADA')")
+        Dim Panta As FR_MANT = Abre("U-PIST-CLU")
+        Tic(Panta)
+
+        Assert.Equal(Format(Today, "dd/MM/yyyy"), Panta.TextoText("FECHA"))
+        Assert.True(Panta.Texto("HORA").ReadOnly)
+        Assert.False(Panta.Boton("HORAMAS").Visible)
+        Dim Lista As DataSet = Campo(Of DataSet())(Panta, "GridDs")(CInt(Campo(Of Collection)(Panta, "Gi")("CTS")))
+        Assert.Equal({Format(Today, "dd/MM/yyyy") & " 08:00:00"}, Lista.Tables(0).Rows.Cast(Of DataRow).Select(Function(F) Trim(F("HORCTS"))))
+    End Sub
+
+    ''' <summary>
+    ''' The task monitor's clock shows the tasks and what the clock did last, and runs none.
+    ''' </summary>
+    <Fact>
+    Public Sub El_Monitor_De_Tareas_Muestra_Y_No_Ejecuta()
+        Tarea("ADMIN", "APUNTA", "(FUN-INSTRUCSQL=INSERT INTO CTS (CODCTS, ACCCTS) VALUES (1, 'TAREA'))")
+        Carga_Tareas()
+        Ultima_Tarea = "OTRA" : Ultima_Fecha_Tarea = Today : Ultima_Hora_Tarea = 9.05 : Num_Tareas = 3
+        Dim Panta As FR_MANT = Abre("U-M_TAREAS")
+        Tic(Panta)
+
+        Assert.Equal(0, Lee("RELOJ", "SELECT * FROM CTS").Rows.Count)
+        Assert.Matches("^OTRA   " & Format(Today, "dd/MM/yyyy") & " - 09.05   \(003\)$", Panta.TextoText("ULTIMA"))
+        Dim Lista As DataSet = Campo(Of DataSet())(Panta, "GridDs")(CInt(Campo(Of Collection)(Panta, "Gi")("CFGTAR")))
+        Assert.Equal("APUNTA", Trim(Lista.Tables(0).Rows(0)("NOMCFGTAR")))
+    End Sub
+
+    ''' <summary>
+    ''' J29: the calendar. A screen asks U-CAL for a date (FUN-PREP-ENVIO, FUN-ABRE-PANTA); the date
+    ''' picked goes to FECHA, a double click sends it, and the asking screen's field receives it
+    ''' when it is active again.
+    ''' </summary>
+    <Fact>
+    Public Sub El_Calendario_Devuelve_La_Fecha_Elegida()
+        Dim Mensajes As FR_MANT = Abre("M-POB")
+        Using Usuario As New Contestador
+            Mensajes.Procesa_Acciones("(FUN-PREP-ENVIO=M-POB|U-CAL|0|FEEPOB|FECHA)(FUN-ABRE-PANTA=U-CAL)")
+        End Using
+        Dim Calendario As FR_MANT = Forms(IForm("U-CAL")).Panta
+        Abiertas.Add(Calendario)
+        ' The licence check dropped the request when U-CAL loaded: it stands again behind it.
+        Comm_Envio = "M-POB|U-CAL|0|FEEPOB|FECHA"
+        GetType(FR_MANT).GetField("Sin_Licencia", Miembro).SetValue(Calendario, False)
+        GetType(FR_MANT).GetField("Cargando", Miembro).SetValue(Calendario, False)
+        Calendario.Refresh()
+        Dim Mes As MonthCalendar = Campo(Of MonthCalendar)(Calendario, "Cal")
+        Assert.Same(Calendario, Mes.Parent)
+
+        Mes.SetDate(New Date(2024, 1, 15))
+        Assert.Equal("15/01/2024", Calendario.TextoText("FECHA"))
+        Calendario.Boton("HER-ENV").Enabled = True
+        Llama(Calendario, "Calendario_MouseDown", Mes, New MouseEventArgs(MouseButtons.Left, 1, 10, 10, 0))
+        Llama(Calendario, "Calendario_MouseDown", Mes, New MouseEventArgs(MouseButtons.Left, 1, 10, 10, 0))
+        Assert.Equal("M-POB|U-CAL|1|FEEPOB|15/01/2024", Comm_Envio)
+
+        Llama(Mensajes, "FR_MANT_Activated", Mensajes, EventArgs.Empty)
+        Assert.Equal("15/01/2024", Mensajes.TextoText("FEEPOB"))
+    End Sub
+
+    ''' <summary>
+    ''' The start screen's traffic lights: each SEMnn button whose parameter names a CFGSEM row
+    ''' shows its text, tooltip and actions and the light its query's value falls in (green below
+    ''' AMACFGSEM, amber up to ROJCFGSEM, red from there); one without a parameter is hidden.
+    ''' </summary>
+    <Theory>
+    <InlineData(3, 5, "ver")>
+    <InlineData(2, 5, "ama")>
+    <InlineData(1, 2, "roj")>
+    Public Sub Los_Semaforos_Muestran_Su_Luz(ByVal Ambar As Integer, ByVal Rojo As Integer, ByVal Luz As String)
+        Ejecuta("RELOJ", "INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'SEM01', 'CLIENTES')")
+        Ejecuta("RELOJ", "INSERT INTO CFGSEM (CODCFGSEM, DESCFGSEM, CONCFGSEM, AMACFGSEM, ROJCFGSEM, ACCCFGSEM, MENCFGSEM) VALUES " &
+                         "('CLIENTES', 'Clientes de alta', 'SELECT COUNT(*) FROM CLI', " & Ambar & ", " & Rojo & ", '(FUN-ABRE-PANTA=M-CLI)', 'Clientes')")
+        Get_Par(True)
+        Dim Panta As FR_MANT = Abre("PRINCIPAL")
+        Dim Colores As New Dictionary(Of String, Drawing.Color) From {{"ver", Drawing.Color.Green}, {"ama", Drawing.Color.Orange}, {"roj", Drawing.Color.Red}}
+        For Each Par_Color In Colores
+            Using Imagen As New Drawing.Bitmap(1, 1), Flujo As New IO.MemoryStream
+                Imagen.SetPixel(0, 0, Par_Color.Value)
+                Imagen.Save(Flujo, Drawing.Imaging.ImageFormat.Png)
+                GetType(Comun_Publico).GetField("T_" & Par_Color.Key).SetValue(Nothing, Convert.ToBase64String(Flujo.ToArray))
+            End Using
+        Next
+        Llama(Panta, "Actualiza_Semaforos")
+
+        Dim Semaforo As MiButton = Panta.Boton("SEM01")
+        Assert.True(Semaforo.Visible)
+        Assert.Equal("Clientes", Trim(Semaforo.Text))
+        Assert.Equal("(FUN-ABRE-PANTA=M-CLI)", Semaforo.Acc)
+        Assert.Equal(Colores(Luz).ToArgb, CType(Semaforo.Image, Drawing.Bitmap).GetPixel(0, 0).ToArgb)
+        Assert.False(Panta.Boton("SEM02").Visible)
+    End Sub
+
+    ''' <summary>Answers the message boxes that open while it lives (OK, or the one answer given)
+    ''' and keeps their texts. Mono's message box is a form of its own with a button per answer.</summary>
+    Private Class Contestador
+        Implements IDisposable
+        Private ReadOnly Reloj As New Timer With {.Interval = 50}
+        Private ReadOnly Respuesta As DialogResult
+        Private ReadOnly Textos As Queue(Of String)
+        Public ReadOnly Mensajes As New List(Of String)
+
+        ''' <summary>Respuesta answers the message boxes that ask; Textos are typed, in turn, in
+        ''' the input boxes.</summary>
+        Public Sub New(Optional ByVal Respuesta As DialogResult = DialogResult.OK, Optional ByVal Textos() As String = Nothing)
+            Me.Respuesta = Respuesta
+            Me.Textos = New Queue(Of String)(If(Textos, {}))
+            AddHandler Reloj.Tick, AddressOf Mira
+            Reloj.Start()
+        End Sub
+
+        Private Sub Mira(ByVal sender As Object, ByVal e As EventArgs)
+            For Each Ventana As Form In Application.OpenForms.Cast(Of Form).ToArray()
+                If Not Ventana.Visible Or Not Ventana.Modal Then Continue For
+                Dim Texto As FieldInfo = Ventana.GetType().GetField("msgbox_text", Miembro)
+                Dim Caja As TextBox = Ventana.Controls.OfType(Of TextBox).FirstOrDefault()
+                If Texto IsNot Nothing Then
+                    Mensajes.Add(CStr(Texto.GetValue(Ventana)))
+                    Dim Boton As Button = Ventana.Controls.OfType(Of Button).FirstOrDefault(Function(B) B.DialogResult = Respuesta)
+                    Dim Aceptar As Button = Ventana.Controls.OfType(Of Button).FirstOrDefault(Function(B) B.DialogResult = DialogResult.OK)
+                    If Boton Is Nothing Then Boton = Aceptar
+                    If Boton IsNot Nothing Then Boton.PerformClick() Else Ventana.DialogResult = Respuesta
+                ElseIf Caja IsNot Nothing Then
+                    Caja.Text = If(Textos.Count > 0, Textos.Dequeue(), "")
+                    Ventana.DialogResult = DialogResult.OK
+                End If
+            Next
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Reloj.Stop()
+            Reloj.Dispose()
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' J30: a screen copied (FUN-COPIARPANT): after the warning, the source and target screens
+    ''' and tables and one more change are asked for; the target gets every row of the source with
+    ''' the names changed, and opens with them. Copying over a screen that exists asks first; "No"
+    ''' leaves it as it was.
+    ''' </summary>
+    <Fact>
+    Public Sub Copia_Una_Pantalla_Con_Otros_Nombres()
+        Ejecuta("CONFIG", "DELETE FROM FRM WHERE NOMFRM = 'U-PIST-CL2'")
+        Dim Panta As FR_MANT = Abre("PRINCIPAL")
+        Using Usuario As New Contestador(DialogResult.OK, {"U-PIST-CLU", "EMPLEADO", "U-PIST-CL2", "OPERARIO", "Fichaje", "Marcaje"})
+            Panta.Procesa_Funcion("(FUN-COPIARPANT=)")
+            Assert.Equal(2, Usuario.Mensajes.Count)
+        End Using
+
+        Assert.Equal("Marcaje con lector", Lee("CONFIG", "SELECT TITFRM FROM FRM WHERE NOMFRM = 'U-PIST-CL2'").Rows(0)(0))
+        Assert.Equal("(FUN-FICHAR-CLU=)(FUN-FICHAR-VER=)", Lee("CONFIG", "SELECT ACDTXT FROM TXT WHERE FRMTXT = 'U-PIST-CL2' AND NOMTXT = 'OPERARIO'").Rows(0)(0))
+        For Each Tabla As String In {"TXT", "LBL", "BOT", "LIS"}
+            Assert.Equal(Lee("CONFIG", "SELECT COUNT(*) FROM " & Tabla & " WHERE FRM" & Tabla & " = 'U-PIST-CLU'").Rows(0)(0), Lee("CONFIG", "SELECT COUNT(*) FROM " & Tabla & " WHERE FRM" & Tabla & " = 'U-PIST-CL2'").Rows(0)(0))
+        Next
+        Dim Copia As FR_MANT = Abre("U-PIST-CL2")
+        Assert.True(Copia.Existe_Texto("OPERARIO"))
+        Assert.False(Copia.Existe_Texto("EMPLEADO"))
+
+        Ejecuta("CONFIG", "UPDATE FRM SET TITFRM = 'Mía' WHERE NOMFRM = 'U-PIST-CL2'")
+        Using Usuario As New Contestador(DialogResult.No, {"U-PIST-CLU", "EMPLEADO", "U-PIST-CL2", "OPERARIO"})
+            Panta.Procesa_Funcion("(FUN-COPIARPANT=)")
+            Assert.Contains(Usuario.Mensajes, Function(M) M.Contains("ya existe"))
+        End Using
+        Assert.Equal("Mía", Lee("CONFIG", "SELECT TITFRM FROM FRM WHERE NOMFRM = 'U-PIST-CL2'").Rows(0)(0))
+    End Sub
+
+    ''' <summary>
+    ''' Design mode's catalogue of the action language (Carga_Funciones, loaded at login when
+    ''' Glo_Diseño): a row per function, its name from the first example and its parameter count
+    ''' (0 for none and for a list ending in "..."; a nested action counts as one); loading it again
+    ''' starts it afresh.
+    ''' </summary>
+    <Fact>
+    Public Sub El_Catalogo_De_Funciones_Cuenta_Sus_Parametros()
+        Using Inicio As New FR_INICIO
+            Llama(Inicio, "Carga_Funciones")
+            Llama(Inicio, "Carga_Funciones")
+        End Using
+        Dim Parametros = Function(Nombre As String) CInt(Funciones.Select("FUNCION = '" & Nombre & "'").Single()("NPARAM"))
+
+        Assert.Equal(0, Parametros("FUN-NO-SIGUIEN="))
+        Assert.Equal(0, Parametros("FUN-CALCOPERAC="))
+        Assert.Equal(1, Parametros("FUN-ENFOCA-TXT="))
+        Assert.Equal(2, Parametros("FUN-ENABLE-TXT="))
+        Assert.Equal(3, Parametros("FUN-CONDVALORS="))
+        Assert.Equal("(FUN-IMPRIMELIS=CRC_010*|REGACT|ALBARANES)", Funciones.Select("FUNCION = 'FUN-IMPRIMELIS='").Single()("EJEM3"))
+    End Sub
+
+    ''' <summary>
+    ''' The customers' visit calendar (M-CLI-OFTA): a day picked reads again the month's days with
+    ''' visits and that day's visits, and a visit line being added takes the day.
+    ''' </summary>
+    <Fact>
+    Public Sub El_Calendario_De_Visitas_Muestra_El_Dia_Elegido()
+        For Each Visita As String In {"1, 1, '15/01/2024', '09:00'", "2, 1, '15/01/2024', '11:00'", "1, 2, '20/01/2024', '10:00'", "2, 2, '03/02/2024', '10:00'"}
+            Ejecuta("RELOJ", "INSERT INTO VCLI (CLIVCLI, LINVCLI, FECVCLI, HORVCLI) VALUES (" & Visita & ")")
+        Next
+        Dim Panta As FR_MANT = Abre("M-CLI-OFTA")
+        Using Usuario As New Contestador
+            Campo(Of TabControl)(Panta, "Tab").SelectedIndex = 12
+            Pulsa(Panta, "HER-BUS")
+            Pulsa(Panta, "HER-ACE")
+        End Using
+        Dim Mes As MonthCalendar = Campo(Of MonthCalendar)(Panta, "Cal")
+        Dim Lista = Function(Nombre As String) Campo(Of DataSet())(Panta, "GridDs")(CInt(Campo(Of Collection)(Panta, "Gi")(Nombre))).Tables(0)
+
+        Mes.SetDate(New Date(2024, 1, 15))
+        Assert.Equal({"15/01/2024 2", "20/01/2024 1"}, Lista("CAL").Rows.Cast(Of DataRow).Select(Function(F) Format(F("FECCAL"), "dd/MM/yyyy") & " " & F("TOTVIS")))
+        Assert.Equal({"09:00 CLIENTE UNO", "11:00 CLIENTE DOS"}, Lista("VCLITOT").Rows.Cast(Of DataRow).Select(Function(F) F("HORVCLI") & " " & F("NOMCLI")))
+
+        Panta.Boton("HER-GRA").Enabled = True
+        Panta.Procesa_Funcion("(FUN-AÑADELINEA=VCLI)")
+        Mes.SetDate(New Date(2024, 2, 3))
+        Assert.Equal("03/02/2024", Panta.TextoText("FECVCLI"))
+        Assert.Equal({"10:00 CLIENTE DOS"}, Lista("VCLITOT").Rows.Cast(Of DataRow).Select(Function(F) F("HORVCLI") & " " & F("NOMCLI")))
+    End Sub
+
+End Class
