@@ -17,7 +17,7 @@ if [ ! -f "$raiz/SQLDATOS/CONFIG.db" ]; then
   printf 'CREATE DATABASE CONFIG\nGO\n' >"$raiz/SQLDATOS/config.sql"
   printf "RESTORE DATABASE DEMO FROM DISK = '%s' WITH REPLACE\nGO\n" "$raiz\\WSOFYS-7\\VACIA12.bak" >"$raiz/SQLDATOS/demo.sql"
   osql -S 127.0.0.1 -U sa -P sa -i "$raiz/SQLDATOS/config.sql" -o "$raiz/SQLDATOS/config.txt"
-  for guion in CONFIG.SQL CONFIG.ACCIONES.SQL CONFIG.RELOJ.SQL; do
+  for guion in CONFIG.SQL CONFIG.ACCIONES.SQL CONFIG.RELOJ.SQL CONFIG.NEGOCIO2.SQL; do
     [ -f "src/WSOFYS-7/$guion" ] && osql -S 127.0.0.1 -U sa -P sa -d CONFIG -i "src/WSOFYS-7/$guion" -o "$raiz/SQLDATOS/$guion.txt"
   done
   osql -S 127.0.0.1 -U sa -P sa -i "$raiz/SQLDATOS/demo.sql" -o "$raiz/SQLDATOS/demo.txt"

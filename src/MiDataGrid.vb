@@ -68,6 +68,13 @@ Public Class MiDataGrid
         If Fila > 0 And Filas_Pintadas > 0 Then Pon_Fila(Math.Min(Fila, Filas_Pintadas - 1))
     End Sub
 
+    Protected Overrides Sub OnHandleCreated(ByVal e As EventArgs)
+        MyBase.OnHandleCreated(e)
+        Dim Fila As Integer = Math.Min(Fila_Pendiente, Filas_Enlazadas() - 1)
+        Fila_Pendiente = -1
+        If Fila >= 0 Then Pon_Fila(Fila)
+    End Sub
+
     Public Overrides Sub Refresh()
         Sigue_La_Tabla()
         MyBase.Refresh()
@@ -75,8 +82,14 @@ Public Class MiDataGrid
 
     ' Mono's DataGrid leaves its current row where it was when rows of the bound table are
     ' removed; a current row past the last one is taken, as the framework's grid does, as the last.
+    ' A grid not yet shown (on a tab page never selected) has no handle, and Mono's grid refuses a
+    ' current row then ("CurrentCell cannot be set at this time"); the framework's grid keeps it:
+    ' the row is kept here and set when the handle is created.
+    Private Fila_Pendiente As Integer = -1
+
     Public Shadows Property CurrentRowIndex As Integer
         Get
+            If Fila_Pendiente >= 0 Then Return Math.Min(Fila_Pendiente, Filas_Enlazadas() - 1)
             Return Math.Min(MyBase.CurrentRowIndex, Filas_Enlazadas() - 1)
         End Get
         Set(ByVal Valor As Integer)
@@ -91,6 +104,11 @@ Public Class MiDataGrid
     ' saved the line being edited in its texts. The framework's grid leaves the focus where it is;
     ' while the focus is elsewhere, the editors can't take it during the change of row.
     Private Sub Pon_Fila(ByVal Valor As Integer)
+        If Not IsHandleCreated Then
+            Fila_Pendiente = Valor
+            Exit Sub
+        End If
+        Fila_Pendiente = -1
         If ContainsFocus Then
             MyBase.CurrentRowIndex = Valor
             Exit Sub

@@ -177,8 +177,9 @@ Partial Module Version7
         Return "AUT-" & Format(F, "yyMMdd") & "-" & CStr(N + 1)
     End Function
 
-    ' Pending part of a receivable (CAR) or payable (CPR): amount plus charges, less what was paid
-    ' and the charges paid.
+    ' Pending part of a receivable (CAR) or payable (CPR): amount less what was paid, plus the
+    ' charges (GAS) when its SGA flag is S, the charges going to the customer or supplier, as the
+    ' database's FN_FAL works it out.
     Public Function Fal_Car(ByVal Fila As DataRow) As Double
         Return Falta(Fila, "CAR")
     End Function
@@ -188,7 +189,9 @@ Partial Module Version7
     End Function
 
     Private Function Falta(Fila As DataRow, Fic As String) As Double
-        Return Math.Round(Col(Fila, "IMP" & Fic) + Col(Fila, "GAS" & Fic) - Col(Fila, "PAG" & Fic) - Col(Fila, "SGA" & Fic), 2, MidpointRounding.AwayFromZero)
+        Dim Gastos As Double = 0
+        If Fila.Table.Columns.Contains("SGA" & Fic) AndAlso UCase(Cadena(Fila("SGA" & Fic))) = "S" Then Gastos = Col(Fila, "GAS" & Fic)
+        Return Math.Round(Col(Fila, "IMP" & Fic) - Col(Fila, "PAG" & Fic) + Gastos, 2, MidpointRounding.AwayFromZero)
     End Function
 
     ' Cost of goods ordered and not yet served: PSCART (customer orders) and PSPART (supplier

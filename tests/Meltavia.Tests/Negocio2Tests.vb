@@ -49,7 +49,7 @@ Public Class Negocio2Tests
         "CCO (CODCCO VARCHAR(10), DESCCO VARCHAR(40), CLICCO INT)",
         "CMED (NUMCMED INT, CCOCMED VARCHAR(10), FECCMED DATETIME, DIECMED INT)",
         "DMED (NUMDMED INT, LINDMED INT, ARTDMED VARCHAR(15), DESDMED VARCHAR(65), CANDMED DECIMAL(19,6), PREDMED DECIMAL(19,6))",
-        "CAR (DOCCAR CHAR(3), TIPCAR CHAR(1), CDCCAR INT, NRCCAR INT, CLICAR INT, BDECAR VARCHAR(12), ESTCAR CHAR(1), FPACAR INT, AVICAR VARCHAR(60), SRECAR VARCHAR(20), FEVCAR DATETIME, IMPCAR DECIMAL(19,6), PAGCAR DECIMAL(19,6), SGACAR DECIMAL(19,6), GASCAR DECIMAL(19,6))",
+        "CAR (DOCCAR CHAR(3), TIPCAR CHAR(1), CDCCAR INT, NRCCAR INT, CLICAR INT, BDECAR VARCHAR(12), ESTCAR CHAR(1), FPACAR INT, AVICAR VARCHAR(60), SRECAR VARCHAR(20), FEVCAR DATETIME, IMPCAR DECIMAL(19,6), PAGCAR DECIMAL(19,6), SGACAR CHAR(1), GASCAR DECIMAL(19,6))",
         "CFC (DOCCFC CHAR(3), TIPCFC CHAR(1), NUMCFC INT, CAMCFC DECIMAL(19,6))",
         "CO1 (USUCO1 CHAR(8), CODCO1 INT, DOCCO1 CHAR(3), TIPCO1 CHAR(1), CDCCO1 INT, NRCCO1 INT, BDECO1 CHAR(12), IMPCO1 DECIMAL(19,6), ESTCO1 CHAR(1), ESTCCO1 CHAR(1), FPACO1 INT, AVICO1 VARCHAR(60), SRECO1 CHAR(20), CLICO1 INT, IRECO1 DECIMAL(19,6), VTOCO1 DATETIME, CONCO1 INT, CAMCO1 DECIMAL(19,6), AUTCO1 CHAR(1))"}
 
@@ -175,22 +175,24 @@ Public Class Negocio2Tests
     End Sub
 
     ''' <summary>J44: the action HAZ-COBROS loads the pending collections that meet its condition
-    ''' into the user's CO1 with what is still owed (amount and expenses less what was paid), then
-    ''' the pending advances of those customers; what the user had left pending is cleared first,
-    ''' and advances stay out of the first pass.</summary>
+    ''' into the user's CO1 with what is still owed (amount less what was paid, plus the charges
+    ''' when they go to the customer, SGA S), then the pending advances of those customers; what
+    ''' the user had left pending is cleared first, and advances stay out of the first pass.</summary>
     <Fact>
     Public Sub J44_Carga_Los_Cobros_Pendientes()
-        Dim Recibo = Sub(Doc As String, Num As Integer, Cli As Integer, Imp As Integer, Pag As Integer, Gas As String) E("INSERT INTO CAR (DOCCAR, TIPCAR, CDCCAR, NRCCAR, CLICAR, BDECAR, ESTCAR, FPACAR, FEVCAR, IMPCAR, PAGCAR, SGACAR, GASCAR) VALUES ('" & Doc & "', '0', " & Num & ", 1, " & Cli & ", 'B1', 'P', 1, '10/03/2025', " & Imp & ", " & Pag & ", 0, " & Gas & ")")
-        Recibo("FAC", 7, 1, 100, 30, "2.5")
-        Recibo("FAC", 8, 2, 50, 0, "0")
-        Recibo("ANT", 3, 1, 0, 40, "0")
+        Dim Recibo = Sub(Doc As String, Num As Integer, Cli As Integer, Imp As Integer, Pag As Integer, Sga As String, Gas As String) E("INSERT INTO CAR (DOCCAR, TIPCAR, CDCCAR, NRCCAR, CLICAR, BDECAR, ESTCAR, FPACAR, FEVCAR, IMPCAR, PAGCAR, SGACAR, GASCAR) VALUES ('" & Doc & "', '0', " & Num & ", 1, " & Cli & ", 'B1', 'P', 1, '10/03/2025', " & Imp & ", " & Pag & ", '" & Sga & "', " & Gas & ")")
+        Recibo("FAC", 7, 1, 100, 30, "S", "2.5")
+        Recibo("FAC", 9, 1, 20, 0, "N", "4")
+        Recibo("FAC", 8, 2, 50, 0, "N", "0")
+        Recibo("ANT", 3, 1, 0, 40, "N", "0")
         E("INSERT INTO CFC (DOCCFC, TIPCFC, NUMCFC, CAMCFC) VALUES ('FAC', '0', 7, 1)")
         E("INSERT INTO CO1 (USUCO1, CODCO1, DOCCO1, ESTCCO1, IMPCO1) VALUES ('ADMIN', 1, 'FAC', 'P', 5)")
         Using Panta As New FR_MANT
             Panta.Procesa_Funcion("(FUN-HAZ-COBROS=ESTCAR < 'X' AND CLICAR = 1)")
         End Using
-        Assert.Equal(2, CInt(E("SELECT COUNT(*) FROM CO1")))
+        Assert.Equal(3, CInt(E("SELECT COUNT(*) FROM CO1")))
         Assert.Equal(72.5D, CDec(E("SELECT IRECO1 FROM CO1 WHERE DOCCO1 = 'FAC' AND CDCCO1 = 7")))
+        Assert.Equal(20D, CDec(E("SELECT IRECO1 FROM CO1 WHERE DOCCO1 = 'FAC' AND CDCCO1 = 9")))
         Assert.Equal(7, CInt(E("SELECT CONCO1 FROM CO1 WHERE CDCCO1 = 7")))
         Assert.Equal(-40D, CDec(E("SELECT IRECO1 FROM CO1 WHERE DOCCO1 = 'ANT'")))
     End Sub

@@ -53,12 +53,16 @@ Public Class PantallasTests
                 End If
             Next
             Ejecuta("master", "RESTORE DATABASE PANTALLAS FROM DISK = '" & Guion("VACIA12.bak") & "' WITH REPLACE")
-            ' The template gives the lines' header number a decimal type (DPC.CDCDPC DECIMAL(19,6)) where
-            ' the header's NUMCPC and the other detail tables' CDC columns are integers; the screen's
-            ' line key (Condicion_Detalle) then reads "500,000000" under es-ES. Told to the template's
-            ' helper; until the template changes the test gives the column its integer type.
-            Ejecuta("PANTALLAS", "ALTER TABLE DPC ALTER COLUMN CDCDPC INT")
-            Ejecuta("PANTALLAS", "INSERT INTO CLI (CODCLI, NOMCLI, POBCLI, TELCLI) VALUES (1, 'CLIENTE UNO', 'LUGO', '900')")
+            ' What a company has before its first customer and article, besides the template's
+            ' warehouse 1: a family, an agent and a way of payment (the company's keys and rules want
+            ' them; the screens' hidden fields give 1).
+            For Each Sentencia As String In {
+                "INSERT INTO FAM (CODFAM, NOMFAM) VALUES (1, 'GENERAL')",
+                "INSERT INTO AGE (CODAGE, NOMAGE) VALUES (1, 'OFICINA')",
+                "INSERT INTO FPA (CODFPA, DESFPA, ESTFPA) VALUES (1, 'CONTADO', 'A')",
+                "INSERT INTO CLI (CODCLI, NOMCLI, POBCLI, TELCLI, AGECLI, FPACLI) VALUES (1, 'CLIENTE UNO', 'LUGO', '900', 1, 1)"}
+                Ejecuta("PANTALLAS", Sentencia)
+            Next
             Preparado = True
         End If
         SqlServer = True
@@ -392,23 +396,35 @@ Public Class PantallasTests
     End Sub
 
     ''' <summary>
-    ''' J23: an order and its lines: each line takes its header's key and its article's price, is
-    ''' saved on its own, and one with an article that doesn't exist is refused by its link; a line
-    ''' changed and a line deleted (after asking) reach the database; searching by an article of the
-    ''' lines finds the order; deleting the order deletes its lines.
+    ''' J23: an order and its lines. The header is saved first (the company's key FK_DPC_CPC wants
+    ''' a line's order to exist), then, changing the order, each line takes its header's key and its
+    ''' article's price and is saved on its own, and one with an article that doesn't exist is
+    ''' refused by its link; a line changed and a line deleted (after asking) reach the database;
+    ''' searching by an article of the lines, or by the customer's name (CONTXT: a condition on
+    ''' another table), finds the order; deleting the order deletes its lines.
     ''' </summary>
     <Fact>
     Public Sub Un_Pedido_Con_Sus_Lineas()
         Ejecuta("PANTALLAS", "DELETE FROM DPC")
         Ejecuta("PANTALLAS", "DELETE FROM CPC")
         Ejecuta("PANTALLAS", "DELETE FROM ART")
-        Ejecuta("PANTALLAS", "INSERT INTO ART (CODART, DESART, PV1ART) VALUES ('A1', 'ARTICULO UNO', 3.5)")
-        Ejecuta("PANTALLAS", "INSERT INTO ART (CODART, DESART, PV1ART) VALUES ('A2', 'ARTICULO DOS', 10)")
+        Ejecuta("PANTALLAS", "DELETE FROM ARA")
+        For Each Articulo In {"'A1', 'ARTICULO UNO', 3.5", "'A2', 'ARTICULO DOS', 10"}
+            Ejecuta("PANTALLAS", "INSERT INTO ART (CODART, DESART, PV1ART) VALUES (" & Articulo & ")")
+            ' The article's stock row in warehouse 1 (INIARA given, as the template binds "0" to it).
+            Ejecuta("PANTALLAS", "INSERT INTO ARA (ARTARA, ALMARA, LOTARA, INIARA) VALUES (" & Articulo.Split(","c)(0) & ", 1, '', NULL)")
+        Next
         Dim Panta As FR_MANT = Tras_La_Licencia("M-CPC")
 
         Pulsa(Panta, "HER-ALT")
         Panta.Texto("NUMCPC").Text = "500" : Panta.Texto("FECCPC").Text = "15/12/2026" : Panta.Texto("CLICPC").Text = "1"
         Llama(Panta, "Haz_Enlazas", Panta.Texto("CLICPC"), True, False)
+        Pulsa(Panta, "HER-GRA")
+        Assert.Equal("PED/0/500/1/1/1/1/P", String.Join("/", Filas("SELECT DOCCPC, TIPCPC, NUMCPC, CLICPC, DIECPC, FPACPC, AGECPC, ESTCPC FROM CPC", "PANTALLAS").Rows(0).ItemArray.Select(Function(V) Trim(V.ToString()))))
+        Pulsa(Panta, "HER-CAN")
+
+        Busca(Panta, "NUMCPC", "500")
+        Pulsa(Panta, "HER-MOD")
         Escribe_Linea(Panta, "1", "A1", "2")
         Assert.Equal("500", Panta.Texto("CDCDPC").Text)
         Assert.True(Graba_Linea(Panta))
@@ -420,9 +436,7 @@ Public Class PantallasTests
         Llama(Panta, "Haz_Enlazas", Panta.Texto("CODDPC"), True, False)
         Assert.True(Graba_Linea(Panta))
         Pulsa(Panta, "HER-GRA")
-        Assert.Equal("PED/0/500/1", String.Join("/", Filas("SELECT DOCCPC, TIPCPC, NUMCPC, CLICPC FROM CPC", "PANTALLAS").Rows(0).ItemArray))
         Assert.Equal("1:A1x2@3,5,2:A2x1@10", Lineas())
-        Pulsa(Panta, "HER-CAN")
 
         Busca(Panta, "CODDPC", "A2")
         Assert.Equal("PED", Lista_Codigos(Panta))
@@ -437,6 +451,10 @@ Public Class PantallasTests
         Assert.Equal("1:A1x2@3,5", Lineas())
         Pulsa(Panta, "HER-GRA")
 
+        Busca(Panta, "NOMCLI", "NADIE")
+        Assert.Equal("", Lista_Codigos(Panta))
+        Busca(Panta, "NOMCLI", "UNO")
+        Assert.Equal("PED", Lista_Codigos(Panta))
         Pulsa(Panta, "HER-BAJ")
         Assert.Equal(0, Filas("SELECT * FROM CPC", "PANTALLAS").Rows.Count)
         Assert.Equal("", Lineas())

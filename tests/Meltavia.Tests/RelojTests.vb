@@ -79,15 +79,13 @@ Public Class RelojTests
             Ejecuta("RELOJ", "CREATE TABLE PAR (USUPAR VARCHAR(10), CODPAR VARCHAR(10), VALPAR VARCHAR(100))")
             Ejecuta("RELOJ", "CREATE TABLE CFGPRE (USUCFGPRE CHAR(8), CLACFGPRE CHAR(35), VALCFGPRE VARCHAR(4000))")
             Ejecuta("RELOJ", "CREATE TABLE CLI (CODCLI INT PRIMARY KEY, NOMCLI VARCHAR(40), POBCLI VARCHAR(30), TELCLI VARCHAR(15))")
-            Ejecuta("RELOJ", "CREATE TABLE CFGTAR (USUCFGTAR CHAR(10), NOMCFGTAR CHAR(35), ACCCFGTAR TEXT, SEMCFGTAR CHAR(1), FEICFGTAR DATETIME, FEFCFGTAR DATETIME, " &
-                             "CONCFGTAR DECIMAL(19,6), DIACFGTAR INT, FULCFGTAR DATETIME, HULCFGTAR DECIMAL(19,6), HINCFGTAR DECIMAL(19,6), HFICFGTAR DECIMAL(19,6), " &
-                             "CADCFGTAR DECIMAL(19,6), ACTCFGTAR CHAR(1), PRGCFGTAR TEXT, DESCFGTAR VARCHAR(150))")
+            Ejecuta("RELOJ", "CREATE TABLE CFGTAR (USUCFGTAR CHAR(10), NOMCFGTAR CHAR(35), ACCCFGTAR TEXT, SEMCFGTAR CHAR(1), FEICFGTAR DATE, FEFCFGTAR DATE, " &
+                             "CONCFGTAR DECIMAL(18,0), DIACFGTAR INT, FULCFGTAR DATE, ACTCFGTAR CHAR(1), PRGCFGTAR TEXT, HULCFGTAR DECIMAL(19,6), HFICFGTAR DECIMAL(19,6), " &
+                             "HINCFGTAR DECIMAL(19,6), CADCFGTAR DECIMAL(19,6), DESCFGTAR VARCHAR(150))")
             Ejecuta("RELOJ", "CREATE TABLE CFGSEM (CODCFGSEM CHAR(10), DESCFGSEM CHAR(60), CONCFGSEM TEXT, AMACFGSEM DECIMAL(19,6), ROJCFGSEM DECIMAL(19,6), ACCCFGSEM TEXT, MENCFGSEM CHAR(250))")
             Ejecuta("RELOJ", "CREATE TABLE CTS (CODCTS DECIMAL(19,6), ACCCTS CHAR(15), USUCTS CHAR(8), HORCTS CHAR(25), TXTCTS CHAR(250))")
             Ejecuta("RELOJ", "CREATE TABLE POB (CPTPOB VARCHAR(200), ESTPOB CHAR(1), FEEPOB DATETIME, TE1POB VARCHAR(200), TE2POB VARCHAR(200), TE3POB VARCHAR(200), USUPOB CHAR(10))")
-            Ejecuta("RELOJ", "CREATE TABLE VCLI (CLIVCLI INT NOT NULL, LINVCLI INT NOT NULL, FECVCLI DATETIME, HORVCLI VARCHAR(5), PRIMARY KEY (CLIVCLI, LINVCLI))")
-            Ejecuta("RELOJ", "CREATE VIEW CAL AS SELECT FECVCLI AS FECCAL, COUNT(*) AS TOTVIS FROM VCLI GROUP BY FECVCLI")
-            Ejecuta("RELOJ", "CREATE VIEW VCLITOT AS SELECT FECVCLI, HORVCLI, NOMCLI FROM VCLI INNER JOIN CLI ON CODCLI = CLIVCLI")
+            Ejecuta("RELOJ", "CREATE TABLE VCLI (CLIVCLI INT NOT NULL, LINVCLI SMALLINT NOT NULL, FECVCLI DATETIME NOT NULL, HORVCLI DECIMAL(19,6) NOT NULL, OBSVCLI TEXT, PRIMARY KEY (CLIVCLI, LINVCLI))")
             Ejecuta("RELOJ", "INSERT INTO USU (CODUSU, PASUSU, INVUSU) VALUES ('ADMIN', 'ADMIN', 'N')")
             Ejecuta("RELOJ", "INSERT INTO USU (CODUSU, PASUSU, INVUSU) VALUES ('1234', '1234', 'N')")
             IO.Directory.CreateDirectory(Carpeta)
@@ -98,12 +96,8 @@ Public Class RelojTests
         Next
         Ejecuta("RELOJ", "INSERT INTO CLI (CODCLI, NOMCLI, POBCLI) VALUES (1, 'CLIENTE UNO', 'LUGO')")
         Ejecuta("RELOJ", "INSERT INTO CLI (CODCLI, NOMCLI, POBCLI) VALUES (2, 'CLIENTE DOS', 'SORIA')")
-        ' Spanish dates, with the decimal point and thousands comma the program asks the regional
-        ' settings for.
-        Dim Espanol As New Globalization.CultureInfo("es-ES")
-        Espanol.NumberFormat.NumberDecimalSeparator = "."
-        Espanol.NumberFormat.NumberGroupSeparator = ","
-        Threading.Thread.CurrentThread.CurrentCulture = Espanol
+        ' The program runs in Spanish (start.sh: LANG=es_ES.UTF-8): dd/MM/yyyy dates.
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
         SqlServer = True
         Config_Sql = True
         Glo_Catalogo = "RELOJ"
@@ -126,6 +120,11 @@ Public Class RelojTests
     Public Sub Dispose() Implements IDisposable.Dispose
         Ejecutando_Tarea = False
         Carga_Iconos(False)
+        ' A screen's clock stops when the screen closes; these are only disposed.
+        For Each Ventana As FR_MANT In Abiertas.OfType(Of FR_MANT)
+            Dim Reloj As Timer = CType(GetType(FR_MANT).GetField("Reloj", Miembro).GetValue(Ventana), Timer)
+            If Reloj IsNot Nothing Then Reloj.Stop()
+        Next
         For Each Ventana As Form In Abiertas
             If Not Ventana.IsDisposed Then Ventana.Dispose()
         Next
@@ -379,7 +378,7 @@ Public Class RelojTests
         Tic(Panta)
 
         Assert.Equal(0, Lee("RELOJ", "SELECT * FROM CTS").Rows.Count)
-        Assert.Matches("^OTRA   " & Format(Today, "dd/MM/yyyy") & " - 09.05   \(003\)$", Panta.TextoText("ULTIMA"))
+        Assert.Equal("OTRA   " & Format(Today, "dd/MM/yyyy") & " - 09:05   (003)", Panta.TextoText("ULTIMA"))
         Dim Lista As DataSet = Campo(Of DataSet())(Panta, "GridDs")(CInt(Campo(Of Collection)(Panta, "Gi")("CFGTAR")))
         Assert.Equal("APUNTA", Trim(Lista.Tables(0).Rows(0)("NOMCFGTAR")))
     End Sub
@@ -551,7 +550,7 @@ Public Class RelojTests
     ''' </summary>
     <Fact>
     Public Sub El_Calendario_De_Visitas_Muestra_El_Dia_Elegido()
-        For Each Visita As String In {"1, 1, '15/01/2024', '09:00'", "2, 1, '15/01/2024', '11:00'", "1, 2, '20/01/2024', '10:00'", "2, 2, '03/02/2024', '10:00'"}
+        For Each Visita As String In {"1, 1, '15/01/2024', 9.3", "2, 1, '15/01/2024', 11", "1, 2, '20/01/2024', 10", "2, 2, '03/02/2024', 10"}
             Ejecuta("RELOJ", "INSERT INTO VCLI (CLIVCLI, LINVCLI, FECVCLI, HORVCLI) VALUES (" & Visita & ")")
         Next
         Dim Panta As FR_MANT = Abre("M-CLI-OFTA")
@@ -565,13 +564,13 @@ Public Class RelojTests
 
         Mes.SetDate(New Date(2024, 1, 15))
         Assert.Equal({"15/01/2024 2", "20/01/2024 1"}, Lista("CAL").Rows.Cast(Of DataRow).Select(Function(F) Format(F("FECCAL"), "dd/MM/yyyy") & " " & F("TOTVIS")))
-        Assert.Equal({"09:00 CLIENTE UNO", "11:00 CLIENTE DOS"}, Lista("VCLITOT").Rows.Cast(Of DataRow).Select(Function(F) F("HORVCLI") & " " & F("NOMCLI")))
+        Assert.Equal({"9.3 CLIENTE UNO", "11 CLIENTE DOS"}, Lista("VCLITOT").Rows.Cast(Of DataRow).Select(Function(F) Str(F("HORVCLI")).Trim & " " & F("NOMCLI")))
 
         Panta.Boton("HER-GRA").Enabled = True
         Panta.Procesa_Funcion("(FUN-AÑADELINEA=VCLI)")
         Mes.SetDate(New Date(2024, 2, 3))
         Assert.Equal("03/02/2024", Panta.TextoText("FECVCLI"))
-        Assert.Equal({"10:00 CLIENTE DOS"}, Lista("VCLITOT").Rows.Cast(Of DataRow).Select(Function(F) F("HORVCLI") & " " & F("NOMCLI")))
+        Assert.Equal({"10 CLIENTE DOS"}, Lista("VCLITOT").Rows.Cast(Of DataRow).Select(Function(F) Str(F("HORVCLI")).Trim & " " & F("NOMCLI")))
     End Sub
 
 End Class
