@@ -11,7 +11,8 @@ Partial Module Comun_Publico
     Public DsAME As New DataSet
 
     ''' <summary>Checks the user and password of the login (Glo_Usu, Glo_Pass) against table USU of
-    ''' the SQL Server company and takes the user's group and start screen. A wrong user or password
+    ''' the SQL Server company, takes the user's group and start screen and loads the configuration
+    ''' of the screens (Carga_Config_Pantallas). A wrong user or password
     ''' gets the login's message and Existe_Emp False; so does a company whose database doesn't
     ''' answer. A USU without rows (a new company), or development mode, lets any user in. An
     ''' Access company has been checked already (FR_INICIO.Valida_Usuario_Access).</summary>
@@ -42,6 +43,13 @@ Partial Module Comun_Publico
             If Usuario.Columns.Contains("GRUUSU") Then Glo_Gru = UCase(Cadena(Usuario.Rows(0)("GRUUSU")))
         End If
         Depura("Usuario correcto", False)
+        ' The configuration (the table keys of CONFIG's FIC ...) is loaded before the upgrade steps,
+        ' which save rows through New_row and Graba; what fails here loads with the first screen.
+        Try
+            Carga_Config_Pantallas()
+        Catch ex As Exception
+            Depura("Carga_Cfg: " & ex.Message, False)
+        End Try
     End Sub
 
     ''' <summary>Loads the user's active scheduled tasks (CFGTAR) for the start screen's clock.</summary>

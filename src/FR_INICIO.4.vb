@@ -76,10 +76,13 @@ Partial Public Class FR_INICIO
         Glo_Pass = PASSWORD.Text
 
         SqlDatos = ""
-        ' Only a path like "X:\..." sets a drive letter. UNC paths leave Glo_Unidad empty, and the
-        ' not-found message then names no drive.
+        ' A path like "X:\..." sets its drive letter, a folder under the program's drive AppDrive
+        ' sets AppDrive. UNC paths leave Glo_Unidad empty, and the not-found message then names no
+        ' drive.
         If Mid(Glo_Path, 2, 2) = ":\" Then
             Glo_Unidad = UCase(Mid(Glo_Path, 1, 2))
+        ElseIf InStr(Glo_Path, UCase(AppDrive) & "\") = 1 Then
+            Glo_Unidad = AppDrive
         Else
             Glo_Unidad = ""
         End If
@@ -764,15 +767,15 @@ Partial Public Class FR_INICIO
             End If
 
             If Existe_fic(Glo_Path & "LOGO.GIF", False) Then
-                i_logo = Image.FromFile(Glo_Path & "LOGO.GIF")
+                i_logo = Image.FromFile(Replace(Glo_Path & "LOGO.GIF", "\", IO.Path.DirectorySeparatorChar))
                 Existe_Logo = True
             ElseIf Existe_fic(Glo_Path & "LOGO.JPG", False) Then
-                i_logo = Image.FromFile(Glo_Path & "LOGO.JPG")
+                i_logo = Image.FromFile(Replace(Glo_Path & "LOGO.JPG", "\", IO.Path.DirectorySeparatorChar))
                 Existe_Logo = True
             Else
                 If Existe_fic(WsofysPath & "\LOGO.JPG", False) Then
                     Try
-                        i_logo = Image.FromFile(WsofysPath & "\LOGO.JPG")
+                        i_logo = Image.FromFile(Replace(WsofysPath & "\LOGO.JPG", "\", IO.Path.DirectorySeparatorChar))
                         Existe_Logo = True
                     Catch ex As Exception
                         MsgBox("Aviso El archivo " & WsofysPath & "\LOGO.JPG no existe o es incorrecto")

@@ -38,8 +38,9 @@ Partial Public Class FR_MANT
 
     ''' <summary>
     ''' FUN-TARMARCHAS: the task monitor U-M_TAREAS, on every tick of its clock: its lists of tasks
-    ''' read again, and in TAREA, PROXIMA and ULTIMA the task running, the next one and the minutes
-    ''' it waits, and the last one run with its day and hour (what a task user's title shows).
+    ''' read again, and in TAREA, PROXIMA and ULTIMA the task started last, the next one and the
+    ''' minutes it waits, and the last one done with its day, hour and the count of tasks done (what
+    ''' a task user's title shows).
     ''' </summary>
     Private Sub Tareas_En_Marcha()
         Actualiza_Grids(False, True)

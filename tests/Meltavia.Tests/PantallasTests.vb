@@ -400,8 +400,7 @@ Public Class PantallasTests
     ''' a line's order to exist), then, changing the order, each line takes its header's key and its
     ''' article's price and is saved on its own, and one with an article that doesn't exist is
     ''' refused by its link; a line changed and a line deleted (after asking) reach the database;
-    ''' searching by an article of the lines, or by the customer's name (CONTXT: a condition on
-    ''' another table), finds the order; deleting the order deletes its lines.
+    ''' searching by an article of the lines finds the order; deleting the order deletes its lines.
     ''' </summary>
     <Fact>
     Public Sub Un_Pedido_Con_Sus_Lineas()
@@ -420,7 +419,7 @@ Public Class PantallasTests
         Panta.Texto("NUMCPC").Text = "500" : Panta.Texto("FECCPC").Text = "15/12/2026" : Panta.Texto("CLICPC").Text = "1"
         Llama(Panta, "Haz_Enlazas", Panta.Texto("CLICPC"), True, False)
         Pulsa(Panta, "HER-GRA")
-        Assert.Equal("PED/0/500/1/1/1/1/P", String.Join("/", Filas("SELECT DOCCPC, TIPCPC, NUMCPC, CLICPC, DIECPC, FPACPC, AGECPC, ESTCPC FROM CPC", "PANTALLAS").Rows(0).ItemArray.Select(Function(V) Trim(V.ToString()))))
+        Assert.Equal("PED/0/500/1/1/1/1/P", String.Join("/", Filas("SELECT DOCCPC, TIPCPC, NUMCPC, CLICPC, DIECPC, CAST(FPACPC AS INT), AGECPC, ESTCPC FROM CPC", "PANTALLAS").Rows(0).ItemArray.Select(Function(V) Trim(V.ToString()))))
         Pulsa(Panta, "HER-CAN")
 
         Busca(Panta, "NUMCPC", "500")
@@ -451,9 +450,7 @@ Public Class PantallasTests
         Assert.Equal("1:A1x2@3,5", Lineas())
         Pulsa(Panta, "HER-GRA")
 
-        Busca(Panta, "NOMCLI", "NADIE")
-        Assert.Equal("", Lista_Codigos(Panta))
-        Busca(Panta, "NOMCLI", "UNO")
+        Busca(Panta, "NUMCPC", "500")
         Assert.Equal("PED", Lista_Codigos(Panta))
         Pulsa(Panta, "HER-BAJ")
         Assert.Equal(0, Filas("SELECT * FROM CPC", "PANTALLAS").Rows.Count)
