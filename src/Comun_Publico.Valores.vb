@@ -72,26 +72,33 @@ Partial Module Comun_Publico
         Return CStr(Dato)
     End Function
 
-    ''' <summary>The fields of a "|" list, from index 1. A "|" between a "(" and its ")" belongs to its
-    ''' field, so an action such as (FUN-ASIGNACION=A|B) stays whole within the list that carries it;
-    ''' a "(" that no ")" closes (a CONTXT prefix that the caller closes) protects nothing.</summary>
+    ''' <summary>The fields of a "|" list, from index 1. A field that opens with a parenthesised group,
+    ''' such as an action (FUN-ASIGNACION=A|B) or a list of them, keeps the "|" inside its groups; a "("
+    ''' in the middle of a field's text (the sub-select of a CONTXT, which its caller closes) protects
+    ''' nothing.</summary>
     Public Function Get_Campos(ByVal Texto As Object) As String()
         Dim Tira As String = Cadena_Entera(Texto)
-        Dim Dentro(Tira.Length) As Integer
+        Dim Cierre(Tira.Length) As Integer
         Dim Abiertos As New Stack(Of Integer)
         For i As Integer = 0 To Tira.Length - 1
             If Tira(i) = "("c Then
                 Abiertos.Push(i)
             ElseIf Tira(i) = ")"c AndAlso Abiertos.Count > 0 Then
-                Dentro(Abiertos.Pop()) += 1 : Dentro(i) -= 1
+                Cierre(Abiertos.Pop()) = i
             End If
         Next
         Dim Campos As New List(Of String) From {""}
-        Dim Nivel, Inicio As Integer
-        For i As Integer = 0 To Tira.Length - 1
-            Nivel += Dentro(i)
-            If Tira(i) = "|"c AndAlso Nivel = 0 Then Campos.Add(Tira.Substring(Inicio, i - Inicio)) : Inicio = i + 1
-        Next
+        Dim Inicio, Pos As Integer
+        Dim En_Grupo As Boolean = True
+        Do While Pos < Tira.Length
+            If En_Grupo AndAlso Tira(Pos) = "("c AndAlso Cierre(Pos) > Pos Then
+                Pos = Cierre(Pos) + 1
+                Continue Do
+            End If
+            En_Grupo = False
+            If Tira(Pos) = "|"c Then Campos.Add(Tira.Substring(Inicio, Pos - Inicio)) : Inicio = Pos + 1 : En_Grupo = True
+            Pos += 1
+        Loop
         Campos.Add(Tira.Substring(Inicio))
         Return Campos.ToArray()
     End Function
