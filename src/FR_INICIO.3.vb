@@ -190,6 +190,9 @@ Partial Public Class FR_INICIO
         End If
 
         BuscaEmpresa.ShowDialog()
+        ' The login that FileOk makes closes the form while the dialog still keeps it disabled, and
+        ' Mono ignores the Close of a disabled form: it closes once the dialog is gone.
+        If Not Conexión_erronea Then Me.Close()
     End Sub
 
     Private Sub Empresa_FileOk(ByVal sender As Object, ByVal e As CancelEventArgs) Handles BuscaEmpresa.FileOk
@@ -197,8 +200,9 @@ Partial Public Class FR_INICIO
         Dim Nomb As String = ""
         Dim i As Integer
         Dim bar As Integer = 0
-        ' The dialog may give the path with "/" (as on this machine); the folders are cut at "\".
-        Dim Fichero As String = Replace(BuscaEmpresa.FileName, "/", "\")
+        ' The dialog may give the path with "/" (as on this machine); the folders are cut at "\", and a
+        ' leading "/" stays, so the folder keeps the AppDrive spelling that CONFIG.TXT lists.
+        Dim Fichero As String = Mid(BuscaEmpresa.FileName, 1, 1) & Replace(Mid(BuscaEmpresa.FileName, 2), "/", "\")
         For i = Len(Fichero) To 1 Step -1
             If Mid(Fichero, i, 1) = "\" Then bar = bar + 1
             If bar = 1 Then Paht = Mid(Fichero, i, 1) & Paht

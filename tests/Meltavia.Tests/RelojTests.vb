@@ -237,7 +237,8 @@ Public Class RelojTests
 
     ''' <summary>
     ''' J27: printing a customer. Ctrl+I (HER-IM1) prints the record on screen with report CLI_010:
-    ''' its row goes to the company's LISTADOS folder; Ctrl+P (HER-IMP) prints what a search finds.
+    ''' its row goes to the company's LISTADOS folder; Ctrl+P (HER-IMP) prints what a search finds,
+    ''' and FUN-IMPRIMELIS a report with the condition its actions build.
     ''' </summary>
     <Fact>
     Public Sub Imprime_La_Ficha_Y_Lo_Que_Se_Busca()
@@ -260,6 +261,9 @@ Public Class RelojTests
         Pulsa(Panta, "HER-ACE")
         Dim Listado As String = IO.Directory.GetFiles(Listados, "CLI_*.CSV").Single(Function(F) Not F.Contains("_010_"))
         Assert.Equal({"CODCLI;NOMCLI;POBCLI;TELCLI", "1;CLIENTE UNO;LUGO;"}, IO.File.ReadAllLines(Listado))
+
+        Panta.Procesa_Funcion("(FUN-IMPRIMELIS=CLI_020.RPT|(FUN-CONSTRUYE-=S|CODCLI|2:9|N)|)")
+        Assert.Equal("2;CLIENTE DOS;SORIA;", IO.File.ReadAllLines(IO.Directory.GetFiles(Listados, "CLI_020_*.CSV").Single())(1))
     End Sub
 
     ''' <summary>A task of CFGTAR for the user, active, due now: every weekday of a range that holds

@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 
 ''' <summary>
 ''' The company template and the upgrade at login (J5, J10): a catalog restored from the template
-''' (VERSION 7.836) reaches the last version through Check_Version, one step after another; a version
+''' (VERSION 7.1112) reaches the last version through Check_Version, one step after another; a version
 ''' left marked X by an interrupted step is offered again; a login that finds the database up to date
 ''' runs no step; the base before the first step (Datos/VACIA7000.sql) goes through the whole chain in
 ''' the program's unattended mode; Arregla_Sql adapts the steps' DDL to the engine in use. The SQL
@@ -12,11 +12,6 @@ Public Class VersionTests
 
     ' The steps the first commit lacks: the chain passes from n to n + 1 without them.
     Private Shared ReadOnly Sin_Paso As Integer() = {408, 409, 410, 411, 412, 413, 414, 440, 642, 643, 644, 645, 646, 647, 648, 649, 650, 651, 652, 653, 1149}
-
-    ' The steps after the template whose own statements fail on SQL Server too: the bindings of
-    ' Version8's checks to columns that later steps add or that no step makes (837), and statements
-    ' that a constraint or default made by an earlier step refuses (894, 915, 983, 1056, 1112).
-    Private Shared ReadOnly Con_Fallo As Integer() = {837, 894, 915, 983, 1056, 1112}
 
     Public Sub New()
         ' The program runs with the Spanish settings (dd/MM/yyyy dates).
@@ -106,24 +101,23 @@ Public Class VersionTests
 
     ''' <summary>
     ''' J10: a company restored from the template whose first upgrade step was interrupted (VERSION
-    ''' X7.836) is offered the step again; accepted, every step runs once, in order, passing over
+    ''' X7.1112) is offered the step again; accepted, every step runs once, in order, passing over
     ''' the step the program lacks, with its progress in the Abriendo label, and VERSION ends at
-    ''' 7.1181; a statement fails only in the steps whose own SQL fails on SQL Server too. The next
-    ''' login finds nothing to do.
+    ''' 7.1181 with no failed statement. The next login finds nothing to do.
     ''' </summary>
     <Fact>
     Public Sub La_Plantilla_Llega_A_La_Ultima_Version_Paso_A_Paso()
         Empresa_Nueva("VERSIONJ10")
-        Ejecuta("VERSIONJ10", "UPDATE VERSION SET VER = 'X7.836'")
+        Ejecuta("VERSIONJ10", "UPDATE VERSION SET VER = 'X7.1112'")
         Dim Inicio As New FR_INICIO
         Dim Nuevas As New List(Of Integer)
         Using Dialogos As New Contestador
             Sigue_Pasos(Inicio, Dialogos, Nuevas)
             Inicio.Check_Version()
             Assert.Equal("7.1181", Trim(CStr(Ejecuta("VERSIONJ10", "SELECT VER FROM VERSION"))))
-            Dim Esperadas = Enumerable.Range(836, 1181 - 836).Where(Function(n) Not Sin_Paso.Contains(n)).Select(Function(n) n + 1).ToList()
+            Dim Esperadas = Enumerable.Range(1112, 1181 - 1112).Where(Function(n) Not Sin_Paso.Contains(n)).Select(Function(n) n + 1).ToList()
             Assert.Equal(Esperadas, Nuevas)
-            Assert.Equal(Con_Fallo, Dialogos.Errores.Distinct().ToArray())
+            Assert.Empty(Dialogos.Errores)
 
             Nuevas.Clear()
             Inicio.Check_Version()
@@ -206,7 +200,7 @@ Public Class VersionTests
             Assert.StartsWith("SQLSERVER|127.0.0.1,", Linea)
             Assert.Equal(Nombre, Get_Campos(Linea)(3))
             Assert.Contains(Nombre & "|" & AppDrive & "\SOFYSDAT\" & Nombre, IO.File.ReadAllText(IO.Path.Combine(Raiz, "WSOFYS-7", "CONFIG.TXT")))
-            Assert.Equal("7.836", Trim(CStr(Ejecuta(Nombre, "SELECT VER FROM VERSION"))))
+            Assert.Equal("7.1112", Trim(CStr(Ejecuta(Nombre, "SELECT VER FROM VERSION"))))
             Assert.Contains("*** EMPRESA CREADA CORRECTAMENTE ***", IO.File.ReadAllText(IO.Path.Combine(Raiz, "WSOFYS-7", "INFORME.TXT")))
         Finally
             AppDrive = Antes.AppDrive

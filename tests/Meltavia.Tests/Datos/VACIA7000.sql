@@ -3,7 +3,7 @@
 -- the columns the program reads that no step adds, the functions, procedures and defaults the
 -- program calls and no step creates, and the rows a company starts with. The program's own steps
 -- (Check_Version) take it to the last version; the template that ships (src/WSOFYS-7/VACIA12.bak)
--- is this base taken by them to 7.836. Batches end at a line holding GO.
+-- is this base taken by them to 7.1112. Batches end at a line holding GO.
 
 CREATE TABLE VERSION (
     VER CHAR(10)
