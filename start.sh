@@ -7,6 +7,8 @@ cd "$(dirname "$0")"
 raiz=/MELTAVIA puerto=1433
 [ -f src/bin/Debug/net48/Meltavia.exe ] || dotnet build Meltavia.slnx -v q -nologo || exit 1
 export PATH="$PWD/stubs/osql:$PWD/stubs/Notepad:$PATH" MONO_IOMAP=all LANG=es_ES.UTF-8
+locale -a 2>/dev/null | grep -qi '^es_ES.utf8$' || { DEBIAN_FRONTEND=noninteractive apt-get install -y -qq locales >/dev/null
+  sed -i 's/^# *es_ES.UTF-8 UTF-8/es_ES.UTF-8 UTF-8/' /etc/locale.gen && locale-gen >/dev/null; }
 mkdir -p "$raiz/WSOFYS-7" "$raiz/SOFYSDAT/DEMO" "$raiz/SQLDATOS"
 cp -n src/WSOFYS-7/* "$raiz/WSOFYS-7/"
 if ! (echo >/dev/tcp/127.0.0.1/$puerto) 2>/dev/null; then

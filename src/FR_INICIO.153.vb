@@ -131,7 +131,7 @@ Partial Public Class FR_INICIO
                             ' The batch receives the ZACT7 folder as its argument. End then stops
                             ' the application at once without closing forms, which is why the
                             ' prompt asks for every window to be closed first.
-                            Shell(Glo_PathSinEmp & "zact7\servact7.bat " & Glo_PathSinEmp & "zact7\", AppWinStyle.MaximizedFocus)
+                            Shell(Glo_PathSinEmp & "ZACT7\servact7.bat " & Glo_PathSinEmp & "ZACT7\", AppWinStyle.MaximizedFocus)
                             End
                         End If
                     End If

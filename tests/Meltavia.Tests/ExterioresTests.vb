@@ -152,7 +152,8 @@ Public Class ExterioresTests
     Public Sub Qr_Verifactu_guardado_se_lee_con_su_direccion()
         Empresa_Nueva()
         Ejecuta("EXTERIORES", "ALTER TABLE CFC ADD VFQRCFC IMAGE")
-        Ejecuta("EXTERIORES", "INSERT INTO CFC (DOCCFC, TIPCFC, NUMCFC) VALUES ('FAC', 'A', 123)")
+        Ejecuta("EXTERIORES", "ALTER TABLE CFC NOCHECK CONSTRAINT ALL")
+        Ejecuta("EXTERIORES", "INSERT INTO CFC (DOCCFC, TIPCFC, NUMCFC, FECCFC) VALUES ('FAC', 'A', 123, '05/03/2025')")
         Glo_Emp_cif = "B-12.345.678"
 
         Datos.Guarda_VFQRCFC("FAC", "A", "123", "2025-03-05", "121")
@@ -198,21 +199,21 @@ Public Class ExterioresTests
         PantallasTests.Prepara()
         Carga_Config_Pantallas()
         Dim Fam As Func(Of String, Object) = Function(Sentencia) Ejecuta("PANTALLAS", Sentencia)
-        Fam("DELETE FROM FAM")
-        Fam("INSERT INTO FAM (CODFAM, NOMFAM, COMFAM) VALUES (1, 'FRUTA', 'X')")
-        Fam("INSERT INTO FAM (CODFAM, NOMFAM, COMFAM) VALUES (2, 'VERDURA', 'X')")
-        Fam("INSERT INTO FAM (CODFAM, NOMFAM, COMFAM) VALUES (3, 'CARNE', 'X')")
+        Fam("DELETE FROM FAM WHERE CODFAM > 90")
+        Fam("INSERT INTO FAM (CODFAM, NOMFAM, COMFAM) VALUES (91, 'FRUTA', 'X')")
+        Fam("INSERT INTO FAM (CODFAM, NOMFAM, COMFAM) VALUES (92, 'VERDURA', 'X')")
+        Fam("INSERT INTO FAM (CODFAM, NOMFAM, COMFAM) VALUES (93, 'CARNE', 'X')")
 
-        FtpBraletro.Envia_1_Fichero("FAM", "CODFAM,NOMFAM", "WHERE CODFAM < 3", Local & "\FAM.TXT", -1)
-        Fam("DELETE FROM FAM")
+        FtpBraletro.Envia_1_Fichero("FAM", "CODFAM,NOMFAM", "WHERE CODFAM > 90 AND CODFAM < 93", Local & "\FAM.TXT", -1)
+        Fam("DELETE FROM FAM WHERE CODFAM > 90")
         FtpBraletro.Recibe_1_Fic_Asc("FAM", 0, False, "S", Local & "\FAM.TXT", "N", -1)
 
-        Assert.Equal(2, Fam("SELECT COUNT(*) FROM FAM"))
-        Assert.Equal("FRUTA", Trim(Fam("SELECT NOMFAM FROM FAM WHERE CODFAM = 1")))
-        Assert.Equal("VERDURA", Trim(Fam("SELECT NOMFAM FROM FAM WHERE CODFAM = 2")))
+        Assert.Equal(2, Fam("SELECT COUNT(*) FROM FAM WHERE CODFAM > 90"))
+        Assert.Equal("FRUTA", Trim(Fam("SELECT NOMFAM FROM FAM WHERE CODFAM = 91")))
+        Assert.Equal("VERDURA", Trim(Fam("SELECT NOMFAM FROM FAM WHERE CODFAM = 92")))
         ' Only the fields sent come back: the others are left as Graba leaves a new row.
-        Assert.NotEqual("X", Trim(Cadena(Fam("SELECT COMFAM FROM FAM WHERE CODFAM = 1"))))
-        Fam("DELETE FROM FAM")
+        Assert.NotEqual("X", Trim(Cadena(Fam("SELECT COMFAM FROM FAM WHERE CODFAM = 91"))))
+        Fam("DELETE FROM FAM WHERE CODFAM > 90")
     End Sub
 
     ' Keeps the request the Graph client sends and answers it as the service does (202).

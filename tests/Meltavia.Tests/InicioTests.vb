@@ -224,6 +224,33 @@ Public Class InicioTests
     End Sub
 
     ''' <summary>
+    ''' J2: the login loads what the upgrade steps and the screens need before Check_Version: the
+    ''' table keys of CONFIG's FIC (New_row and Graba read them), the company's logo from its
+    ''' backslash path, and the program's drive as the company folder's drive.
+    ''' </summary>
+    <Fact>
+    Public Sub La_Entrada_Carga_La_Configuracion_Y_El_Logo()
+        PantallasTests.Prepara()
+        Clv = New DataSet
+        GetType(FR_INICIO).Assembly.GetType("Meltavia.Comun_Publico").GetField("Cargado_Para", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, "")
+        Existe_Logo = False
+        Using Logo As New Drawing.Bitmap(4, 4)
+            Logo.Save(Unidad & "/SOFYSDAT/INICIO/LOGO.GIF", Drawing.Imaging.ImageFormat.Gif)
+        End Using
+        Dim F As FR_INICIO = Abre_Inicio()
+        Using Dialogos As New Contestador
+            F.Controls.OfType(Of MiButton).Single().PerformClick()
+            Assert.Empty(Dialogos.Avisos)
+        End Using
+        Assert.False(F.Visible)
+        Assert.True(Clv.Tables.Contains("CFGTAR"))
+        Assert.Equal({"USUCFGTAR", "NOMCFGTAR"}, Clv.Tables("CFGTAR").Columns.Cast(Of DataColumn).Select(Function(C) C.ColumnName).ToArray())
+        Assert.True(Existe_Logo)
+        Assert.Equal(4, i_logo.Width)
+        Assert.Equal(Unidad, Glo_Unidad)
+    End Sub
+
+    ''' <summary>
     ''' J9: with Par SEGPASUSU=S and the password older than its days (CAMPASUSU), the login asks
     ''' for a new one twice (4 to 8 characters) and stores it with today's date.
     ''' </summary>
@@ -246,7 +273,8 @@ Public Class InicioTests
 
     ''' <summary>
     ''' J4: Buscar Empresa logs in as ADMIN when nothing is typed and looks in AppDrive\SOFYSDAT; the
-    ''' BRALETRO*.TXT picked (the dialog gives it with "/") opens its folder's company.
+    ''' BRALETRO*.TXT picked (the dialog gives it with "/") opens its folder's company, named on the
+    ''' program's drive as CONFIG.TXT names it.
     ''' </summary>
     <Fact>
     Public Sub Buscar_Empresa_Abre_La_Carpeta_Del_Fichero_Elegido()
@@ -268,6 +296,7 @@ Public Class InicioTests
         Assert.False(F.Visible)
         Assert.Equal("INICIO", Glo_EmpDir)
         Assert.Equal("INICIO", Glo_Catalogo)
+        Assert.Equal(Unidad & "\SOFYSDAT\INICIO", Glo_PathSin)
     End Sub
 
     ''' <summary>

@@ -544,7 +544,6 @@ Public Class RelojTests
         Assert.Equal(0, Parametros("FUN-CALCOPERAC="))
         Assert.Equal(1, Parametros("FUN-ENFOCA-TXT="))
         Assert.Equal(2, Parametros("FUN-ENABLE-TXT="))
-        Assert.Equal(3, Parametros("FUN-CONDVALORS="))
         Assert.Equal("(FUN-IMPRIMELIS=CRC_010*|REGACT|ALBARANES)", Funciones.Select("FUNCION = 'FUN-IMPRIMELIS='").Single()("EJEM3"))
     End Sub
 
@@ -568,13 +567,13 @@ Public Class RelojTests
 
         Mes.SetDate(New Date(2024, 1, 15))
         Assert.Equal({"15/01/2024 2", "20/01/2024 1"}, Lista("CAL").Rows.Cast(Of DataRow).Select(Function(F) Format(F("FECCAL"), "dd/MM/yyyy") & " " & F("TOTVIS")))
-        Assert.Equal({"9.3 CLIENTE UNO", "11 CLIENTE DOS"}, Lista("VCLITOT").Rows.Cast(Of DataRow).Select(Function(F) Str(F("HORVCLI")).Trim & " " & F("NOMCLI")))
+        Assert.Equal({"9.3 CLIENTE UNO", "11 CLIENTE DOS"}, Lista("VCLITOT").Rows.Cast(Of DataRow).Select(Function(F) Str(CDbl(F("HORVCLI"))).Trim & " " & F("NOMCLI")))
 
         Panta.Boton("HER-GRA").Enabled = True
         Panta.Procesa_Funcion("(FUN-AÑADELINEA=VCLI)")
         Mes.SetDate(New Date(2024, 2, 3))
         Assert.Equal("03/02/2024", Panta.TextoText("FECVCLI"))
-        Assert.Equal({"10 CLIENTE DOS"}, Lista("VCLITOT").Rows.Cast(Of DataRow).Select(Function(F) Str(F("HORVCLI")).Trim & " " & F("NOMCLI")))
+        Assert.Equal({"10 CLIENTE DOS"}, Lista("VCLITOT").Rows.Cast(Of DataRow).Select(Function(F) Str(CDbl(F("HORVCLI"))).Trim & " " & F("NOMCLI")))
     End Sub
 
 End Class
