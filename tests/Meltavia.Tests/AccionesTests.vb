@@ -18,19 +18,6 @@ Public Class AccionesTests
     Private Shared ReadOnly Carpeta As String = IO.Path.Combine(IO.Path.GetTempPath(), "AccionesTests")
     Private ReadOnly Abiertas As New List(Of Form)
 
-    Private Shared Function Conexion(ByVal Catalogo As String) As String
-        Dim Puerto As String = Environment.GetEnvironmentVariable("MELTAVIA_SQL_PORT")
-        If String.IsNullOrEmpty(Puerto) Then Puerto = "1433"
-        Return "Data Source=127.0.0.1," & Puerto & ";Initial Catalog=" & Catalogo & ";User ID=sa;Password=sa;Workstation ID=ADMIN"
-    End Function
-
-    Private Shared Sub Ejecuta(ByVal Catalogo As String, ByVal Sentencia As String)
-        Using Cn As New SqlConnection(Conexion(Catalogo)), Cmd As New SqlCommand(Sentencia, Cn)
-            Cn.Open()
-            Cmd.ExecuteNonQuery()
-        End Using
-    End Sub
-
     Private Shared Function Lee(ByVal Sentencia As String) As DataTable
         Dim Tabla As New DataTable
         Using Ad As New SqlDataAdapter(Sentencia, Conexion("ACCIONES"))
@@ -39,40 +26,12 @@ Public Class AccionesTests
         Return Tabla
     End Function
 
-    ''' <summary>Runs a script of src/WSOFYS-7 into a catalog, batch by batch (GO).</summary>
-    Private Shared Sub Carga_Guion(ByVal Catalogo As String, ByVal Fichero As String)
-        Dim Dir As New IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not IO.File.Exists(IO.Path.Combine(Dir.FullName, "src", "WSOFYS-7", Fichero))
-            Dir = Dir.Parent
-        End While
-        Dim Lote As New Text.StringBuilder
-        For Each Linea As String In IO.File.ReadAllLines(IO.Path.Combine(Dir.FullName, "src", "WSOFYS-7", Fichero)).Concat({"GO"})
-            If Trim(Linea).ToUpper = "GO" Then
-                If Trim(Lote.ToString) <> "" Then Ejecuta(Catalogo, Lote.ToString)
-                Lote.Clear()
-            Else
-                Lote.AppendLine(Linea)
-            End If
-        Next
-    End Sub
-
     ''' <summary>
-    ''' CONFIG with the test screen (CONFIG.SQL first when the catalog lacks it), the company
+    ''' CONFIG with the test screen, the company
     ''' catalog ACCIONES with two customers, and the state a login into it as ADMIN leaves.
     ''' </summary>
     Public Sub New()
-        Dim Con_Pantalla As Boolean
-        Try
-            Using Cn As New SqlConnection(Conexion("CONFIG")), Cmd As New SqlCommand("SELECT COUNT(*) FROM FRM WHERE NOMFRM = 'U-PRU-ACC'", Cn)
-                Cn.Open()
-                Con_Pantalla = CInt(Cmd.ExecuteScalar()) > 0
-            End Using
-        Catch ex As SqlException
-            Ejecuta("master", "IF DB_ID('CONFIG') IS NOT NULL DROP DATABASE CONFIG")
-            Ejecuta("master", "CREATE DATABASE CONFIG")
-            Carga_Guion("CONFIG", "CONFIG.SQL")
-        End Try
-        If Not Con_Pantalla Or Not Preparado Then Carga_Guion("CONFIG", "CONFIG.ACCIONES.SQL")
+        Prepara_Config()
         If Not Preparado Then
             Ejecuta("master", "IF DB_ID('ACCIONES') IS NOT NULL DROP DATABASE ACCIONES")
             Ejecuta("master", "CREATE DATABASE ACCIONES")

@@ -35,3 +35,57 @@ Public Class Vigilante
         End Try
     End Sub
 End Class
+
+''' <summary>
+''' The SQL Server stand-in the tests share (127.0.0.1, port MELTAVIA_SQL_PORT, 1433 when unset),
+''' and its catalog CONFIG as start.sh makes it.
+''' </summary>
+Public Module Servidor
+    Private Config_Hecho As Boolean
+
+    Public Function Conexion(ByVal Catalogo As String) As String
+        Dim Puerto As String = Environment.GetEnvironmentVariable("MELTAVIA_SQL_PORT")
+        If String.IsNullOrEmpty(Puerto) Then Puerto = "1433"
+        Return "Data Source=127.0.0.1," & Puerto & ";Initial Catalog=" & Catalogo & ";User ID=sa;Password=sa;Workstation ID=ADMIN"
+    End Function
+
+    Public Sub Ejecuta(ByVal Catalogo As String, ByVal Sentencia As String)
+        Using Cn As New SqlClient.SqlConnection(Conexion(Catalogo)), Cmd As New SqlClient.SqlCommand(Sentencia, Cn)
+            Cn.Open()
+            Cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    ''' <summary>A file the program ships in src/WSOFYS-7.</summary>
+    Public Function Fichero_Programa(ByVal Nombre As String) As String
+        Dim Raiz As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        While Not File.Exists(Path.Combine(Raiz.FullName, "src", "WSOFYS-7", Nombre))
+            Raiz = Raiz.Parent
+        End While
+        Return Path.Combine(Raiz.FullName, "src", "WSOFYS-7", Nombre)
+    End Function
+
+    ''' <summary>Runs a script of src/WSOFYS-7 into a catalog, batch by batch (GO).</summary>
+    Public Sub Carga_Guion(ByVal Catalogo As String, ByVal Fichero As String)
+        Dim Lote As New Text.StringBuilder
+        For Each Linea As String In File.ReadAllLines(Fichero_Programa(Fichero)).Concat({"GO"})
+            If Trim(Linea).ToUpper = "GO" Then
+                If Trim(Lote.ToString) <> "" Then Ejecuta(Catalogo, Lote.ToString)
+                Lote.Clear()
+            Else
+                Lote.AppendLine(Linea)
+            End If
+        Next
+    End Sub
+
+    ''' <summary>Catalog CONFIG with the screens of all the jobs, made once a run.</summary>
+    Public Sub Prepara_Config()
+        If Config_Hecho Then Return
+        Ejecuta("master", "IF DB_ID('CONFIG') IS NOT NULL DROP DATABASE CONFIG")
+        Ejecuta("master", "CREATE DATABASE CONFIG")
+        For Each Guion As String In {"CONFIG.SQL", "CONFIG.ACCIONES.SQL", "CONFIG.RELOJ.SQL", "CONFIG.NEGOCIO2.SQL"}
+            Carga_Guion("CONFIG", Guion)
+        Next
+        Config_Hecho = True
+    End Sub
+End Module

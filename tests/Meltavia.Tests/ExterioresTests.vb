@@ -42,12 +42,6 @@ Public Class ExterioresTests
         Directory.Delete(RAIZ_FTP & Carpeta, True)
     End Sub
 
-    Private Shared Function Conexion(ByVal Catalogo As String) As String
-        Dim Puerto As String = Environment.GetEnvironmentVariable("MELTAVIA_SQL_PORT")
-        If String.IsNullOrEmpty(Puerto) Then Puerto = "1433"
-        Return "Data Source=127.0.0.1," & Puerto & ";Initial Catalog=" & Catalogo & ";User ID=sa;Password=sa;Workstation ID=ADMIN"
-    End Function
-
     Private Shared Function Ejecuta(ByVal Catalogo As String, ByVal Sentencia As String) As Object
         Using Cn As New SqlConnection(Conexion(Catalogo)), Cmd As New SqlCommand(Sentencia, Cn)
             Cn.Open()

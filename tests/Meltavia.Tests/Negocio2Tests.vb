@@ -15,12 +15,6 @@ Public Class Negocio2Tests
     Private ReadOnly WsofysPath_Antes As String = WsofysPath
     Private ReadOnly Glo_Path_Antes As String = Glo_Path
 
-    Private Shared Function Conexion(ByVal Catalogo As String) As String
-        Dim Puerto As String = Environment.GetEnvironmentVariable("MELTAVIA_SQL_PORT")
-        If String.IsNullOrEmpty(Puerto) Then Puerto = "1433"
-        Return "Data Source=127.0.0.1," & Puerto & ";Initial Catalog=" & Catalogo & ";User ID=sa;Password=sa;Workstation ID=ADMIN"
-    End Function
-
     Private Shared Function E(ByVal Sentencia As String, Optional ByVal Catalogo As String = "NEGOCIO2") As Object
         Using Cn As New SqlConnection(Conexion(Catalogo)), Cmd As New SqlCommand(Sentencia, Cn)
             Cn.Open()
@@ -63,7 +57,7 @@ Public Class Negocio2Tests
         For Each T As String In Tablas
             E("CREATE TABLE " & T)
         Next
-        Dim Plantilla As String = File.ReadAllText(Fichero_Datos("VACIA12.bak"))
+        Dim Plantilla As String = File.ReadAllText(Fichero_Programa("VACIA12.bak"))
         Dim Inicio As Integer = Plantilla.IndexOf("CREATE PROCEDURE PA_CONTADOR_ACU")
         E(Plantilla.Substring(Inicio, Plantilla.IndexOf(vbLf & "GO", Inicio) - Inicio))
         E("INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'IV1', '21')")
@@ -89,7 +83,7 @@ Public Class Negocio2Tests
         Get_Par(False)
         Ds_Fic = New DataSet
         Clv = New DataSet
-        For Each Fila As Match In Regex.Matches(File.ReadAllText(Fichero_Datos("CONFIG.SQL")), "INSERT INTO FIC \(CODFIC, CLAFIC\) VALUES \('(\w+)', '([\w|]+)'\)")
+        For Each Fila As Match In Regex.Matches(File.ReadAllText(Fichero_Programa("CONFIG.SQL")), "INSERT INTO FIC \(CODFIC, CLAFIC\) VALUES \('(\w+)', '([\w|]+)'\)")
             Dim Tabla As New DataTable(Fila.Groups(1).Value)
             For Each Campo As String In Split(Fila.Groups(2).Value, "|")
                 Tabla.Columns.Add(Campo)
@@ -107,14 +101,6 @@ Public Class Negocio2Tests
     End Sub
 
     ''' <summary>A data file that ships with the program (src/WSOFYS-7).</summary>
-    Private Shared Function Fichero_Datos(ByVal Nombre As String) As String
-        Dim Raiz As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not File.Exists(Path.Combine(Raiz.FullName, "src", "WSOFYS-7", Nombre))
-            Raiz = Raiz.Parent
-        End While
-        Return Path.Combine(Raiz.FullName, "src", "WSOFYS-7", Nombre)
-    End Function
-
     Private Shared Sub Llama(ByVal Panta As FR_MANT, ByVal Rutina As String, ByVal ParamArray Argumentos() As Object)
         GetType(FR_MANT).GetMethod(Rutina, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(Panta, Argumentos)
     End Sub
@@ -261,19 +247,6 @@ Public Class Negocio2Tests
         Assert.StartsWith("Enviados 1 artículos", CStr(E("SELECT DUEBAL FROM BAL WHERE CODBAL = '01'")))
     End Sub
 
-    ''' <summary>Runs a CONFIG script of the program (its GO lines end the batches) into CONFIG.</summary>
-    Private Shared Sub Guion_Config(ByVal Nombre As String)
-        Dim Lote As New Text.StringBuilder
-        For Each Linea As String In File.ReadAllLines(Fichero_Datos(Nombre)).Concat({"GO"})
-            If Trim(Linea).ToUpper = "GO" Then
-                If Trim(Lote.ToString) <> "" Then E(Lote.ToString, "CONFIG")
-                Lote.Clear()
-            Else
-                Lote.AppendLine(Linea)
-            End If
-        Next
-    End Sub
-
     ''' <summary>J50: the touch till TPV-TAC builds, when it opens, a touch picture for every
     ''' article, family and user of its lists, laid out by the company's TPVTAC parameters; a
     ''' family's button (FUN-TPV-TACFUN=FAMACT|family) shows that family's articles only, and an
@@ -281,10 +254,9 @@ Public Class Negocio2Tests
     <Fact>
     Public Sub J50_Tpv_Tactil_Por_Familias()
         PantallasTests.Prepara()
-        Guion_Config("CONFIG.NEGOCIO2.SQL")
         Entra()
         Carga_Config_Pantallas()
-        File.Copy(Fichero_Datos("BpcBot01.png"), Path.Combine(WsofysPath, "BpcBot01.png"))
+        File.Copy(Fichero_Programa("BpcBot01.png"), Path.Combine(WsofysPath, "BpcBot01.png"))
         Dim Distancias As Integer() = {5, 5, 4, 3, 120, 80, 10, 10, 4, 1, 120, 80, 10, 300, 4, 1, 120, 80, 10, 400}
         For I As Integer = 1 To 20
             E("INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'TPVTAC" & Format(I, "000") & "', '" & Distancias(I - 1) & "')")

@@ -8,12 +8,6 @@ Imports System.Reflection
 ''' </summary>
 Public Class NegocioTests
 
-    Private Shared Function Conexion(ByVal Catalogo As String) As String
-        Dim Puerto As String = Environment.GetEnvironmentVariable("MELTAVIA_SQL_PORT")
-        If String.IsNullOrEmpty(Puerto) Then Puerto = "1433"
-        Return "Data Source=127.0.0.1," & Puerto & ";Initial Catalog=" & Catalogo & ";User ID=sa;Password=sa;Workstation ID=ADMIN"
-    End Function
-
     Private Shared Function E(ByVal Sentencia As String, Optional ByVal Catalogo As String = "NEGOCIO") As Object
         Using Cn As New SqlConnection(Conexion(Catalogo)), Cmd As New SqlCommand(Sentencia, Cn)
             Cn.Open()

@@ -14,45 +14,14 @@ Public Class PantallasTests
     Private Shared Preparado As Boolean
     Private ReadOnly Abiertas As New List(Of Form)
 
-    Private Shared Function Conexion(ByVal Catalogo As String) As String
-        Dim Puerto As String = Environment.GetEnvironmentVariable("MELTAVIA_SQL_PORT")
-        If String.IsNullOrEmpty(Puerto) Then Puerto = "1433"
-        Return "Data Source=127.0.0.1," & Puerto & ";Initial Catalog=" & Catalogo & ";User ID=sa;Password=sa;Workstation ID=ADMIN"
-    End Function
-
-    Friend Shared Sub Ejecuta(ByVal Catalogo As String, ByVal Sentencia As String)
-        Using Cn As New SqlConnection(Conexion(Catalogo)), Cmd As New SqlCommand(Sentencia, Cn)
-            Cn.Open()
-            Cmd.ExecuteNonQuery()
-        End Using
-    End Sub
-
-    Private Shared Function Guion(ByVal Fichero As String) As String
-        Dim Carpeta As New IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not IO.File.Exists(IO.Path.Combine(Carpeta.FullName, "src", "WSOFYS-7", Fichero))
-            Carpeta = Carpeta.Parent
-        End While
-        Return IO.Path.Combine(Carpeta.FullName, "src", "WSOFYS-7", Fichero)
-    End Function
-
     ''' <summary>
     ''' Catalog CONFIG from CONFIG.SQL, and company PANTALLAS from the company template with a
     ''' customer; then the state a login into PANTALLAS as ADMIN leaves.
     ''' </summary>
     Friend Shared Sub Prepara()
         If Not Preparado Then
-            Ejecuta("master", "IF DB_ID('CONFIG') IS NOT NULL DROP DATABASE CONFIG")
-            Ejecuta("master", "CREATE DATABASE CONFIG")
-            Dim Lote As New Text.StringBuilder
-            For Each Linea As String In IO.File.ReadAllLines(Guion("CONFIG.SQL"))
-                If Trim(Linea).ToUpper = "GO" Then
-                    If Trim(Lote.ToString) <> "" Then Ejecuta("CONFIG", Lote.ToString)
-                    Lote.Clear()
-                Else
-                    Lote.AppendLine(Linea)
-                End If
-            Next
-            Ejecuta("master", "RESTORE DATABASE PANTALLAS FROM DISK = '" & Guion("VACIA12.bak") & "' WITH REPLACE")
+            Prepara_Config()
+            Ejecuta("master", "RESTORE DATABASE PANTALLAS FROM DISK = '" & Fichero_Programa("VACIA12.bak") & "' WITH REPLACE")
             ' What a company has before its first customer and article, besides the template's
             ' warehouse 1: a family, an agent and a way of payment (the company's keys and rules want
             ' them; the screens' hidden fields give 1).

@@ -40,38 +40,13 @@ Public Class RelojTests
         Return Tabla
     End Function
 
-    ''' <summary>Runs a script of src/WSOFYS-7 into a catalog, batch by batch (GO).</summary>
-    Private Shared Sub Carga_Guion(ByVal Catalogo As String, ByVal Fichero As String)
-        Dim Dir As New IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not IO.File.Exists(IO.Path.Combine(Dir.FullName, "src", "WSOFYS-7", Fichero))
-            Dir = Dir.Parent
-        End While
-        Dim Lote As New Text.StringBuilder
-        For Each Linea As String In IO.File.ReadAllLines(IO.Path.Combine(Dir.FullName, "src", "WSOFYS-7", Fichero)).Concat({"GO"})
-            If Trim(Linea).ToUpper = "GO" Then
-                If Trim(Lote.ToString) <> "" Then Ejecuta(Catalogo, Lote.ToString)
-                Lote.Clear()
-            Else
-                Lote.AppendLine(Linea)
-            End If
-        Next
-    End Sub
-
     ''' <summary>
-    ''' CONFIG with this part's screens (CONFIG.SQL first when the catalog lacks it), the company
+    ''' CONFIG with this part's screens, the company
     ''' catalog RELOJ with the tables the jobs read as the upgrade steps leave them, and the state a
     ''' login into it as ADMIN leaves (its keyboard map loaded).
     ''' </summary>
     Public Sub New()
-        Dim Con_Pantallas As Boolean
-        Try
-            Con_Pantallas = Lee("CONFIG", "SELECT COUNT(*) FROM FRM WHERE NOMFRM = 'U-TAC-CLU'").Rows(0)(0) > 0
-        Catch ex As SqlException
-            Ejecuta("master", "IF DB_ID('CONFIG') IS NOT NULL DROP DATABASE CONFIG")
-            Ejecuta("master", "CREATE DATABASE CONFIG")
-            Carga_Guion("CONFIG", "CONFIG.SQL")
-        End Try
-        If Not Con_Pantallas Or Not Preparado Then Carga_Guion("CONFIG", "CONFIG.RELOJ.SQL")
+        Prepara_Config()
         If Not Preparado Then
             Ejecuta("master", "IF DB_ID('RELOJ') IS NOT NULL DROP DATABASE RELOJ")
             Ejecuta("master", "CREATE DATABASE RELOJ")

@@ -18,12 +18,6 @@ Public Class VersionTests
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
     End Sub
 
-    Private Shared Function Conexion(ByVal Catalogo As String) As String
-        Dim Puerto As String = Environment.GetEnvironmentVariable("MELTAVIA_SQL_PORT")
-        If String.IsNullOrEmpty(Puerto) Then Puerto = "1433"
-        Return "Data Source=127.0.0.1," & Puerto & ";Initial Catalog=" & Catalogo & ";User ID=sa;Password=sa;Workstation ID=ADMIN"
-    End Function
-
     Private Shared Function Plantilla() As String
         Return Ruta_Fuente("src", "WSOFYS-7", "VACIA12.bak")
     End Function
