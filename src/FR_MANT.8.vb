@@ -491,7 +491,7 @@ Partial Public Class FR_MANT
                                 ' This file is loaded without the Existe_fic check used in the
                                 ' fallback below, so the path must exist. Image.FromFile throws
                                 ' otherwise.
-                                Bot.Image = Image.FromFile(FichCol)
+                                Bot.Image = Image.FromFile(Replace(FichCol, "\", IO.Path.DirectorySeparatorChar))
                                 Cogido1 = True
                             End If
                         End If
@@ -958,11 +958,11 @@ Partial Public Class FR_MANT
                             If Mid$(Bot.Nombre, 1, 5) <> "N_MES" Then
                                 ' Image.FromFile keeps the file open for as long as the image
                                 ' exists.
-                                Bot.Image = Image.FromFile(FichCol)
+                                Bot.Image = Image.FromFile(Replace(FichCol, "\", IO.Path.DirectorySeparatorChar))
                                 Cogido1 = True
                             Else
                                 Cogido1 = True
-                                Bot.BackgroundImage = Image.FromFile(FichCol)
+                                Bot.BackgroundImage = Image.FromFile(Replace(FichCol, "\", IO.Path.DirectorySeparatorChar))
                                 Bot.BackgroundImageLayout = ImageLayout.Stretch
                                 Bot.ImageAlign = ContentAlignment.MiddleRight
                                 Bot.TextAlign = ContentAlignment.MiddleLeft
