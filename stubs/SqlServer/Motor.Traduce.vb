@@ -1274,27 +1274,15 @@ Partial Public Class Motor
                         setCols.Add(col.Nombre)
                     Next
                     sql = "UPDATE " & Fisico(o) & " AS " & Q(al.ToUpperInvariant()) & " SET " & String.Join(", ", sets)
-                    Dim donde = If(up.WhereClause Is Nothing, "", " WHERE " & Bool(up.WhereClause.SearchCondition))
-                    Dim lim = LimiteDml(up.TopRowFilter)
-                    If lim <> "" Then
-                        sql &= " WHERE rowid IN (SELECT " & Q(al.ToUpperInvariant()) & ".rowid FROM " & Fisico(o) & " AS " & Q(al.ToUpperInvariant()) & donde & lim & ")"
-                    Else
-                        sql &= donde
-                    End If
+                    sql &= FiltroDml(o, Q(al.ToUpperInvariant()), up.WhereClause, up.TopRowFilter)
                 Finally
                     Ambitos.RemoveAt(Ambitos.Count - 1)
                 End Try
             Else
                 Ambitos.Add(New Ambito)
                 Try
-                    Dim desde = String.Join(", ", up.FromClause.TableReferences.Select(Function(t) TablaRef(t)))
-                    Dim f = FuenteDestino(nt)
-                    If f Is Nothing Then
-                        Dim t0 = TablaDestino(nt)
-                        f = New Fuente With {.Apodo = nombreT, .Ref = Q(nombreT.ToUpperInvariant()), .Columnas = t0.Columnas, .Tabla = t0}
-                        Registra(f)
-                        desde = Fisico(t0) & " AS " & f.Ref & ", " & desde
-                    End If
+                    Dim desde As String = Nothing
+                    Dim f = FuenteDestino(nt, up.FromClause, desde)
                     o = f.Tabla
                     Dim exprs As New List(Of String)
                     Dim i = 0
@@ -1345,12 +1333,28 @@ Partial Public Class Motor
             Return Conv(x, col.Tipo)
         End Function
 
-        ''' <summary>The FROM source an UPDATE or DELETE names as its target (by alias or table name).</summary>
-        Private Function FuenteDestino(nt As NamedTableReference) As Fuente
+        ''' <summary>The WHERE of an UPDATE or DELETE of one table (apodo: its reference), its TOP/ROWCOUNT limit as a rowid sub-select.</summary>
+        Private Function FiltroDml(o As Objeto, apodo As String, w As WhereClause, top As TopRowFilter) As String
+            Dim donde = If(w Is Nothing, "", " WHERE " & Bool(w.SearchCondition))
+            Dim lim = LimiteDml(top)
+            If lim = "" Then Return donde
+            Return " WHERE rowid IN (SELECT " & apodo & ".rowid FROM " & Fisico(o) & " AS " & apodo & donde & lim & ")"
+        End Function
+
+        ''' <summary>The target of an UPDATE or DELETE with a FROM: the source the FROM names it by (alias or table
+        ''' name), else the table joined in front of the FROM's list; desde is the FROM text to use.</summary>
+        Private Function FuenteDestino(nt As NamedTableReference, de As FromClause, ByRef desde As String) As Fuente
+            desde = String.Join(", ", de.TableReferences.Select(Function(t) TablaRef(t)))
             Dim n = nt.SchemaObject.BaseIdentifier.Value
             Dim fs = Ambitos.Last().Fuentes
             Dim f = fs.FirstOrDefault(Function(x) String.Equals(x.Apodo, n, StringComparison.OrdinalIgnoreCase) AndAlso x.Tabla IsNot Nothing)
-            If f Is Nothing Then Return Nothing
+            If f Is Nothing Then
+                Dim t0 = TablaDestino(nt)
+                f = New Fuente With {.Apodo = n, .Ref = Q(n.ToUpperInvariant()), .Columnas = t0.Columnas, .Tabla = t0}
+                Registra(f)
+                desde = Fisico(t0) & " AS " & f.Ref & ", " & desde
+                Return f
+            End If
             If f.Tabla.Tipo <> "U" Then Throw New ErrorTsql(4405, "La vista o función '" & f.Tabla.Nombre & "' no es actualizable porque la modificación afecta a varias tablas base.", True)
             Return f
         End Function
@@ -1367,27 +1371,15 @@ Partial Public Class Motor
                 Registra(New Fuente With {.Apodo = al, .Ref = Q(al.ToUpperInvariant()), .Columnas = o.Columnas, .Tabla = o})
                 Try
                     sql = "DELETE FROM " & Fisico(o) & " AS " & Q(al.ToUpperInvariant())
-                    Dim donde = If(de.WhereClause Is Nothing, "", " WHERE " & Bool(de.WhereClause.SearchCondition))
-                    Dim lim = LimiteDml(de.TopRowFilter)
-                    If lim <> "" Then
-                        sql &= " WHERE rowid IN (SELECT " & Q(al.ToUpperInvariant()) & ".rowid FROM " & Fisico(o) & " AS " & Q(al.ToUpperInvariant()) & donde & lim & ")"
-                    Else
-                        sql &= donde
-                    End If
+                    sql &= FiltroDml(o, Q(al.ToUpperInvariant()), de.WhereClause, de.TopRowFilter)
                 Finally
                     Ambitos.RemoveAt(Ambitos.Count - 1)
                 End Try
             Else
                 Ambitos.Add(New Ambito)
                 Try
-                    Dim desde = String.Join(", ", de.FromClause.TableReferences.Select(Function(t) TablaRef(t)))
-                    Dim f = FuenteDestino(nt)
-                    If f Is Nothing Then
-                        Dim t0 = TablaDestino(nt)
-                        f = New Fuente With {.Apodo = nombreT, .Ref = Q(nombreT.ToUpperInvariant()), .Columnas = t0.Columnas, .Tabla = t0}
-                        Registra(f)
-                        desde = Fisico(t0) & " AS " & f.Ref & ", " & desde
-                    End If
+                    Dim desde As String = Nothing
+                    Dim f = FuenteDestino(nt, de.FromClause, desde)
                     o = f.Tabla
                     Dim interior = "SELECT " & f.Ref & ".rowid FROM " & desde
                     If de.WhereClause IsNot Nothing Then interior &= " WHERE " & Bool(de.WhereClause.SearchCondition)
