@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Imports System.Drawing
 
 ''' <summary>
@@ -12,39 +11,19 @@ Public Class DatosTests
     Private ReadOnly Clv_Antes As DataSet = Clv
     Private ReadOnly Ds_Fic_Antes As DataSet = Ds_Fic
 
-    Private Shared Function Conexion() As String
-        Dim Puerto As String = Environment.GetEnvironmentVariable("MELTAVIA_SQL_PORT")
-        If String.IsNullOrEmpty(Puerto) Then Puerto = "1433"
-        Return "Data Source=127.0.0.1," & Puerto & ";Initial Catalog=DATOS;User ID=sa;Password=sa;Workstation ID=ADMIN"
-    End Function
-
     Private Shared Function Lee(ByVal Sentencia As String) As Object
-        Using Cn As New SqlConnection(Conexion()), Cmd As New SqlCommand(Sentencia, Cn)
-            Cn.Open()
-            Return Cmd.ExecuteScalar()
-        End Using
-    End Function
-
-    Private Shared Function Plantilla() As String
-        Dim Carpeta As New IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not IO.File.Exists(IO.Path.Combine(Carpeta.FullName, "src", "WSOFYS-7", "VACIA12.bak"))
-            Carpeta = Carpeta.Parent
-        End While
-        Return IO.Path.Combine(Carpeta.FullName, "src", "WSOFYS-7", "VACIA12.bak")
+        Return Ejecuta("DATOS", Sentencia)
     End Function
 
     Public Sub New()
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
-        Using Cn As New SqlConnection(Replace(Conexion(), "Initial Catalog=DATOS", "Initial Catalog=master")), Cmd As New SqlCommand("RESTORE DATABASE DATOS FROM DISK = '" & Plantilla() & "' WITH REPLACE", Cn)
-            Cn.Open()
-            Cmd.ExecuteNonQuery()
-        End Using
+        Ejecuta("master", "RESTORE DATABASE DATOS FROM DISK = '" & Fichero_Programa("VACIA12.bak") & "' WITH REPLACE")
         Lee("CREATE TABLE TST (CODTST INT NOT NULL, NOMTST VARCHAR(30), IMPTST DECIMAL(10,2), FECTST DATETIME, ESTTST CHAR(1) DEFAULT 'N', IMATST IMAGE)")
         Lee("INSERT INTO TST (CODTST, NOMTST, IMPTST) VALUES (1, 'UNO', 10.5)")
         SqlServer = True
         Glo_Catalogo = "DATOS"
         Glo_Usu = "ADMIN"
-        SqlDatos = Conexion()
+        SqlDatos = Conexion("DATOS")
         Haz_Susti_Tablas = False
         Permiso_Solo_Consultas = False
         Siempre_Abierta = False
@@ -71,8 +50,8 @@ Public Class DatosTests
         Dim Ds As DataSet = Datos.Sel("SELECT CODTST, NOMTST, IMPTST FROM TST WHERE NOMTST = ""PRIMERO""")
         Assert.Equal(1, Ds.Tables(0).Rows.Count)
         Assert.Equal(10.5, Valor(Ds.Tables(0).Rows(0)("IMPTST")))
-        Assert.Equal("PRIMERO", Trim(Datos.Sql_Sel_Dr_CnnStr("SELECT NOMTST FROM TST WHERE CODTST = 1", Conexion())))
-        Assert.Null(Datos.Sql_Sel_Dr_CnnStr("SELECT FECTST FROM TST WHERE CODTST = 1", Conexion()))
+        Assert.Equal("PRIMERO", Trim(Datos.Sql_Sel_Dr_CnnStr("SELECT NOMTST FROM TST WHERE CODTST = 1", Conexion("DATOS"))))
+        Assert.Null(Datos.Sql_Sel_Dr_CnnStr("SELECT FECTST FROM TST WHERE CODTST = 1", Conexion("DATOS")))
     End Sub
 
     ''' <summary>

@@ -36,6 +36,30 @@ Public Class Vigilante
     End Sub
 End Class
 
+''' <summary>Answers every dialog the program opens while it runs, and keeps its text.</summary>
+Public Class Contestador
+    Implements IDisposable
+    Public ReadOnly Avisos As New List(Of String)
+    Private ReadOnly Respuesta As DialogResult
+    Private WithEvents Reloj As New Timer With {.Interval = 100}
+    Public Sub New(Optional ByVal Respuesta As DialogResult = DialogResult.Yes)
+        Me.Respuesta = Respuesta
+        Reloj.Start()
+    End Sub
+    Private Sub Reloj_Tick(sender As Object, e As EventArgs) Handles Reloj.Tick
+        For Each Ventana As Form In Application.OpenForms.Cast(Of Form).ToArray()
+            If Ventana.Modal Then
+                Dim Texto = Ventana.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
+                Avisos.Add(If(Texto Is Nothing, Ventana.Text, CStr(Texto.GetValue(Ventana))))
+                Ventana.DialogResult = Respuesta
+            End If
+        Next
+    End Sub
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Reloj.Dispose()
+    End Sub
+End Class
+
 ''' <summary>
 ''' The SQL Server stand-in the tests share (127.0.0.1, port MELTAVIA_SQL_PORT, 1433 when unset),
 ''' and its catalog CONFIG as start.sh makes it.
@@ -49,12 +73,13 @@ Public Module Servidor
         Return "Data Source=127.0.0.1," & Puerto & ";Initial Catalog=" & Catalogo & ";User ID=sa;Password=sa;Workstation ID=ADMIN"
     End Function
 
-    Public Sub Ejecuta(ByVal Catalogo As String, ByVal Sentencia As String)
+    ''' <summary>Runs a batch in a catalog; the first value it reads, if any.</summary>
+    Public Function Ejecuta(ByVal Catalogo As String, ByVal Sentencia As String) As Object
         Using Cn As New SqlClient.SqlConnection(Conexion(Catalogo)), Cmd As New SqlClient.SqlCommand(Sentencia, Cn)
             Cn.Open()
-            Cmd.ExecuteNonQuery()
+            Return Cmd.ExecuteScalar()
         End Using
-    End Sub
+    End Function
 
     ''' <summary>A file the program ships in src/WSOFYS-7.</summary>
     Public Function Fichero_Programa(ByVal Nombre As String) As String
@@ -76,6 +101,11 @@ Public Module Servidor
                 Lote.AppendLine(Linea)
             End If
         Next
+    End Sub
+
+    ''' <summary>Runs a routine of a screen, private ones too.</summary>
+    Public Sub Llama(ByVal Panta As FR_MANT, ByVal Rutina As String, ByVal ParamArray Argumentos() As Object)
+        GetType(FR_MANT).GetMethod(Rutina, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(Panta, Argumentos)
     End Sub
 
     ''' <summary>Catalog CONFIG with the screens of all the jobs, made once a run.</summary>

@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Imports System.Net.Http
 Imports System.Threading
 
@@ -42,23 +41,9 @@ Public Class ExterioresTests
         Directory.Delete(RAIZ_FTP & Carpeta, True)
     End Sub
 
-    Private Shared Function Ejecuta(ByVal Catalogo As String, ByVal Sentencia As String) As Object
-        Using Cn As New SqlConnection(Conexion(Catalogo)), Cmd As New SqlCommand(Sentencia, Cn)
-            Cn.Open()
-            Return Cmd.ExecuteScalar()
-        End Using
-    End Function
-
     ''' <summary>Company EXTERIORES, new from the template, opened as the login opens one.</summary>
     Private Shared Sub Empresa_Nueva()
-        Dim Carpeta As New DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not File.Exists(Path.Combine(Carpeta.FullName, "src", "WSOFYS-7", "VACIA12.bak"))
-            Carpeta = Carpeta.Parent
-        End While
-        Using Cn As New SqlConnection(Conexion("master")), Cmd As New SqlCommand("RESTORE DATABASE EXTERIORES FROM DISK = '" & Path.Combine(Carpeta.FullName, "src", "WSOFYS-7", "VACIA12.bak") & "' WITH REPLACE", Cn)
-            Cn.Open()
-            Cmd.ExecuteNonQuery()
-        End Using
+        Ejecuta("master", "RESTORE DATABASE EXTERIORES FROM DISK = '" & Fichero_Programa("VACIA12.bak") & "' WITH REPLACE")
         SqlServer = True
         Glo_Catalogo = "EXTERIORES"
         SqlDatos = Conexion("EXTERIORES")
@@ -191,7 +176,6 @@ Public Class ExterioresTests
     <Fact>
     Public Sub Traspaso_por_fichero_devuelve_las_filas_enviadas()
         PantallasTests.Prepara()
-        Carga_Config_Pantallas()
         Dim Fam As Func(Of String, Object) = Function(Sentencia) Ejecuta("PANTALLAS", Sentencia)
         Fam("DELETE FROM FAM WHERE CODFAM > 90")
         Fam("INSERT INTO FAM (CODFAM, NOMFAM, COMFAM) VALUES (91, 'FRUTA', 'X')")

@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-Imports System.Reflection
 Imports System.Text.RegularExpressions
 
 ''' <summary>
@@ -16,10 +14,7 @@ Public Class Negocio2Tests
     Private ReadOnly Glo_Path_Antes As String = Glo_Path
 
     Private Shared Function E(ByVal Sentencia As String, Optional ByVal Catalogo As String = "NEGOCIO2") As Object
-        Using Cn As New SqlConnection(Conexion(Catalogo)), Cmd As New SqlCommand(Sentencia, Cn)
-            Cn.Open()
-            Return Cmd.ExecuteScalar()
-        End Using
+        Return Ejecuta(Catalogo, Sentencia)
     End Function
 
     ''' <summary>The tables the jobs read and write, with the columns they use.</summary>
@@ -99,35 +94,6 @@ Public Class Negocio2Tests
         Glo_Path = Glo_Path_Antes
         Directory.Delete(Carpeta, True)
     End Sub
-
-    ''' <summary>A data file that ships with the program (src/WSOFYS-7).</summary>
-    Private Shared Sub Llama(ByVal Panta As FR_MANT, ByVal Rutina As String, ByVal ParamArray Argumentos() As Object)
-        GetType(FR_MANT).GetMethod(Rutina, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(Panta, Argumentos)
-    End Sub
-
-    ''' <summary>Answers every dialog the program opens while it runs, and keeps its text.</summary>
-    Private Class Contestador
-        Implements IDisposable
-        Public ReadOnly Avisos As New List(Of String)
-        Private ReadOnly Respuesta As DialogResult
-        Private WithEvents Reloj As New Timer With {.Interval = 100}
-        Public Sub New(Optional ByVal Respuesta As DialogResult = DialogResult.Yes)
-            Me.Respuesta = Respuesta
-            Reloj.Start()
-        End Sub
-        Private Sub Reloj_Tick(sender As Object, e As EventArgs) Handles Reloj.Tick
-            For Each Ventana As Form In Application.OpenForms.Cast(Of Form).ToArray()
-                If Ventana.Modal Then
-                    Dim Texto = Ventana.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
-                    Avisos.Add(If(Texto Is Nothing, Ventana.Text, CStr(Texto.GetValue(Ventana))))
-                    Ventana.DialogResult = Respuesta
-                End If
-            Next
-        End Sub
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Reloj.Dispose()
-        End Sub
-    End Class
 
     Private Shared Sub Cliente(ByVal Codigo As Integer)
         E("INSERT INTO CLI (CODCLI, NOMCLI, FPACLI, AGECLI, DCOCLI, DPPCLI, DESCLI, IVACLI, REQCLI, DIXCLI, TARCLI, TTACLI) VALUES (" & Codigo & ", 'CLIENTE " & Codigo & "', 1, 1, 0, 0, 0, 'S', 'N', 1, 0, 0)")

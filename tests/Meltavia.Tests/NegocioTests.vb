@@ -1,6 +1,3 @@
-Imports System.Data.SqlClient
-Imports System.Reflection
-
 ''' <summary>
 ''' The business routines (J40, J41, J43) through the program's own code, and the rules they rest
 ''' on: prices, counters and document totals. Catalog NEGOCIO of the SQL Server stand-in
@@ -9,10 +6,7 @@ Imports System.Reflection
 Public Class NegocioTests
 
     Private Shared Function E(ByVal Sentencia As String, Optional ByVal Catalogo As String = "NEGOCIO") As Object
-        Using Cn As New SqlConnection(Conexion(Catalogo)), Cmd As New SqlCommand(Sentencia, Cn)
-            Cn.Open()
-            Return Cmd.ExecuteScalar()
-        End Using
+        Return Ejecuta(Catalogo, Sentencia)
     End Function
 
     Private Shared ReadOnly Tablas As String() = {
@@ -44,7 +38,7 @@ Public Class NegocioTests
         For Each T As String In Tablas
             E("CREATE TABLE " & T)
         Next
-        Dim Plantilla As String = IO.File.ReadAllText(Fichero_Plantilla())
+        Dim Plantilla As String = IO.File.ReadAllText(Fichero_Programa("VACIA12.bak"))
         Dim Inicio As Integer = Plantilla.IndexOf("CREATE PROCEDURE PA_CONTADOR_ACU")
         E(Plantilla.Substring(Inicio, Plantilla.IndexOf(vbLf & "GO", Inicio) - Inicio))
         For Each P As String In {"IV1|21", "RQ1|5.2", "WAL|1", "FABTIPORD|FAB", "CFAALMORI|!P-WAL"}
@@ -69,34 +63,6 @@ Public Class NegocioTests
         Next
     End Sub
 
-    Private Shared Function Fichero_Plantilla() As String
-        Dim Carpeta As New IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-        While Not IO.File.Exists(IO.Path.Combine(Carpeta.FullName, "src", "WSOFYS-7", "VACIA12.bak"))
-            Carpeta = Carpeta.Parent
-        End While
-        Return IO.Path.Combine(Carpeta.FullName, "src", "WSOFYS-7", "VACIA12.bak")
-    End Function
-
-    Private Shared Sub Llama(ByVal Panta As FR_MANT, ByVal Rutina As String, ByVal ParamArray Argumentos() As Object)
-        GetType(FR_MANT).GetMethod(Rutina, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(Panta, Argumentos)
-    End Sub
-
-    ''' <summary>Answers Yes to every dialog the program opens while it runs.</summary>
-    Private Class Contestador
-        Implements IDisposable
-        Private WithEvents Reloj As New Timer With {.Interval = 100}
-        Public Sub New()
-            Reloj.Start()
-        End Sub
-        Private Sub Reloj_Tick(sender As Object, e As EventArgs) Handles Reloj.Tick
-            For Each Ventana As Form In Application.OpenForms.Cast(Of Form).ToArray()
-                If Ventana.Modal Then Ventana.DialogResult = DialogResult.Yes
-            Next
-        End Sub
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Reloj.Dispose()
-        End Sub
-    End Class
 
     Private Shared Sub Albaran(ByVal Tip As String, ByVal Num As Integer, ByVal Iva As String)
         E("INSERT INTO CAC (DOCCAC, TIPCAC, NUMCAC, CLICAC, FECCAC, ESTCAC, IVACAC, REQCAC, DCOCAC, DPPCAC) VALUES ('ALB', '" & Tip & "', " & Num & ", 1, '03/02/2025', 'P', '" & Iva & "', 'N', 10, 0)")

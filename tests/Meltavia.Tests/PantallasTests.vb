@@ -46,6 +46,9 @@ Public Class PantallasTests
         Carga_Tareas()
         Check_Ame(False)
         Carga_Teclado()
+        ' The screens' configuration as the login loads it, afresh: other tests put their own keys in Clv.
+        GetType(FR_INICIO).Assembly.GetType("Meltavia.Comun_Publico").GetField("Cargado_Para", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, "")
+        Carga_Config_Pantallas()
     End Sub
 
     ''' <summary>The answer the next question of the program gets, and the messages it showed.</summary>

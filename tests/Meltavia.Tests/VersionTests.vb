@@ -1,5 +1,3 @@
-Imports System.Data.SqlClient
-
 ''' <summary>
 ''' The company template and the upgrade at login (J5, J10): a catalog restored from the template
 ''' (VERSION 7.1112) reaches the last version through Check_Version, one step after another; a version
@@ -29,13 +27,6 @@ Public Class VersionTests
             Carpeta = Carpeta.Parent
         End While
         Return IO.Path.Combine(Carpeta.FullName, IO.Path.Combine(Partes))
-    End Function
-
-    Private Shared Function Ejecuta(ByVal Catalogo As String, ByVal Sentencia As String) As Object
-        Using Cn As New SqlConnection(Conexion(Catalogo)), Cmd As New SqlCommand(Sentencia, Cn)
-            Cn.Open()
-            Return Cmd.ExecuteScalar()
-        End Using
     End Function
 
     ''' <summary>A new company from the template (or another base), opened by the program as the login opens one.</summary>
