@@ -936,8 +936,7 @@ Partial Public Class Motor
         Catch ex As ErrorTsql
             res.Add(Mensaje(ex))
         Finally
-            Cierra2(E2)
-            Sesiones.Remove(E2)
+            Cierra(s2)
         End Try
         Dim errores = res.Where(Function(r) r.Mensaje IsNot Nothing AndAlso r.Mensaje.Severidad > 10).ToList()
         For Each r In errores : ctx.Resultados.Add(r) : Next
@@ -947,15 +946,6 @@ Partial Public Class Motor
         Dim paginas = CInt(New FileInfo(cat.Archivo).Length \ 8192)
         ctx.Resultados.Add(New ResultadoSql With {.Mensaje = New ErrorSql With {.Numero = 4035, .Severidad = 0, .Texto = "Se procesaron " & paginas & " páginas para la base de datos '" & cat.Nombre & "', archivo '" & cat.Nombre & "_Data' en el archivo 1."}})
         ctx.Resultados.Add(New ResultadoSql With {.Mensaje = New ErrorSql With {.Numero = 3014, .Severidad = 0, .Texto = "RESTORE DATABASE procesó correctamente " & paginas & " páginas en 0.100 segundos (1.000 MB/s)."}})
-    End Sub
-
-    Private Sub Cierra2(E2 As EstadoSesion)
-        Try
-            For Each c In E2.Comandos.Values : c.Dispose() : Next
-            If E2.Cn IsNot Nothing Then E2.Cn.Dispose()
-        Catch
-        End Try
-        E2.Cn = Nothing
     End Sub
 
     ''' <summary>A client's path (backslashes, maybe a drive letter) as a file of this machine, found without regard to case.</summary>

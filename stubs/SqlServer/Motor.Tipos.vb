@@ -556,13 +556,6 @@ Partial Public Class Motor
             If (hacia.Nombre = "char" OrElse hacia.Nombre = "nchar") AndAlso hacia.Longitud > 0 Then s = s.PadRight(hacia.Longitud)
             Return s
         End If
-        If hacia.EsEntero AndAlso TypeOf v Is String Then
-            Dim s = TextoNumero(CStr(v))
-            Dim l As Long
-            If s <> "" AndAlso Not Long.TryParse(s, NumberStyles.AllowLeadingSign, Inv, l) Then
-                Throw New ErrorTsql(245, "Error de conversión al convertir el valor varchar '" & CStr(v) & "' al tipo de datos " & hacia.Nombre & ".")
-            End If
-        End If
         If hacia.EsEntero AndAlso (TypeOf v Is Double OrElse TypeOf v Is Decimal) AndAlso desde IsNot Nothing AndAlso Not desde.EsFlotante Then
             Return Convierte(Math.Truncate(ADecimal(v)), hacia)
         End If

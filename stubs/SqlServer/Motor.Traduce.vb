@@ -891,7 +891,7 @@ Partial Public Class Motor
                     Dim x = a(0), y = a(1)
                     Dim t = If(x.Tipo, y.Tipo)
                     Return New ExprT("ifnull(" & x.Sql & ", " & Conv(y, If(x.Tipo, y.Tipo)) & ")", t)
-                Case "GETDATE", "SYSDATETIME", "CURRENT_TIMESTAMP"
+                Case "GETDATE", "SYSDATETIME"
                     Return New ExprT("tsql_getdate()", TipoT.Fecha)
                 Case "GETUTCDATE", "SYSUTCDATETIME"
                     Return New ExprT("tsql_getutcdate()", TipoT.Fecha)
@@ -902,12 +902,6 @@ Partial Public Class Motor
                 Case "SUBSTRING"
                     Dim x = a(0)
                     Return New ExprT("substr(" & Txt(x) & ", " & a(1).Sql & ", " & a(2).Sql & ")", TipoTexto(x))
-                Case "LEFT"
-                    Dim x = a(0)
-                    Return New ExprT("substr(" & Txt(x) & ", 1, " & a(1).Sql & ")", TipoTexto(x))
-                Case "RIGHT"
-                    Dim x = Relleno(a(0))
-                    Return New ExprT("tsql_right(" & Txt(x) & ", " & a(1).Sql & ")", TipoTexto(x))
                 Case "LTRIM"
                     Dim x = a(0)
                     Return New ExprT("ltrim(" & Txt(x) & ", ' ')", TipoTexto(x))
@@ -995,9 +989,9 @@ Partial Public Class Motor
                     Return New ExprT("tsql_db_name(" & a(0).Sql & ")", New TipoT("nvarchar", 128))
                 Case "DB_ID"
                     Return New ExprT("tsql_db_id(" & If(n = 0, L(Cat.Nombre), a(0).Sql) & ")", New TipoT("smallint"))
-                Case "USER_NAME", "CURRENT_USER", "USER"
+                Case "USER_NAME"
                     Return New ExprT("'dbo'", New TipoT("nvarchar", 128))
-                Case "SUSER_SNAME", "SUSER_NAME", "SYSTEM_USER"
+                Case "SUSER_SNAME", "SUSER_NAME"
                     Return New ExprT(L(If(Est.Sesion?.Usuario, "sa")), New TipoT("nvarchar", 128))
                 Case "HOST_NAME"
                     Return New ExprT(L(If(Est.Sesion?.Estacion, "")), New TipoT("nvarchar", 128))
@@ -1028,12 +1022,6 @@ Partial Public Class Motor
                     If nombre = "SUM" Then Return New ExprT("sum(" & dist & nx.Sql & ")", t)
                     If t.EsEntero Then Return New ExprT("CAST(avg(" & dist & nx.Sql & ") AS INTEGER)", t)
                     Return New ExprT("avg(" & dist & nx.Sql & ")", t)
-                Case "IIF"
-                    Throw New ErrorTsql(102, "IIF no admitido.", True)
-                Case "COALESCE"
-                    Dim xs = ps.Select(Function(z) Ex(z)).ToList()
-                    Dim t = TipoComun(xs, Nothing)
-                    Return New ExprT("coalesce(" & String.Join(", ", xs.Select(Function(z) Conv(z, t))) & ")", t)
             End Select
             Throw New ErrorTsql(195, "'" & f.FunctionName.Value & "' no es un nombre de función integrada reconocido.", True)
         End Function
