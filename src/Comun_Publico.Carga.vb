@@ -94,14 +94,7 @@ Partial Module Comun_Publico
     Public Sub Check_Ame(ByVal Avisa As Boolean)
         DsAME = New DataSet
         Try
-            Using Cn As New SqlClient.SqlConnection(Conexion_Config_Sql())
-                Using Cm As New SqlClient.SqlCommand("SELECT * FROM AME WHERE CODAME = @P0", Cn)
-                    Cm.Parameters.AddWithValue("@P0", Glo_Catalogo)
-                    Using Da As New SqlClient.SqlDataAdapter(Cm)
-                        Da.Fill(DsAME)
-                    End Using
-                End Using
-            End Using
+            DsAME = Lee_Sql("SELECT * FROM AME WHERE CODAME = @P0", Conexion_Config_Sql(), Glo_Catalogo)
         Catch ex As Exception
             Depura("Check_Ame: " & ex.Message, False)
         End Try

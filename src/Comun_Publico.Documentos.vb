@@ -139,7 +139,7 @@ Partial Module Comun_Publico
 
     ' --- Lines and totals ----------------------------------------------------------------
 
-    Private Function Col(Fila As DataRow, Columna As String) As Double
+    Friend Function Col(Fila As DataRow, Columna As String) As Double
         If Fila.Table.Columns.Contains(Columna) Then Return Valor(Fila(Columna))
         Return 0
     End Function
@@ -532,13 +532,8 @@ Partial Module Comun_Publico
         Dim Orden As String = " ORDER BY LOTARA"
         If Por_Caducidad = "S" Then Orden = " ORDER BY CADARA, LOTARA"
         Ds = Datos.Sel_Parametros("SELECT LOTARA, ENTARA - SALARA AS EXIS, PESARA AS PESO FROM ARA WHERE ARTARA = @P0 AND ALMARA = @P1 AND ENTARA - SALARA > 0 AND LOTARA <> ''" & Orden,
-                                  Cadena(Articulo), Almacen_Valor(Almacen))
+                                  Cadena(Articulo), Datos.Almacen_Clave(Almacen))
     End Sub
-
-    Private Function Almacen_Valor(Almacen As Object) As Object
-        If InStr(Accesos_Varios, "ALMACENALFA=1") > 0 Then Return Cadena(Almacen)
-        Return Valor(Almacen)
-    End Function
 
     ' Saves a line of table Fic taking its units from the lots with stock, the oldest first: one
     ' line per lot until the quantity (the weight when sold by kilo) is covered; what no lot
@@ -612,7 +607,7 @@ Partial Module Comun_Publico
             Valores.Add(Peso)
         End If
         Sentencia &= " WHERE ARTARA = @P" & Valores.Count & " AND ALMARA = @P" & (Valores.Count + 1) & " AND LOTARA = @P" & (Valores.Count + 2)
-        Valores.AddRange({Cadena(Articulo), Almacen_Valor(Almacen), Cadena(Lote)})
+        Valores.AddRange({Cadena(Articulo), Datos.Almacen_Clave(Almacen), Cadena(Lote)})
         Datos.Sql_Parametros(Sentencia, Valores.ToArray)
         Depura("Regulariza stock " & Concepto & ": " & Cadena(Articulo) & " alm " & Cadena(Almacen) & " lote " & Cadena(Lote) & " diferencia " & Valor_Update(Diferencia), False)
     End Sub
@@ -699,7 +694,7 @@ Partial Module Comun_Publico
                     Pon(Rw, "DESDF2", Art.Tables(0).Rows(0)("DESART"))
                     Pon(Rw, "PREDF2", Valor(Art.Tables(0).Rows(0)("UPCART")))
                 End If
-                Pon(Rw, "ALMDF2", Almacen_Valor(Almacen))
+                Pon(Rw, "ALMDF2", Datos.Almacen_Clave(Almacen))
                 Pon(Rw, "FECDF2", If(IsDate(Producto("FECDF1")), Producto("FECDF1"), Today))
                 Pon(Rw, "CANDF2", Valor(Producto("CANDF1")) * Col(Componente, "CANDES"))
                 Pon(Rw, "PESDF2", Valor(Producto("PESDF1")) * Col(Componente, "PESDES"))

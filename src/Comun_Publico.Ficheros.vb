@@ -63,14 +63,14 @@ Partial Module Comun_Publico
 
     ''' <summary>The last part of a path: the file or folder name.</summary>
     Public Function Nombre_Fichero(ByVal Ruta As String) As String
-        Dim S As String = Replace(Cadena_Entera(Ruta), "/", "\")
+        Dim S As String = Replace(RCadena(Ruta), "/", "\")
         If S.EndsWith("\") Then S = S.Substring(0, S.Length - 1)
         Return Mid(S, InStrRev(S, "\") + 1)
     End Function
 
     ''' <summary>The folder part of a path, with its last backslash.</summary>
     Public Function Path_Fichero(ByVal Ruta As String) As String
-        Dim S As String = Replace(Cadena_Entera(Ruta), "/", "\")
+        Dim S As String = Replace(RCadena(Ruta), "/", "\")
         Return Left(S, InStrRev(S, "\"))
     End Function
 

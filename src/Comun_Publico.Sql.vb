@@ -224,13 +224,7 @@ Partial Module Comun_Publico
         Dim Nombre As String = Partes(2)
         Try
             Using Cn As New SqlConnection(Conexion_Config_Sql())
-                Dim Lee As New SqlCommand("SELECT SELLIS, NSELIS, TSELIS FROM LIS WHERE FRMLIS = @P0 AND NOMLIS = @P1", Cn)
-                Lee.Parameters.AddWithValue("@P0", Pantalla)
-                Lee.Parameters.AddWithValue("@P1", Nombre)
-                Dim T As New DataTable
-                Using Da As New SqlDataAdapter(Lee)
-                    Da.Fill(T)
-                End Using
+                Dim T As DataTable = Lee_Sql("SELECT SELLIS, NSELIS, TSELIS FROM LIS WHERE FRMLIS = @P0 AND NOMLIS = @P1", Conexion_Config_Sql(), Pantalla, Nombre).Tables(0)
                 If T.Rows.Count = 0 Then Exit Sub
                 Dim Campos As String = Cadena(T.Rows(0)("SELLIS"))
                 If InStr("|" & UCase(Quita_Parentesis(Campos)) & "|", "|" & UCase(Campo) & "|") > 0 Then Exit Sub

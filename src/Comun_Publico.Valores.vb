@@ -60,16 +60,11 @@ Partial Module Comun_Publico
 
     '--- Splitting: the parts stand from index 1; index 0 stays empty.
     Private Function Partir(ByVal Texto As Object, ByVal Separador As String) As String()
-        Dim Trozos() As String = Split(Cadena_Entera(Texto), Separador)
+        Dim Trozos() As String = Split(RCadena(Texto), Separador)
         Dim Res(Trozos.Length) As String
         Res(0) = ""
         Array.Copy(Trozos, 0, Res, 1, Trozos.Length)
         Return Res
-    End Function
-
-    Private Function Cadena_Entera(ByVal Dato As Object) As String
-        If Dato Is Nothing OrElse IsDBNull(Dato) Then Return ""
-        Return CStr(Dato)
     End Function
 
     ''' <summary>The fields of a "|" list, from index 1. A field that opens with a parenthesised group,
@@ -77,7 +72,7 @@ Partial Module Comun_Publico
     ''' in the middle of a field's text (the sub-select of a CONTXT, which its caller closes) protects
     ''' nothing.</summary>
     Public Function Get_Campos(ByVal Texto As Object) As String()
-        Dim Tira As String = Cadena_Entera(Texto)
+        Dim Tira As String = RCadena(Texto)
         Dim Cierre(Tira.Length) As Integer
         Dim Abiertos As New Stack(Of Integer)
         For i As Integer = 0 To Tira.Length - 1
@@ -126,7 +121,7 @@ Partial Module Comun_Publico
     ''' <summary>The parts of an action list "(A)(B)(C)", from index 1, each without its outer
     ''' parentheses; inner parentheses stay. Text with no parentheses is one part.</summary>
     Public Function Get_Partes(ByVal Texto As Object) As String()
-        Dim S As String = Cadena_Entera(Texto)
+        Dim S As String = RCadena(Texto)
         Dim Partes As New List(Of String)
         Partes.Add("")
         Dim Nivel As Integer = 0
@@ -146,14 +141,14 @@ Partial Module Comun_Publico
 
     ''' <summary>The text without one pair of outer parentheses.</summary>
     Public Function Quita_Parentesis(ByVal Texto As Object) As String
-        Dim S As String = Trim(Cadena_Entera(Texto))
+        Dim S As String = Trim(RCadena(Texto))
         If S.StartsWith("(") And S.EndsWith(")") And S.Length >= 2 Then Return S.Substring(1, S.Length - 2)
         Return S
     End Function
 
     ''' <summary>The text with its line breaks removed.</summary>
     Public Function Quita_Intros(ByVal Texto As Object) As String
-        Return Replace(Replace(Cadena_Entera(Texto), vbCr, ""), vbLf, "")
+        Return Replace(Replace(RCadena(Texto), vbCr, ""), vbLf, "")
     End Function
 
     ''' <summary>The text without line breaks, tabs and the field markers # and @.</summary>
@@ -243,7 +238,7 @@ Partial Module Comun_Publico
     ''' or, with an empty pattern and a length, as text cut or filled with spaces to that length.</summary>
     Public Function formato(ByVal Dato As Object, ByVal Patron As String, Optional ByVal Longitud As Integer = 0) As String
         If Patron = "" Then
-            Dim S As String = Cadena_Entera(Dato)
+            Dim S As String = RCadena(Dato)
             If Longitud > 0 Then S = Left(S & Space(Longitud), Longitud)
             Return S
         End If
@@ -280,15 +275,15 @@ Partial Module Comun_Publico
         Return Format(Valor(Dato), Patron)
     End Function
 
-    ''' <summary>An account code typed with a dot ("43.12") filled with zeros at the dot to the
-    ''' eight digits of an account: "43000012".</summary>
-    Public Function Puntet(ByVal Cuenta As Object) As String
-        Dim S As String = Trim(Cadena_Entera(Cuenta))
+    ''' <summary>An account code typed with a point or a comma ("43.12") filled with zeros at the point
+    ''' up to Largo digits, the eight of an account by default: "43000012". One without a point comes
+    ''' back as it was.</summary>
+    Public Function Puntet(ByVal Cuenta As Object, Optional ByVal Largo As Integer = 8) As String
+        Dim S As String = Replace(Trim(RCadena(Cuenta)), ",", ".")
         Dim P As Integer = InStr(S, ".")
-        If P = 0 Then Return S
-        Dim Largo As Integer = 8
+        If P = 0 Then Return RCadena(Cuenta)
         Dim Ini As String = Left(S, P - 1)
-        Dim Fin As String = Mid(S, P + 1)
+        Dim Fin As String = Replace(Mid(S, P + 1), ".", "")
         Dim Ceros As Integer = Largo - Len(Ini) - Len(Fin)
         If Ceros < 0 Then Ceros = 0
         Return Ini & New String("0"c, Ceros) & Fin

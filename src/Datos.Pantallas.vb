@@ -1,6 +1,17 @@
 ''' <summary>The reads the screens make: their lists and records, and the empty rows of a table.</summary>
 Partial Module Datos
 
+    ''' <summary>Fic with the logical table names of Fic_Logicos ("logical|physical|...") replaced
+    ''' by their physical ones.</summary>
+    Friend Function Fic_Fisico(ByVal Fic As String, ByVal Fic_Logicos As String) As String
+        If Cadena(Fic_Logicos) = "" Then Return Fic
+        Dim Pares() As String = Get_Campos(Fic_Logicos)
+        For I As Integer = 1 To UBound(Pares) - 1 Step 2
+            Fic = Replace(Fic, Pares(I), Pares(I + 1))
+        Next
+        Return Fic
+    End Function
+
     ''' <summary>
     ''' Reads "SELECT Columnas FROM Tablas [WHERE Condicion] Orden" (Orden brings its own ORDER BY)
     ''' into a DataSet whose table is "Table". Fic_Logicos "logical|physical|..." renames tables in
@@ -8,14 +19,8 @@ Partial Module Datos
     ''' </summary>
     Public Function Lee_Datos(ByVal Tablas As String, ByVal Columnas As String, ByVal Condicion As String, ByVal Parametros As String, ByVal Orden As String, ByVal Cnn As String, ByVal Fic_Logicos As String, ByRef Ultima_Select As String) As DataSet
         Dim Sentencia As String
-        Dim Pares() As String
 
-        If Cadena(Fic_Logicos) <> "" Then
-            Pares = Get_Campos(Fic_Logicos)
-            For I As Integer = 1 To UBound(Pares) - 1 Step 2
-                Tablas = Replace(Tablas, Pares(I), Pares(I + 1))
-            Next
-        End If
+        Tablas = Fic_Fisico(Tablas, Fic_Logicos)
         If Trim(Cadena(Columnas)) = "" Then Columnas = "*"
         Sentencia = "SELECT " & Trim(Columnas) & " FROM " & Tablas
         If Trim(Cadena(Condicion)) <> "" Then Sentencia = Sentencia & " WHERE " & Condicion

@@ -183,7 +183,7 @@ Partial Module Datos
     End Function
 
     ' Warehouse codes are numbers unless the company keeps them as text (ALMACENALFA=1).
-    Private Function Almacen_Clave(Almacen As Object) As Object
+    Friend Function Almacen_Clave(Almacen As Object) As Object
         If InStr(Accesos_Varios, "ALMACENALFA=1") > 0 Then Return T(Almacen)
         Return N(Almacen)
     End Function

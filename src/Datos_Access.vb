@@ -120,13 +120,7 @@ Partial Module Datos_Access
     ''' any other mode updates the row or inserts it when it is not there. Only the columns of the
     ''' table (named ending with its code), or those of Modificados, are written.</summary>
     Public Sub Access_Graba(ByVal Fic As String, ByVal Campos As DataRow, ByVal Alta_Modif_Solomodif As String, ByVal Cnn_Str As String, Optional ByRef Ha_grabado As Boolean = False, Optional ByRef Datos_Ant As Object = "", Optional ByVal Modificados As String = "", Optional ByVal Fic_Logicos As String = "")
-        Dim Tabla As String = Fic
-        If Fic_Logicos <> "" Then
-            Dim Pares() As String = Get_Campos(Fic_Logicos)
-            For I As Integer = 1 To UBound(Pares) - 1 Step 2
-                Tabla = Replace(Tabla, Pares(I), Pares(I + 1))
-            Next
-        End If
+        Dim Tabla As String = Datos.Fic_Fisico(Fic, Fic_Logicos)
         Dim Columnas As New List(Of String)
         For Each C As DataColumn In Campos.Table.Columns
             If C.DataType Is GetType(Byte()) Then Continue For
@@ -189,12 +183,7 @@ Partial Module Datos_Access
     Public Sub Access_Borra(ByVal Fic As String, ByVal Campos As DataTable, ByVal Claves As DataTable, ByVal ConnStr As String, ByRef Ha_Borrado As Boolean, ByVal Fic_Logicos As String)
         Ha_Borrado = False
         If Campos.Columns.Count = 0 Then Exit Sub
-        If Fic_Logicos <> "" Then
-            Dim Pares() As String = Get_Campos(Fic_Logicos)
-            For I As Integer = 1 To UBound(Pares) - 1 Step 2
-                Fic = Replace(Fic, Pares(I), Pares(I + 1))
-            Next
-        End If
+        Fic = Datos.Fic_Fisico(Fic, Fic_Logicos)
         Dim Cn As OleDbConnection = Conexion(ConnStr)
         Try
             Abre(Cn)

@@ -146,7 +146,7 @@ Partial Public Class FR_MANT
                 Dim Longitud As Integer = 10
                 Dim Campo As String = Replace(Replace(Trim(Parametros), "@", ""), "#", "")
                 If Existe_Texto(Campo) AndAlso Texto(Campo).MaxLength > 0 AndAlso Texto(Campo).MaxLength < 30 Then Longitud = Texto(Campo).MaxLength
-                Funcion_03 = Cuenta_Con_Ceros(Procesa_Funcion(Parametros), Longitud)
+                Funcion_03 = Puntet(Procesa_Funcion(Parametros), Longitud)
 
             Case "ASIGNACIO1=", "ASIGNACIO2="
                 ' ASIGNACION only when the field is blank (1) or holds zero (2).
@@ -209,18 +209,6 @@ Partial Public Class FR_MANT
         If InStr("XYZ", Mid(S, 1, 1)) > 0 Then Numero = InStr("XYZ", Mid(S, 1, 1)) - 1 & Mid(S, 2)
         If Not System.Text.RegularExpressions.Regex.IsMatch(Numero, "^[0-9]{1,8}$") Then Return Nif
         Return S & Mid(Letras, CInt(CLng(Numero) Mod 23) + 1, 1)
-    End Function
-
-    ''' <summary>An account typed with a point ("43.5") filled with zeros at the point up to Longitud
-    ''' digits ("4300000005"); one without a point comes back as it was.</summary>
-    Private Function Cuenta_Con_Ceros(ByVal Cuenta As String, ByVal Longitud As Integer) As String
-        Dim S As String = Replace(Trim(Cuenta), ",", ".")
-        Dim P As Integer = InStr(S, ".")
-        If P = 0 Then Return Cuenta
-        Dim Izq As String = Mid(S, 1, P - 1)
-        Dim Der As String = Replace(Mid(S, P + 1), ".", "")
-        If Len(Izq) + Len(Der) >= Longitud Then Return Izq & Der
-        Return Izq & New String("0"c, Longitud - Len(Izq) - Len(Der)) & Der
     End Function
 
 End Class

@@ -90,11 +90,6 @@ Partial Module Version7
         Return Valor(Pvs(T - 1))
     End Function
 
-    Private Function Col(Fila As DataRow, Columna As String) As Double
-        If Fila.Table.Columns.Contains(Columna) Then Return Valor(Fila(Columna))
-        Return 0
-    End Function
-
     ' A value lies in a range of the row; a range whose both ends are empty or zero is open.
     Private Function Dentro(R As DataRow, Desde As String, Hasta As String, Dato As Double) As Boolean
         If Not R.Table.Columns.Contains(Desde) Or Not R.Table.Columns.Contains(Hasta) Then Return True
@@ -533,35 +528,13 @@ Partial Module Version7
         For Each P In Con_Signo(Ant, Nue)
             Dim R As DataRow = P.Key
             Dim Vdl As String = If(R.Table.Columns.Contains("VDL" & Det), Cadena(R("VDL" & Det)), "")
-            Dim Unidades(Max_Tallas) As Double
-            For I As Integer = 1 To Max_Tallas
-                Unidades(I) = Col(R, "C" & Format(I, "00") & Det) * P.Value
-            Next
             If Len(Vdl) >= 18 AndAlso IsNumeric(Mid(Vdl, 8, 7)) AndAlso IsNumeric(Mid(Vdl, 15, 4)) AndAlso Valor(Mid(Vdl, 15, 4)) <> 0 Then
-                Dim Sentencia As New System.Text.StringBuilder("UPDATE " & Det & " SET ")
-                Dim Valores As New List(Of Object)
-                For I As Integer = 1 To Max_Tallas
-                    Dim S As String = "S" & Format(I, "00") & Det
-                    If I > 1 Then Sentencia.Append(", ")
-                    Sentencia.Append(S & " = ISNULL(" & S & ", 0) + @P" & Valores.Count)
-                    Valores.Add(Unidades(I))
-                Next
-                Sentencia.Append(" WHERE DOC" & Det & " = @P" & Valores.Count & " AND TIP" & Det & " = @P" & (Valores.Count + 1) & " AND SER" & Det & " = @P" & (Valores.Count + 2) & " AND NUM" & Det & " = @P" & (Valores.Count + 3) & " AND LIN" & Det & " = @P" & (Valores.Count + 4))
-                Valores.AddRange({Trim(Mid(Vdl, 1, 3)), Trim(Mid(Vdl, 4, 1)), Trim(Mid(Vdl, 5, 3)), Valor(Mid(Vdl, 8, 7)), Valor(Mid(Vdl, 15, 4))})
-                Datos.Sql_Parametros(Sentencia.ToString, Valores.ToArray)
+                Suma_Tallas(Det, "S", R, "C", Det, P.Value, {"DOC" & Det, "TIP" & Det, "SER" & Det, "NUM" & Det, "LIN" & Det},
+                            {Trim(Mid(Vdl, 1, 3)), Trim(Mid(Vdl, 4, 1)), Trim(Mid(Vdl, 5, 3)), Valor(Mid(Vdl, 8, 7)), Valor(Mid(Vdl, 15, 4))})
             End If
             If Opcion <> "NO-TOCAR-DORTC" AndAlso Cadena(R("DOC" & Det)) = "PED" AndAlso Eor = "E" Then
-                Dim Sentencia As New System.Text.StringBuilder("UPDATE DORTC SET ")
-                Dim Valores As New List(Of Object)
-                For I As Integer = 1 To Max_Tallas
-                    Dim O As String = "O" & Format(I, "00") & "DORTC"
-                    If I > 1 Then Sentencia.Append(", ")
-                    Sentencia.Append(O & " = ISNULL(" & O & ", 0) + @P" & Valores.Count)
-                    Valores.Add(Unidades(I))
-                Next
-                Sentencia.Append(" WHERE DOCPDORTC = @P" & Valores.Count & " AND TIPPDORTC = @P" & (Valores.Count + 1) & " AND SERPDORTC = @P" & (Valores.Count + 2) & " AND NUMPDORTC = @P" & (Valores.Count + 3) & " AND LINPDORTC = @P" & (Valores.Count + 4))
-                Valores.AddRange({Cadena(R("DOC" & Det)), Cadena(R("TIP" & Det)), Cadena(R("SER" & Det)), Valor(R("NUM" & Det)), Valor(R("LIN" & Det))})
-                Datos.Sql_Parametros(Sentencia.ToString, Valores.ToArray)
+                Suma_Tallas("DORTC", "O", R, "C", Det, P.Value, {"DOCPDORTC", "TIPPDORTC", "SERPDORTC", "NUMPDORTC", "LINPDORTC"},
+                            {Cadena(R("DOC" & Det)), Cadena(R("TIP" & Det)), Cadena(R("SER" & Det)), Valor(R("NUM" & Det)), Valor(R("LIN" & Det))})
             End If
         Next
     End Sub
