@@ -472,7 +472,7 @@ Partial Module Version7
         If Not Datos.Existe_Ara(Articulo, Almacen, Lote) Then Datos.Crea_Ara(Articulo, Almacen, Lote)
         Dim Cara As String = IIf(Entrada, "ENT", "SAL")
         Datos.Sql_Parametros("UPDATE ARA SET " & Cara & "ARA = " & Cara & "ARA + @P0 WHERE ARTARA = @P1 AND ALMARA = @P2 AND LOTARA = @P3",
-                             Cantidad, Cadena(Articulo), Valor(Almacen), Cadena(Lote))
+                             Cantidad, Cadena(Articulo), Datos.Almacen_Clave(Almacen), Cadena(Lote))
         Datos.Sql_Parametros("UPDATE ART SET " & Cara & "ART = " & Cara & "ART + @P0 WHERE CODART = @P1", Cantidad, Cadena(Articulo))
     End Sub
 
