@@ -825,12 +825,17 @@ Partial Public Class Motor
             Dim f = TryCast(cabecera, FunctionStatementBody)
             If f IsNot Nothing AndAlso TypeOf f.ReturnType Is TableValuedFunctionReturnType Then
                 Dim b = CType(f.ReturnType, TableValuedFunctionReturnType).DeclareTableVariableBody
-                c2.Tablas(b.VariableName.Value) = New Objeto With {.Nombre = "__valida", .Tipo = "S", .Fisico = "__valida", .Indices = New List(Of Indice), .Catalogo = c2.Cat,
-                    .Columnas = b.Definition.ColumnDefinitions.Select(Function(cd) New Columna With {.Nombre = cd.ColumnIdentifier.Value, .Tipo = Tipo(cd.DataType)}).ToList()}
+                c2.Tablas(b.VariableName.Value) = Tabla_Valida(b, c2)
             End If
         End If
         ValidaLista(E, c2, cuerpo.Statements)
     End Sub
+
+    ' A table variable as the check of a module's body sees it: its columns, no rows.
+    Private Function Tabla_Valida(b As DeclareTableVariableBody, c2 As Contexto) As Objeto
+        Return New Objeto With {.Nombre = "__valida", .Tipo = "S", .Fisico = "__valida", .Indices = New List(Of Indice), .Catalogo = c2.Cat,
+            .Columnas = b.Definition.ColumnDefinitions.Select(Function(cd) New Columna With {.Nombre = cd.ColumnIdentifier.Value, .Tipo = Tipo(cd.DataType)}).ToList()}
+    End Function
 
     Private Sub ValidaLista(E As EstadoSesion, c2 As Contexto, sentencias As IEnumerable(Of TSqlStatement))
         For Each st In sentencias
@@ -843,8 +848,7 @@ Partial Public Class Motor
                         Next
                     Case TypeOf st Is DeclareTableVariableStatement
                         Dim b = CType(st, DeclareTableVariableStatement).Body
-                        c2.Tablas(b.VariableName.Value) = New Objeto With {.Nombre = "__valida", .Tipo = "S", .Fisico = "__valida", .Indices = New List(Of Indice), .Catalogo = c2.Cat,
-                            .Columnas = b.Definition.ColumnDefinitions.Select(Function(cd) New Columna With {.Nombre = cd.ColumnIdentifier.Value, .Tipo = Tipo(cd.DataType)}).ToList()}
+                        c2.Tablas(b.VariableName.Value) = Tabla_Valida(b, c2)
                     Case TypeOf st Is SelectStatement : t.Consulta(CType(st, SelectStatement).QueryExpression)
                     Case TypeOf st Is InsertStatement : t.Insercion(CType(st, InsertStatement).InsertSpecification)
                     Case TypeOf st Is UpdateStatement : t.Actualizacion(CType(st, UpdateStatement).UpdateSpecification)

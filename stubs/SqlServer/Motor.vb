@@ -38,7 +38,7 @@ Partial Public Class Motor
                 If parametros IsNot Nothing Then
                     For Each p In parametros
                         Dim t = TipoDeParametro(p)
-                        Dim nom = If(p.Nombre.StartsWith("@"), p.Nombre, "@" & p.Nombre)
+                        Dim nom = NombreParametro(p)
                         ctx.Vars(nom) = New Variable With {.Tipo = t, .Valor = Convierte(p.Valor, t)}
                     Next
                 End If
@@ -51,13 +51,18 @@ Partial Public Class Motor
             End Try
             If parametros IsNot Nothing AndAlso ctx IsNot Nothing Then
                 For Each p In parametros
-                    Dim nom = If(p.Nombre.StartsWith("@"), p.Nombre, "@" & p.Nombre)
+                    Dim nom = NombreParametro(p)
                     If p.Salida AndAlso ctx.Vars.ContainsKey(nom) Then p.Valor = ValorCliente(ctx.Vars(nom).Valor)
                 Next
             End If
             s.EnTransaccion = E.TranCount > 0
             Return res
         End SyncLock
+    End Function
+
+    ''' <summary>A parameter's name as T-SQL writes it, with its @.</summary>
+    Private Function NombreParametro(p As ParametroSql) As String
+        Return If(p.Nombre.StartsWith("@"), p.Nombre, "@" & p.Nombre)
     End Function
 
     ''' <summary>An RPC call of a stored procedure by name; OUTPUT values are left in the parameters.</summary>
@@ -71,7 +76,7 @@ Partial Public Class Motor
                 Dim args As New List(Of Argumento)
                 For Each p In parametros
                     Dim t = TipoDeParametro(p)
-                    args.Add(New Argumento With {.Nombre = If(String.IsNullOrEmpty(p.Nombre), Nothing, If(p.Nombre.StartsWith("@"), p.Nombre, "@" & p.Nombre)),
+                    args.Add(New Argumento With {.Nombre = If(String.IsNullOrEmpty(p.Nombre), Nothing, NombreParametro(p)),
                              .Valor = Convierte(p.Valor, t), .Tipo = t, .Salida = p.Salida})
                 Next
                 retorno = LlamaProcedimiento(E, ctx, nombre, args)

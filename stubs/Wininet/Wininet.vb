@@ -113,31 +113,30 @@ Public Module Wininet
         Return Nuevo_Handle(Cliente)
     End Function
 
-    Public Function FtpSetCurrentDirectory(hFtpSession As Integer, lpszDirectory As String) As Boolean
+    ' Runs an action on the FTP session of a handle: False, with the error set, when the handle is
+    ' unknown or the action fails.
+    Private Function Opera(hFtpSession As Integer, Accion As Action(Of FtpClient)) As Boolean
         Dim Cliente = Conexion(hFtpSession)
         If Cliente Is Nothing Then Fija_Error(ERROR_INVALID_HANDLE) : Return False
         Try
-            Cliente.SetWorkingDirectory(lpszDirectory)
+            Accion(Cliente)
         Catch ex As Exception
             Return Falla(ex, Cliente)
         End Try
         Return True
     End Function
 
+    Public Function FtpSetCurrentDirectory(hFtpSession As Integer, lpszDirectory As String) As Boolean
+        Return Opera(hFtpSession, Sub(Cliente) Cliente.SetWorkingDirectory(lpszDirectory))
+    End Function
+
     Public Function FtpPutFile(hFtpSession As Integer, lpszLocalFile As String, lpszRemoteFile As String, dwFlags As Integer, dwContext As Integer) As Boolean
-        Dim Cliente = Conexion(hFtpSession)
-        If Cliente Is Nothing Then Fija_Error(ERROR_INVALID_HANDLE) : Return False
-        Try
-            Cliente.Config.UploadDataType = If((dwFlags And 3) = FTP_TRANSFER_TYPE_ASCII, FtpDataType.ASCII, FtpDataType.Binary)
-            Using Origen As New FileStream(lpszLocalFile, FileMode.Open, FileAccess.Read)
-                If Cliente.UploadStream(Origen, lpszRemoteFile, FtpRemoteExists.Overwrite) <> FtpStatus.Success Then
-                    Return Falla(New FtpCommandException(Cliente.LastReply), Cliente)
-                End If
-            End Using
-        Catch ex As Exception
-            Return Falla(ex, Cliente)
-        End Try
-        Return True
+        Return Opera(hFtpSession, Sub(Cliente)
+                                      Cliente.Config.UploadDataType = If((dwFlags And 3) = FTP_TRANSFER_TYPE_ASCII, FtpDataType.ASCII, FtpDataType.Binary)
+                                      Using Origen As New FileStream(lpszLocalFile, FileMode.Open, FileAccess.Read)
+                                          If Cliente.UploadStream(Origen, lpszRemoteFile, FtpRemoteExists.Overwrite) <> FtpStatus.Success Then Throw New FtpCommandException(Cliente.LastReply)
+                                      End Using
+                                  End Sub)
     End Function
 
     Public Function FtpGetFile(hFtpSession As Integer, lpszRemoteFile As String, lpszNewFile As String, fFailIfExists As Boolean, dwFlagsAndAttributes As Integer, dwFlags As Integer, dwContext As Integer) As Boolean
@@ -160,25 +159,11 @@ Public Module Wininet
     End Function
 
     Public Function FtpDeleteFile(hFtpSession As Integer, lpszFileName As String) As Boolean
-        Dim Cliente = Conexion(hFtpSession)
-        If Cliente Is Nothing Then Fija_Error(ERROR_INVALID_HANDLE) : Return False
-        Try
-            Cliente.DeleteFile(lpszFileName)
-        Catch ex As Exception
-            Return Falla(ex, Cliente)
-        End Try
-        Return True
+        Return Opera(hFtpSession, Sub(Cliente) Cliente.DeleteFile(lpszFileName))
     End Function
 
     Public Function FtpRenameFile(hFtpSession As Integer, lpszExisting As String, lpszNew As String) As Boolean
-        Dim Cliente = Conexion(hFtpSession)
-        If Cliente Is Nothing Then Fija_Error(ERROR_INVALID_HANDLE) : Return False
-        Try
-            Cliente.Rename(lpszExisting, lpszNew)
-        Catch ex As Exception
-            Return Falla(ex, Cliente)
-        End Try
-        Return True
+        Return Opera(hFtpSession, Sub(Cliente) Cliente.Rename(lpszExisting, lpszNew))
     End Function
 
     ' The search lists the current directory; entries whose name doesn't fit the pattern are left
