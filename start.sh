@@ -19,9 +19,7 @@ if [ ! -f "$raiz/SQLDATOS/CONFIG.db" ]; then
   printf 'CREATE DATABASE CONFIG\nGO\n' >"$raiz/SQLDATOS/config.sql"
   printf "RESTORE DATABASE DEMO FROM DISK = '%s' WITH REPLACE\nGO\n" "$raiz\\WSOFYS-7\\VACIA12.bak" >"$raiz/SQLDATOS/demo.sql"
   osql -S 127.0.0.1 -U sa -P sa -i "$raiz/SQLDATOS/config.sql" -o "$raiz/SQLDATOS/config.txt"
-  for guion in CONFIG.SQL CONFIG.ACCIONES.SQL CONFIG.RELOJ.SQL CONFIG.NEGOCIO2.SQL; do
-    [ -f "src/WSOFYS-7/$guion" ] && osql -S 127.0.0.1 -U sa -P sa -d CONFIG -i "src/WSOFYS-7/$guion" -o "$raiz/SQLDATOS/$guion.txt"
-  done
+  osql -S 127.0.0.1 -U sa -P sa -d CONFIG -i src/WSOFYS-7/CONFIG.SQL -o "$raiz/SQLDATOS/CONFIG.SQL.txt"
   osql -S 127.0.0.1 -U sa -P sa -i "$raiz/SQLDATOS/demo.sql" -o "$raiz/SQLDATOS/demo.txt"
   echo "SQLSERVER|127.0.0.1|DEMO|sa|sa" >"$raiz/SOFYSDAT/DEMO/SOFYSSQL.TXT"
   grep -q '^DEMO|' "$raiz/WSOFYS-7/CONFIG.TXT" 2>/dev/null || printf '\nDEMO|%s\n' "$raiz\\SOFYSDAT\\DEMO" >>"$raiz/WSOFYS-7/CONFIG.TXT"

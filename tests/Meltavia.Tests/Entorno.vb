@@ -90,10 +90,10 @@ Public Module Servidor
         Return Path.Combine(Raiz.FullName, "src", "WSOFYS-7", Nombre)
     End Function
 
-    ''' <summary>Runs a script of src/WSOFYS-7 into a catalog, batch by batch (GO).</summary>
+    ''' <summary>Runs a script (a path, or a file of src/WSOFYS-7) into a catalog, batch by batch (GO).</summary>
     Public Sub Carga_Guion(ByVal Catalogo As String, ByVal Fichero As String)
         Dim Lote As New Text.StringBuilder
-        For Each Linea As String In File.ReadAllLines(Fichero_Programa(Fichero)).Concat({"GO"})
+        For Each Linea As String In File.ReadAllLines(If(File.Exists(Fichero), Fichero, Fichero_Programa(Fichero))).Concat({"GO"})
             If Trim(Linea).ToUpper = "GO" Then
                 If Trim(Lote.ToString) <> "" Then Ejecuta(Catalogo, Lote.ToString)
                 Lote.Clear()
@@ -113,9 +113,8 @@ Public Module Servidor
         If Config_Hecho Then Return
         Ejecuta("master", "IF DB_ID('CONFIG') IS NOT NULL DROP DATABASE CONFIG")
         Ejecuta("master", "CREATE DATABASE CONFIG")
-        For Each Guion As String In {"CONFIG.SQL", "CONFIG.ACCIONES.SQL", "CONFIG.RELOJ.SQL", "CONFIG.NEGOCIO2.SQL"}
-            Carga_Guion("CONFIG", Guion)
-        Next
+        Carga_Guion("CONFIG", "CONFIG.SQL")
+        Carga_Guion("CONFIG", Path.Combine(Path.GetDirectoryName(Fichero_Programa("CONFIG.SQL")), "..", "..", "tests", "Meltavia.Tests", "Datos", "CONFIG.ACCIONES.SQL"))
         Config_Hecho = True
     End Sub
 End Module

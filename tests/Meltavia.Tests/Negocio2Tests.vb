@@ -83,6 +83,7 @@ Public Class Negocio2Tests
             For Each Campo As String In Split(Fila.Groups(2).Value, "|")
                 Tabla.Columns.Add(Campo)
             Next
+            If Clv.Tables.Contains(Tabla.TableName) Then Clv.Tables.Remove(Tabla.TableName)
             Clv.Tables.Add(Tabla)
         Next
     End Sub

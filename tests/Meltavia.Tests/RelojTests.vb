@@ -5,7 +5,7 @@ Imports System.Reflection
 ''' The screen engine's other jobs (J26-J30): the keyboard map, the function keys and the touch
 ''' keyboard; printing; the clock of the screens with the scheduled tasks, the clock-in screens and
 ''' the task monitor; the calendar, the traffic lights and the messages between screens; the copy
-''' of a screen. Screens come from CONFIG.SQL and CONFIG.RELOJ.SQL in catalog CONFIG, the company is
+''' of a screen. Screens come from CONFIG.SQL in catalog CONFIG, the company is
 ''' catalog RELOJ of the SQL Server stand-in (127.0.0.1, port MELTAVIA_SQL_PORT, 1433 when unset).
 ''' The licence server refuses every screen, so the tests begin behind the check: they drive the
 ''' built screen's own routines and enable what they press.

@@ -1,4 +1,4 @@
--- The action language's test screen U-PRU-ACC, run into catalog CONFIG after CONFIG.SQL. Its buttons
+-- Test data: the action language's test screen U-PRU-ACC, run into catalog CONFIG after CONFIG.SQL. Its buttons
 -- run the FUN- functions of Procesa_Funcion_02 to _05 (and BOT-, FOC-, the COND- branches of _01)
 -- on its fields and on the customers of the company catalog, shown in its grid CLI.
 DELETE FROM FRM WHERE NOMFRM = 'U-PRU-ACC'
