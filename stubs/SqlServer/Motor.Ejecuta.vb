@@ -206,8 +206,8 @@ Partial Public Class Motor
                 E.RowCount = 0
             Case TypeOf st Is DeclareTableVariableStatement
                 Dim b = CType(st, DeclareTableVariableStatement).Body
-                E.TablasTemporales += 1
-                Dim nombreT = "__tv_" & E.TablasTemporales
+                TablasTemporales += 1
+                Dim nombreT = "__tv_" & TablasTemporales
                 Dim cols = b.Definition.ColumnDefinitions.Select(Function(cd) New Columna With {.Nombre = cd.ColumnIdentifier.Value, .Tipo = Tipo(cd.DataType), .Nulo = True}).ToList()
                 ctx.Tablas(b.VariableName.Value) = TablaTemporal(E, nombreT, cols)
             Case TypeOf st Is TruncateTableStatement
@@ -836,8 +836,8 @@ Partial Public Class Motor
             ctx.Vars(p.VariableName.Value) = New Variable With {.Tipo = t, .Valor = v}
         Next
         Dim cols = cuerpo.Definition.ColumnDefinitions.Select(Function(cd) New Columna With {.Nombre = cd.ColumnIdentifier.Value, .Tipo = Tipo(cd.DataType)}).ToList()
-        Sqlite(E, "DELETE FROM temp." & Q(tabla))
-        ctx.Tablas(cuerpo.VariableName.Value) = New Objeto With {.Nombre = tabla, .Tipo = "S", .Fisico = tabla, .Columnas = cols, .Indices = New List(Of Indice), .Catalogo = Catalogos("master")}
+        ' Made in the session that runs the function: a cached translation may come from another session.
+        ctx.Tablas(cuerpo.VariableName.Value) = TablaTemporal(E, tabla, cols)
         Dim rc = E.RowCount
         E.Profundidad += 1
         Try

@@ -455,10 +455,9 @@ Partial Public Class Motor
                 If fo Is Nothing Then Throw NoValido(TextoNombre(ft.SchemaObject))
                 Dim def = M.DefinicionFuncion(fo)
                 Dim cuerpo = CType(def.ReturnType, TableValuedFunctionReturnType).DeclareTableVariableBody
-                Est.TablasTemporales += 1
-                Dim nombreT = "__tf_" & Est.TablasTemporales
+                M.TablasTemporales += 1
+                Dim nombreT = "__tf_" & M.TablasTemporales
                 Dim cols = cuerpo.Definition.ColumnDefinitions.Select(Function(cd) New Columna With {.Nombre = cd.ColumnIdentifier.Value, .Tipo = M.Tipo(cd.DataType)}).ToList()
-                M.TablaTemporal(Est, nombreT, cols)
                 Previos.Add(New Previo With {.Funcion = fo, .Tabla = nombreT, .Args = ft.Parameters.Select(Function(p) Ex(p).Sql).ToList()})
                 Dim al = If(ft.Alias IsNot Nothing, ft.Alias.Value, fo.Nombre)
                 Dim f As New Fuente With {.Apodo = al, .Ref = Q(al.ToUpperInvariant()), .Columnas = cols}

@@ -10,6 +10,8 @@ Partial Public Class Motor
     Friend ReadOnly Catalogos As New Dictionary(Of String, Catalogo)(StringComparer.OrdinalIgnoreCase)
     ''' <summary>Goes up on every change of any catalog's objects; translations made before are stale.</summary>
     Friend VersionEsquema As Integer = 1
+    ''' <summary>Numbers the temporary tables of table variables and table-valued functions, unique across sessions.</summary>
+    Friend TablasTemporales As Integer
     Private SiguienteSesion As Integer = 50
     Friend ReadOnly Sesiones As New List(Of EstadoSesion)
 
@@ -169,7 +171,6 @@ Partial Public Class Motor
         Public ContadorDdl As Integer
         Public EnUso As New HashSet(Of SqliteCommand)
         Public FirmasRegistro As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-        Public TablasTemporales As Integer
         ''' <summary>Running a RESTORE's script: the objects come back as a backup holds them, without checking them again.</summary>
         Public Restaurando As Boolean
     End Class

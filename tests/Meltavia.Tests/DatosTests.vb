@@ -127,4 +127,39 @@ Public Class DatosTests
         Assert.Equal(1, Datos.PA_Contador_Acu("R", 50, "2", "E", "", "", "", "", ""))
     End Sub
 
+    ''' <summary>Two sessions insert customers one after the other: each runs the template's trigger
+    ''' TR_CLI_INS, which reads FN_PALABRAS, and the words of both names reach PCL.</summary>
+    <Fact>
+    Public Sub Dos_Sesiones_Graban_Clientes_Seguidos()
+        Dim Ok As Boolean
+        Using Otra As New SqlClient.SqlConnection(Conexion("DATOS")), Cmd As New SqlClient.SqlCommand("INSERT INTO CLI (CODCLI, NOMCLI) VALUES (101, 'PRIMERO UNO')", Otra)
+            Otra.Open()
+            Cmd.ExecuteNonQuery()
+            Datos.Sql("INSERT INTO CLI (CODCLI, NOMCLI) VALUES (102, 'SEGUNDO DOS')", "", Ok, False)
+        End Using
+        Assert.True(Ok)
+        Assert.Equal(2, CInt(Lee("SELECT COUNT(*) FROM PCL WHERE CLIPCL = 102")))
+    End Sub
+
+    ''' <summary>Carga_Config_bak restores CONFIGCLI from the CONFIG.SQL beside the program, with no
+    ''' dialog: the same screens, fields, buttons and keys as start.sh's batch-by-batch load of it.</summary>
+    <Fact>
+    Public Sub Carga_Config_bak_Da_Las_Pantallas_De_CONFIG_SQL()
+        Dim WsofysPath_Antes As String = WsofysPath
+        WsofysPath = IO.Path.GetDirectoryName(Fichero_Programa("CONFIG.SQL"))
+        Using Panta As New FR_MANT, Dialogos As New Contestador
+            Dim Id As Short = Forms.Nuevo("U-PRUEBA")
+            Forms(Id).Panta = Panta
+            Version7.Carga_Config_bak(Id)
+            Forms(Id).Estado = "X"
+            Assert.Empty(Dialogos.Avisos)
+        End Using
+        WsofysPath = WsofysPath_Antes
+        Ejecuta("master", "RESTORE DATABASE CONFIGOSQL FROM DISK = '" & IO.Path.GetTempFileName() & "' WITH REPLACE")
+        Carga_Guion("CONFIGOSQL", "CONFIG.SQL")
+        For Each Tabla As String In {"FRM", "TXT", "LBL", "BOT", "LIS", "FIC"}
+            Assert.Equal(CInt(Ejecuta("CONFIGOSQL", "SELECT COUNT(*) FROM " & Tabla)), CInt(Lee("SELECT COUNT(*) FROM CONFIGCLI.." & Tabla)))
+        Next
+    End Sub
+
 End Class
