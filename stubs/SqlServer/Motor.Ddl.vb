@@ -1,5 +1,5 @@
 ' Stand-in for SQL Server's engine: the DDL the program sends (tables, columns, constraints, indexes, views,
-' triggers, functions, procedures, bound defaults) and the databases (CREATE/RESTORE/DROP DATABASE).
+' triggers, functions, procedures, bound defaults) and the databases (CREATE/RESTORE DATABASE).
 ' Tables live in SQLite; NOT NULL, CHECK, FOREIGN KEY and column lengths are enforced by SQLite triggers the
 ' engine writes from its own catalog, so their errors carry SQL Server's numbers and texts.
 Imports Microsoft.SqlServer.TransactSql.ScriptDom
@@ -17,10 +17,6 @@ Partial Public Class Motor
                 Dim a = CType(st, AlterTableTriggerModificationStatement)
                 Dim t = TablaDe(E, ctx, a.SchemaObjectName)
                 HabilitaTriggers(E, t, a.All, a.TriggerNames.Select(Function(i) i.Value).ToList(), a.TriggerEnforcement = TriggerEnforcement.Enable)
-            Case TypeOf st Is EnableDisableTriggerStatement
-                Dim a = CType(st, EnableDisableTriggerStatement)
-                Dim t = TablaDe(E, ctx, a.TriggerObject.Name)
-                HabilitaTriggers(E, t, a.All, a.TriggerNames.Select(Function(i) i.BaseIdentifier.Value).ToList(), a.TriggerEnforcement = TriggerEnforcement.Enable)
             Case TypeOf st Is DropTableStatement : QuitaObjetos(E, ctx, CType(st, DropObjectsStatement), "U", "la tabla")
             Case TypeOf st Is DropViewStatement : QuitaObjetos(E, ctx, CType(st, DropObjectsStatement), "V", "la vista")
             Case TypeOf st Is DropProcedureStatement : QuitaObjetos(E, ctx, CType(st, DropObjectsStatement), "P", "el procedimiento")
@@ -29,16 +25,16 @@ Partial Public Class Motor
             Case TypeOf st Is DropDefaultStatement : QuitaObjetos(E, ctx, CType(st, DropObjectsStatement), "D", "el valor predeterminado")
             Case TypeOf st Is CreateIndexStatement : CreaIndice(E, ctx, CType(st, CreateIndexStatement))
             Case TypeOf st Is DropIndexStatement : QuitaIndices(E, ctx, CType(st, DropIndexStatement))
-            Case TypeOf st Is CreateViewStatement, TypeOf st Is AlterViewStatement
+            Case TypeOf st Is CreateViewStatement
                 Dim v = CType(st, ViewStatementBody)
-                CreaModulo(E, ctx, v.SchemaObjectName, "V", st, TypeOf st Is AlterViewStatement, v.ViewOptions.Any(Function(o) o.OptionKind = ViewOptionKind.Encryption), Nothing)
-            Case TypeOf st Is CreateTriggerStatement, TypeOf st Is AlterTriggerStatement
+                CreaModulo(E, ctx, v.SchemaObjectName, "V", st, v.ViewOptions.Any(Function(o) o.OptionKind = ViewOptionKind.Encryption), Nothing)
+            Case TypeOf st Is CreateTriggerStatement
                 Dim tr = CType(st, TriggerStatementBody)
                 If tr.TriggerType = TriggerType.InsteadOf Then Throw New ErrorTsql(102, "Los desencadenadores INSTEAD OF no están disponibles.", True)
                 Dim t = TablaDe(E, ctx, tr.TriggerObject.Name)
                 ValidaModulo(E, ctx, tr.StatementList, Nothing, t)
-                CreaModulo(E, ctx, tr.Name, "TR", st, TypeOf st Is AlterTriggerStatement, tr.Options.Any(Function(o) o.OptionKind = TriggerOptionKind.Encryption), t)
-            Case TypeOf st Is CreateFunctionStatement, TypeOf st Is AlterFunctionStatement
+                CreaModulo(E, ctx, tr.Name, "TR", st, tr.Options.Any(Function(o) o.OptionKind = TriggerOptionKind.Encryption), t)
+            Case TypeOf st Is CreateFunctionStatement
                 Dim f = CType(st, FunctionStatementBody)
                 Dim tipoF = "FN"
                 If TypeOf f.ReturnType Is ScalarFunctionReturnType Then
@@ -49,11 +45,11 @@ Partial Public Class Motor
                     Throw New ErrorTsql(102, "Las funciones con valores de tabla en línea no están disponibles.", True)
                 End If
                 ValidaModulo(E, ctx, f.StatementList, f, Nothing)
-                CreaModulo(E, ctx, f.Name, tipoF, st, TypeOf st Is AlterFunctionStatement, f.Options.Any(Function(o) o.OptionKind = FunctionOptionKind.Encryption), Nothing)
-            Case TypeOf st Is CreateProcedureStatement, TypeOf st Is AlterProcedureStatement
+                CreaModulo(E, ctx, f.Name, tipoF, st, f.Options.Any(Function(o) o.OptionKind = FunctionOptionKind.Encryption), Nothing)
+            Case TypeOf st Is CreateProcedureStatement
                 Dim p = CType(st, ProcedureStatementBody)
                 ValidaModulo(E, ctx, p.StatementList, p, Nothing)
-                CreaModulo(E, ctx, p.ProcedureReference.Name, "P", st, TypeOf st Is AlterProcedureStatement, p.Options.Any(Function(o) o.OptionKind = ProcedureOptionKind.Encryption), Nothing)
+                CreaModulo(E, ctx, p.ProcedureReference.Name, "P", st, p.Options.Any(Function(o) o.OptionKind = ProcedureOptionKind.Encryption), Nothing)
             Case TypeOf st Is CreateDefaultStatement
                 Dim d = CType(st, CreateDefaultStatement)
                 Dim tr As New Traductor(Me, E, ctx, ctx.Cat)
@@ -75,17 +71,8 @@ Partial Public Class Motor
                 If Catalogos.ContainsKey(n) Then Throw New ErrorTsql(1801, "La base de datos '" & n & "' ya existe. Elija otro nombre de base de datos.", True)
                 Dim archivo = cd.FileGroups.SelectMany(Function(g) g.FileDeclarations).SelectMany(Function(f) f.Options).OfType(Of FileNameFileDeclarationOption)().FirstOrDefault()
                 CreaCatalogo(n, If(archivo Is Nothing, Nothing, archivo.OSFileName.Value))
-            Case TypeOf st Is DropDatabaseStatement
-                Dim dd = CType(st, DropDatabaseStatement)
-                For Each i In dd.Databases
-                    If Not Catalogos.ContainsKey(i.Value) Then
-                        If dd.IsIfExists Then Continue For
-                        Throw New ErrorTsql(3701, "No se puede quitar la base de datos '" & i.Value & "' porque no existe o no tiene permiso.", True)
-                    End If
-                    QuitaCatalogo(E, i.Value)
-                Next
-            Case TypeOf st Is AlterDatabaseStatement, TypeOf st Is BackupStatement, TypeOf st Is UpdateStatisticsStatement, TypeOf st Is AlterIndexStatement
-                ' File names, recovery, backups, statistics and index upkeep: the SQLite files need nothing of these.
+            Case TypeOf st Is AlterDatabaseStatement
+                ' ALTER DATABASE ... MODIFY FILE (Crear Empresa): the SQLite files need nothing of it.
             Case Else
                 Throw New ErrorTsql(102, "Instrucción no admitida por el servidor: " & st.GetType().Name & ".", True)
         End Select
@@ -294,10 +281,6 @@ Partial Public Class Motor
                 o.Definicion = Texto(d.Expression)
                 o.ColsRestr = New List(Of String) From {cc.Nombre}
                 cc.Defecto = o
-                If d.WithValues AndAlso cc.Nulo Then
-                    Dim tr As New Traductor(Me, E, ctx, c)
-                    Sqlite(E, "UPDATE " & Q(c.Nombre) & "." & Q(t.Nombre) & " SET " & Q(cc.Nombre) & " = " & tr.Defecto(cc) & " WHERE " & Q(cc.Nombre) & " IS NULL")
-                End If
             Case Else
                 Throw New ErrorTsql(102, "Restricción no admitida.", True)
         End Select
@@ -761,25 +744,15 @@ Partial Public Class Motor
 #End Region
 
 #Region "Vistas, desencadenadores, funciones y procedimientos"
-    Private Sub CreaModulo(E As EstadoSesion, ctx As Contexto, n As SchemaObjectName, tipo As String, st As TSqlStatement, altera As Boolean, cifrado As Boolean, padre As Objeto)
+    Private Sub CreaModulo(E As EstadoSesion, ctx As Contexto, n As SchemaObjectName, tipo As String, st As TSqlStatement, cifrado As Boolean, padre As Objeto)
         Dim tr As New Traductor(Me, E, ctx, ctx.Cat)
         Dim c = If(padre IsNot Nothing, padre.Catalogo, tr.CatalogoDe(n))
         Dim nombre = n.BaseIdentifier.Value
-        Dim existe = c.Busca(nombre)
-        If altera Then
-            If existe Is Nothing OrElse (existe.Tipo <> tipo AndAlso Not (tipo = "FN" OrElse tipo = "TF")) Then Throw New ErrorTsql(208, "El nombre de objeto '" & nombre & "' no es válido.")
-        ElseIf existe IsNot Nothing Then
-            Throw New ErrorTsql(2714, "Ya hay un objeto con el nombre '" & nombre & "' en la base de datos.")
-        End If
+        If c.Busca(nombre) IsNot Nothing Then Throw New ErrorTsql(2714, "Ya hay un objeto con el nombre '" & nombre & "' en la base de datos.")
         Dim definicion = Texto(st)
-        If altera Then
-            ' Kept as CREATE, as SQL Server shows the text of an altered module.
-            Dim p = definicion.IndexOf("ALTER", StringComparison.OrdinalIgnoreCase)
-            If p >= 0 Then definicion = definicion.Substring(0, p) & "CREATE" & definicion.Substring(p + 5)
-        End If
         Atomico(E, Sub()
                        CambioEsquema(E, c)
-                       Dim o = If(existe, NuevoObjeto(E, c, nombre, tipo, padre))
+                       Dim o = NuevoObjeto(E, c, nombre, tipo, padre)
                        o.Definicion = definicion
                        o.Cifrado = cifrado
                        o.Ast = Nothing
@@ -825,17 +798,13 @@ Partial Public Class Motor
             Dim f = TryCast(cabecera, FunctionStatementBody)
             If f IsNot Nothing AndAlso TypeOf f.ReturnType Is TableValuedFunctionReturnType Then
                 Dim b = CType(f.ReturnType, TableValuedFunctionReturnType).DeclareTableVariableBody
-                c2.Tablas(b.VariableName.Value) = Tabla_Valida(b, c2)
+                ' The returned table as the check of the body sees it: its columns, no rows.
+                c2.Tablas(b.VariableName.Value) = New Objeto With {.Nombre = "__valida", .Tipo = "S", .Fisico = "__valida", .Indices = New List(Of Indice), .Catalogo = c2.Cat,
+                    .Columnas = b.Definition.ColumnDefinitions.Select(Function(cd) New Columna With {.Nombre = cd.ColumnIdentifier.Value, .Tipo = Tipo(cd.DataType)}).ToList()}
             End If
         End If
         ValidaLista(E, c2, cuerpo.Statements)
     End Sub
-
-    ' A table variable as the check of a module's body sees it: its columns, no rows.
-    Private Function Tabla_Valida(b As DeclareTableVariableBody, c2 As Contexto) As Objeto
-        Return New Objeto With {.Nombre = "__valida", .Tipo = "S", .Fisico = "__valida", .Indices = New List(Of Indice), .Catalogo = c2.Cat,
-            .Columnas = b.Definition.ColumnDefinitions.Select(Function(cd) New Columna With {.Nombre = cd.ColumnIdentifier.Value, .Tipo = Tipo(cd.DataType)}).ToList()}
-    End Function
 
     Private Sub ValidaLista(E As EstadoSesion, c2 As Contexto, sentencias As IEnumerable(Of TSqlStatement))
         For Each st In sentencias
@@ -846,9 +815,6 @@ Partial Public Class Motor
                         For Each d In CType(st, DeclareVariableStatement).Declarations
                             c2.Vars(d.VariableName.Value) = New Variable With {.Tipo = Tipo(d.DataType)}
                         Next
-                    Case TypeOf st Is DeclareTableVariableStatement
-                        Dim b = CType(st, DeclareTableVariableStatement).Body
-                        c2.Tablas(b.VariableName.Value) = Tabla_Valida(b, c2)
                     Case TypeOf st Is SelectStatement : t.Consulta(CType(st, SelectStatement).QueryExpression)
                     Case TypeOf st Is InsertStatement : t.Insercion(CType(st, InsertStatement).InsertSpecification)
                     Case TypeOf st Is UpdateStatement : t.Actualizacion(CType(st, UpdateStatement).UpdateSpecification)

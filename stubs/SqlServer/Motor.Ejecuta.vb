@@ -130,14 +130,8 @@ Partial Public Class Motor
             Case TypeOf st Is WhileStatement
                 Dim w = CType(st, WhileStatement)
                 While Condicion(E, ctx, w.Predicate)
-                    Try
-                        Sentencia(E, w.Statement, ctx)
-                    Catch s As Salto
-                        If Not s.Continua Then Exit While
-                    End Try
+                    Sentencia(E, w.Statement, ctx)
                 End While
-            Case TypeOf st Is BreakStatement : Throw New Salto With {.Continua = False}
-            Case TypeOf st Is ContinueStatement : Throw New Salto With {.Continua = True}
             Case TypeOf st Is DeclareVariableStatement
                 For Each d In CType(st, DeclareVariableStatement).Declarations
                     Dim t = Tipo(d.DataType)
@@ -152,21 +146,7 @@ Partial Public Class Motor
             Case TypeOf st Is ReturnStatement
                 Dim r = CType(st, ReturnStatement)
                 Throw New Retorno With {.Valor = If(r.Expression Is Nothing, Nothing, Evalua(E, ctx, r.Expression, Nothing))}
-            Case TypeOf st Is PrintStatement
-                Dim v = Evalua(E, ctx, CType(st, PrintStatement).Expression, Nothing)
-                ctx.Resultados.Add(New ResultadoSql With {.Mensaje = New ErrorSql With {.Numero = 0, .Severidad = 0, .Estado = 1, .Texto = If(v Is DBNull.Value, "", ATexto(v))}})
-                E.RowCount = 0
             Case TypeOf st Is RaiseErrorStatement : Raiserror(E, ctx, CType(st, RaiseErrorStatement))
-            Case TypeOf st Is RaiseErrorLegacyStatement
-                Dim rl = CType(st, RaiseErrorLegacyStatement)
-                Dim numero = CInt(AEntero(Evalua(E, ctx, rl.FirstParameter, Nothing)))
-                Dim texto = ATexto(Evalua(E, ctx, rl.SecondParameter, Nothing))
-                E.UltimoError = numero
-                ctx.Resultados.Add(New ResultadoSql With {.Mensaje = New ErrorSql With {.Numero = numero, .Severidad = 16, .Estado = 1, .Texto = texto}})
-            Case TypeOf st Is BeginTransactionStatement
-                IniciaTransaccion(E) : E.RowCount = 0
-            Case TypeOf st Is CommitTransactionStatement
-                ConfirmaTransaccion(E) : E.RowCount = 0
             Case TypeOf st Is RollbackTransactionStatement
                 If ctx.Trigger IsNot Nothing Then
                     AnulaTransaccion(E)
@@ -176,47 +156,25 @@ Partial Public Class Motor
                 Else
                     AnulaTransaccion(E)
                 End If
-            Case TypeOf st Is SaveTransactionStatement
             Case TypeOf st Is PredicateSetStatement
                 Dim ps = CType(st, PredicateSetStatement)
                 If (ps.Options And SetOptions.NoCount) <> 0 Then E.NoCount = ps.IsOn
             Case TypeOf st Is SetRowCountStatement
                 Dim v = Evalua(E, ctx, CType(st, SetRowCountStatement).NumberRows, Nothing)
                 E.LimiteFilas = CInt(AEntero(v))
-            Case TypeOf st Is SetCommandStatement, TypeOf st Is SetTransactionIsolationLevelStatement, TypeOf st Is SetIdentityInsertStatement,
-                 TypeOf st Is SetOnOffStatement, TypeOf st Is CheckpointStatement, TypeOf st Is DbccStatement, TypeOf st Is LabelStatement
-                ' Settings the engine has no use for.
-            Case TypeOf st Is UseStatement
-                Dim n = CType(st, UseStatement).DatabaseName.Value
-                Dim c As Catalogo = Nothing
-                If Not Catalogos.TryGetValue(n, c) Then Throw New ErrorTsql(911, "La base de datos '" & n & "' no existe. Asegúrese de que el nombre se ha escrito correctamente.", True)
-                AseguraCargado(c)
-                ctx.Cat = c
-                If ctx.Sesion IsNot Nothing Then ctx.Sesion.Catalogo = c.Nombre
+            Case TypeOf st Is DbccStatement
+                ' DBCC SHRINKFILE: the SQLite files need nothing of it.
             Case TypeOf st Is ExecuteStatement : Exec(E, ctx, CType(st, ExecuteStatement))
             Case TypeOf st Is DeclareCursorStatement : DeclaraCursor(E, ctx, CType(st, DeclareCursorStatement))
             Case TypeOf st Is OpenCursorStatement : AbreCursor(E, ctx, CType(st, OpenCursorStatement).Cursor)
             Case TypeOf st Is FetchCursorStatement : LeeCursor(E, ctx, CType(st, FetchCursorStatement))
             Case TypeOf st Is CloseCursorStatement
-                BuscaCursor(E, ctx, CType(st, CloseCursorStatement).Cursor).Abierto = False
+                BuscaCursor(E, CType(st, CloseCursorStatement).Cursor).Abierto = False
                 E.RowCount = 0
             Case TypeOf st Is DeallocateCursorStatement
-                Dim c = BuscaCursor(E, ctx, CType(st, DeallocateCursorStatement).Cursor)
-                If ctx.Cursores.ContainsKey(c.Nombre) AndAlso ctx.Cursores(c.Nombre) Is c Then ctx.Cursores.Remove(c.Nombre) Else E.Cursores.Remove(c.Nombre)
+                Dim c = BuscaCursor(E, CType(st, DeallocateCursorStatement).Cursor)
+                E.Cursores.Remove(c.Nombre)
                 E.RowCount = 0
-            Case TypeOf st Is DeclareTableVariableStatement
-                Dim b = CType(st, DeclareTableVariableStatement).Body
-                TablasTemporales += 1
-                Dim nombreT = "__tv_" & TablasTemporales
-                Dim cols = b.Definition.ColumnDefinitions.Select(Function(cd) New Columna With {.Nombre = cd.ColumnIdentifier.Value, .Tipo = Tipo(cd.DataType), .Nulo = True}).ToList()
-                ctx.Tablas(b.VariableName.Value) = TablaTemporal(E, nombreT, cols)
-            Case TypeOf st Is TruncateTableStatement
-                Dim t = CType(st, TruncateTableStatement)
-                Dim tr = New Traductor(Me, E, ctx, ctx.Cat)
-                Dim o = tr.Tabla(t.TableName)
-                Atomico(E, Sub() Sqlite(E, "DELETE FROM " & tr.Fisico(o)))
-            Case st.GetType().Name.StartsWith("Set")
-                ' Other SET options (TEXTSIZE, LANGUAGE, DATEFORMAT, LOCK_TIMEOUT ...): nothing to do here.
             Case Else
                 Ddl(E, ctx, st)
         End Select
@@ -264,16 +222,7 @@ Partial Public Class Motor
             Select Case nombre.ToUpperInvariant()
                 Case "@@ROWCOUNT" : Return E.RowCount
                 Case "@@FETCH_STATUS" : Return E.FetchStatus
-                Case "@@TRANCOUNT" : Return E.TranCount
                 Case "@@ERROR" : Return E.UltimoError
-                Case "@@SPID" : Return E.Spid
-                Case "@@DATEFIRST" : Return 1
-                Case "@@NESTLEVEL" : Return E.Profundidad
-                Case "@@LANGID" : Return 5
-                Case "@@IDENTITY" : Return E.UltimaIdentidad
-                Case "@@VERSION" : Return "SQL Server stand-in on SQLite " & SQLitePCL.raw.sqlite3_libversion().utf8_to_string()
-                Case "@@SERVERNAME", "@@SERVICENAME" : Return NombreServidor()
-                Case "@@LANGUAGE" : Return "Español"
             End Select
             Return DBNull.Value
         End If
@@ -318,7 +267,7 @@ Partial Public Class Motor
         End If
     End Sub
 
-    ''' <summary>A SQLite temporary table standing for a table variable.</summary>
+    ''' <summary>A SQLite temporary table standing for a table-valued function's result.</summary>
     Friend Function TablaTemporal(E As EstadoSesion, nombre As String, cols As List(Of Columna)) As Objeto
         Sqlite(E, "DROP TABLE IF EXISTS temp." & Q(nombre))
         Sqlite(E, "CREATE TEMP TABLE " & Q(nombre) & " (" & String.Join(", ", cols.Select(Function(c) Q(c.Nombre) & " " & c.Tipo.TipoSqlite())) & ")")
@@ -487,84 +436,36 @@ Partial Public Class Motor
         Dim v As Variable = Nothing
         If Not ctx.Vars.TryGetValue(nom, v) Then Throw New ErrorTsql(137, "Debe declarar la variable escalar """ & nom & """.", True)
         If st.CursorDefinition IsNot Nothing Then Throw New ErrorTsql(102, "Las variables de cursor no están disponibles.", True)
-        Dim val = Evalua(E, ctx, st.Expression, Nothing)
-        If st.AssignmentKind <> AssignmentKind.Equals Then
-            Dim bin As New BinaryExpression With {.FirstExpression = st.Variable, .SecondExpression = st.Expression}
-            Select Case st.AssignmentKind
-                Case AssignmentKind.AddEquals : bin.BinaryExpressionType = BinaryExpressionType.Add
-                Case AssignmentKind.SubtractEquals : bin.BinaryExpressionType = BinaryExpressionType.Subtract
-                Case AssignmentKind.MultiplyEquals : bin.BinaryExpressionType = BinaryExpressionType.Multiply
-                Case AssignmentKind.DivideEquals : bin.BinaryExpressionType = BinaryExpressionType.Divide
-                Case Else : bin.BinaryExpressionType = BinaryExpressionType.Modulo
-            End Select
-            val = Evalua(E, ctx, bin, Nothing)
-        End If
-        v.Valor = Convierte(val, v.Tipo)
+        v.Valor = Convierte(Evalua(E, ctx, st.Expression, Nothing), v.Tipo)
         E.RowCount = 1
     End Sub
 
+    ''' <summary>RAISERROR (message, severity, state): the program's triggers pass a message text and no arguments.</summary>
     Private Sub Raiserror(E As EstadoSesion, ctx As Contexto, st As RaiseErrorStatement)
         Dim msg = Evalua(E, ctx, st.FirstParameter, Nothing)
         Dim sev = CInt(AEntero(Evalua(E, ctx, st.SecondParameter, Nothing)))
         Dim est = CInt(AEntero(Evalua(E, ctx, st.ThirdParameter, Nothing)))
-        Dim args = st.OptionalParameters.Select(Function(p) Evalua(E, ctx, p, Nothing)).ToList()
-        Dim numero = 50000
-        Dim texto As String
-        If TypeOf msg Is Integer OrElse TypeOf msg Is Long Then
-            numero = CInt(msg)
-            texto = "No se encontró el mensaje de error " & numero & " en sys.messages."
-        Else
-            texto = Formatea(If(msg Is DBNull.Value, "", ATexto(msg)), args)
-        End If
-        E.UltimoError = numero
-        ctx.Resultados.Add(New ResultadoSql With {.Mensaje = New ErrorSql With {.Numero = numero, .Severidad = CByte(Math.Max(0, Math.Min(sev, 25))), .Estado = CByte(Math.Max(0, Math.Min(est, 255))), .Texto = texto}})
+        E.UltimoError = 50000
+        ctx.Resultados.Add(New ResultadoSql With {.Mensaje = New ErrorSql With {.Numero = 50000, .Severidad = CByte(Math.Max(0, Math.Min(sev, 25))), .Estado = CByte(Math.Max(0, Math.Min(est, 255))), .Texto = If(msg Is DBNull.Value, "", ATexto(msg))}})
     End Sub
-
-    ''' <summary>RAISERROR's printf-style substitution (%s, %d, %i, %u).</summary>
-    Private Shared Function Formatea(m As String, args As List(Of Object)) As String
-        Dim sb As New Text.StringBuilder
-        Dim k = 0
-        Dim i = 0
-        While i < m.Length
-            Dim c = m(i)
-            If c = "%"c AndAlso i + 1 < m.Length Then
-                Dim j = i + 1
-                While j < m.Length AndAlso "-+ #0123456789.lhI".IndexOf(m(j)) >= 0 : j += 1 : End While
-                If j < m.Length AndAlso "sdiuxXoc".IndexOf(m(j)) >= 0 Then
-                    sb.Append(If(k < args.Count, If(args(k) Is DBNull.Value, "(null)", ATexto(args(k))), ""))
-                    k += 1
-                    i = j + 1
-                    Continue While
-                ElseIf j < m.Length AndAlso m(j) = "%"c Then
-                    sb.Append("%"c) : i = j + 1 : Continue While
-                End If
-            End If
-            sb.Append(c)
-            i += 1
-        End While
-        Return sb.ToString()
-    End Function
 #End Region
 
 #Region "Cursores"
     Private Sub DeclaraCursor(E As EstadoSesion, ctx As Contexto, st As DeclareCursorStatement)
         Dim n = st.Name.Value
-        Dim local = st.CursorDefinition.Options.Any(Function(o) o.OptionKind = CursorOptionKind.Local)
-        Dim dic = If(local, ctx.Cursores, E.Cursores)
-        If dic.ContainsKey(n) Then Throw New ErrorTsql(16915, "Ya existe un cursor con el nombre '" & n & "'.")
-        dic(n) = New Cursor With {.Nombre = n, .Definicion = st.CursorDefinition.Select, .Ctx = ctx}
+        If E.Cursores.ContainsKey(n) Then Throw New ErrorTsql(16915, "Ya existe un cursor con el nombre '" & n & "'.")
+        E.Cursores(n) = New Cursor With {.Nombre = n, .Definicion = st.CursorDefinition.Select}
     End Sub
 
-    Private Function BuscaCursor(E As EstadoSesion, ctx As Contexto, id As CursorId) As Cursor
+    Private Function BuscaCursor(E As EstadoSesion, id As CursorId) As Cursor
         Dim n = id.Name.Value
         Dim c As Cursor = Nothing
-        If Not id.IsGlobal AndAlso ctx.Cursores.TryGetValue(n, c) Then Return c
         If E.Cursores.TryGetValue(n, c) Then Return c
         Throw New ErrorTsql(16916, "No existe ningún cursor con el nombre '" & n & "'.")
     End Function
 
     Private Sub AbreCursor(E As EstadoSesion, ctx As Contexto, id As CursorId)
-        Dim c = BuscaCursor(E, ctx, id)
+        Dim c = BuscaCursor(E, id)
         If c.Abierto Then Throw New ErrorTsql(16905, "El cursor ya está abierto.")
         Dim st = c.Definicion
         Dim tr = Traduce(E, ctx, st, Function(tt)
@@ -581,39 +482,24 @@ Partial Public Class Motor
     End Sub
 
     Private Sub LeeCursor(E As EstadoSesion, ctx As Contexto, st As FetchCursorStatement)
-        Dim c = BuscaCursor(E, ctx, st.Cursor)
+        Dim c = BuscaCursor(E, st.Cursor)
         If Not c.Abierto Then Throw New ErrorTsql(16917, "El cursor no está abierto.")
-        Dim o = If(st.FetchType Is Nothing, FetchOrientation.Next, st.FetchType.Orientation)
-        Select Case o
-            Case FetchOrientation.First : c.Posicion = 0
-            Case FetchOrientation.Last : c.Posicion = c.Filas.Count - 1
-            Case FetchOrientation.Prior : c.Posicion -= 1
-            Case FetchOrientation.Absolute : c.Posicion = CInt(AEntero(Evalua(E, ctx, st.FetchType.RowOffset, Nothing))) - 1
-            Case FetchOrientation.Relative : c.Posicion += CInt(AEntero(Evalua(E, ctx, st.FetchType.RowOffset, Nothing)))
-            Case Else : c.Posicion += 1
-        End Select
-        If c.Posicion < 0 OrElse c.Posicion >= c.Filas.Count Then
-            If c.Posicion >= c.Filas.Count Then c.Posicion = c.Filas.Count
-            If c.Posicion < 0 Then c.Posicion = -1
+        c.Posicion = Math.Min(c.Posicion + 1, c.Filas.Count)
+        If c.Posicion >= c.Filas.Count Then
             E.FetchStatus = -1
             E.RowCount = 0
             Return
         End If
         Dim fila = c.Filas(c.Posicion)
-        If st.IntoVariables IsNot Nothing AndAlso st.IntoVariables.Count > 0 Then
-            If st.IntoVariables.Count <> fila.Length Then
-                Throw New ErrorTsql(16924, "Operación de cursor: el número de variables declaradas en la lista INTO debe coincidir con el de las columnas seleccionadas.")
-            End If
-            For i = 0 To fila.Length - 1
-                Dim nom = st.IntoVariables(i).Name
-                Dim v As Variable = Nothing
-                If Not ctx.Vars.TryGetValue(nom, v) Then Throw New ErrorTsql(137, "Debe declarar la variable escalar """ & nom & """.", True)
-                v.Valor = Convierte(Convierte(fila(i), c.Tipos(i)), v.Tipo)
-            Next
-        Else
-            Dim cols = c.Tipos.Select(Function(t, i) New ColSalida With {.Nombre = "", .Tipo = t}).ToList()
-            ctx.Resultados.Add(Resultado(cols, New List(Of Object()) From {fila}))
+        If st.IntoVariables.Count <> fila.Length Then
+            Throw New ErrorTsql(16924, "Operación de cursor: el número de variables declaradas en la lista INTO debe coincidir con el de las columnas seleccionadas.")
         End If
+        For i = 0 To fila.Length - 1
+            Dim nom = st.IntoVariables(i).Name
+            Dim v As Variable = Nothing
+            If Not ctx.Vars.TryGetValue(nom, v) Then Throw New ErrorTsql(137, "Debe declarar la variable escalar """ & nom & """.", True)
+            v.Valor = Convierte(Convierte(fila(i), c.Tipos(i)), v.Tipo)
+        Next
         E.FetchStatus = 0
         E.RowCount = 1
     End Sub
@@ -710,7 +596,6 @@ Partial Public Class Motor
             E.Profundidad -= 1
             E.TriggersEnCurso.Remove(k)
             E.NoCount = nocount
-            For Each c In c2.Cursores.Values.ToList() : c2.Cursores.Remove(c.Nombre) : Next
         End Try
     End Sub
 
@@ -881,7 +766,7 @@ Partial Public Class Motor
             Dim p = def.Parameters(i)
             Dim t = Tipo(p.DataType)
             Dim v As Object
-            If enlace(i) IsNot Nothing AndAlso Not enlace(i).PorDefecto Then
+            If enlace(i) IsNot Nothing Then
                 v = Convierte(enlace(i).Valor, t)
             ElseIf p.Value IsNot Nothing Then
                 v = Convierte(Evalua(E, c2, p.Value, Nothing), t)
@@ -915,50 +800,21 @@ Partial Public Class Motor
             If cr.MultiPartIdentifier IsNot Nothing Then Return String.Join(".", cr.MultiPartIdentifier.Identifiers.Select(Function(i) i.Value))
         End If
         If TypeOf x Is IdentifierLiteral Then Return CType(x, IdentifierLiteral).Value
-        If TypeOf x Is DefaultLiteral Then Return Nothing
         Return Evalua(E, ctx, x, Nothing)
     End Function
 
     Private Sub Exec(E As EstadoSesion, ctx As Contexto, st As ExecuteStatement)
-        Dim spec = st.ExecuteSpecification
-        If spec.LinkedServer IsNot Nothing AndAlso Not ServidorLocal(spec.LinkedServer.Value) Then
-            Throw New ErrorTsql(7202, "No se encontró el servidor '" & spec.LinkedServer.Value & "' en sys.servers.", True)
-        End If
-        If TypeOf spec.ExecutableEntity Is ExecutableStringList Then
-            Dim sl = CType(spec.ExecutableEntity, ExecutableStringList)
-            Dim texto = String.Concat(sl.Strings.Select(Function(s) ATexto(Evalua(E, ctx, s, Nothing))))
-            Dim c2 As New Contexto With {.Cat = ctx.Cat, .Resultados = ctx.Resultados, .Sesion = ctx.Sesion}
-            EjecutaTexto(E, texto, c2)
-            Return
-        End If
-        Dim pr = CType(spec.ExecutableEntity, ExecutableProcedureReference)
-        Dim nombre As String
-        If pr.ProcedureReference.ProcedureVariable IsNot Nothing Then
-            nombre = ATexto(ctx.Vars(pr.ProcedureReference.ProcedureVariable.Name).Valor)
-        Else
-            Dim n = pr.ProcedureReference.ProcedureReference.Name
-            nombre = String.Join(".", {n.DatabaseIdentifier, n.SchemaIdentifier, n.BaseIdentifier}.Select(Function(i) If(i Is Nothing, "", i.Value)))
-        End If
+        Dim pr = CType(st.ExecuteSpecification.ExecutableEntity, ExecutableProcedureReference)
+        Dim n = pr.ProcedureReference.ProcedureReference.Name
+        Dim nombre = String.Join(".", {n.DatabaseIdentifier, n.SchemaIdentifier, n.BaseIdentifier}.Select(Function(i) If(i Is Nothing, "", i.Value)))
         Dim args As New List(Of Argumento)
         For Each p In pr.Parameters
-            Dim a As New Argumento With {.Nombre = p.Variable?.Name, .Salida = p.IsOutput}
-            If TypeOf p.ParameterValue Is DefaultLiteral Then
-                a.PorDefecto = True
-            Else
-                a.Valor = ValorParametro(E, ctx, p.ParameterValue)
-                If a.Valor Is Nothing Then a.Valor = DBNull.Value
-            End If
+            Dim a As New Argumento With {.Nombre = p.Variable?.Name}
+            a.Valor = ValorParametro(E, ctx, p.ParameterValue)
+            If a.Valor Is Nothing Then a.Valor = DBNull.Value
             args.Add(a)
         Next
-        Dim estado = LlamaProcedimiento(E, ctx, nombre, args)
-        For i = 0 To args.Count - 1
-            Dim p = pr.Parameters(i)
-            If p.IsOutput AndAlso TypeOf p.ParameterValue Is VariableReference Then
-                Dim v = ctx.Vars(CType(p.ParameterValue, VariableReference).Name)
-                v.Valor = Convierte(args(i).Valor, v.Tipo)
-            End If
-        Next
-        If spec.Variable IsNot Nothing Then ctx.Vars(spec.Variable.Name).Valor = Convierte(estado, ctx.Vars(spec.Variable.Name).Tipo)
+        LlamaProcedimiento(E, ctx, nombre, args)
     End Sub
 #End Region
 

@@ -34,22 +34,13 @@ Partial Public Class Motor
 
     Friend Sub RegistraFunciones(cn As SqliteConnection, E As EstadoSesion)
         cn.CreateCollation("TSQL", AddressOf ComparaT)
-        Dim como = Function(a As Object()) As Object
-                       If Nulo(a.Take(2).ToArray()) Then Return DBNull.Value
-                       Return If(ComoT(ATexto(a(1)), ATexto(a(0)), If(a.Length > 2 AndAlso a(2) IsNot Nothing AndAlso a(2) IsNot DBNull.Value, ATexto(a(2)), Nothing)), 1L, 0L)
-                   End Function
-        cn.CreateFunction(Of Object, Object, Object)("like", Function(p, v) como({p, v}), True)
-        cn.CreateFunction(Of Object, Object, Object, Object)("like", Function(p, v, x) como({p, v, x}), True)
+        cn.CreateFunction(Of Object, Object, Object)("like", Function(p, v)
+                                                                 If Nulo({p, v}) Then Return DBNull.Value
+                                                                 Return If(ComoT(ATexto(v), ATexto(p)), 1L, 0L)
+                                                             End Function, True)
         Fn(cn, E, "tsql_getdate", Function(a) FechaTexto(DateTime.Now), False)
-        Fn(cn, E, "tsql_getutcdate", Function(a) FechaTexto(DateTime.UtcNow), False)
         Fn(cn, E, "tsql_registra", Function(a) If(E.Registrando.Contains(CStr(a(0))), 1L, 0L), False)
         Fn(cn, E, "tsql_len", Function(a) If(Nulo(a), DBNull.Value, CObj(CLng(ATexto(a(0)).TrimEnd(" "c).Length))))
-        Fn(cn, E, "tsql_datalength", Function(a)
-                                          If Nulo(a) Then Return DBNull.Value
-                                          If TypeOf a(0) Is Byte() Then Return CLng(CType(a(0), Byte()).Length)
-                                          If TypeOf a(0) Is String Then Return CLng(CStr(a(0)).Length)
-                                          Return 8L
-                                      End Function)
         Fn(cn, E, "tsql_right", Function(a)
                                      If Nulo(a) Then Return DBNull.Value
                                      Dim s = ATexto(a(0)), n = CInt(AEntero(a(1)))
@@ -58,68 +49,19 @@ Partial Public Class Motor
                                  End Function)
         Fn(cn, E, "tsql_pad", Function(a) If(Nulo(a), DBNull.Value, CObj(ATexto(a(0)).PadRight(CInt(AEntero(a(1)))))))
         Fn(cn, E, "tsql_upper", Function(a) If(Nulo(a), DBNull.Value, CObj(ATexto(a(0)).ToUpper(Es))))
-        Fn(cn, E, "tsql_lower", Function(a) If(Nulo(a), DBNull.Value, CObj(ATexto(a(0)).ToLower(Es))))
         Fn(cn, E, "tsql_replace", Function(a) If(Nulo(a), DBNull.Value, CObj(Reemplaza(ATexto(a(0)), ATexto(a(1)), ATexto(a(2))))))
-        Fn(cn, E, "tsql_replicate", Function(a)
-                                         If Nulo(a) Then Return DBNull.Value
-                                         Dim n = CInt(AEntero(a(1)))
-                                         If n < 0 Then Return DBNull.Value
-                                         Return New StringBuilder().Insert(0, ATexto(a(0)), n).ToString()
-                                     End Function)
         Fn(cn, E, "tsql_charindex", Function(a)
                                          If Nulo(a) Then Return DBNull.Value
-                                         Return CLng(Busca(ATexto(a(1)), ATexto(a(0)), Math.Max(1, CInt(AEntero(a(2)))) - 1) + 1)
+                                         Return CLng(Busca(ATexto(a(1)), ATexto(a(0)), 0) + 1)
                                      End Function)
-        Fn(cn, E, "tsql_patindex", Function(a)
-                                        If Nulo(a) Then Return DBNull.Value
-                                        Dim p = ATexto(a(0)), s = ATexto(a(1))
-                                        Dim dentro = p.Trim("%"c)
-                                        For i = 0 To s.Length - 1
-                                            For j = i To s.Length
-                                                If ComoT(s.Substring(i, j - i), dentro) Then Return CLng(i + 1)
-                                            Next
-                                        Next
-                                        Return 0L
-                                    End Function)
-        Fn(cn, E, "tsql_str", Function(a)
-                                   If a(0) Is DBNull.Value Then Return DBNull.Value
-                                   Dim lon = CInt(AEntero(a(1))), dec = CInt(AEntero(a(2)))
-                                   Dim s = Math.Round(ADoble(a(0)), dec, MidpointRounding.AwayFromZero).ToString("F" & dec, Inv)
-                                   If s.Length > lon Then Return New String("*"c, lon)
-                                   Return s.PadLeft(lon)
-                               End Function)
-        Fn(cn, E, "tsql_reverse", Function(a) If(Nulo(a), DBNull.Value, CObj(New String(ATexto(a(0)).Reverse().ToArray()))))
         Fn(cn, E, "tsql_round", Function(a)
-                                     If a(0) Is DBNull.Value OrElse a(1) Is DBNull.Value Then Return DBNull.Value
+                                     If Nulo(a) Then Return DBNull.Value
                                      Dim n = CInt(AEntero(a(1)))
-                                     Dim trunca = a.Length > 2 AndAlso a(2) IsNot DBNull.Value AndAlso AEntero(a(2)) <> 0
-                                     Dim d = ADecimal(a(0))
-                                     Dim f = CDec(Math.Pow(10, Math.Abs(n)))
-                                     Dim r As Decimal
-                                     If n >= 0 Then
-                                         r = If(trunca, Math.Truncate(d * f) / f, Math.Round(d, Math.Min(n, 28), MidpointRounding.AwayFromZero))
-                                     Else
-                                         r = If(trunca, Math.Truncate(d / f) * f, Math.Round(d / f, 0, MidpointRounding.AwayFromZero) * f)
-                                     End If
+                                     Dim f = CDec(Math.Pow(10, Math.Max(-n, 0)))
+                                     Dim r = Math.Round(ADecimal(a(0)) / f, Math.Min(Math.Max(n, 0), 28), MidpointRounding.AwayFromZero) * f
                                      If TypeOf a(0) Is Long Then Return CLng(r)
                                      Return CDbl(r)
                                  End Function)
-        Fn(cn, E, "tsql_ceiling", Function(a) If(Nulo(a), DBNull.Value, If(TypeOf a(0) Is Long, a(0), CObj(Math.Ceiling(ADoble(a(0)))))))
-        Fn(cn, E, "tsql_floor", Function(a) If(Nulo(a), DBNull.Value, If(TypeOf a(0) Is Long, a(0), CObj(Math.Floor(ADoble(a(0)))))))
-        Fn(cn, E, "tsql_power", Function(a) If(Nulo(a), DBNull.Value, CObj(Math.Pow(ADoble(a(0)), ADoble(a(1))))))
-        Fn(cn, E, "tsql_mat", Function(a)
-                                   If a.Length > 1 AndAlso a(1) Is DBNull.Value Then Return DBNull.Value
-                                   Select Case CStr(a(0))
-                                       Case "PI" : Return Math.PI
-                                       Case "SQRT" : Return Math.Sqrt(ADoble(a(1)))
-                                       Case "EXP" : Return Math.Exp(ADoble(a(1)))
-                                       Case "LOG" : Return Math.Log(ADoble(a(1)))
-                                       Case "LOG10" : Return Math.Log10(ADoble(a(1)))
-                                       Case "SIN" : Return Math.Sin(ADoble(a(1)))
-                                       Case "COS" : Return Math.Cos(ADoble(a(1)))
-                                       Case Else : Return Math.Tan(ADoble(a(1)))
-                                   End Select
-                               End Function)
         Fn(cn, E, "tsql_isnumeric", Function(a) If(EsNumerico(a(0)), 1L, 0L))
         Fn(cn, E, "tsql_isdate", Function(a)
                                       If Nulo(a) Then Return 0L
@@ -131,25 +73,7 @@ Partial Public Class Motor
                                       End Try
                                   End Function)
         Fn(cn, E, "tsql_datediff", Function(a) If(a(1) Is DBNull.Value OrElse a(2) Is DBNull.Value, DBNull.Value, CObj(DiferenciaFechas(CStr(a(0)), AFecha(a(1)), AFecha(a(2))))))
-        Fn(cn, E, "tsql_dateadd", Function(a)
-                                       If a(1) Is DBNull.Value OrElse a(2) Is DBNull.Value Then Return DBNull.Value
-                                       Return FechaTexto(SumaFecha(CStr(a(0)), ADoble(a(1)), AFecha(a(2))))
-                                   End Function)
         Fn(cn, E, "tsql_datepart", Function(a) If(a(1) Is DBNull.Value, DBNull.Value, CObj(CLng(ParteFecha(CStr(a(0)), AFecha(a(1)))))))
-        Fn(cn, E, "tsql_datename", Function(a)
-                                        If a(1) Is DBNull.Value Then Return DBNull.Value
-                                        Dim d = AFecha(a(1))
-                                        Select Case CStr(a(0))
-                                            Case "month", "mm", "m" : Return Es.DateTimeFormat.GetMonthName(d.Month)
-                                            Case "weekday", "dw", "w" : Return Es.DateTimeFormat.GetDayName(d.DayOfWeek)
-                                            Case Else : Return ParteFecha(CStr(a(0)), d).ToString(Inv)
-                                        End Select
-                                    End Function)
-        Fn(cn, E, "tsql_eomonth", Function(a)
-                                       If Nulo(a) Then Return DBNull.Value
-                                       Dim d = AFecha(a(0))
-                                       Return FechaTexto(New DateTime(d.Year, d.Month, DateTime.DaysInMonth(d.Year, d.Month)))
-                                   End Function)
         Fn(cn, E, "tsql_format", Function(a)
                                       If a(0) Is DBNull.Value OrElse a(1) Is DBNull.Value Then Return DBNull.Value
                                       Dim t = If(a(2) Is DBNull.Value, Nothing, New TipoT(CStr(a(2)), 0, 38, CInt(AEntero(a(3)))))
@@ -220,43 +144,7 @@ Partial Public Class Motor
                                            If Catalogos.TryGetValue(CStr(a(0)), c) AndAlso c.PorId IsNot Nothing AndAlso c.PorId.TryGetValue(CInt(AEntero(a(1))), o) Then Return o.Nombre
                                            Return DBNull.Value
                                        End Function, False)
-        Fn(cn, E, "tsql_objectproperty", Function(a)
-                                              If Nulo(a) Then Return DBNull.Value
-                                              Dim c As Catalogo = Nothing
-                                              Dim o As Objeto = Nothing
-                                              If Not Catalogos.TryGetValue(CStr(a(0)), c) OrElse c.PorId Is Nothing OrElse Not c.PorId.TryGetValue(CInt(AEntero(a(1))), o) Then Return DBNull.Value
-                                              Select Case ATexto(a(2)).ToLowerInvariant()
-                                                  Case "isusertable" : Return If(o.Tipo = "U", 1L, 0L)
-                                                  Case "isview" : Return If(o.Tipo = "V", 1L, 0L)
-                                                  Case "isprocedure" : Return If(o.Tipo = "P", 1L, 0L)
-                                                  Case "istrigger" : Return If(o.Tipo = "TR", 1L, 0L)
-                                                  Case "isscalarfunction" : Return If(o.Tipo = "FN", 1L, 0L)
-                                                  Case "execistriggerdisabled" : Return If(o.Tipo = "TR" AndAlso Not o.Habilitado, 1L, 0L)
-                                                  Case "cnstisdisabled" : Return If(Not o.Habilitado, 1L, 0L)
-                                                  Case "isencrypted" : Return If(o.Cifrado, 1L, 0L)
-                                              End Select
-                                              Return DBNull.Value
-                                          End Function, False)
-        Fn(cn, E, "tsql_col_length", Function(a)
-                                          If Nulo(a) Then Return DBNull.Value
-                                          Dim o = ObjetoPorNombre(CStr(a(0)), ATexto(a(1)))
-                                          If o Is Nothing OrElse o.Columnas Is Nothing Then Return DBNull.Value
-                                          Dim col = o.Columna(ATexto(a(2)))
-                                          If col Is Nothing Then Return DBNull.Value
-                                          Return CLng(col.Tipo.Bytes())
-                                      End Function, False)
         Fn(cn, E, "tsql_type_name", Function(a) If(Nulo(a), DBNull.Value, CObj(If(TipoT.DesdeXType(CInt(AEntero(a(0)))), DBNull.Value))))
-        Fn(cn, E, "tsql_db_name", Function(a)
-                                       If Nulo(a) Then Return DBNull.Value
-                                       Dim f = SqliteFilas(E, "SELECT name FROM master.sysdatabases WHERE dbid = @i", "@i", AEntero(a(0)))
-                                       Return If(f.Count = 0, DBNull.Value, f(0)(0))
-                                   End Function, False)
-        Fn(cn, E, "tsql_db_id", Function(a)
-                                     If Nulo(a) Then Return DBNull.Value
-                                     Dim f = SqliteFilas(E, "SELECT dbid FROM master.sysdatabases WHERE name = @n COLLATE TSQL", "@n", ATexto(a(0)))
-                                     Return If(f.Count = 0, DBNull.Value, f(0)(0))
-                                 End Function, False)
-        Fn(cn, E, "tsql_newid", Function(a) Guid.NewGuid().ToString().ToUpperInvariant(), False)
         Fn(cn, E, "tsql_comprueba", Function(a) Comprueba(a), False)
         Fn(cn, E, "tsql_udf", Function(a) LlamaFuncion(E, CStr(a(0)), CStr(a(1)), a.Skip(2).ToArray()), False)
     End Sub
@@ -323,68 +211,23 @@ Partial Public Class Motor
         Return -1
     End Function
 
-    Private Shared Function ParteNormal(p As String) As String
-        Select Case p
-            Case "year", "yy", "yyyy" : Return "year"
-            Case "quarter", "qq", "q" : Return "quarter"
-            Case "month", "mm", "m" : Return "month"
-            Case "dayofyear", "dy", "y" : Return "dayofyear"
-            Case "day", "dd", "d" : Return "day"
-            Case "week", "wk", "ww" : Return "week"
-            Case "weekday", "dw", "w" : Return "weekday"
-            Case "hour", "hh" : Return "hour"
-            Case "minute", "mi", "n" : Return "minute"
-            Case "second", "ss", "s" : Return "second"
-            Case "millisecond", "ms" : Return "millisecond"
-        End Select
-        Throw New ErrorTsql(155, "'" & p & "' no es una opción de DATEPART reconocida.")
+    Private Shared Function NoEsParte(p As String) As ErrorTsql
+        Return New ErrorTsql(155, "'" & p & "' no es una opción de DATEPART reconocida.")
     End Function
 
     Private Shared Function DiferenciaFechas(parte As String, a As DateTime, b As DateTime) As Long
-        Select Case ParteNormal(parte)
-            Case "year" : Return b.Year - a.Year
-            Case "quarter" : Return (b.Year * 4 + (b.Month - 1) \ 3) - (a.Year * 4 + (a.Month - 1) \ 3)
-            Case "month" : Return (b.Year * 12 + b.Month) - (a.Year * 12 + a.Month)
-            Case "day", "dayofyear", "weekday" : Return CLng((b.Date - a.Date).TotalDays)
-            Case "week"
-                Dim da = a.Date.AddDays(-CInt(a.DayOfWeek)), db = b.Date.AddDays(-CInt(b.DayOfWeek))
-                Return CLng((db - da).TotalDays) \ 7
-            Case "hour" : Return CLng(Math.Floor((New DateTime(b.Year, b.Month, b.Day, b.Hour, 0, 0) - New DateTime(a.Year, a.Month, a.Day, a.Hour, 0, 0)).TotalHours))
-            Case "minute" : Return CLng(Math.Floor((New DateTime(b.Year, b.Month, b.Day, b.Hour, b.Minute, 0) - New DateTime(a.Year, a.Month, a.Day, a.Hour, a.Minute, 0)).TotalMinutes))
-            Case "second" : Return CLng(Math.Floor((b.AddMilliseconds(-b.Millisecond) - a.AddMilliseconds(-a.Millisecond)).TotalSeconds))
-            Case Else : Return CLng((b - a).TotalMilliseconds)
-        End Select
-    End Function
-
-    Private Shared Function SumaFecha(parte As String, n As Double, d As DateTime) As DateTime
-        Dim k = CInt(Math.Truncate(n))
-        Select Case ParteNormal(parte)
-            Case "year" : Return d.AddYears(k)
-            Case "quarter" : Return d.AddMonths(3 * k)
-            Case "month" : Return d.AddMonths(k)
-            Case "week" : Return d.AddDays(7 * k)
-            Case "hour" : Return d.AddHours(k)
-            Case "minute" : Return d.AddMinutes(k)
-            Case "second" : Return d.AddSeconds(k)
-            Case "millisecond" : Return d.AddMilliseconds(k)
-            Case Else : Return d.AddDays(k)
-        End Select
+        If parte <> "day" Then Throw NoEsParte(parte)
+        Return CLng((b.Date - a.Date).TotalDays)
     End Function
 
     Private Shared Function ParteFecha(parte As String, d As DateTime) As Integer
-        Select Case ParteNormal(parte)
+        Select Case parte
             Case "year" : Return d.Year
-            Case "quarter" : Return (d.Month - 1) \ 3 + 1
             Case "month" : Return d.Month
-            Case "dayofyear" : Return d.DayOfYear
-            Case "day" : Return d.Day
-            Case "week" : Return (d.DayOfYear + CInt(New DateTime(d.Year, 1, 1).DayOfWeek) - 1) \ 7 + 1
-            Case "weekday" : Return (CInt(d.DayOfWeek) + 6) Mod 7 + 1
             Case "hour" : Return d.Hour
             Case "minute" : Return d.Minute
-            Case "second" : Return d.Second
-            Case Else : Return d.Millisecond
         End Select
+        Throw NoEsParte(parte)
     End Function
 #End Region
 
@@ -425,8 +268,7 @@ Partial Public Class Motor
     Private Shared Function Arg(args As List(Of Argumento), i As Integer, nombre As String) As Object
         Dim a = args.FirstOrDefault(Function(x) String.Equals(x.Nombre, nombre, StringComparison.OrdinalIgnoreCase))
         If a Is Nothing AndAlso i < args.Count AndAlso args(i).Nombre Is Nothing Then a = args(i)
-        If a Is Nothing OrElse a.PorDefecto Then Return Nothing
-        If a.Valor Is DBNull.Value Then Return Nothing
+        If a Is Nothing OrElse a.Valor Is DBNull.Value Then Return Nothing
         Return a.Valor
     End Function
 
@@ -476,30 +318,6 @@ Partial Public Class Motor
                        "@s", srv, "@l", ArgTexto(args, 2, "@locallogin"), "@u", ArgTexto(args, 3, "@rmtuser"), "@p", ArgTexto(args, 4, "@rmtpassword"))
             Case "sp_droplinkedsrvlogin"
                 Sqlite(E, "DELETE FROM master.sysremotelogins_ WHERE srvname = @s COLLATE TSQL", "@s", ArgTexto(args, 0, "@rmtsrvname"))
-            Case "sp_executesql"
-                Dim texto = ArgTexto(args, 0, "@stmt")
-                Dim c2 As New Contexto With {.Cat = ctx.Cat, .Resultados = ctx.Resultados, .Sesion = ctx.Sesion}
-                Dim decl = ArgTexto(args, 1, "@params")
-                Dim nombres As New List(Of String)
-                If Not String.IsNullOrWhiteSpace(decl) Then
-                    Dim st = CType(Analiza("DECLARE " & System.Text.RegularExpressions.Regex.Replace(decl, "\s+(OUTPUT|OUT)\b", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)).Batches(0).Statements(0), Microsoft.SqlServer.TransactSql.ScriptDom.DeclareVariableStatement)
-                    For Each d In st.Declarations
-                        c2.Vars(d.VariableName.Value) = New Variable With {.Tipo = Tipo(d.DataType)}
-                        nombres.Add(d.VariableName.Value)
-                    Next
-                End If
-                Dim resto = args.Skip(2).ToList()
-                For i = 0 To resto.Count - 1
-                    Dim n = If(resto(i).Nombre, If(i < nombres.Count, nombres(i), Nothing))
-                    If n IsNot Nothing AndAlso c2.Vars.ContainsKey(n) Then c2.Vars(n).Valor = Convierte(resto(i).Valor, c2.Vars(n).Tipo)
-                Next
-                EjecutaTexto(E, texto, c2)
-                For i = 0 To resto.Count - 1
-                    Dim n = If(resto(i).Nombre, If(i < nombres.Count, nombres(i), Nothing))
-                    If resto(i).Salida AndAlso n IsNot Nothing Then resto(i).Valor = c2.Vars(n).Valor
-                Next
-            Case "sp_getapplock", "sp_releaseapplock", "sp_serveroption", "sp_configure", "sp_dboption", "sp_changedbowner", "sp_setnetname"
-                ' Locks and server settings: one engine, nothing to wait for or set.
             Case Else
                 Throw New ErrorTsql(2812, "No se encuentra el procedimiento almacenado '" & nombre & "'.", True)
         End Select

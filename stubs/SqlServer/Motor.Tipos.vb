@@ -205,16 +205,10 @@ Partial Public Class Motor
             Return Nothing
         End Function
 
-        Public Function Copia() As TipoT
-            Return New TipoT(Nombre, Longitud, Precision, Escala)
-        End Function
-
         Public Shared ReadOnly Entero As New TipoT("int")
         Public Shared ReadOnly Flotante As New TipoT("float")
         Public Shared ReadOnly Fecha As New TipoT("datetime")
         Public Shared ReadOnly Cadena As New TipoT("varchar", 8000)
-        Public Shared ReadOnly CadenaU As New TipoT("nvarchar", 4000)
-        Public Shared ReadOnly Bit As New TipoT("bit")
     End Class
 
     ''' <summary>The type named by a T-SQL name and its arguments; Nothing when the name is no type of SQL Server.</summary>
@@ -228,23 +222,20 @@ Partial Public Class Motor
         Select Case n
             Case "char", "varchar", "nchar", "nvarchar", "binary", "varbinary"
                 Return New TipoT(n, If(a0 = -2, 1, a0))
-            Case "character" : Return New TipoT("char", If(a0 = -2, 1, a0))
-            Case "decimal", "numeric", "dec"
-                Return New TipoT(If(n = "dec", "decimal", n), 0, If(a0 = -2, 18, a0), a1)
+            Case "decimal", "numeric"
+                Return New TipoT(n, 0, If(a0 = -2, 18, a0), a1)
             Case "money" : Return New TipoT("money", 0, 19, 4)
             Case "smallmoney" : Return New TipoT("smallmoney", 0, 10, 4)
             Case "integer" : Return New TipoT("int")
             Case "int", "smallint", "tinyint", "bigint", "bit", "float", "real", "datetime", "smalldatetime", "date", "time",
                  "datetime2", "image", "text", "ntext", "uniqueidentifier", "timestamp"
                 Return New TipoT(n)
-            Case "double precision" : Return New TipoT("float")
             ' The Jet type names of the first upgrade steps, sent as they were written for Access.
             Case "double" : Return New TipoT("float")
             Case "long" : Return New TipoT("int")
             Case "memo" : Return New TipoT("text")
             Case "oleobject" : Return New TipoT("image")
             Case "sysname" : Return New TipoT("nvarchar", 128)
-            Case "rowversion" : Return New TipoT("timestamp")
         End Select
         Return Nothing
     End Function
@@ -500,30 +491,9 @@ Partial Public Class Motor
         Throw New ErrorTsql(529, "No se permite la conversión explícita del tipo de datos a datetime.")
     End Function
 
-    ''' <summary>A date as CONVERT(VARCHAR, d, style) writes it (Spanish language for style 0).</summary>
+    ''' <summary>A date as CONVERT(VARCHAR, d, style) writes it: style 103, else the default (Spanish language).</summary>
     Friend Shared Function FechaEstilo(d As DateTime, estilo As Integer) As String
-        Select Case estilo
-            Case 1 : Return d.ToString("MM/dd/yy", Inv)
-            Case 101 : Return d.ToString("MM/dd/yyyy", Inv)
-            Case 2 : Return d.ToString("yy.MM.dd", Inv)
-            Case 102 : Return d.ToString("yyyy.MM.dd", Inv)
-            Case 3 : Return d.ToString("dd/MM/yy", Inv)
-            Case 103 : Return d.ToString("dd/MM/yyyy", Inv)
-            Case 4 : Return d.ToString("dd.MM.yy", Inv)
-            Case 104 : Return d.ToString("dd.MM.yyyy", Inv)
-            Case 5 : Return d.ToString("dd-MM-yy", Inv)
-            Case 105 : Return d.ToString("dd-MM-yyyy", Inv)
-            Case 8, 108 : Return d.ToString("HH:mm:ss", Inv)
-            Case 10 : Return d.ToString("MM-dd-yy", Inv)
-            Case 110 : Return d.ToString("MM-dd-yyyy", Inv)
-            Case 11 : Return d.ToString("yy/MM/dd", Inv)
-            Case 111 : Return d.ToString("yyyy/MM/dd", Inv)
-            Case 12 : Return d.ToString("yyMMdd", Inv)
-            Case 112 : Return d.ToString("yyyyMMdd", Inv)
-            Case 20, 120 : Return d.ToString("yyyy-MM-dd HH:mm:ss", Inv)
-            Case 21, 121 : Return d.ToString("yyyy-MM-dd HH:mm:ss.fff", Inv)
-            Case 126 : Return d.ToString("yyyy-MM-ddTHH:mm:ss.fff", Inv)
-        End Select
+        If estilo = 103 Then Return d.ToString("dd/MM/yyyy", Inv)
         Dim h = d.ToString("h:mmtt", Inv)
         Return Meses(d.Month - 1) & " " & d.Day.ToString(Inv).PadLeft(2) & " " & d.Year & " " & h.PadLeft(7)
     End Function
@@ -641,26 +611,21 @@ Partial Public Class Motor
     End Function
 
     ''' <summary>T-SQL LIKE under the same collation: % _ [abc] [a-z] [^x], optional escape character.</summary>
-    Friend Shared Function ComoT(valor As String, patron As String, Optional escape As String = Nothing) As Boolean
+    Friend Shared Function ComoT(valor As String, patron As String) As Boolean
         ' Trailing blanks of the value don't count; those of the pattern do.
-        Dim esc As Char = If(String.IsNullOrEmpty(escape), ChrW(0), escape(0))
-        If Casa(valor, 0, patron, 0, esc) Then Return True
+        If Casa(valor, 0, patron, 0) Then Return True
         Dim v = valor.TrimEnd(" "c)
-        Return v.Length < valor.Length AndAlso Casa(v, 0, patron, 0, esc)
+        Return v.Length < valor.Length AndAlso Casa(v, 0, patron, 0)
     End Function
 
-    Private Shared Function Casa(v As String, i As Integer, p As String, j As Integer, esc As Char) As Boolean
+    Private Shared Function Casa(v As String, i As Integer, p As String, j As Integer) As Boolean
         While j < p.Length
             Dim c = p(j)
-            If c = esc AndAlso esc <> ChrW(0) AndAlso j + 1 < p.Length Then
-                If i >= v.Length OrElse Clave(v(i)) <> Clave(p(j + 1)) Then Return False
-                i += 1 : j += 2 : Continue While
-            End If
             If c = "%"c Then
                 While j < p.Length AndAlso p(j) = "%"c : j += 1 : End While
                 If j = p.Length Then Return True
                 For k = i To v.Length
-                    If Casa(v, k, p, j, esc) Then Return True
+                    If Casa(v, k, p, j) Then Return True
                 Next
                 Return False
             ElseIf c = "_"c Then

@@ -121,10 +121,8 @@ Partial Public Class Motor
             Dim t As TipoT = Nothing
             If nombre.StartsWith("@@") Then
                 Select Case nombre.ToUpperInvariant()
-                    Case "@@ROWCOUNT", "@@FETCH_STATUS", "@@TRANCOUNT", "@@ERROR", "@@SPID", "@@DATEFIRST", "@@NESTLEVEL", "@@LANGID"
+                    Case "@@ROWCOUNT", "@@FETCH_STATUS", "@@ERROR"
                         t = TipoT.Entero
-                    Case "@@IDENTITY" : t = New TipoT("numeric", 0, 38, 0)
-                    Case "@@VERSION", "@@SERVERNAME", "@@LANGUAGE", "@@SERVICENAME" : t = New TipoT("nvarchar", 256)
                     Case Else
                         Throw New ErrorTsql(137, "Debe declarar la variable escalar """ & nombre & """.", True)
                 End Select
@@ -216,12 +214,8 @@ Partial Public Class Motor
                     If a.Columnas.Count <> b.Columnas.Count Then
                         Throw New ErrorTsql(205, "Todas las consultas combinadas mediante un operador UNION, INTERSECT o EXCEPT deben tener un número igual de expresiones en sus listas de destino.", True)
                     End If
-                    Dim op As String
-                    Select Case bq.BinaryQueryExpressionType
-                        Case BinaryQueryExpressionType.Union : op = If(bq.All, " UNION ALL ", " UNION ")
-                        Case BinaryQueryExpressionType.Except : op = " EXCEPT "
-                        Case Else : op = " INTERSECT "
-                    End Select
+                    If bq.BinaryQueryExpressionType <> BinaryQueryExpressionType.Union Then Throw New ErrorTsql(102, "EXCEPT e INTERSECT no están disponibles.", True)
+                    Dim op = If(bq.All, " UNION ALL ", " UNION ")
                     Dim cols As New List(Of ColSalida)
                     For i = 0 To a.Columnas.Count - 1
                         cols.Add(New ColSalida With {.Nombre = a.Columnas(i).Nombre, .Apodo = a.Columnas(i).Apodo, .Tipo = TipoT.Mayor(a.Columnas(i).Tipo, b.Columnas(i).Tipo)})
@@ -315,11 +309,6 @@ Partial Public Class Motor
                         Dim x = Ex(sv.Expression)
                         Dim nom = sv.Variable.Name
                         If Not Ctx.Vars.ContainsKey(nom) Then Throw New ErrorTsql(137, "Debe declarar la variable escalar """ & nom & """.", True)
-                        Dim vt = Ctx.Vars(nom).Tipo
-                        If sv.AssignmentKind <> AssignmentKind.Equals Then
-                            Dim actual = Variable(nom)
-                            x = Aritmetica(actual, x, If(sv.AssignmentKind = AssignmentKind.AddEquals, BinaryExpressionType.Add, If(sv.AssignmentKind = AssignmentKind.SubtractEquals, BinaryExpressionType.Subtract, If(sv.AssignmentKind = AssignmentKind.MultiplyEquals, BinaryExpressionType.Multiply, BinaryExpressionType.Divide))))
-                        End If
                         cols.Add(New ColSalida With {.Nombre = "", .Tipo = x.Tipo, .Sql = x.Sql})
                         asign.Add(nom)
                     End If
@@ -418,35 +407,13 @@ Partial Public Class Motor
             If TypeOf tr Is QualifiedJoin Then
                 Dim qj = CType(tr, QualifiedJoin)
                 Dim a = TablaRef(qj.FirstTableReference), b = TablaRef(qj.SecondTableReference)
-                Dim tipo As String
-                Select Case qj.QualifiedJoinType
-                    Case QualifiedJoinType.Inner : tipo = " INNER JOIN "
-                    Case QualifiedJoinType.LeftOuter : tipo = " LEFT OUTER JOIN "
-                    Case QualifiedJoinType.RightOuter : tipo = " RIGHT OUTER JOIN "
-                    Case Else : tipo = " FULL OUTER JOIN "
-                End Select
-                Return a & tipo & b & " ON " & Bool(qj.SearchCondition)
-            End If
-            If TypeOf tr Is UnqualifiedJoin Then
-                Dim uj = CType(tr, UnqualifiedJoin)
-                If uj.UnqualifiedJoinType <> UnqualifiedJoinType.CrossJoin Then Throw New ErrorTsql(102, "APPLY no está disponible.", True)
-                Return TablaRef(uj.FirstTableReference) & " CROSS JOIN " & TablaRef(uj.SecondTableReference)
-            End If
-            If TypeOf tr Is JoinParenthesisTableReference Then
-                Return "(" & TablaRef(CType(tr, JoinParenthesisTableReference).Join) & ")"
+                If qj.QualifiedJoinType <> QualifiedJoinType.Inner AndAlso qj.QualifiedJoinType <> QualifiedJoinType.LeftOuter Then Throw New ErrorTsql(102, "RIGHT y FULL JOIN no están disponibles.", True)
+                Return a & If(qj.QualifiedJoinType = QualifiedJoinType.Inner, " INNER JOIN ", " LEFT OUTER JOIN ") & b & " ON " & Bool(qj.SearchCondition)
             End If
             If TypeOf tr Is QueryDerivedTable Then
                 Dim qd = CType(tr, QueryDerivedTable)
                 Dim c = Consulta(qd.QueryExpression)
                 Return Derivada(c, qd.Alias?.Value, qd.Columns)
-            End If
-            If TypeOf tr Is VariableTableReference Then
-                Dim vt = CType(tr, VariableTableReference)
-                Dim o = TablaVariable(vt.Variable.Name)
-                Dim al = If(vt.Alias IsNot Nothing, vt.Alias.Value, vt.Variable.Name)
-                Dim f As New Fuente With {.Apodo = al, .Ref = Q(al.ToUpperInvariant()), .Tabla = o, .Columnas = o.Columnas}
-                Registra(f)
-                Return Fisico(o) & " AS " & f.Ref
             End If
             If TypeOf tr Is SchemaObjectFunctionTableReference Then
                 Dim ft = CType(tr, SchemaObjectFunctionTableReference)
@@ -560,22 +527,11 @@ Partial Public Class Motor
                     Dim p = v.IndexOf("."c)
                     Dim esc = If(p < 0, 0, v.Length - p - 1)
                     Return New ExprT(Constante(CDbl(Decimal.Parse(v, Inv))), New TipoT("numeric", 0, Math.Max(v.Replace(".", "").Length, 1), esc)) With {.EsLiteral = True, .Literal = Decimal.Parse(v, Inv)}
-                Case TypeOf e Is RealLiteral
-                    Dim v = CType(e, RealLiteral).Value
-                    Return New ExprT(Constante(Double.Parse(v, Globalization.NumberStyles.Float, Inv)), TipoT.Flotante) With {.EsLiteral = True, .Literal = Double.Parse(v, Globalization.NumberStyles.Float, Inv)}
-                Case TypeOf e Is MoneyLiteral
-                    Dim v = CType(e, MoneyLiteral).Value.TrimStart("$"c, "€"c)
-                    Return New ExprT(Constante(CDbl(Decimal.Parse(v, Inv))), New TipoT("money", 0, 19, 4)) With {.EsLiteral = True, .Literal = Decimal.Parse(v, Inv)}
                 Case TypeOf e Is StringLiteral
                     Dim sl = CType(e, StringLiteral)
                     Return New ExprT(Constante(sl.Value), New TipoT(If(sl.IsNational, "nvarchar", "varchar"), Math.Max(sl.Value.Length, 1))) With {.EsLiteral = True, .Literal = sl.Value}
                 Case TypeOf e Is NullLiteral
                     Return New ExprT("NULL", Nothing) With {.EsLiteral = True, .Literal = DBNull.Value, .EsNulo = True}
-                Case TypeOf e Is BinaryLiteral
-                    Dim v = CType(e, BinaryLiteral).Value
-                    Dim h = If(v.StartsWith("0x", StringComparison.OrdinalIgnoreCase), v.Substring(2), v)
-                    If h.Length Mod 2 = 1 Then h = "0" & h
-                    Return New ExprT("X'" & h & "'", New TipoT("varbinary", Math.Max(h.Length \ 2, 1)))
                 Case TypeOf e Is VariableReference
                     Return Variable(CType(e, VariableReference).Name)
                 Case TypeOf e Is GlobalVariableExpression
@@ -591,27 +547,19 @@ Partial Public Class Motor
                             Dim r = New ExprT("(-" & Num(x).Sql & ")", If(x.EsNumero, x.Tipo, TipoT.Flotante))
                             If x.EsLiteral AndAlso Not x.EsNulo AndAlso x.EsNumero Then r.EsLiteral = True : r.Literal = -CDec(x.Literal)
                             Return r
-                        Case UnaryExpressionType.Positive : Return x
-                        Case Else : Return New ExprT("(~" & x.Sql & ")", x.Tipo)
+                        Case Else : Return x
                     End Select
                 Case TypeOf e Is BinaryExpression
                     Dim b = CType(e, BinaryExpression)
                     Return Aritmetica(Ex(b.FirstExpression), Ex(b.SecondExpression), b.BinaryExpressionType)
                 Case TypeOf e Is FunctionCall
                     Return Funcion(CType(e, FunctionCall))
-                Case TypeOf e Is LeftFunctionCall
-                    Dim p = CType(e, LeftFunctionCall).Parameters
-                    Dim x = Ex(p(0))
-                    Return New ExprT("substr(" & Txt(x) & ", 1, " & Ex(p(1)).Sql & ")", TipoTexto(x))
                 Case TypeOf e Is RightFunctionCall
                     Dim p = CType(e, RightFunctionCall).Parameters
                     Dim x = Relleno(Ex(p(0)))
                     Return New ExprT("tsql_right(" & Txt(x) & ", " & Ex(p(1)).Sql & ")", TipoTexto(x))
                 Case TypeOf e Is CastCall
                     Dim cc = CType(e, CastCall)
-                    Return Cast(Ex(cc.Parameter), TipoConversion(cc.DataType), Nothing)
-                Case TypeOf e Is TryCastCall
-                    Dim cc = CType(e, TryCastCall)
                     Return Cast(Ex(cc.Parameter), TipoConversion(cc.DataType), Nothing)
                 Case TypeOf e Is ConvertCall
                     Dim cc = CType(e, ConvertCall)
@@ -645,25 +593,8 @@ Partial Public Class Motor
                     If otro IsNot Nothing Then sb.Append(" ELSE ").Append(Conv(otro, t))
                     sb.Append(" END")
                     Return New ExprT(sb.ToString(), t)
-                Case TypeOf e Is CoalesceExpression
-                    Dim xs = CType(e, CoalesceExpression).Expressions.Select(Function(z) Ex(z)).ToList()
-                    Dim t = TipoComun(xs, Nothing)
-                    Return New ExprT("coalesce(" & String.Join(", ", xs.Select(Function(z) Conv(z, t))) & ")", t)
-                Case TypeOf e Is NullIfExpression
-                    Dim ni = CType(e, NullIfExpression)
-                    Dim a = Ex(ni.FirstExpression), b = Ex(ni.SecondExpression)
-                    Return New ExprT("CASE WHEN " & Compara(a, "=", b) & " THEN NULL ELSE " & a.Sql & " END", a.Tipo)
-                Case TypeOf e Is IIfCall
-                    Dim ii = CType(e, IIfCall)
-                    Dim a = Ex(ii.ThenExpression), b = Ex(ii.ElseExpression)
-                    Dim t = TipoComun(New List(Of ExprT) From {a}, b)
-                    Return New ExprT("CASE WHEN " & Bool(ii.Predicate) & " THEN " & Conv(a, t) & " ELSE " & Conv(b, t) & " END", t)
-                Case TypeOf e Is ParameterlessCall
-                    Dim pc = CType(e, ParameterlessCall)
-                    Select Case pc.ParameterlessCallType
-                        Case ParameterlessCallType.CurrentTimestamp : Return New ExprT("tsql_getdate()", TipoT.Fecha)
-                        Case Else : Return New ExprT(L(If(Est.Sesion?.Usuario, "dbo")), New TipoT("nvarchar", 128))
-                    End Select
+                Case TypeOf e Is ParameterlessCall AndAlso CType(e, ParameterlessCall).ParameterlessCallType = ParameterlessCallType.CurrentTimestamp
+                    Return New ExprT("tsql_getdate()", TipoT.Fecha)
             End Select
             Throw New ErrorTsql(102, "Sintaxis incorrecta: expresión no admitida (" & e.GetType().Name & ").", True)
         End Function
@@ -769,14 +700,6 @@ Partial Public Class Motor
                     Dim t = TipoCociente(na.Tipo, nb.Tipo)
                     If t.EsEntero Then Return New ExprT("tsql_div(" & na.Sql & ", " & nb.Sql & ")", t)
                     Return New ExprT("tsql_div(CAST(" & na.Sql & " AS REAL), " & nb.Sql & ")", t)
-                Case BinaryExpressionType.Modulo
-                    Return New ExprT("(" & Num(a).Sql & " % " & Num(b).Sql & ")", TipoT.Entero)
-                Case BinaryExpressionType.BitwiseAnd
-                    Return New ExprT("(" & a.Sql & " & " & b.Sql & ")", TipoT.Entero)
-                Case BinaryExpressionType.BitwiseOr
-                    Return New ExprT("(" & a.Sql & " | " & b.Sql & ")", TipoT.Entero)
-                Case BinaryExpressionType.BitwiseXor
-                    Return New ExprT("((" & a.Sql & " | " & b.Sql & ") - (" & a.Sql & " & " & b.Sql & "))", TipoT.Entero)
             End Select
             Throw New ErrorTsql(102, "Operador no admitido.", True)
         End Function
@@ -890,14 +813,10 @@ Partial Public Class Motor
                     Dim x = a(0), y = a(1)
                     Dim t = If(x.Tipo, y.Tipo)
                     Return New ExprT("ifnull(" & x.Sql & ", " & Conv(y, If(x.Tipo, y.Tipo)) & ")", t)
-                Case "GETDATE", "SYSDATETIME"
+                Case "GETDATE"
                     Return New ExprT("tsql_getdate()", TipoT.Fecha)
-                Case "GETUTCDATE", "SYSUTCDATETIME"
-                    Return New ExprT("tsql_getutcdate()", TipoT.Fecha)
                 Case "LEN"
                     Return New ExprT("tsql_len(" & Txt(a(0)) & ")", TipoT.Entero)
-                Case "DATALENGTH"
-                    Return New ExprT("tsql_datalength(" & a(0).Sql & ")", TipoT.Entero)
                 Case "SUBSTRING"
                     Dim x = a(0)
                     Return New ExprT("substr(" & Txt(x) & ", " & a(1).Sql & ", " & a(2).Sql & ")", TipoTexto(x))
@@ -907,106 +826,50 @@ Partial Public Class Motor
                 Case "RTRIM"
                     Dim x = a(0)
                     Return New ExprT("rtrim(" & Txt(x) & ", ' ')", TipoTexto(x))
-                Case "TRIM"
+                Case "UPPER"
                     Dim x = a(0)
-                    Return New ExprT("trim(" & Txt(x) & ", ' ')", TipoTexto(x))
-                Case "UPPER", "LOWER"
-                    Dim x = a(0)
-                    Return New ExprT("tsql_" & nombre.ToLowerInvariant() & "(" & Txt(x) & ")", TipoTexto(x))
+                    Return New ExprT("tsql_upper(" & Txt(x) & ")", TipoTexto(x))
                 Case "REPLACE"
                     Dim x = a(0)
                     Return New ExprT("tsql_replace(" & Txt(x) & ", " & Txt(a(1)) & ", " & Txt(a(2)) & ")", New TipoT(If(x.EsTexto AndAlso x.Tipo.EsUnicode, "nvarchar", "varchar"), 8000))
-                Case "REPLICATE"
-                    Return New ExprT("tsql_replicate(" & Txt(a(0)) & ", " & a(1).Sql & ")", New TipoT("varchar", 8000))
-                Case "SPACE"
-                    Return New ExprT("tsql_replicate(' ', " & a(0).Sql & ")", New TipoT("varchar", 8000))
                 Case "CHARINDEX"
-                    Return New ExprT("tsql_charindex(" & Txt(a(0)) & ", " & Txt(a(1)) & If(n > 2, ", " & a(2).Sql, ", 1") & ")", TipoT.Entero)
-                Case "PATINDEX"
-                    Return New ExprT("tsql_patindex(" & Txt(a(0)) & ", " & Txt(a(1)) & ")", TipoT.Entero)
-                Case "STR"
-                    Return New ExprT("tsql_str(" & a(0).Sql & If(n > 1, ", " & a(1).Sql, ", 10") & If(n > 2, ", " & a(2).Sql, ", 0") & ")", New TipoT("varchar", 10))
-                Case "REVERSE"
-                    Return New ExprT("tsql_reverse(" & Txt(a(0)) & ")", TipoTexto(a(0)))
+                    Return New ExprT("tsql_charindex(" & Txt(a(0)) & ", " & Txt(a(1)) & ")", TipoT.Entero)
                 Case "ROUND"
                     Dim x = Num(a(0))
-                    Return New ExprT("tsql_round(" & x.Sql & ", " & a(1).Sql & If(n > 2, ", " & a(2).Sql, ", 0") & ")", x.Tipo)
+                    Return New ExprT("tsql_round(" & x.Sql & ", " & a(1).Sql & ")", x.Tipo)
                 Case "ABS"
                     Dim x = Num(a(0))
                     Return New ExprT("abs(" & x.Sql & ")", x.Tipo)
-                Case "CEILING", "FLOOR"
-                    Dim x = Num(a(0))
-                    Return New ExprT("tsql_" & nombre.ToLowerInvariant() & "(" & x.Sql & ")", If(x.Tipo.EsDecimal, New TipoT("decimal", 0, 38, 0), x.Tipo))
-                Case "SIGN"
-                    Dim x = Num(a(0))
-                    Return New ExprT("sign(" & x.Sql & ")", x.Tipo)
-                Case "POWER"
-                    Dim x = Num(a(0))
-                    Return New ExprT("tsql_power(" & x.Sql & ", " & Num(a(1)).Sql & ")", x.Tipo)
-                Case "SQRT", "EXP", "LOG", "LOG10", "PI", "SIN", "COS", "TAN"
-                    Return New ExprT("tsql_mat('" & nombre & "'" & If(n > 0, ", " & Num(a(0)).Sql, "") & ")", TipoT.Flotante)
-                Case "RAND"
-                    Return New ExprT("(abs(random()) % 1000000000) / 1000000000.0", TipoT.Flotante)
                 Case "ISNUMERIC"
                     Return New ExprT("tsql_isnumeric(" & a(0).Sql & ")", TipoT.Entero)
                 Case "ISDATE"
                     Return New ExprT("tsql_isdate(" & a(0).Sql & ")", TipoT.Entero)
                 Case "DATEDIFF"
                     Return New ExprT("tsql_datediff('" & Parte(ps(0)) & "', " & Fecha(a(1)).Sql & ", " & Fecha(a(2)).Sql & ")", TipoT.Entero)
-                Case "DATEADD"
-                    Dim d = Fecha(a(2))
-                    Return New ExprT("tsql_dateadd('" & Parte(ps(0)) & "', " & Num(a(1)).Sql & ", " & d.Sql & ")", d.Tipo)
                 Case "DATEPART"
                     Return New ExprT("tsql_datepart('" & Parte(ps(0)) & "', " & Fecha(a(1)).Sql & ")", TipoT.Entero)
-                Case "DATENAME"
-                    Return New ExprT("tsql_datename('" & Parte(ps(0)) & "', " & Fecha(a(1)).Sql & ")", New TipoT("nvarchar", 30))
-                Case "YEAR", "MONTH", "DAY"
+                Case "YEAR", "MONTH"
                     Return New ExprT("tsql_datepart('" & nombre.ToLowerInvariant() & "', " & Fecha(a(0)).Sql & ")", TipoT.Entero)
-                Case "EOMONTH"
-                    Return New ExprT("tsql_eomonth(" & Fecha(a(0)).Sql & ")", New TipoT("date"))
                 Case "FORMAT"
                     Dim x = a(0)
                     Return New ExprT("tsql_format(" & x.Sql & ", " & Txt(a(1)) & ", " & TipoArg(x) & ")", New TipoT("nvarchar", 4000))
-                Case "CHAR", "NCHAR"
-                    Return New ExprT("char(" & a(0).Sql & ")", New TipoT(If(nombre = "CHAR", "char", "nchar"), 1))
-                Case "ASCII", "UNICODE"
-                    Return New ExprT("unicode(" & Txt(a(0)) & ")", TipoT.Entero)
-                Case "CONCAT"
-                    Return New ExprT("(" & String.Join(" || ", ps.Select(Function(p) "ifnull(" & Txt(Ex(p)) & ", '')")) & ")", New TipoT("varchar", 8000))
+                Case "CHAR"
+                    Return New ExprT("char(" & a(0).Sql & ")", New TipoT("char", 1))
                 Case "OBJECT_ID"
                     Return New ExprT("tsql_object_id(" & L(Cat.Nombre) & ", " & a(0).Sql & If(n > 1, ", " & a(1).Sql, ", NULL") & ")", TipoT.Entero)
                 Case "OBJECT_NAME"
                     Return New ExprT("tsql_object_name(" & L(Cat.Nombre) & ", " & a(0).Sql & ")", New TipoT("nvarchar", 128))
-                Case "OBJECTPROPERTY"
-                    Return New ExprT("tsql_objectproperty(" & L(Cat.Nombre) & ", " & a(0).Sql & ", " & a(1).Sql & ")", TipoT.Entero)
-                Case "COL_LENGTH"
-                    Return New ExprT("tsql_col_length(" & L(Cat.Nombre) & ", " & a(0).Sql & ", " & a(1).Sql & ")", New TipoT("smallint"))
                 Case "TYPE_NAME"
                     Return New ExprT("tsql_type_name(" & a(0).Sql & ")", New TipoT("nvarchar", 128))
-                Case "DB_NAME"
-                    If n = 0 Then Return New ExprT(L(Cat.Nombre), New TipoT("nvarchar", 128))
-                    Return New ExprT("tsql_db_name(" & a(0).Sql & ")", New TipoT("nvarchar", 128))
-                Case "DB_ID"
-                    Return New ExprT("tsql_db_id(" & If(n = 0, L(Cat.Nombre), a(0).Sql) & ")", New TipoT("smallint"))
-                Case "USER_NAME"
-                    Return New ExprT("'dbo'", New TipoT("nvarchar", 128))
-                Case "SUSER_SNAME", "SUSER_NAME"
-                    Return New ExprT(L(If(Est.Sesion?.Usuario, "sa")), New TipoT("nvarchar", 128))
                 Case "HOST_NAME"
                     Return New ExprT(L(If(Est.Sesion?.Estacion, "")), New TipoT("nvarchar", 128))
-                Case "APP_NAME"
-                    Return New ExprT("''", New TipoT("nvarchar", 128))
-                Case "NEWID"
-                    Return New ExprT("tsql_newid()", New TipoT("uniqueidentifier"))
-                Case "SCOPE_IDENTITY", "IDENT_CURRENT"
-                    Return New ExprT("NULL", New TipoT("numeric", 0, 38, 0))
-                Case "COUNT", "COUNT_BIG"
+                Case "COUNT"
                     Dim dist = If(f.UniqueRowFilter = UniqueRowFilter.Distinct, "DISTINCT ", "")
                     If n = 1 AndAlso TypeOf ps(0) Is ColumnReferenceExpression AndAlso CType(ps(0), ColumnReferenceExpression).ColumnType = ColumnType.Wildcard Then
-                        Return New ExprT("count(*)", If(nombre = "COUNT", TipoT.Entero, New TipoT("bigint")))
+                        Return New ExprT("count(*)", TipoT.Entero)
                     End If
-                    Return New ExprT("count(" & dist & a(0).Sql & ")", If(nombre = "COUNT", TipoT.Entero, New TipoT("bigint")))
-                Case "SUM", "AVG", "MIN", "MAX"
+                    Return New ExprT("count(" & dist & a(0).Sql & ")", TipoT.Entero)
+                Case "SUM", "MIN", "MAX"
                     Dim dist = If(f.UniqueRowFilter = UniqueRowFilter.Distinct, "DISTINCT ", "")
                     Dim x = a(0)
                     If nombre = "MIN" OrElse nombre = "MAX" Then
@@ -1016,11 +879,9 @@ Partial Public Class Motor
                     End If
                     Dim nx = Num(x)
                     Dim t = nx.Tipo
-                    If t.EsDecimal Then t = New TipoT("decimal", 0, 38, If(nombre = "AVG", Math.Max(6, t.Escala), t.Escala))
+                    If t.EsDecimal Then t = New TipoT("decimal", 0, 38, t.Escala)
                     If t.EsEntero AndAlso t.Nombre <> "bigint" Then t = TipoT.Entero
-                    If nombre = "SUM" Then Return New ExprT("sum(" & dist & nx.Sql & ")", t)
-                    If t.EsEntero Then Return New ExprT("CAST(avg(" & dist & nx.Sql & ") AS INTEGER)", t)
-                    Return New ExprT("avg(" & dist & nx.Sql & ")", t)
+                    Return New ExprT("sum(" & dist & nx.Sql & ")", t)
             End Select
             Throw New ErrorTsql(195, "'" & f.FunctionName.Value & "' no es un nombre de función integrada reconocido.", True)
         End Function
@@ -1036,7 +897,7 @@ Partial Public Class Motor
             End If
             Dim args As New List(Of String)
             For i = 0 To ps.Count - 1
-                If TypeOf ps(i) Is DefaultLiteral Then args.Add("NULL") Else args.Add(Ex(ps(i)).Sql)
+                args.Add(Ex(ps(i)).Sql)
             Next
             Dim rt = M.Tipo(CType(def.ReturnType, ScalarFunctionReturnType).DataType)
             Return New ExprT("tsql_udf(" & L(c.Nombre) & ", " & L(o.Nombre) & If(args.Count > 0, ", " & String.Join(", ", args), "") & ")", rt)
@@ -1109,8 +970,8 @@ Partial Public Class Motor
                     Return izq & If(ip.NotDefined, " NOT IN (", " IN (") & lista & ")"
                 Case TypeOf b Is LikePredicate
                     Dim lp = CType(b, LikePredicate)
+                    If lp.EscapeExpression IsNot Nothing Then Throw New ErrorTsql(102, "LIKE ... ESCAPE no está disponible.", True)
                     Dim s = Txt(Ex(lp.FirstExpression)) & " LIKE " & Txt(Ex(lp.SecondExpression))
-                    If lp.EscapeExpression IsNot Nothing Then s &= " ESCAPE " & Ex(lp.EscapeExpression).Sql
                     Return If(lp.NotDefined, "NOT (" & s & ")", s)
                 Case TypeOf b Is ExistsPredicate
                     Return "EXISTS (" & Consulta(CType(b, ExistsPredicate).Subquery.QueryExpression).Sql & ")"
@@ -1199,27 +1060,20 @@ Partial Public Class Motor
             Dim defectos = resto.Select(Function(c) Defecto(c)).ToList()
             Dim sql As String
             If TypeOf ins.InsertSource Is ValuesInsertSource Then
-                Dim vs = CType(ins.InsertSource, ValuesInsertSource)
-                If vs.IsDefaultValues Then
-                    Dim todos = o.Columnas.Select(Function(c) Defecto(c)).ToList()
-                    sql = "INSERT INTO " & Fisico(o) & " (" & String.Join(", ", o.Columnas.Select(Function(c) Q(c.Nombre))) & ") VALUES (" & String.Join(", ", todos) & ")"
-                Else
-                    Dim filas As New List(Of String)
-                    For Each rv In vs.RowValues
-                        If rv.ColumnValues.Count <> cols.Count Then
-                            If rv.ColumnValues.Count > cols.Count Then Throw New ErrorTsql(110, "Hay menos columnas en la instrucción INSERT que valores especificados en la cláusula VALUES. El número de valores de la cláusula VALUES debe coincidir con el número de columnas especificadas en la instrucción INSERT.", True)
-                            Throw New ErrorTsql(109, "Hay más columnas en la instrucción INSERT que valores especificados en la cláusula VALUES. El número de valores de la cláusula VALUES debe coincidir con el número de columnas especificadas en la instrucción INSERT.", True)
-                        End If
-                        Dim vals As New List(Of String)
-                        For i = 0 To cols.Count - 1
-                            Dim v = rv.ColumnValues(i)
-                            If TypeOf v Is DefaultLiteral Then vals.Add(Defecto(cols(i))) Else vals.Add(Conv(Ex(v), cols(i).Tipo))
-                        Next
-                        vals.AddRange(defectos)
-                        filas.Add("(" & String.Join(", ", vals) & ")")
+                Dim filas As New List(Of String)
+                For Each rv In CType(ins.InsertSource, ValuesInsertSource).RowValues
+                    If rv.ColumnValues.Count <> cols.Count Then
+                        If rv.ColumnValues.Count > cols.Count Then Throw New ErrorTsql(110, "Hay menos columnas en la instrucción INSERT que valores especificados en la cláusula VALUES. El número de valores de la cláusula VALUES debe coincidir con el número de columnas especificadas en la instrucción INSERT.", True)
+                        Throw New ErrorTsql(109, "Hay más columnas en la instrucción INSERT que valores especificados en la cláusula VALUES. El número de valores de la cláusula VALUES debe coincidir con el número de columnas especificadas en la instrucción INSERT.", True)
+                    End If
+                    Dim vals As New List(Of String)
+                    For i = 0 To cols.Count - 1
+                        vals.Add(Conv(Ex(rv.ColumnValues(i)), cols(i).Tipo))
                     Next
-                    sql = destino & " VALUES " & String.Join(", ", filas)
-                End If
+                    vals.AddRange(defectos)
+                    filas.Add("(" & String.Join(", ", vals) & ")")
+                Next
+                sql = destino & " VALUES " & String.Join(", ", filas)
             ElseIf TypeOf ins.InsertSource Is SelectInsertSource Then
                 Dim c = Consulta(CType(ins.InsertSource, SelectInsertSource).Select)
                 If c.Columnas.Count <> cols.Count Then
@@ -1257,11 +1111,11 @@ Partial Public Class Motor
                         Dim a = TryCast(sc, AssignmentSetClause)
                         If a Is Nothing OrElse a.Column Is Nothing Then Throw New ErrorTsql(102, "SET no admitido en UPDATE.", True)
                         Dim col = ColumnaDe(o, a.Column.MultiPartIdentifier.Identifiers.Last().Value)
-                        sets.Add(Q(col.Nombre) & " = " & ValorSet(a, col, Q(al.ToUpperInvariant())))
+                        sets.Add(Q(col.Nombre) & " = " & Conv(Ex(a.NewValue), col.Tipo))
                         setCols.Add(col.Nombre)
                     Next
                     sql = "UPDATE " & Fisico(o) & " AS " & Q(al.ToUpperInvariant()) & " SET " & String.Join(", ", sets)
-                    sql &= FiltroDml(o, Q(al.ToUpperInvariant()), up.WhereClause, up.TopRowFilter)
+                    sql &= FiltroDml(o, Q(al.ToUpperInvariant()), up.WhereClause)
                 Finally
                     Ambitos.RemoveAt(Ambitos.Count - 1)
                 End Try
@@ -1278,13 +1132,13 @@ Partial Public Class Motor
                         If a Is Nothing OrElse a.Column Is Nothing Then Throw New ErrorTsql(102, "SET no admitido en UPDATE.", True)
                         Dim col = ColumnaDe(o, a.Column.MultiPartIdentifier.Identifiers.Last().Value)
                         i += 1
-                        exprs.Add(ValorSet(a, col, f.Ref) & " AS __v" & i)
+                        exprs.Add(Conv(Ex(a.NewValue), col.Tipo) & " AS __v" & i)
                         sets.Add(Q(col.Nombre) & " = __u.__v" & i)
                         setCols.Add(col.Nombre)
                     Next
                     Dim interior = "SELECT " & f.Ref & ".rowid AS __rid, " & String.Join(", ", exprs) & " FROM " & desde
                     If up.WhereClause IsNot Nothing Then interior &= " WHERE " & Bool(up.WhereClause.SearchCondition)
-                    interior &= LimiteDml(up.TopRowFilter)
+                    interior &= LimiteDml()
                     sql = "UPDATE " & Fisico(o) & " AS __d SET " & String.Join(", ", sets) & " FROM (" & interior & ") AS __u WHERE __d.rowid = __u.__rid"
                 Finally
                     Ambitos.RemoveAt(Ambitos.Count - 1)
@@ -1295,35 +1149,15 @@ Partial Public Class Motor
             Return r
         End Function
 
-        ''' <summary>The rows an UPDATE or DELETE may touch: its TOP (n) and SET ROWCOUNT, as a LIMIT.</summary>
-        Private Function LimiteDml(top As TopRowFilter) As String
-            Dim partes As New List(Of String)
-            If top IsNot Nothing Then partes.Add(Ex(top.Expression).Sql)
-            If Est.LimiteFilas > 0 Then partes.Add(Est.LimiteFilas.ToString())
-            If partes.Count = 0 Then Return ""
-            Return " LIMIT " & If(partes.Count = 1, partes(0), "min(" & String.Join(", ", partes) & ")")
+        ''' <summary>The rows an UPDATE or DELETE may touch under SET ROWCOUNT, as a LIMIT.</summary>
+        Private Function LimiteDml() As String
+            Return If(Est.LimiteFilas > 0, " LIMIT " & Est.LimiteFilas, "")
         End Function
 
-        Private Function ValorSet(a As AssignmentSetClause, col As Columna, refT As String) As String
-            If TypeOf a.NewValue Is DefaultLiteral Then Return Defecto(col)
-            Dim x = Ex(a.NewValue)
-            If a.AssignmentKind <> AssignmentKind.Equals Then
-                Dim actual = New ExprT(refT & "." & Q(col.Nombre), col.Tipo) With {.EsColumna = True}
-                Dim op = BinaryExpressionType.Add
-                Select Case a.AssignmentKind
-                    Case AssignmentKind.SubtractEquals : op = BinaryExpressionType.Subtract
-                    Case AssignmentKind.MultiplyEquals : op = BinaryExpressionType.Multiply
-                    Case AssignmentKind.DivideEquals : op = BinaryExpressionType.Divide
-                End Select
-                x = Aritmetica(actual, x, op)
-            End If
-            Return Conv(x, col.Tipo)
-        End Function
-
-        ''' <summary>The WHERE of an UPDATE or DELETE of one table (apodo: its reference), its TOP/ROWCOUNT limit as a rowid sub-select.</summary>
-        Private Function FiltroDml(o As Objeto, apodo As String, w As WhereClause, top As TopRowFilter) As String
+        ''' <summary>The WHERE of an UPDATE or DELETE of one table (apodo: its reference), its ROWCOUNT limit as a rowid sub-select.</summary>
+        Private Function FiltroDml(o As Objeto, apodo As String, w As WhereClause) As String
             Dim donde = If(w Is Nothing, "", " WHERE " & Bool(w.SearchCondition))
-            Dim lim = LimiteDml(top)
+            Dim lim = LimiteDml()
             If lim = "" Then Return donde
             Return " WHERE rowid IN (SELECT " & apodo & ".rowid FROM " & Fisico(o) & " AS " & apodo & donde & lim & ")"
         End Function
@@ -1358,7 +1192,7 @@ Partial Public Class Motor
                 Registra(New Fuente With {.Apodo = al, .Ref = Q(al.ToUpperInvariant()), .Columnas = o.Columnas, .Tabla = o})
                 Try
                     sql = "DELETE FROM " & Fisico(o) & " AS " & Q(al.ToUpperInvariant())
-                    sql &= FiltroDml(o, Q(al.ToUpperInvariant()), de.WhereClause, de.TopRowFilter)
+                    sql &= FiltroDml(o, Q(al.ToUpperInvariant()), de.WhereClause)
                 Finally
                     Ambitos.RemoveAt(Ambitos.Count - 1)
                 End Try
@@ -1370,7 +1204,7 @@ Partial Public Class Motor
                     o = f.Tabla
                     Dim interior = "SELECT " & f.Ref & ".rowid FROM " & desde
                     If de.WhereClause IsNot Nothing Then interior &= " WHERE " & Bool(de.WhereClause.SearchCondition)
-                    interior &= LimiteDml(de.TopRowFilter)
+                    interior &= LimiteDml()
                     sql = "DELETE FROM " & Fisico(o) & " WHERE rowid IN (" & interior & ")"
                 Finally
                     Ambitos.RemoveAt(Ambitos.Count - 1)

@@ -10,9 +10,8 @@ Partial Public Class Motor
     Friend ReadOnly Catalogos As New Dictionary(Of String, Catalogo)(StringComparer.OrdinalIgnoreCase)
     ''' <summary>Goes up on every change of any catalog's objects; translations made before are stale.</summary>
     Friend VersionEsquema As Integer = 1
-    ''' <summary>Numbers the temporary tables of table variables and table-valued functions, unique across sessions.</summary>
+    ''' <summary>Numbers the temporary tables of the table-valued functions, unique across sessions.</summary>
     Friend TablasTemporales As Integer
-    Private SiguienteSesion As Integer = 50
     Friend ReadOnly Sesiones As New List(Of EstadoSesion)
 
     Public Sub New(carpetaDatos As String)
@@ -148,7 +147,6 @@ Partial Public Class Motor
 #Region "Sesiones"
     Friend Class EstadoSesion
         Public Cn As SqliteConnection
-        Public Spid As Integer
         Public Adjuntos As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         Public RowCount As Long
         Public FetchStatus As Integer = -1
@@ -167,7 +165,6 @@ Partial Public Class Motor
         Public Sesion As Sesion
         Public CatalogoInicial As String
         Public Puntos As Integer
-        Public UltimaIdentidad As Object = DBNull.Value
         Public ContadorDdl As Integer
         Public EnUso As New HashSet(Of SqliteCommand)
         Public FirmasRegistro As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
@@ -185,7 +182,6 @@ Partial Public Class Motor
         Public Valor As Object
         Public Tipo As TipoT
         Public Salida As Boolean
-        Public PorDefecto As Boolean
     End Class
 
     Friend Class InfoTrigger
@@ -205,8 +201,7 @@ Partial Public Class Motor
         Public EnProcedimiento As Boolean
         Public EnFuncion As Boolean
         Public Sesion As Sesion
-        Public Cursores As New Dictionary(Of String, Cursor)(StringComparer.OrdinalIgnoreCase)
-        ''' <summary>Table variables (DECLARE @T TABLE, a table-valued function's result), kept as SQLite temporary tables.</summary>
+        ''' <summary>Table variables (a table-valued function's result), kept as SQLite temporary tables.</summary>
         Public Tablas As New Dictionary(Of String, Objeto)(StringComparer.OrdinalIgnoreCase)
     End Class
 
@@ -217,14 +212,12 @@ Partial Public Class Motor
         Public Tipos As List(Of TipoT)
         Public Posicion As Integer
         Public Abierto As Boolean
-        Public Ctx As Contexto
     End Class
 
     Private Function Estado(s As Sesion) As EstadoSesion
         Dim E = TryCast(s.Estado, EstadoSesion)
         If E Is Nothing Then
-            SiguienteSesion += 1
-            E = New EstadoSesion With {.Sesion = s, .Spid = SiguienteSesion, .CatalogoInicial = s.Catalogo}
+            E = New EstadoSesion With {.Sesion = s, .CatalogoInicial = s.Catalogo}
             s.Estado = E
             Sesiones.Add(E)
         End If
@@ -290,11 +283,6 @@ Partial Public Class Motor
     Friend Class Retorno
         Inherits Exception
         Public Valor As Object
-    End Class
-
-    Friend Class Salto
-        Inherits Exception
-        Public Continua As Boolean
     End Class
 
     Friend Shared Function Mensaje(e As ErrorTsql) As ResultadoSql

@@ -33,7 +33,6 @@ Public Class AccionesTests
     Public Sub New()
         Prepara_Config()
         If Not Preparado Then
-            Ejecuta("master", "IF DB_ID('ACCIONES') IS NOT NULL DROP DATABASE ACCIONES")
             Ejecuta("master", "CREATE DATABASE ACCIONES")
             Ejecuta("ACCIONES", "CREATE TABLE USU (CODUSU VARCHAR(10) PRIMARY KEY, PASUSU VARCHAR(20), INVUSU CHAR(1))")
             Ejecuta("ACCIONES", "CREATE TABLE PAR (USUPAR VARCHAR(10), CODPAR VARCHAR(10), VALPAR VARCHAR(100))")

@@ -111,9 +111,7 @@ Public Module Servidor
     ''' <summary>Catalog CONFIG with the screens of all the jobs, made once a run.</summary>
     Public Sub Prepara_Config()
         If Config_Hecho Then Return
-        Ejecuta("master", "IF DB_ID('CONFIG') IS NOT NULL DROP DATABASE CONFIG")
-        Ejecuta("master", "CREATE DATABASE CONFIG")
-        Carga_Guion("CONFIG", "CONFIG.SQL")
+        Ejecuta("master", "RESTORE DATABASE CONFIG FROM DISK = '" & Fichero_Programa("CONFIG.SQL") & "' WITH REPLACE")
         Carga_Guion("CONFIG", Path.Combine(Path.GetDirectoryName(Fichero_Programa("CONFIG.SQL")), "..", "..", "tests", "Meltavia.Tests", "Datos", "CONFIG.ACCIONES.SQL"))
         Config_Hecho = True
     End Sub

@@ -35,8 +35,7 @@ Public Class InicioTests
     ''' folder with SOFYSSQL.TXT (plain password) and CONFIG.TXT listing it.</summary>
     Public Sub New()
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
-        Ejecuta("master", "IF DB_ID('INICIO') IS NOT NULL DROP DATABASE INICIO")
-        Ejecuta("master", "CREATE DATABASE INICIO")
+        Ejecuta("master", "RESTORE DATABASE INICIO FROM DISK = '" & IO.Path.GetTempFileName() & "' WITH REPLACE")
         For Each Sentencia As String In {
             "CREATE TABLE VERSION (VER CHAR(10))", "INSERT INTO VERSION (VER) VALUES ('7.1181')",
             "CREATE TABLE PAR (USUPAR CHAR(10), CODPAR VARCHAR(20), NOMPAR VARCHAR(150), VALPAR CHAR(150), CATPAR VARCHAR(20))",

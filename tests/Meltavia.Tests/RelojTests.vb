@@ -48,7 +48,6 @@ Public Class RelojTests
     Public Sub New()
         Prepara_Config()
         If Not Preparado Then
-            Ejecuta("master", "IF DB_ID('RELOJ') IS NOT NULL DROP DATABASE RELOJ")
             Ejecuta("master", "CREATE DATABASE RELOJ")
             Ejecuta("RELOJ", "CREATE TABLE USU (CODUSU VARCHAR(10) PRIMARY KEY, PASUSU VARCHAR(20), INVUSU CHAR(1))")
             Ejecuta("RELOJ", "CREATE TABLE PAR (USUPAR VARCHAR(10), CODPAR VARCHAR(10), VALPAR VARCHAR(100))")
