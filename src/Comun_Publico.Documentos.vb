@@ -731,6 +731,48 @@ Partial Module Comun_Publico
         Next
     End Sub
 
+    ' Splits production order Doc-Tip-Num so that each order makes Unidades of its product: every
+    ' product line (DF1) above that keeps Unidades, and the rest goes, Unidades at a time, to new
+    ' orders of the same kind (numbered after the last one), copies of its header that name it as
+    ' the order they come from (DO2-TI2-CD2-LI2), the weight shared in proportion. Each order
+    ' touched loads its materials again (unless Par DF1DF2 is "X") and is costed.
+    Public Sub Desdobla_Cfa(ByVal Doc As String, ByVal Tip As String, ByVal Num As Double, ByVal Unidades As Double)
+        Dim Cabecera As DataSet = Datos.Sel_Parametros("SELECT * FROM CFA WHERE DOCCFA = @P0 AND TIPCFA = @P1 AND NUMCFA = @P2", Doc, Tip, Num)
+        If Unidades <= 0 OrElse Cabecera.Tables(0).Rows.Count = 0 Then Exit Sub
+        Dim Cfa As DataRow = Cabecera.Tables(0).Rows(0)
+        Dim Ordenes As New List(Of Double) From {Num}
+        Dim Productos As DataSet = Datos.Sel_Parametros("SELECT * FROM DF1 WHERE DOCDF1 = @P0 AND TIPDF1 = @P1 AND CFADF1 = @P2 ORDER BY LINDF1", Doc, Tip, Num)
+        For Each Producto As DataRow In Productos.Tables(0).Rows
+            Dim Cantidad As Double = Col(Producto, "CANDF1")
+            If Cantidad <= Unidades Then Continue For
+            Dim Peso_Unidad As Double = Col(Producto, "PESDF1") / Cantidad
+            Datos.Sql_Parametros("UPDATE DF1 SET CANDF1 = @P0, PESDF1 = @P1 WHERE DOCDF1 = @P2 AND TIPDF1 = @P3 AND CFADF1 = @P4 AND LINDF1 = @P5",
+                                 Unidades, Math.Round(Peso_Unidad * Unidades, 3), Doc, Tip, Num, Producto("LINDF1"))
+            Cantidad -= Unidades
+            Do While Cantidad > 0
+                Dim Parte As Double = Math.Min(Unidades, Cantidad)
+                Dim Nueva As DataRow = Datos.Copy_Row(Cfa, "CFA", "CFA")
+                Nueva("NUMCFA") = 1 + Valor(Datos.Sel_Parametros("SELECT MAX(NUMCFA) FROM CFA WHERE DOCCFA = @P0 AND TIPCFA = @P1", Doc, Tip).Tables(0).Rows(0)(0))
+                Pon(Nueva, "DO2CFA", Doc)
+                Pon(Nueva, "TI2CFA", Tip)
+                Pon(Nueva, "CD2CFA", Num)
+                Pon(Nueva, "LI2CFA", Producto("LINDF1"))
+                Datos.Graba("CFA", Nueva, "A", "")
+                Dim Linea As DataRow = Datos.Copy_Row(Producto, "DF1", "DF1")
+                Linea("CFADF1") = Nueva("NUMCFA")
+                Linea("CANDF1") = Parte
+                Linea("PESDF1") = Math.Round(Peso_Unidad * Parte, 3)
+                Datos.Graba("DF1", Linea, "A", "")
+                Ordenes.Add(Valor(Nueva("NUMCFA")))
+                Cantidad -= Parte
+            Loop
+        Next
+        For Each Orden As Double In Ordenes
+            If Par("DF1DF2") <> "X" Then Df1_Df2_Carga_Escandallo(Doc, Tip, Orden, Cfa("ORICFA"), Cfa("CLICFA"))
+            Actualiza_Cfa(Doc, Tip, Orden, 0)
+        Next
+    End Sub
+
     ' The hour lines (DF2 whose material is a work article of the reports) of the production
     ' orders dated in the period take the average rate the work reports (DPAR) of the period
     ' give that work, and the orders are costed again.

@@ -81,4 +81,261 @@ Partial Public Class FR_MANT
         End If
     End Sub
 
+    ''' <summary>
+    ''' ENLACE-C-A: the link of documents, as the action gives its fields (C(1) to C(35)): source
+    ''' header table, document and type; target header table (??? or empty: the one of the target
+    ''' document), document and type; source numbers, customers (or suppliers), addresses, dates,
+    ''' payment methods and agents from and to; series from and to; payment states; link kind (U:
+    ''' one document per customer, else one per source); grouping (DIR: per address too); invoicing
+    ''' key; print (S); break on payment and agent; discounts; date of the new documents; source
+    ''' line, its units and the target number of a partial link; the selection (A automatic, M
+    ''' by hand); the check of documents being edited (1); (unused); the line's weight. The sources
+    ''' are chosen as Enlace_Doc_Sel chooses them and linked by Enlace_Doc; those of sizes and
+    ''' colours (tables CDCTC, CDPTC) by Enlace_Doc_Sel_Tyc and Enlace_Doc_Tyc.
+    ''' </summary>
+    Private Sub Enlace_C_A(ByVal C() As String)
+        Dim DsIni As DataSet = Nothing
+        Dim Wsel_Imp As String = ""
+        Dim Eor As String = IIf(Mid(C(1), 3, 1) = "C", "E", "R")
+        Dim Fecha As String = C(28)
+        If Not IsDate(Fecha) Then Fecha = Format(Today, "dd/MM/yyyy")
+        If Nada(C(4), False) Or C(4) = "???" Then C(4) = Set_Fic_Cab(C(5), Eor)
+        If Mid(C(1), 4, 2) = "TC" Then
+            Enlace_Doc_Sel_Tyc(C(1), C(2), C(3), C(4), C(5), C(6), C(7), C(8), C(9), C(10), C(11), C(12), C(13), C(14), C(15), C(16), C(17), C(18), C(19), C(20),
+                               C(21), C(22), C(23), C(32), DsIni, Wsel_Imp, "", C(24))
+            Enlace_Doc_Tyc(C(1), C(2), C(3), C(4), C(5), C(6), Eor, C(22), C(23), C(24), C(25), C(26), C(27), Fecha, DsIni, C(29), C(30), C(31))
+        Else
+            Enlace_Doc_Sel(C(1), C(2), C(3), C(4), C(5), C(6), C(7), C(8), C(9), C(10), C(11), C(12), C(13), C(14), C(15), C(16), C(17), C(18), "", "", C(19), C(20),
+                           C(21), C(22), C(23), C(32), DsIni, Wsel_Imp, "", "", "", "", "", C(24), Valor(C(33)) <> 0, "", "", "", "", "", "", "")
+            Enlace_Doc(C(1), C(2), C(3), C(4), C(5), C(6), C(22), C(23), C(25), Fecha, DsIni, C(29), C(30), C(31), C(35), C(32) <> "A")
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The link of documents (budgets, orders, delivery notes, invoices of customers or suppliers):
+    ''' each selected source of DsIni goes, with the units and weight its lines still have to serve
+    ''' (CAN less CA1, PES less PE1), to a document Doc_fin-Tip_fin of table Cdc_fin: document
+    ''' WNum_Destino when it exists, else a new one per source, or with Tipo_Enlace "U" one per
+    ''' customer (and address with Forma_Enlace "DIR"). A new document copies the source's header,
+    ''' keeps where it comes from (VD0-VD2), is dated Fecha, pending (P) and numbered after the
+    ''' last of its kind; the lines follow its last one. The source lines count what went (CA1,
+    ''' PE1); the source header, and its fields on the screen, keep the target (VA0-VA2) and,
+    ''' linked whole, turn to state X. A partial link (WParcial_Lin) takes only that line, with
+    ''' WParcial_Can units and WParcial_Pes weight when given, and Comm_Par4 and Comm_Par5 as its lot
+    ''' and second quantity when set. Each document made is finished by Fin_Creacion_Doc (a partial
+    ''' one has its totals worked out); with WImpresion "S" they are printed, and Avisa tells which.
+    ''' </summary>
+    Private Sub Enlace_Doc(ByVal Cdc_ini As String, ByVal Doc_ini As String, ByVal Tip_ini As String, ByVal Cdc_fin As String, ByVal Doc_fin As String, ByVal Tip_fin As String,
+                           ByVal Tipo_Enlace As String, ByVal Forma_Enlace As String, ByVal WImpresion As String, ByVal Fecha As String, ByVal DsIni As DataSet,
+                           ByVal WParcial_Lin As String, ByVal WParcial_Can As String, ByVal WNum_Destino As String, ByVal WParcial_Pes As String, ByVal Avisa As Boolean)
+        Dim Eor As String = IIf(Mid(Cdc_ini, 3, 1) = "C", "E", "R")
+        Dim Cli_Pro As String = IIf(Eor = "E", "CLI", "PRO")
+        Dim Titular_Txt As String = IIf(Eor = "E", "Cliente ", "Proveedor ")
+        Dim Ddc_ini As String = "D" & Mid(Cdc_ini, 2)
+        Dim Ddc_fin As String = "D" & Mid(Cdc_fin, 2)
+        Dim Cdc As String = Set_Cdc_Cdp(Eor)
+        Dim Parcial As Boolean = Valor(WParcial_Lin) <> 0
+        Dim Factura As DataRow = Nothing
+        Dim Cliente_Factura As DataSet = Nothing
+        Dim Origen_Factura As DataRow = Nothing
+        Dim Ds_Cli As DataSet
+        Dim Lineas As DataSet
+        Dim Linea As DataRow
+        Dim No_Hay, Grabado, Error_Alta As Boolean
+        Dim Lin, Can, Pes, Numero As Double
+        Dim Primero As Double = 0, Ultimo As Double = 0
+
+        If Nada(Doc_ini, False) Or Nada(Doc_fin, False) Then
+            MsgBox("Debe seleccionar un tipo de documento inicial y final", MsgBoxStyle.Critical)
+            Exit Sub
+        End If
+        If DsIni Is Nothing OrElse DsIni.Tables.Count = 0 Then Exit Sub
+        If Not Fecha_Permitida(Fecha, Traduce_Campos(Par("FECHDOCCLI"), False)) Then
+            Aviso_Accion("La fecha " & Fecha & " pertenece a un período bloqueado. Parámetro FECHDOCCLI")
+            Exit Sub
+        End If
+        If Parcial And DsIni.Tables(0).Rows.Count = 0 Then
+            Aviso_Accion("Documento origen no encontrado o no está pendiente")
+            Exit Sub
+        End If
+
+        For Each Origen As DataRow In DsIni.Tables(0).Rows
+            If Cadena(Origen("SEL")) = "N" Then Continue For
+            If Cadena(Origen("EST" & Cdc_ini)) = "Z" Then
+                Aviso_Accion("AVISO: Documento " & Cadena(Origen("NUM" & Cdc_ini)) & " en estado Z (Retenido)")
+                Continue For
+            End If
+            If Eor = "E" Then
+                Ds_Cli = Get_Cli(No_Hay, Origen(Cli_Pro & Cdc_ini), "*", False)
+            Else
+                Ds_Cli = Get_Pro(No_Hay, Origen(Cli_Pro & Cdc_ini), "*", False)
+            End If
+            If No_Hay Then
+                Aviso_Accion(Titular_Txt & Cadena(Origen(Cli_Pro & Cdc_ini)) & " no existe")
+                Continue For
+            End If
+            If Cadena(Ds_Cli.Tables(0).Rows(0)("BLQ" & Cli_Pro)) = "S" Then
+                Aviso_Accion(Titular_Txt & Cadena(Origen(Cli_Pro & Cdc_ini)) & " " & Cadena(Ds_Cli.Tables(0).Rows(0)("NOM" & Cli_Pro)) & " bloqueado")
+                Continue For
+            End If
+
+            ' The document it goes to.
+            If Factura Is Nothing AndAlso Valor(WNum_Destino) <> 0 Then
+                Dim Destino As DataSet = Get_Cab(No_Hay, Doc_fin, Tip_fin, Valor(WNum_Destino), Eor, "*", False)
+                If Not No_Hay Then
+                    Factura = Destino.Tables(0).Rows(0)
+                    If Parcial And Valor(Factura(Cli_Pro & Cdc_fin)) <> Valor(Origen(Cli_Pro & Cdc_ini)) Then
+                        Aviso_Accion("AVISO: El " & Titular_Txt & "no coincide. No se puede realizar el enlace parcial.")
+                        Exit Sub
+                    End If
+                    Cliente_Factura = Ds_Cli
+                    Origen_Factura = Origen
+                End If
+            End If
+            If Factura Is Nothing OrElse (Valor(WNum_Destino) = 0 AndAlso Not (Tipo_Enlace = "U" AndAlso Valor(Factura(Cli_Pro & Cdc_fin)) = Valor(Origen(Cli_Pro & Cdc_ini)) _
+                                                                                AndAlso (Forma_Enlace <> "DIR" OrElse Valor(Factura("DIE" & Cdc_fin)) = Valor(Origen("DIE" & Cdc_ini))))) Then
+                If Factura IsNot Nothing Then Fin_Enlace_Doc(Eor, Cdc_fin, Factura, Cliente_Factura, Origen_Factura, Cdc_ini, Parcial)
+                Numero = 1 + Valor(Sel_Parametros("SELECT MAX(NUM" & Cdc_fin & ") FROM " & Cdc_fin & " WHERE DOC" & Cdc_fin & " = @P0 AND TIP" & Cdc_fin & " = @P1", Doc_fin, Tip_fin).Tables(0).Rows(0)(0))
+                Do While Existe_Cab(Doc_fin, Tip_fin, Numero, Eor)
+                    Numero += 1
+                Loop
+                Factura = Copy_Row(Origen, Cdc_ini, Cdc_fin)
+                Factura("DOC" & Cdc_fin) = Doc_fin
+                Factura("TIP" & Cdc_fin) = Tip_fin
+                Factura("NUM" & Cdc_fin) = Numero
+                Factura("FEC" & Cdc_fin) = CDate(Fecha)
+                Factura("EST" & Cdc_fin) = "P"
+                Pon_Columna(Factura, "HOR" & Cdc_fin, Hora())
+                Pon_Columna(Factura, "EMP" & Cdc_fin, Glo_Usu)
+                Pon_Columna(Factura, "VD0" & Cdc_fin, Origen("DOC" & Cdc_ini))
+                Pon_Columna(Factura, "VD1" & Cdc_fin, Origen("TIP" & Cdc_ini))
+                Pon_Columna(Factura, "VD2" & Cdc_fin, Origen("NUM" & Cdc_ini))
+                For Each Columna As String In {"VA0", "VA1", "VA2", "VA3"}
+                    Pon_Columna(Factura, Columna & Cdc_fin, DBNull.Value)
+                Next
+                Graba(Cdc_fin, Factura, "A", "", Grabado)
+                If Not Grabado Then Exit For
+                If Primero = 0 Then Primero = Numero
+                Ultimo = Numero
+                Cliente_Factura = Ds_Cli
+                Origen_Factura = Origen
+            End If
+
+            ' The lines, after the last one the document has.
+            Lin = Valor(Sel_Parametros("SELECT MAX(LIN" & Ddc_fin & ") FROM " & Ddc_fin & " WHERE DOC" & Ddc_fin & " = @P0 AND TIP" & Ddc_fin & " = @P1 AND " & Cdc & Ddc_fin & " = @P2",
+                                       Factura("DOC" & Cdc_fin), Factura("TIP" & Cdc_fin), Factura("NUM" & Cdc_fin)).Tables(0).Rows(0)(0))
+            Lineas = Sel_Parametros("SELECT * FROM " & Ddc_ini & " WHERE DOC" & Ddc_ini & " = @P0 AND TIP" & Ddc_ini & " = @P1 AND " & Cdc & Ddc_ini & " = @P2 ORDER BY LIN" & Ddc_ini,
+                                    Origen("DOC" & Cdc_ini), Origen("TIP" & Cdc_ini), Origen("NUM" & Cdc_ini))
+            For Each Fila As DataRow In Lineas.Tables(0).Rows
+                If Parcial AndAlso Valor(Fila("LIN" & Ddc_ini)) <> Valor(WParcial_Lin) Then Continue For
+                Can = Col(Fila, "CAN" & Ddc_ini) - Col(Fila, "CA1" & Ddc_ini)
+                Pes = Col(Fila, "PES" & Ddc_ini) - Col(Fila, "PE1" & Ddc_ini)
+                If Parcial Then
+                    If Valor(WParcial_Can) <> 0 Then Can = Valor(WParcial_Can)
+                    If Valor(WParcial_Pes) <> 0 Then Pes = Valor(WParcial_Pes)
+                ElseIf Col(Fila, "CAN" & Ddc_ini) > 0 And Can <= 0 And Pes <= 0 Then
+                    Continue For
+                End If
+                Linea = Copy_Row(Fila, Ddc_ini, Ddc_fin)
+                Linea("DOC" & Ddc_fin) = Factura("DOC" & Cdc_fin)
+                Linea("TIP" & Ddc_fin) = Factura("TIP" & Cdc_fin)
+                Linea(Cdc & Ddc_fin) = Factura("NUM" & Cdc_fin)
+                Lin += 10
+                Linea("LIN" & Ddc_fin) = Lin
+                Linea("CAN" & Ddc_fin) = Can
+                Pon_Columna(Linea, "PES" & Ddc_fin, Pes)
+                Pon_Columna(Linea, "CA1" & Ddc_fin, 0)
+                Pon_Columna(Linea, "PE1" & Ddc_fin, 0)
+                If Parcial And Comm_Par4 <> "" Then Pon_Columna(Linea, "LOT" & Ddc_fin, Comm_Par4)
+                If Parcial And Comm_Par5 <> "" Then Pon_Columna(Linea, "CA2" & Ddc_fin, Valor(Comm_Par5))
+                Linea("TOT" & Ddc_fin) = Total_Linea(Linea, Ddc_fin)
+                Inserta(Ddc_fin, Linea, Error_Alta)
+                If Error_Alta Then Continue For
+                If Fila.Table.Columns.Contains("CA1" & Ddc_ini) Then
+                    Sql_Parametros("UPDATE " & Ddc_ini & " SET CA1" & Ddc_ini & " = ISNULL(CA1" & Ddc_ini & ",0) + @P0" & IIf(Fila.Table.Columns.Contains("PE1" & Ddc_ini), ", PE1" & Ddc_ini & " = ISNULL(PE1" & Ddc_ini & ",0) + @P4", "") &
+                                   " WHERE DOC" & Ddc_ini & " = @P1 AND TIP" & Ddc_ini & " = @P2 AND " & Cdc & Ddc_ini & " = @P3 AND LIN" & Ddc_ini & " = @P5",
+                                   Can, Fila("DOC" & Ddc_ini), Fila("TIP" & Ddc_ini), Fila(Cdc & Ddc_ini), Pes, Fila("LIN" & Ddc_ini))
+                End If
+            Next
+
+            ' The source keeps where it went; linked whole, it is done.
+            Dim Marcas As String = ""
+            Dim Valores As New List(Of Object) From {Origen("DOC" & Cdc_ini), Origen("TIP" & Cdc_ini), Origen("NUM" & Cdc_ini)}
+            If Not Parcial Then Marcas = ", EST" & Cdc_ini & " = 'X'"
+            For Each Par_Va In {({"VA0", Factura("DOC" & Cdc_fin)}), ({"VA1", Factura("TIP" & Cdc_fin)}), ({"VA2", Factura("NUM" & Cdc_fin)})}
+                If Origen.Table.Columns.Contains(Par_Va(0) & Cdc_ini) Then
+                    Marcas = Marcas & ", " & Par_Va(0) & Cdc_ini & " = @P" & Valores.Count
+                    Valores.Add(Par_Va(1))
+                    If Existe_Texto(Par_Va(0) & Cdc_ini) Then Texto(Par_Va(0) & Cdc_ini).Text = Cadena(Par_Va(1))
+                End If
+            Next
+            If Marcas <> "" Then
+                Sql_Parametros("UPDATE " & Cdc_ini & " SET " & Mid(Marcas, 3) & " WHERE DOC" & Cdc_ini & " = @P0 AND TIP" & Cdc_ini & " = @P1 AND NUM" & Cdc_ini & " = @P2", Valores.ToArray())
+            End If
+            If Not Parcial AndAlso Existe_Texto("EST" & Cdc_ini) Then Texto("EST" & Cdc_ini).Text = "X"
+        Next
+        If Factura IsNot Nothing Then Fin_Enlace_Doc(Eor, Cdc_fin, Factura, Cliente_Factura, Origen_Factura, Cdc_ini, Parcial)
+
+        If WImpresion = "S" And Primero <> 0 Then Imprime_doc_Enlace(Cdc_fin, Primero, Ultimo, Tip_fin, TextoText("COPIAS"), False, 0, 0, "", "")
+        If Avisa And Not Parcial And Not Glo_Automatico Then
+            If Ultimo <> 0 Then
+                Aviso_Accion("Generado documento " & Doc_fin & " - " & Ultimo)
+            Else
+                Aviso_Accion("No ha generado ningún documento")
+            End If
+        End If
+    End Sub
+
+    ''' <summary>A document the link made is finished: Fin_Creacion_Doc with the customer (or
+    ''' supplier) and the source it comes from; a partial link only has its totals worked out.</summary>
+    Private Sub Fin_Enlace_Doc(ByVal Eor As String, ByVal Cdc_fin As String, ByVal Factura As DataRow, ByVal Cliente As DataSet, ByVal Origen As DataRow, ByVal Cdc_ini As String, ByVal Parcial As Boolean)
+        Dim Otro_Dnum_I, Otro_Dnum_F As Integer
+        If Parcial Then
+            Version7.Actualiza_Totales_Doc(Eor, Factura("DOC" & Cdc_fin), Factura("TIP" & Cdc_fin), Factura("NUM" & Cdc_fin))
+        Else
+            Fin_Creacion_Doc(Eor, Cadena(Factura("DOC" & Cdc_fin)), Cadena(Factura("TIP" & Cdc_fin)), Cadena(Factura("NUM" & Cdc_fin)), Valor(Origen("NUM" & Cdc_ini)), Cliente,
+                             Otro_Dnum_I, Otro_Dnum_F, False, Cadena(Origen("FEC" & Cdc_ini)))
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' COPIAR-DOC: the lines of document Doc-Tip-Num (sales E or purchases R) copied, as they are,
+    ''' after the last line of document Doc2-Tip2-Num2, whose totals are worked out again. Returns
+    ''' the lines copied; a document that does not exist is told and nothing is copied.
+    ''' </summary>
+    Private Function Copia_Detalle(ByVal Eor As String, ByVal Doc As String, ByVal Tip As String, ByVal Num As String,
+                                   ByVal Eor2 As String, ByVal Doc2 As String, ByVal Tip2 As String, ByVal Num2 As String) As Integer
+        Dim Det As String = Set_Fic_Det(Doc, Eor), Det2 As String = Set_Fic_Det(Doc2, Eor2)
+        Dim Cdc As String = Set_Cdc_Cdp(Eor), Cdc2 As String = Set_Cdc_Cdp(Eor2)
+        Dim No_Hay, Error_Alta As Boolean
+        Dim Copiadas As Integer = 0
+        For Each Documento In {({Eor, Doc, Tip, Num}), ({Eor2, Doc2, Tip2, Num2})}
+            If Not Existe_Cab(Documento(1), Documento(2), Valor(Documento(3)), Documento(0)) Then
+                Aviso_Accion("AVISO: No existe el documento " & Documento(1) & "-" & Documento(2) & "-" & Documento(3))
+                Return 0
+            End If
+        Next
+        Dim Lin As Double = Valor(Sel_Parametros("SELECT MAX(LIN" & Det2 & ") FROM " & Det2 & " WHERE DOC" & Det2 & " = @P0 AND TIP" & Det2 & " = @P1 AND " & Cdc2 & Det2 & " = @P2",
+                                                 Doc2, Tip2, Valor(Num2)).Tables(0).Rows(0)(0))
+        For Each Fila As DataRow In Get_Det_All(No_Hay, Doc, Tip, Valor(Num), Eor, "*", False).Tables(0).Rows
+            Dim Linea As DataRow = Copy_Row(Fila, Det, Det2)
+            Linea("DOC" & Det2) = Doc2
+            Linea("TIP" & Det2) = Tip2
+            Linea(Cdc2 & Det2) = Valor(Num2)
+            Lin += 10
+            Linea("LIN" & Det2) = Lin
+            Pon_Columna(Linea, "CA1" & Det2, 0)
+            Pon_Columna(Linea, "PE1" & Det2, 0)
+            Inserta(Det2, Linea, Error_Alta)
+            If Not Error_Alta Then Copiadas += 1
+        Next
+        Version7.Actualiza_Totales_Doc(Eor2, Doc2, Tip2, Valor(Num2))
+        Return Copiadas
+    End Function
+
+    ''' <summary>Sets a column of a row when the row's table has it.</summary>
+    Private Sub Pon_Columna(ByVal Fila As DataRow, ByVal Columna As String, ByVal Dato As Object)
+        If Fila.Table.Columns.Contains(Columna) Then Fila(Columna) = Dato
+    End Sub
+
 End Class

@@ -137,6 +137,25 @@ Partial Public Class FR_MANT
                 Numero = Valor(Procesa_Funcion(Cadena(SCampos(1))))
                 Funcion_03 = CStr(Numero + Numero * Valor(Procesa_Funcion(Cadena(SCampos(2)))) / 100)
 
+            Case "MEDIDA-DES="
+                ' material|measure|#FIELD: the amount of a material in a bill of materials, its cost
+                ' (last purchase price, else the average one) by the measure it goes in over the
+                ' measure it is made in (MEDART; none when it has none), to the field; returned.
+                SCampos = Get_Campos(Parametros)
+                ReDim Preserve SCampos(3)
+                Dim No_Hay As Boolean
+                Dim Material As DataSet = Datos.Get_Art(No_Hay, Trim(Procesa_Funcion(Cadena(SCampos(1)))), "*", False)
+                If Not No_Hay Then
+                    Dim M As DataRow = Material.Tables(0).Rows(0)
+                    Numero = Col(M, "UPCART")
+                    If Numero = 0 Then Numero = Col(M, "PMCART")
+                    If Col(M, "MEDART") <> 0 Then Numero = Numero * Valor(Procesa_Funcion(Cadena(SCampos(2)))) / Col(M, "MEDART")
+                    Numero = Math.Round(Numero, 4, MidpointRounding.AwayFromZero)
+                    Funcion_03 = CStr(Numero)
+                    Dim Campo As String = Replace(Replace(Trim(Cadena(SCampos(3))), "#", ""), "@", "")
+                    If Existe_Texto(Campo) Then Texto(Campo).Text = mk_edit(Texto(Campo).Formato, Funcion_03, False)
+                End If
+
             Case "CALCULANIF="
                 Funcion_03 = Nif_Con_Letra(Procesa_Funcion(Parametros))
 

@@ -93,6 +93,20 @@ Partial Public Class FR_MANT
                 If Not Nada(Lectura(3), False) Then Sentencia = Sentencia & " WHERE " & Cadena(Lectura(3))
                 Asigna_Seleccion(Sentencia, Get_Campos(SCampos(3)))
 
+            Case "COPIAR-ESC="
+                ' ARTICLE1|ARTICLE2: the bill of materials of the first (DES) becomes the second's,
+                ' in place of the one it had; returns the lines copied.
+                SCampos = Get_Campos(Traduce_Campos(Parametros, False))
+                ReDim Preserve SCampos(2)
+                Funcion_04 = CStr(Copia_Filas("DES", "ARTDES", Trim(Cadena(SCampos(1))), Trim(Cadena(SCampos(2))), "", ""))
+
+            Case "COPIAR-TAR="
+                ' CUSTOMER1|CUSTOMER2|ARTICLE: the first customer's prices (CLN), of that article or
+                ' of all, become the second's, in place of those he had; returns the prices copied.
+                SCampos = Get_Campos(Traduce_Campos(Parametros, False))
+                ReDim Preserve SCampos(3)
+                Funcion_04 = CStr(Copia_Filas("CLN", "CLICLN", Valor(SCampos(1)), Valor(SCampos(2)), "ARTCLN", Trim(Cadena(SCampos(3)))))
+
             Case "GRAB-REGIS="
                 Funcion_04 = Graba_Registro(Parametros)
 
@@ -178,6 +192,16 @@ Partial Public Class FR_MANT
                     End If
                 End If
 
+            Case "LINDPCFRUT="
+                ' DOC|TIP|NUM: the screen's list DPC shows that order's lines.
+                SCampos = Get_Campos(Traduce_Campos(Parametros, False))
+                ReDim Preserve SCampos(3)
+                G = Lista_Accion("DPC")
+                If G > 0 Then
+                    Actualiza_Grid(G, True, "DOCDPC = '" & Replace(Trim(Cadena(SCampos(1))), "'", "''") & "' AND TIPDPC = '" & Replace(Trim(Cadena(SCampos(2))), "'", "''") &
+                                   "' AND CDCDPC = " & Valor_Update(SCampos(3)), True)
+                End If
+
             Case "ACTULISTAS="
                 Actualiza_Grids(True, True)
 
@@ -189,6 +213,31 @@ Partial Public Class FR_MANT
         End Select
 
         Return Funcion_04
+    End Function
+
+    ''' <summary>
+    ''' The rows of Tabla whose Columna is Origen copied with Columna Destino, in place of the rows
+    ''' Destino had (only those whose column Filtro is Valor_Filtro, when given): a bill of
+    ''' materials, a customer's prices. Returns the rows copied; a destination article or customer
+    ''' that does not exist is told and nothing is copied.
+    ''' </summary>
+    Private Function Copia_Filas(ByVal Tabla As String, ByVal Columna As String, ByVal Origen As Object, ByVal Destino As Object, ByVal Filtro As String, ByVal Valor_Filtro As String) As Integer
+        Dim Grabado As Boolean
+        Dim Copiadas As Integer = 0
+        Dim Condicion As String = Columna & " = @P0" & IIf(Filtro <> "" And Valor_Filtro <> "", " AND " & Filtro & " = @P1", "")
+        If IIf(Tabla = "CLN", Not Datos.Existe_Cli(Destino), Not Datos.Existe_Art(Destino)) Then
+            Aviso_Accion(IIf(Tabla = "CLN", "Cliente ", "Artículo ") & Cadena(Destino) & " no existe")
+            Return 0
+        End If
+        Dim Filas As DataSet = Datos.Sel_Parametros("SELECT * FROM " & Tabla & " WHERE " & Condicion, Origen, Valor_Filtro)
+        If Filas.Tables(0).Rows.Count = 0 Then Return 0
+        Datos.Sql_Parametros("DELETE FROM " & Tabla & " WHERE " & Condicion, Destino, Valor_Filtro)
+        For Each Fila As DataRow In Filas.Tables(0).Rows
+            Fila(Columna) = Destino
+            Graba(Tabla, Fila, "A", "", Grabado)
+            If Grabado Then Copiadas += 1
+        Next
+        Return Copiadas
     End Function
 
     ''' <summary>A statement written in the actions, with its fields and functions put in.</summary>

@@ -35,6 +35,32 @@ Partial Public Class FR_MANT
                 ReDim Preserve SCampos(4)
                 DesBloquea_Doc(Trim(Cadena(SCampos(1))), Cadena(SCampos(2)), Cadena(SCampos(3)), Cadena(SCampos(4)), Glo_Usu)
 
+            Case "ENLACE-C-A="
+                ' The link of documents: an order becomes a delivery note, a delivery note an
+                ' invoice ... (the fields: Enlace_C_A).
+                SCampos = Get_Campos(Parametros)
+                ReDim Preserve SCampos(35)
+                For I As Integer = 1 To 35
+                    SCampos(I) = Trim(Traduce_Campos(Cadena(SCampos(I)), False))
+                Next
+                Enlace_C_A(SCampos)
+
+            Case "COPIAR-DOC="
+                ' E|ALB|0|11111|E|FAC|0|22222: the lines of the first document copied into the
+                ' second; returns how many.
+                SCampos = Get_Campos(Traduce_Campos(Parametros, False))
+                ReDim Preserve SCampos(8)
+                For I As Integer = 1 To 8
+                    SCampos(I) = Trim(Cadena(SCampos(I)))
+                Next
+                Funcion_05 = CStr(Copia_Detalle(SCampos(1), SCampos(2), SCampos(3), SCampos(4), SCampos(5), SCampos(6), SCampos(7), SCampos(8)))
+
+            Case "DESDOB-CFA="
+                ' DOC|TIP|NUM|units: the production order split into orders of that many units.
+                SCampos = Get_Campos(Traduce_Campos(Parametros, False))
+                ReDim Preserve SCampos(4)
+                Desdobla_Cfa(Trim(Cadena(SCampos(1))), Trim(Cadena(SCampos(2))), Valor(SCampos(3)), Valor(SCampos(4)))
+
             Case "HAZ-COBROS=", "HAZ-PAGOS-="
                 ' conditions|special search|supervised|route|sending date: the pending
                 ' collections (CO1) or payments (PA1) loaded for their confirmation.
@@ -45,11 +71,33 @@ Partial Public Class FR_MANT
                 Carga_Co1_Pa1(IIf(Funcion = "HAZ-COBROS=", "E", "R"), Nombre, Cadena(SCampos(2)), Cadena(SCampos(3)),
                               Traduce_Campos(Cadena(SCampos(4)), False), Traduce_Campos(Cadena(SCampos(5)), False))
 
+            Case "REC-SALDOS="
+                ' The ledger (PRE) worked out again from the whole journal.
+                Version7.Recalcula_Saldos("", "")
+
+            Case "RECALC-PRE="
+                ' from|to|S: with S the ledger's months of those dates worked out again from the
+                ' journal.
+                SCampos = Get_Campos(Parametros)
+                ReDim Preserve SCampos(3)
+                If Trim(Traduce_Campos(Cadena(SCampos(3)), False)) = "S" Then
+                    Version7.Recalcula_Saldos(Procesa_Funcion(Cadena(SCampos(1))), Procesa_Funcion(Cadena(SCampos(2))))
+                End If
+
             Case "PROCESATRA="
                 ' CODE|condition: the CFGTRA transfer of that code; returns what it returned.
                 SCampos = Get_Campos(Parametros)
                 ReDim Preserve SCampos(2)
                 Funcion_05 = Procesa_Traspaso(Trim(Traduce_Campos(Cadena(SCampos(1)), False)), Traduce_Campos(Cadena(SCampos(2)), False), "", "", "", "", "", "", "", "", "")
+
+            Case "DESACTIVAR="
+                ' Before a transfer into this company: its triggers and integrity rules off.
+                Version7.Deshabilita_Tri_Res("DESACTIVAR", True)
+
+            Case "COMPROBAR-="
+                ' After a transfer: the triggers and integrity rules on again, as the transfers
+                ' leave the company.
+                Version7.Comprobacion("S", "N", "S", "N", "N", "", 0)
 
             Case "PROCESATAR="
                 ' The pending requests of TAR (state P), oldest first: each one's actions run and
@@ -157,6 +205,14 @@ Partial Public Class FR_MANT
                         Muestra_Pagina_Tpv(Mid(Nombre, 1, 6), Mid(Nombre, 1, 8), "")
                 End Select
 
+            Case "TPV-FR-PRE="
+                ' The article's price for the till's customer (PREDAC).
+                Funcion_05 = Precio_Tpv(Trim(Traduce_Campos(Parametros, False)))
+
+            Case "TAC-LINDAC="
+                ' The article the till shows becomes a line of its ticket.
+                Funcion_05 = IIf(Linea_Tpv(), "SI", "NO")
+
             Case "TAC-BORCOL="
                 ' The buttons of articles, families or users back to their colours, before the one
                 ' pressed is marked (CCOLOR-BOT).
@@ -234,6 +290,98 @@ Partial Public Class FR_MANT
                 Bot.Visible = Visible
             End If
         Next
+    End Sub
+
+    ''' <summary>
+    ''' The price of an article at the till, as Precios finds it for the ticket's customer (CLICAC,
+    ''' with its tariff) or, with none, at the till's tariff (TARMESA): it goes to PREDAC, its
+    ''' discount to DT1DAC when the screen has it, and is returned ("" for an unknown article).
+    ''' </summary>
+    Private Function Precio_Tpv(ByVal Articulo As String) As String
+        Dim No_Hay, Especial As Boolean
+        Dim Precio, Dto1, Dto2, Dto3, Dto4 As Double
+        Dim Tarifa As Object = TextoText("TARMESA"), Grupo As Object = 0
+        Dim Ds As DataSet = Datos.Get_Art(No_Hay, Articulo, "*", False)
+        If No_Hay Then Return ""
+        Dim A As DataRow = Ds.Tables(0).Rows(0)
+        Dim Cliente As DataSet = Datos.Get_Cli(No_Hay, Valor(TextoText("CLICAC")), "*", False)
+        If Not No_Hay Then
+            Tarifa = Cliente.Tables(0).Rows(0)("TARCLI")
+            Grupo = Cliente.Tables(0).Rows(0)("TTACLI")
+        End If
+        Version7.Precios("E", A("CODART"), 1, Valor(TextoText("CLICAC")), Today, "", "TIC", "0", A("PROART"), A("FAMART"), A("PV1ART"), A("PV2ART"), A("PV3ART"),
+                         A("PV4ART"), A("PV5ART"), A("PV6ART"), A("IVAART"), A("UNCART"), A("DT1ART"), Tarifa, Grupo, Precio, Dto1, Dto2, Dto3, Dto4, Especial, "",
+                         Cadena(A("IOFART")), Cadena(A("FOFART")))
+        Pon_Numero("PREDAC", Precio)
+        Pon_Numero("DT1DAC", Dto1)
+        Return CStr(Precio)
+    End Function
+
+    ''' <summary>
+    ''' The article the till shows (CODDAC, DESDAC, PREDAC, KOUDAC; CANDAC and PESDAC when the
+    ''' screen has them, else one unit) added as the next line of the ticket on screen (DOCCAC,
+    ''' TIPCAC, NUMCAC). With no ticket yet, one is opened: a TIC of the till's employee (EMPCAC),
+    ''' till and customer (with the customer's agent and payment method), open (state O). The
+    ''' ticket's totals are worked out again and the screen's DAC list read again. False when there
+    ''' is no article or the line was not saved.
+    ''' </summary>
+    Private Function Linea_Tpv() As Boolean
+        Dim Grabado, Error_Alta As Boolean
+        Dim Doc As String = TextoText("DOCCAC"), Tip As String = TextoText("TIPCAC")
+        Dim Num As Double = Valor(TextoText("NUMCAC"))
+        If Nada(TextoText("CODDAC"), False) Then Return False
+        If Doc = "" Then Doc = "TIC"
+        If Tip = "" Then Tip = "0"
+        If Num = 0 OrElse Not Datos.Existe_Cab(Doc, Tip, Num, "E") Then
+            Num = 1 + Valor(Datos.Sel_Parametros("SELECT MAX(NUMCAC) FROM CAC WHERE DOCCAC = @P0 AND TIPCAC = @P1", Doc, Tip).Tables(0).Rows(0)(0))
+            Dim Ticket As DataRow = Datos.New_row("CAC")
+            Ticket("DOCCAC") = Doc
+            Ticket("TIPCAC") = Tip
+            Ticket("NUMCAC") = Num
+            Ticket("FECCAC") = Today
+            Ticket("ESTCAC") = "O"
+            Ticket("HORCAC") = Hora()
+            Ticket("EMPCAC") = Mid(TextoText("EMPCAC"), 1, 8)
+            Ticket("CAJCAC") = Valor(Glo_Caja)
+            Dim No_Hay As Boolean
+            Dim Cliente As DataSet = Datos.Get_Cli(No_Hay, Valor(TextoText("CLICAC")), "*", False)
+            If Not No_Hay Then
+                Ticket("CLICAC") = Cliente.Tables(0).Rows(0)("CODCLI")
+                Ticket("AGECAC") = Cliente.Tables(0).Rows(0)("AGECLI")
+                Ticket("FPACAC") = Cliente.Tables(0).Rows(0)("FPACLI")
+            End If
+            QuitarNulos(Ticket, True, False, "CLICAC,AGECAC,FPACAC,DIECAC,TEMBCAC")
+            Datos.Graba("CAC", Ticket, "A", "", Grabado)
+            If Not Grabado Then Return False
+            For Each Campo In {({"DOCCAC", Doc}), ({"TIPCAC", Tip}), ({"NUMCAC", CStr(Num)})}
+                If Existe_Texto(Campo(0)) Then Texto(Campo(0)).Text = Campo(1)
+            Next
+        End If
+        Dim Linea As DataRow = Datos.New_row("DAC")
+        Linea("DOCDAC") = Doc
+        Linea("TIPDAC") = Tip
+        Linea("CDCDAC") = Num
+        Linea("LINDAC") = 10 + Valor(Datos.Sel_Parametros("SELECT MAX(LINDAC) FROM DAC WHERE DOCDAC = @P0 AND TIPDAC = @P1 AND CDCDAC = @P2", Doc, Tip, Num).Tables(0).Rows(0)(0))
+        Linea("CODDAC") = TextoText("CODDAC")
+        Linea("DESDAC") = Mid(TextoText("DESDAC"), 1, 65)
+        Linea("CANDAC") = IIf(Existe_Texto("CANDAC") AndAlso Valor(TextoText("CANDAC")) <> 0, Valor(TextoText("CANDAC")), 1)
+        Linea("PESDAC") = Valor(TextoText("PESDAC"))
+        Linea("PREDAC") = Valor(TextoText("PREDAC"))
+        Linea("DT1DAC") = Valor(TextoText("DT1DAC"))
+        Linea("KOUDAC") = IIf(TextoText("KOUDAC") = "K", "K", "U")
+        Linea("UNIDAC") = 1
+        Linea("ALMDAC") = Datos.Almacen_Clave(Par("WAL"))
+        Linea("TOTDAC") = Total_Linea(Linea, "DAC")
+        Inserta("DAC", Linea, Error_Alta)
+        If Error_Alta Then Return False
+        Version7.Actualiza_Totales_Doc("E", Doc, Tip, Num)
+        If Gi.Contains("DAC") Then Actualiza_Grid(CShort(Gi.Item("DAC")), True, "", True)
+        Return True
+    End Function
+
+    ''' <summary>A number into field Nombre, edited as the field shows numbers, when the screen has it.</summary>
+    Private Sub Pon_Numero(ByVal Nombre As String, ByVal Numero As Double)
+        If Existe_Texto(Nombre) Then Texto(Nombre).Text = mk_edit(Texto(Nombre).Formato, CStr(Numero), False)
     End Sub
 
     ''' <summary>An address written without its scheme gets http://.</summary>

@@ -492,6 +492,36 @@ Partial Module Version7
         Next
     End Sub
 
+    ' The ledger (PRE) worked out again from the journal (DAS): the debit and credit of each account
+    ' in every month the dates Desde to Hasta touch (the whole journal when they are none) are
+    ' the sums of its lines of that month, as ActLin_Pre keeps them. The run is logged (CTS,
+    ' RECALC-SALDOS) for the reminder at login.
+    Public Sub Recalcula_Saldos(ByVal Desde As Object, ByVal Hasta As Object)
+        Dim Inicio, Fin As Date
+        If IsDate(Desde) And IsDate(Hasta) Then
+            Inicio = CDate(Desde).Date : Fin = CDate(Hasta).Date
+        Else
+            Dim Ds As DataSet = Datos.Sel_Parametros("SELECT MIN(FECDAS), MAX(FECDAS) FROM DAS")
+            If Ds.Tables(0).Rows.Count = 0 OrElse Not IsDate(Ds.Tables(0).Rows(0)(0)) Then Exit Sub
+            Inicio = CDate(Ds.Tables(0).Rows(0)(0)).Date : Fin = CDate(Ds.Tables(0).Rows(0)(1)).Date
+        End If
+        Dim Mes As New Date(Inicio.Year, Inicio.Month, 1)
+        Do While Mes <= Fin
+            Dim Sufijo As String = Format(Mes.Month, "00")
+            Datos.Sql_Parametros("UPDATE PRE SET DEOPRE_" & Sufijo & " = 0, HEOPRE_" & Sufijo & " = 0 WHERE ANOPRE = @P0", Mes.Year)
+            Dim Sumas As DataSet = Datos.Sel_Parametros("SELECT CUEDAS, COADAS, SUM(IMPDAS) FROM DAS WHERE FECDAS >= @P0 AND FECDAS < @P1 AND ISNULL(CUEDAS,'') <> '' GROUP BY CUEDAS, COADAS",
+                                                        Mes, Mes.AddMonths(1))
+            For Each R As DataRow In Sumas.Tables(0).Rows
+                Dim Columna As String = IIf(Cadena(R("COADAS")) = "D", "DEOPRE_", "HEOPRE_") & Sufijo
+                If Datos.Sql_Parametros("UPDATE PRE SET " & Columna & " = @P0 WHERE ANOPRE = @P1 AND CUEPRE = @P2", Valor(R(2)), Mes.Year, Cadena(R("CUEDAS"))) = 0 Then
+                    Datos.Sql_Parametros("INSERT INTO PRE (ANOPRE, CUEPRE, " & Columna & ") VALUES (@P0, @P1, @P2)", Mes.Year, Cadena(R("CUEDAS")), Valor(R(2)))
+                End If
+            Next
+            Mes = Mes.AddMonths(1)
+        Loop
+        Controla_Braletro("Desde " & Format(Inicio, "dd/MM/yyyy") & " hasta " & Format(Fin, "dd/MM/yyyy"), "RECALC-SALDOS")
+    End Sub
+
     ' Lines of a customer or supplier document: delivery notes, tickets and invoices made without
     ' a delivery note move the stock (exits for customers, entries for suppliers); order lines
     ' change the article's units pending to serve (PSCART/PSPART). The header's totals follow.
