@@ -275,6 +275,9 @@ Public Class FuncionesTests
         Pulsa(Panta, "COPIAESC", "DESTINO", "NOEXISTE")
         Assert.Contains("Artículo NOEXISTE no existe", Usuario.Avisos)
         Assert.Equal(0, CInt(Uno("SELECT COUNT(*) FROM DES WHERE ARTDES = 'NOEXISTE'")))
+        Pulsa(Panta, "COPIATAR", "DESTINO", "999")
+        Assert.Contains("Cliente 999 no existe", Usuario.Avisos)
+        Assert.Equal(0, CInt(Uno("SELECT COUNT(*) FROM CLN WHERE CLICLN = 999")))
     End Sub
 
     ''' <summary>MEDIDA-DES: a material of 6 m costing 12, used at 2 m, costs 4 in the field named;
@@ -292,8 +295,8 @@ Public Class FuncionesTests
 
     ''' <summary>
     ''' RECALC-PRE, as the BRALETRO-RECPRE task sends it, works the ledger's months of the last 360
-    ''' days out again from the journal, and leaves an older month as it was; REC-SALDOS works out
-    ''' the whole journal. Both log the run for the reminder at login.
+    ''' days out again from the journal, and leaves an older month as it was (without its S it does
+    ''' nothing); REC-SALDOS works out the whole journal. Both log the run for the reminder at login.
     ''' </summary>
     <Fact>
     Public Sub Los_Saldos_Se_Rehacen_Desde_El_Diario()
@@ -308,6 +311,9 @@ Public Class FuncionesTests
         Dim Panta As FR_MANT = Abre()
         Dim Haber As String = "SELECT HEOPRE_" & Format(Reciente.Month, "00") & " FROM PRE WHERE CUEPRE = '7' AND ANOPRE = " & Reciente.Year
         Dim Debe As String = "SELECT DEOPRE_" & Format(Antigua.Month, "00") & " FROM PRE WHERE CUEPRE = '7' AND ANOPRE = " & Antigua.Year
+
+        Panta.Procesa_Acciones("(FUN-RECALC-PRE=01/01/2000|!HOY|N|||)")
+        Assert.Null(Uno(Haber))
 
         Pulsa(Panta, "RECPRE")
         Assert.Equal(125.0, CDbl(Uno(Haber)))
