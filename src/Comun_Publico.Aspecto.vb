@@ -33,25 +33,36 @@ Partial Module Comun_Publico
 
     ''' <summary>
     ''' Fills the built-in icons for the look in use. The program ships no icon art: every icon is
-    ''' a blank placeholder of the look's size (32 pixels for Version11, 16 for the classic look).
+    ''' a blank placeholder of the look's size (32 pixels for Version11, 16 for the classic look),
+    ''' but for the traffic lights' green, amber and red, plain squares of their colour.
     ''' </summary>
     Public Sub Carga_Iconos(ByVal Version_11 As Boolean)
         Dim Lado As Integer = IIf(Version_11, 32, 16)
-        Dim Blanco As String
-        Using Imagen As New Bitmap(Lado, Lado), Flujo As New IO.MemoryStream
-            Imagen.Save(Flujo, Imaging.ImageFormat.Png)
-            Blanco = Convert.ToBase64String(Flujo.ToArray)
-        End Using
+        Dim Blanco As String = Icono(Lado, Color.Empty)
         T_Logo = Blanco : T_YouTube = Blanco : T_abajo = Blanco : T_ace = Blanco : T_aceptarp = Blanco : T_actualip = Blanco
-        T_actualiz = Blanco : T_alt = Blanco : T_altasp = Blanco : T_altd = Blanco : T_ama = Blanco : T_ant = Blanco
+        T_actualiz = Blanco : T_alt = Blanco : T_altasp = Blanco : T_altd = Blanco : T_ant = Blanco
         T_arriba = Blanco : T_ayu = Blanco : T_baj = Blanco : T_bajd = Blanco : T_bus = Blanco : T_buscarp = Blanco
         T_calcu = Blanco : T_can = Blanco : T_cancelap = Blanco : T_canima = Blanco : T_captura = Blanco : T_codbar = Blanco
         T_con = Blanco : T_conp = Blanco : T_cop = Blanco : T_des = Blanco : T_email = Blanco : T_env = Blanco
         T_excel = Blanco : T_ficdoc = Blanco : T_gps = Blanco : T_gra = Blanco : T_im1 = Blanco : T_im2 = Blanco
         T_imagen = Blanco : T_imagenes = Blanco : T_imp = Blanco : T_imprimip = Blanco : T_mas = Blanco : T_menos = Blanco
-        T_mod = Blanco : T_mtexto = Blanco : T_pri = Blanco : T_prid = Blanco : T_roj = Blanco : T_sal = Blanco
-        T_sig = Blanco : T_ult = Blanco : T_ultd = Blanco : T_ver = Blanco : T_verima = Blanco : T_word = Blanco
+        T_mod = Blanco : T_mtexto = Blanco : T_pri = Blanco : T_prid = Blanco : T_sal = Blanco
+        T_sig = Blanco : T_ult = Blanco : T_ultd = Blanco : T_verima = Blanco : T_word = Blanco
+        T_ver = Icono(Lado, Color.Green) : T_ama = Icono(Lado, Color.Orange) : T_roj = Icono(Lado, Color.Red)
     End Sub
+
+    ''' <summary>A square PNG of Lado pixels filled with Relleno (Color.Empty: blank), as Base64.</summary>
+    Private Function Icono(ByVal Lado As Integer, ByVal Relleno As Color) As String
+        Using Imagen As New Bitmap(Lado, Lado), Flujo As New IO.MemoryStream
+            If Relleno <> Color.Empty Then
+                Using Lienzo As Graphics = Graphics.FromImage(Imagen)
+                    Lienzo.Clear(Relleno)
+                End Using
+            End If
+            Imagen.Save(Flujo, Imaging.ImageFormat.Png)
+            Return Convert.ToBase64String(Flujo.ToArray)
+        End Using
+    End Function
 
     Public Function Base64_Imagen(ByVal Base64 As String) As Image
         Dim Flujo As New IO.MemoryStream(Convert.FromBase64String(Base64))

@@ -589,9 +589,10 @@ Partial Public Class FR_MANT
         ' El enter es igual que hacer click sobre el boton aceptar
         If e.KeyCode = Keys.Enter Then
 
-            ' On U-CAL, Enter always presses the send button, and the ENTER entry in Teclas is not
-            ' consulted.
-            If Pantalla = "U-CAL" Then
+            ' On U-CAL, and on a screen asked for a value with no list to pick it from (its help
+            ' line says "F12 o Enter"), Enter always presses the send button, and the ENTER entry
+            ' in Teclas is not consulted.
+            If Pantalla = "U-CAL" OrElse (Enviable AndAlso Not Hay_Lista AndAlso Existe_Boton("HER-ENV")) Then
                 Boton("HER-ENV").PerformClick()
             Else
                 Tecla = "ENTER"

@@ -172,6 +172,8 @@ Partial Public Class FR_MANT
                 End If
                 Abre_Form("TAC-TEC", False, False)
                 Glo_PantaTacTec = IForm("TAC-TEC")
+                ' It starts with the field's text, as it takes the text of each field focused later.
+                If Glo_PantaTacTec > 0 AndAlso Existe_Texto(Nombre) AndAlso Forms(Glo_PantaTacTec).Panta.Existe_Texto("TEXTO") Then Forms(Glo_PantaTacTec).Panta.Texto("TEXTO").Text = Texto(Nombre).Text
 
             Case "FIN-TECLEA="
                 ' [key]: typing on the touch keyboard ends. What its TEXTO holds goes to the field it

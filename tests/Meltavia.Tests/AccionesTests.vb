@@ -359,7 +359,8 @@ Public Class AccionesTests
 
     ''' <summary>
     ''' ABRE-PANTA opens a screen that runs the actions given, translated on the screen that opens
-    ''' it; PIDE-DATOS opens one modally and returns what its user sends back (Envia).
+    ''' it, once it stands; PIDE-DATOS opens one modally and returns what its user types and sends
+    ''' back with Enter (Envia).
     ''' </summary>
     <Fact>
     Public Sub Las_Pantallas_Se_Abren_Y_Devuelven_Un_Valor()
@@ -369,13 +370,12 @@ Public Class AccionesTests
         Pulsa(Panta, "ABRE")
         Dim Acerca As FR_MANT = Forms(IForm("U-ACERCADE")).Panta
         Abiertas.Add(Acerca)
-        ' Without a window manager nothing activates the new screen: the test does.
-        GetType(Form).GetMethod("OnActivated", Miembro).Invoke(Acerca, New Object() {EventArgs.Empty})
+        Application.DoEvents()
         Assert.Equal("DESDE PRUEBA", Acerca.TextoText("MODCONFIG"))
 
-        ' The user of the data screen types and sends once it stands. Behind the licence check,
-        ' which ended its load early and dropped the request it was opened with: the screen is
-        ' left as a licensed load leaves it and the request is made again.
+        ' The user of the data screen types and sends once it stands. Behind the licence
+        ' check, which ended its load early and dropped the request it was opened with: the screen
+        ' is left as a licensed load leaves it and the request is made again.
         Dim Reloj As New Timer With {.Interval = 50}
         AddHandler Reloj.Tick,
             Sub()
@@ -387,7 +387,8 @@ Public Class AccionesTests
                 Datos_Panta.Refresh()
                 Application.DoEvents()
                 Datos_Panta.Texto("DATO").Text = "9900123"
-                Datos_Panta.Procesa_Acciones("(BOT-HER-ENV)")
+                Datos_Panta.Boton("HER-ENV").Enabled = True
+                Llama(Datos_Panta, "FR_MANT_KeyDown", Datos_Panta, New KeyEventArgs(Keys.Enter))
             End Sub
         Reloj.Start()
         Pulsa(Panta, "PIDE")

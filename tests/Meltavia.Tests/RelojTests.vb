@@ -183,26 +183,26 @@ Public Class RelojTests
     End Sub
 
     ''' <summary>
-    ''' The touch keyboard (parameter TECTAC): a double click on a field opens TAC-TEC; its keys
-    ''' write there, and Intro takes the text to the field and presses Enter on it: the barcode
-    ''' clock-in screen records the employee typed.
+    ''' The touch keyboard (parameter TECTAC): a double click on a field opens TAC-TEC with the
+    ''' field's text; its keys write there, and Intro takes the text to the field and presses Enter
+    ''' on it. The user's start screen, the barcode clock-in screen, records the employee typed.
     ''' </summary>
     <Fact>
     Public Sub El_Teclado_Tactil_Escribe_En_El_Campo_Que_Lo_Abre()
         Ejecuta("RELOJ", "INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'TECTAC', 'S')")
         Get_Par(True)
-        Dim Panta As FR_MANT = Abre("U-PIST-CLU")
-        Llama(Panta, "FR_MANT_Activated", Panta, EventArgs.Empty)
+        Pantalla_Inicial = "U-PIST-CLU"
+        Dim Panta As FR_MANT = Abre(Pantalla_Inicial)
+        Panta.Texto("EMPLEADO").Text = "12"
         Llama(Panta, "Text_GotFocus", Panta.Texto("EMPLEADO"), EventArgs.Empty)
         Llama(Panta, "Text_DoubleClick", Panta.Texto("EMPLEADO"), EventArgs.Empty)
         Assert.Equal("TAC-TEC", Forms(Glo_PantaTacTec).Nombre)
         Dim Tactil As FR_MANT = Forms(Glo_PantaTacTec).Panta
         Abiertas.Add(Tactil)
+        Assert.Equal("12", Tactil.TextoText("TEXTO"))
 
-        For Each Digito As String In {"1", "2", "3", "4"}
-            Pulsa(Tactil, "TEC" & Digito)
-        Next
-        Assert.Equal("1234", Tactil.TextoText("TEXTO"))
+        Pulsa(Tactil, "TEC3")
+        Pulsa(Tactil, "TEC4")
         Pulsa(Tactil, "TECINTRO")
 
         Dim Fichajes As DataTable = Lee("RELOJ", "SELECT USUCTS, TXTCTS FROM CTS")
@@ -365,7 +365,7 @@ Public Class RelojTests
     ''' <summary>
     ''' J29: the calendar. A screen asks U-CAL for a date (FUN-PREP-ENVIO, FUN-ABRE-PANTA); the date
     ''' picked goes to FECHA, a double click sends it, and the asking screen's field receives it
-    ''' when it is active again.
+    ''' when it is active again, as the calendar leaves.
     ''' </summary>
     <Fact>
     Public Sub El_Calendario_Devuelve_La_Fecha_Elegida()
@@ -388,10 +388,9 @@ Public Class RelojTests
         Calendario.Boton("HER-ENV").Enabled = True
         Llama(Calendario, "Calendario_MouseDown", Mes, New MouseEventArgs(MouseButtons.Left, 1, 10, 10, 0))
         Llama(Calendario, "Calendario_MouseDown", Mes, New MouseEventArgs(MouseButtons.Left, 1, 10, 10, 0))
-        Assert.Equal("M-POB|U-CAL|1|FEEPOB|15/01/2024", Comm_Envio)
-
-        Llama(Mensajes, "FR_MANT_Activated", Mensajes, EventArgs.Empty)
+        Application.DoEvents()
         Assert.Equal("15/01/2024", Mensajes.TextoText("FEEPOB"))
+        Assert.Equal("", Comm_Envio)
     End Sub
 
     ''' <summary>
@@ -410,13 +409,6 @@ Public Class RelojTests
         Get_Par(True)
         Dim Panta As FR_MANT = Abre("PRINCIPAL")
         Dim Colores As New Dictionary(Of String, Drawing.Color) From {{"ver", Drawing.Color.Green}, {"ama", Drawing.Color.Orange}, {"roj", Drawing.Color.Red}}
-        For Each Par_Color In Colores
-            Using Imagen As New Drawing.Bitmap(1, 1), Flujo As New IO.MemoryStream
-                Imagen.SetPixel(0, 0, Par_Color.Value)
-                Imagen.Save(Flujo, Drawing.Imaging.ImageFormat.Png)
-                GetType(Comun_Publico).GetField("T_" & Par_Color.Key).SetValue(Nothing, Convert.ToBase64String(Flujo.ToArray))
-            End Using
-        Next
         Llama(Panta, "Actualiza_Semaforos")
 
         Dim Semaforo As MiButton = Panta.Boton("SEM01")
@@ -425,6 +417,41 @@ Public Class RelojTests
         Assert.Equal("(FUN-ABRE-PANTA=M-CLI)", Semaforo.Acc)
         Assert.Equal(Colores(Luz).ToArgb, CType(Semaforo.Image, Drawing.Bitmap).GetPixel(0, 0).ToArgb)
         Assert.False(Panta.Boton("SEM02").Visible)
+    End Sub
+
+    ''' <summary>
+    ''' J50: the touch till of the company OKAYCON, whose articles C03, C05, C06 and C07 take the
+    ''' pictures BpcBot02 to BpcBot05 that the program ships (the start copies them to its folder),
+    ''' shows each article of the family chosen on its picture.
+    ''' </summary>
+    <Fact>
+    Public Sub La_Caja_Tactil_Muestra_Los_Articulos_Con_Su_Dibujo()
+        Ejecuta("master", "RESTORE DATABASE OKAYCON FROM DISK = '" & Fichero_Programa("VACIA12.bak") & "' WITH REPLACE")
+        For Each Dibujo As String In IO.Directory.GetFiles(IO.Path.GetDirectoryName(Fichero_Programa("VACIA12.bak")), "BpcBot*.png")
+            IO.File.Copy(Dibujo, IO.Path.Combine(Carpeta, IO.Path.GetFileName(Dibujo)), True)
+        Next
+        Dim Distancias As Integer() = {5, 5, 4, 3, 120, 80, 10, 10, 4, 1, 120, 80, 10, 300, 4, 1, 120, 80, 10, 400}
+        Ejecuta("OKAYCON", "DELETE FROM PAR WHERE CODPAR LIKE 'TPVTAC%'")
+        For I As Integer = 1 To 20
+            Ejecuta("OKAYCON", "INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'TPVTAC" & Format(I, "000") & "', '" & Distancias(I - 1) & "')")
+        Next
+        Ejecuta("OKAYCON", "INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'TPVTACPVP', '1')")
+        Ejecuta("OKAYCON", "INSERT INTO FAM (CODFAM, NOMFAM) VALUES (7, 'CAFETERIA')")
+        For Each Articulo As String In {"A0101", "C0301", "C0501", "C0601", "C0701"}
+            Ejecuta("OKAYCON", "INSERT INTO ART (CODART, DESART, FAMART, PV1ART, KOUART) VALUES ('" & Articulo & "', 'ARTICULO " & Articulo & "', 7, 1.5, 'U')")
+        Next
+        Glo_Catalogo = "OKAYCON"
+        SqlDatos = Conexion("OKAYCON")
+        Datos.Conecta(SqlDatos)
+        Get_Par(True)
+        Dim Panta As FR_MANT = Abre("TPV-TAC")
+        Llama(Panta, "Scr_Init", True, False)
+        Llama(Panta, "TpvTac_Inicio")
+        Panta.Procesa_Funcion("(FUN-TPV-TACFUN=FAMACT|7)")
+
+        Dim Dibujos = Campo(Of TabControl)(Panta, "Tab").TabPages(0).Controls.OfType(Of PictureBox).Where(Function(P) P.Name.StartsWith("ART")).ToList()
+        Assert.Equal(5, Dibujos.Count)
+        Assert.All(Dibujos, Sub(P) Assert.True(P.Visible AndAlso P.Image IsNot Nothing))
     End Sub
 
     ''' <summary>Answers the message boxes that open while it lives (OK, or the one answer given)
@@ -470,17 +497,17 @@ Public Class RelojTests
     End Class
 
     ''' <summary>
-    ''' J30: a screen copied (FUN-COPIARPANT): after the warning, the source and target screens
-    ''' and tables and one more change are asked for; the target gets every row of the source with
-    ''' the names changed, and opens with them. Copying over a screen that exists asks first; "No"
-    ''' leaves it as it was.
+    ''' J30: a screen copied from the configuration screen U-CFG (its button runs FUN-COPIARPANT):
+    ''' after the warning, the source and target screens and tables and one more change are asked
+    ''' for; the target gets every row of the source with the names changed, and opens with them.
+    ''' Copying over a screen that exists asks first; "No" leaves it as it was.
     ''' </summary>
     <Fact>
     Public Sub Copia_Una_Pantalla_Con_Otros_Nombres()
         Ejecuta("CONFIG", "DELETE FROM FRM WHERE NOMFRM = 'U-PIST-CL2'")
-        Dim Panta As FR_MANT = Abre("PRINCIPAL")
+        Dim Panta As FR_MANT = Abre("U-CFG")
         Using Usuario As New Contestador(DialogResult.OK, {"U-PIST-CLU", "EMPLEADO", "U-PIST-CL2", "OPERARIO", "Fichaje", "Marcaje"})
-            Panta.Procesa_Funcion("(FUN-COPIARPANT=)")
+            Pulsa(Panta, "COPIARPANT")
             Assert.Equal(2, Usuario.Mensajes.Count)
         End Using
 
