@@ -457,9 +457,6 @@ Public Class PantallasTests
         Pulsa(Clientes, "HER-ENV")
         Assert.True(Clientes.IsDisposed)
         Assert.Equal(-1, CInt(IForm("M-CLI")))
-        Assert.Equal("M-CPC|M-CLI|1|CLICPC|20", Comm_Envio)
-
-        Llama(Pedidos, "Procesa_Envio")
         Assert.Equal("", Comm_Envio)
         Assert.Equal("20", Pedidos.Texto("CLICPC").Text)
         Llama(Pedidos, "Haz_Enlazas", Pedidos.Texto("CLICPC"), True, False)
