@@ -369,7 +369,7 @@ Public Class AccionesTests
         Pulsa(Panta, "ABRE")
         Dim Acerca As FR_MANT = Forms(IForm("U-ACERCADE")).Panta
         Abiertas.Add(Acerca)
-        Application.DoEvents()
+        Espera_Activa(Acerca)
         Assert.Equal("DESDE PRUEBA", Acerca.TextoText("MODCONFIG"))
 
         ' The user of the data screen types and sends once it stands. Behind the licence

@@ -103,6 +103,16 @@ Public Module Servidor
         Next
     End Sub
 
+    ''' <summary>Lets the window manager activate a screen (its Activated takes what it was handed), within five seconds.</summary>
+    Public Sub Espera_Activa(ByVal Ventana As Form)
+        Dim Hasta As Date = Now.AddSeconds(5)
+        Do
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        Loop Until Form.ActiveForm Is Ventana OrElse Now > Hasta
+        Application.DoEvents()
+    End Sub
+
     ''' <summary>Runs a routine of a screen, private ones too.</summary>
     Public Sub Llama(ByVal Panta As FR_MANT, ByVal Rutina As String, ByVal ParamArray Argumentos() As Object)
         GetType(FR_MANT).GetMethod(Rutina, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(Panta, Argumentos)

@@ -457,6 +457,7 @@ Public Class PantallasTests
         Pulsa(Clientes, "HER-ENV")
         Assert.True(Clientes.IsDisposed)
         Assert.Equal(-1, CInt(IForm("M-CLI")))
+        Espera_Activa(Pedidos)
         Assert.Equal("", Comm_Envio)
         Assert.Equal("20", Pedidos.Texto("CLICPC").Text)
         Llama(Pedidos, "Haz_Enlazas", Pedidos.Texto("CLICPC"), True, False)

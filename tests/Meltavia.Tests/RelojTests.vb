@@ -192,6 +192,7 @@ Public Class RelojTests
         Get_Par(True)
         Pantalla_Inicial = "U-PIST-CLU"
         Dim Panta As FR_MANT = Abre(Pantalla_Inicial)
+        Espera_Activa(Panta)
         Panta.Texto("EMPLEADO").Text = "12"
         Llama(Panta, "Text_GotFocus", Panta.Texto("EMPLEADO"), EventArgs.Empty)
         Llama(Panta, "Text_DoubleClick", Panta.Texto("EMPLEADO"), EventArgs.Empty)
@@ -374,6 +375,7 @@ Public Class RelojTests
         End Using
         Dim Calendario As FR_MANT = Forms(IForm("U-CAL")).Panta
         Abiertas.Add(Calendario)
+        Espera_Activa(Calendario)
         ' The licence check dropped the request when U-CAL loaded: it stands again behind it.
         Comm_Envio = "M-POB|U-CAL|0|FEEPOB|FECHA"
         GetType(FR_MANT).GetField("Sin_Licencia", Miembro).SetValue(Calendario, False)
@@ -387,7 +389,7 @@ Public Class RelojTests
         Calendario.Boton("HER-ENV").Enabled = True
         Llama(Calendario, "Calendario_MouseDown", Mes, New MouseEventArgs(MouseButtons.Left, 1, 10, 10, 0))
         Llama(Calendario, "Calendario_MouseDown", Mes, New MouseEventArgs(MouseButtons.Left, 1, 10, 10, 0))
-        Application.DoEvents()
+        Espera_Activa(Mensajes)
         Assert.Equal("15/01/2024", Mensajes.TextoText("FEEPOB"))
         Assert.Equal("", Comm_Envio)
     End Sub
