@@ -11,8 +11,9 @@ Partial Module Comun_Publico
     Public DsAME As New DataSet
 
     ''' <summary>Checks the user and password of the login (Glo_Usu, Glo_Pass) against table USU of
-    ''' the SQL Server company, takes the user's group and start screen and loads the configuration
-    ''' of the screens (Carga_Config_Pantallas). A wrong user or password
+    ''' the SQL Server company, takes the user's group, start screen and whether he is the
+    ''' administrator (Glo_EsAdmin) and loads the configuration of the screens
+    ''' (Carga_Config_Pantallas). A wrong user or password
     ''' gets the login's message and Existe_Emp False; so does a company whose database doesn't
     ''' answer. A USU without rows (a new company), or development mode, lets any user in. An
     ''' Access company has been checked already (FR_INICIO.Valida_Usuario_Access).</summary>
@@ -36,9 +37,11 @@ Partial Module Comun_Publico
         End Try
         Pantalla_Inicial = "PRINCIPAL"
         Glo_Gru = ""
-        Glo_EsAdmin = False
+        ' The administrator as the company's FN_ESADMIN tells it: user ADMIN, or one marked ADMUSU S.
+        Glo_EsAdmin = UCase(Trim(Glo_Usu)) = "ADMIN"
         ' GRUUSU and FRMUSU come with the upgrade steps, so a database not yet upgraded lacks them.
         If Usuario.Rows.Count > 0 Then
+            If Usuario.Columns.Contains("ADMUSU") AndAlso Cadena(Usuario.Rows(0)("ADMUSU")) = "S" Then Glo_EsAdmin = True
             If Usuario.Columns.Contains("FRMUSU") AndAlso Not Nada(Usuario.Rows(0)("FRMUSU")) Then Pantalla_Inicial = UCase(Cadena(Usuario.Rows(0)("FRMUSU")))
             If Usuario.Columns.Contains("GRUUSU") Then Glo_Gru = UCase(Cadena(Usuario.Rows(0)("GRUUSU")))
         End If

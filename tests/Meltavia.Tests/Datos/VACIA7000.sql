@@ -367,6 +367,7 @@ CREATE TABLE CAR (
     FECCAR DATETIME,
     MODCAR CHAR(1),
     AGECAR INT,
+    AVICAR TEXT,
     BDECAR CHAR(12),
     BUSCAR VARCHAR(50),
     CL1CAR DECIMAL(19,6),
@@ -441,6 +442,7 @@ CREATE TABLE CFC (
     TIPCFC CHAR(1) NOT NULL,
     NUMCFC INT NOT NULL,
     AGECFC INT,
+    CAMCFC DECIMAL(19,6),
     BAICFC DECIMAL(19,6),
     BRUCFC DECIMAL(19,6),
     CLICFC INT,
@@ -474,6 +476,7 @@ CREATE TABLE CFP (
     TIPCFP CHAR(1) NOT NULL,
     NUMCFP INT NOT NULL,
     AGECFP INT,
+    CAMCFP DECIMAL(19,6),
     BAICFP DECIMAL(19,6),
     DCOCFP DECIMAL(19,6),
     DESCFP DECIMAL(19,6),
@@ -1317,7 +1320,7 @@ CREATE TABLE ITE (
 )
 GO
 CREATE TABLE MAE (
-    CLVMAE CHAR(1) NOT NULL,
+    CLVMAE CHAR(10) NOT NULL,
     CIFMAE CHAR(20),
     CPOMAE CHAR(8),
     DAOMAE VARCHAR(50),
@@ -2442,4 +2445,31 @@ INSERT INTO PAR (CODPAR, NOMPAR, VALPAR) VALUES
     ('X08', '', ''),
     ('XLSDPCN', '', ''),
     ('XLSDPCS', '', '')
+GO
+-- The touch till's settings (TPV-TAC, TpvTac_Inicio): the price column it sells at (TPVTACPVP 1 reads
+-- PV1ART) and its layout, TPVTAC001 to TPVTAC020 in X/Y pairs: the gap between buttons, then for the
+-- articles, the families and the users each the grid's columns and rows, the button's size and the
+-- grid's origin.
+INSERT INTO PAR (CODPAR, NOMPAR, VALPAR, CATPAR) VALUES
+    ('TPVTACPVP', '', '1', 'TPV'),
+    ('TPVTAC001', '', '5', 'TPV'),
+    ('TPVTAC002', '', '5', 'TPV'),
+    ('TPVTAC003', '', '4', 'TPV'),
+    ('TPVTAC004', '', '3', 'TPV'),
+    ('TPVTAC005', '', '120', 'TPV'),
+    ('TPVTAC006', '', '80', 'TPV'),
+    ('TPVTAC007', '', '10', 'TPV'),
+    ('TPVTAC008', '', '10', 'TPV'),
+    ('TPVTAC009', '', '4', 'TPV'),
+    ('TPVTAC010', '', '1', 'TPV'),
+    ('TPVTAC011', '', '120', 'TPV'),
+    ('TPVTAC012', '', '80', 'TPV'),
+    ('TPVTAC013', '', '10', 'TPV'),
+    ('TPVTAC014', '', '300', 'TPV'),
+    ('TPVTAC015', '', '4', 'TPV'),
+    ('TPVTAC016', '', '1', 'TPV'),
+    ('TPVTAC017', '', '120', 'TPV'),
+    ('TPVTAC018', '', '80', 'TPV'),
+    ('TPVTAC019', '', '10', 'TPV'),
+    ('TPVTAC020', '', '400', 'TPV')
 GO
