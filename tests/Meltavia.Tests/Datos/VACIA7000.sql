@@ -502,10 +502,10 @@ GO
 CREATE TABLE CLA (
     ARFCLA VARCHAR(50),
     ARICLA VARCHAR(50),
-    CAFCLA VARCHAR(50),
-    CAICLA VARCHAR(50),
+    CAFCLA DECIMAL(19,6),
+    CAICLA DECIMAL(19,6),
     CATM_CLA VARCHAR(50),
-    CLFCLA VARCHAR(50),
+    CLFCLA INT,
     CLICLA INT,
     CODCLA CHAR(2),
     CORM_CLA VARCHAR(50),
@@ -515,13 +515,13 @@ CREATE TABLE CLA (
     DT1CLA DECIMAL(19,6),
     DT2CLA DECIMAL(19,6),
     DT3CLA DECIMAL(19,6),
-    FAFCLA VARCHAR(50),
-    FAICLA VARCHAR(50),
+    FAFCLA INT,
+    FAICLA INT,
     MARM_CLA VARCHAR(50),
     NETCLA DECIMAL(19,6),
     POSM_CLA VARCHAR(50),
-    PRFCLA VARCHAR(50),
-    PRICLA CHAR(1),
+    PRFCLA INT,
+    PRICLA INT,
     SPEM_CLA VARCHAR(50)
 )
 GO
@@ -2446,11 +2446,13 @@ INSERT INTO PAR (CODPAR, NOMPAR, VALPAR) VALUES
     ('XLSDPCN', '', ''),
     ('XLSDPCS', '', '')
 GO
--- The touch till's settings (TPV-TAC, TpvTac_Inicio): the price column it sells at (TPVTACPVP 1 reads
--- PV1ART) and its layout, TPVTAC001 to TPVTAC020 in X/Y pairs: the gap between buttons, then for the
--- articles, the families and the users each the grid's columns and rows, the button's size and the
--- grid's origin.
+-- The settings the routines read that no upgrade step adds: the production orders' origin warehouse
+-- (CFAALMORI, !P-WAL: the company's warehouse WAL); the touch till's (TPV-TAC, TpvTac_Inicio) price
+-- column (TPVTACPVP 1 reads PV1ART) and layout, TPVTAC001 to TPVTAC020 in X/Y pairs: the gap between
+-- buttons, then for the articles, the families and the users each the grid's columns and rows, the
+-- button's size and the grid's origin.
 INSERT INTO PAR (CODPAR, NOMPAR, VALPAR, CATPAR) VALUES
+    ('CFAALMORI', '', '!P-WAL', 'FABRI'),
     ('TPVTACPVP', '', '1', 'TPV'),
     ('TPVTAC001', '', '5', 'TPV'),
     ('TPVTAC002', '', '5', 'TPV'),
