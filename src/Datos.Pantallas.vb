@@ -29,7 +29,9 @@ Partial Module Datos
         Return Sel(Sentencia, Parametros, Cadena(Cnn), False)
     End Function
 
-    ''' <summary>Keeps in Ds_Fic an empty table with the columns of company table Fic, so New_row can give rows of it.</summary>
+    ''' <summary>Keeps in Ds_Fic an empty table with the columns of company table Fic, so New_row can give rows of it.
+    ''' On SQL Server its columns carry the table's defaults (a DEFAULT or a bound default such as
+    ''' DEF_UNO), which the new rows and Graba's inserts take.</summary>
     Public Sub Carga_Row_Vacia(ByVal Fic As String)
         Dim Ds As DataSet = Sel("SELECT * FROM " & Fic & " WHERE 1 = 0", "", "", False)
         If Ds.Tables.Count = 0 Then Exit Sub
@@ -38,6 +40,21 @@ Partial Module Datos
             Col.ReadOnly = False
             Col.AllowDBNull = True
         Next
+        If SqlServer Then
+            For Each Fila As DataRow In Sel_Parametros("SELECT C.NAME, M.TEXT FROM SYSCOLUMNS C INNER JOIN SYSCOMMENTS M ON M.ID = C.CDEFAULT WHERE C.ID = OBJECT_ID(@P0)", Fic).Tables(0).Rows
+                ' "CREATE DEFAULT DEF_UNO AS 1", "((1))" or "('N')" give 1 and N.
+                Dim Defecto As String = Trim(System.Text.RegularExpressions.Regex.Replace(Cadena(Fila(1)), "^\s*CREATE\s+DEFAULT\s+\S+\s+AS\s+", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase))
+                While Defecto.StartsWith("(") And Defecto.EndsWith(")")
+                    Defecto = Mid(Defecto, 2, Len(Defecto) - 2)
+                End While
+                If Defecto.StartsWith("'") And Defecto.EndsWith("'") And Len(Defecto) > 1 Then Defecto = Mid(Defecto, 2, Len(Defecto) - 2)
+                Try
+                    Ds.Tables(0).Columns(Cadena(Fila(0))).DefaultValue = Defecto
+                Catch ex As Exception
+                    ' A default that is no value of the column (GETDATE() ...) is left to the server.
+                End Try
+            Next
+        End If
         If Ds_Fic.Tables.IndexOf(Fic) <> -1 Then Ds_Fic.Tables.Remove(Fic)
         Ds_Fic.Tables.Add(Ds.Tables(0).Copy)
     End Sub
