@@ -1,9 +1,7 @@
-Imports System.Text.RegularExpressions
-
 ''' <summary>
-''' The business jobs J42, J44, J46-J52 through the program's own routines, as its screens and
-''' actions reach them. Catalog NEGOCIO2 of the SQL Server stand-in (127.0.0.1, port
-''' MELTAVIA_SQL_PORT, 1433 when unset) holds the tables each job reads, written by the test.
+''' The business jobs J42, J44, J45 (transfers), J46-J52 through the program's own routines, as its
+''' screens and actions reach them, on company NEGOCIO restored from the template (the set-up of
+''' module Negocio); the program's folders in a folder of the test's own.
 ''' </summary>
 Public Class Negocio2Tests
     Implements IDisposable
@@ -13,78 +11,23 @@ Public Class Negocio2Tests
     Private ReadOnly WsofysPath_Antes As String = WsofysPath
     Private ReadOnly Glo_Path_Antes As String = Glo_Path
 
-    Private Shared Function E(ByVal Sentencia As String, Optional ByVal Catalogo As String = "NEGOCIO2") As Object
-        Return Ejecuta(Catalogo, Sentencia)
-    End Function
-
-    ''' <summary>The tables the jobs read and write, with the columns they use.</summary>
-    Private Shared ReadOnly Tablas As String() = {
-        "PAR (USUPAR VARCHAR(10), CODPAR VARCHAR(10), VALPAR VARCHAR(100))",
-        "ACU (DRNACU SMALLINT, NUMACU INT, DESACU VARCHAR(40))",
-        "ART (CODART VARCHAR(15) PRIMARY KEY, DESART VARCHAR(65), PV1ART DECIMAL(19,6), PV2ART DECIMAL(19,6), PV3ART DECIMAL(19,6), PV4ART DECIMAL(19,6), PV5ART DECIMAL(19,6), PV6ART DECIMAL(19,6), IVAART CHAR(1), FAMART INT, CO1ART VARCHAR(15), REDART INT, KOUART CHAR(1), TE1ART VARCHAR(100), ESTART VARCHAR(5), PESART DECIMAL(19,6), PE1ART DECIMAL(19,6), GLOART CHAR(1), AGRSNART CHAR(1), ISNART CHAR(1), IMAART VARBINARY(MAX), UPCART DECIMAL(19,6), MEDART CHAR(1), EANART VARCHAR(13), ENVART VARCHAR(15), PROART INT, UNCART DECIMAL(19,6), DT1ART DECIMAL(19,6), IOFART DATETIME, FOFART DATETIME, SUBART INT)",
-        "FAM (CODFAM INT, NOMFAM VARCHAR(40), ISNFAM CHAR(1), IMAFAM VARBINARY(MAX))",
-        "USU (CODUSU VARCHAR(10), NOMUSU VARCHAR(40), INVUSU CHAR(1))",
-        "CFGPRE (USUCFGPRE CHAR(8), CLACFGPRE CHAR(35), VALCFGPRE TEXT)",
-        "ARC (CODARC INT, FICARC VARCHAR(5), CLVARC VARCHAR(40), FECARC DATETIME, NOMARCARC VARCHAR(250), EXTARCARC VARCHAR(10), ARCARC VARBINARY(MAX))",
-        "IMA (CODIMA INT, FICIMA VARCHAR(5), CLVIMA VARCHAR(40), FECIMA DATETIME, IMAIMA VARBINARY(MAX))",
-        "BAL (CODBAL CHAR(2), DESBAL VARCHAR(40), MODBAL VARCHAR(10), ACTBAL CHAR(1), DNSBAL VARCHAR(40), PUEBAL VARCHAR(6), CLIBAL INT, PVPBAL CHAR(1), FUEBAL DATETIME, HUEBAL DECIMAL(6,2), DUEBAL VARCHAR(200), SERBAL CHAR(3), CAJBAL INT, ALMBAL INT, FURBAL DATETIME, HURBAL DECIMAL(6,2), DURBAL VARCHAR(200))",
-        "CLI (CODCLI INT PRIMARY KEY, NOMCLI VARCHAR(40), FPACLI INT, AGECLI INT, DCOCLI DECIMAL(19,6), DPPCLI DECIMAL(19,6), DESCLI DECIMAL(19,6), IVACLI CHAR(1), REQCLI CHAR(1), DIXCLI INT, BLQCLI CHAR(1), IDICLI VARCHAR(3), TARCLI INT, TTACLI INT, CIFCLI VARCHAR(20), RZSCLI VARCHAR(40))",
-        "ETX (CODETX INT, USUETX VARCHAR(10), ARTETX VARCHAR(15), CANETX DECIMAL(19,6), LOTETX VARCHAR(20), CLIETX INT)",
-        "CAC (DOCCAC CHAR(3), TIPCAC CHAR(1), NUMCAC INT, CLICAC INT, FPACAC INT, AGECAC INT, DIECAC INT, FECCAC DATETIME, HORCAC DECIMAL(6,2), ESTCAC CHAR(1), IVACAC CHAR(1), REQCAC CHAR(1), DCOCAC DECIMAL(19,6), DPPCAC DECIMAL(19,6), DESCAC DECIMAL(19,6), BRUCAC DECIMAL(19,6), IDCCAC DECIMAL(19,6), BAICAC DECIMAL(19,6), IIVCAC DECIMAL(19,6), IRECAC DECIMAL(19,6), TOTCAC DECIMAL(19,6), BA1CAC DECIMAL(19,6), IV1CAC DECIMAL(19,6), RQ1CAC DECIMAL(19,6), TXTCAC VARCHAR(60), NRECAC VARCHAR(20), EMPCAC VARCHAR(10), SERCAC CHAR(3), SRECAC VARCHAR(20), CAJCAC INT, HOECAC DECIMAL(6,2), HOFCAC DECIMAL(6,2))",
-        "DAC (DOCDAC CHAR(3), TIPDAC CHAR(1), CDCDAC INT, LINDAC INT, CODDAC VARCHAR(15), DESDAC VARCHAR(65), CANDAC DECIMAL(19,6), PREDAC DECIMAL(19,6), TOTDAC DECIMAL(19,6), ALMDAC INT, CCODAC VARCHAR(10), FASDAC VARCHAR(10), KOUDAC CHAR(1), PESDAC DECIMAL(19,6), LOTDAC VARCHAR(20), UPCDAC DECIMAL(19,6), PVPARTDAC DECIMAL(19,6), DT1ARTDAC DECIMAL(19,6), DT2ARTDAC DECIMAL(19,6), DT3ARTDAC DECIMAL(19,6))",
-        "ARA (ARTARA VARCHAR(15), ALMARA INT, LOTARA VARCHAR(20), UPCARA DECIMAL(19,6))",
-        "VI_CES_DES (ARTCES VARCHAR(15), MATDES VARCHAR(15), CFACES INT)",
-        "CES (ARTCES VARCHAR(15))",
-        "CCO (CODCCO VARCHAR(10), DESCCO VARCHAR(40), CLICCO INT)",
-        "CMED (NUMCMED INT, CCOCMED VARCHAR(10), FECCMED DATETIME, DIECMED INT)",
-        "DMED (NUMDMED INT, LINDMED INT, ARTDMED VARCHAR(15), DESDMED VARCHAR(65), CANDMED DECIMAL(19,6), PREDMED DECIMAL(19,6))",
-        "CAR (DOCCAR CHAR(3), TIPCAR CHAR(1), CDCCAR INT, NRCCAR INT, CLICAR INT, BDECAR VARCHAR(12), ESTCAR CHAR(1), FPACAR INT, AVICAR VARCHAR(60), SRECAR VARCHAR(20), FEVCAR DATETIME, IMPCAR DECIMAL(19,6), PAGCAR DECIMAL(19,6), SGACAR CHAR(1), GASCAR DECIMAL(19,6))",
-        "CFC (DOCCFC CHAR(3), TIPCFC CHAR(1), NUMCFC INT, CAMCFC DECIMAL(19,6))",
-        "CO1 (USUCO1 CHAR(8), CODCO1 INT, DOCCO1 CHAR(3), TIPCO1 CHAR(1), CDCCO1 INT, NRCCO1 INT, BDECO1 CHAR(12), IMPCO1 DECIMAL(19,6), ESTCO1 CHAR(1), ESTCCO1 CHAR(1), FPACO1 INT, AVICO1 VARCHAR(60), SRECO1 CHAR(20), CLICO1 INT, IRECO1 DECIMAL(19,6), VTOCO1 DATETIME, CONCO1 INT, CAMCO1 DECIMAL(19,6), AUTCO1 CHAR(1))"}
-
-    ''' <summary>A company NEGOCIO2 with the tables above, the counter procedure of the template
-    ''' and the keys of the tables the jobs save (as the FIC rows of the CONFIG catalog give them
-    ''' at login); the program's folders in a folder of the test's own.</summary>
     Public Sub New()
-        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
-        E("IF DB_ID('NEGOCIO2') IS NOT NULL DROP DATABASE NEGOCIO2", "master")
-        E("CREATE DATABASE NEGOCIO2", "master")
-        For Each T As String In Tablas
-            E("CREATE TABLE " & T)
-        Next
-        Dim Plantilla As String = File.ReadAllText(Fichero_Programa("VACIA12.bak"))
-        Dim Inicio As Integer = Plantilla.IndexOf("CREATE PROCEDURE PA_CONTADOR_ACU")
-        E(Plantilla.Substring(Inicio, Plantilla.IndexOf(vbLf & "GO", Inicio) - Inicio))
-        E("INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'IV1', '21')")
-        E("INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'WAL', '1')")
+        Abre_Empresa()
         AppDrive = Carpeta
         WsofysPath = Carpeta & "\WSOFYS-7"
-        Glo_Path = Carpeta & "\SOFYSDAT\NEGOCIO2\"
+        Glo_Path = Carpeta & "\SOFYSDAT\NEGOCIO\"
         Directory.CreateDirectory(WsofysPath)
         Directory.CreateDirectory(Glo_Path)
-        Entra()
     End Sub
 
-    ''' <summary>The state a login into NEGOCIO2 as ADMIN leaves.</summary>
-    Private Shared Sub Entra()
-        SqlServer = True
-        Glo_Catalogo = "NEGOCIO2"
-        Glo_Usu = "ADMIN"
-        Glo_Hoy = Format(Today, "dd/MM/yyyy")
-        SqlDatos = Conexion("NEGOCIO2")
-        Datos.Conecta(SqlDatos)
-        Ejecutando_Tarea = True
-        Avisa_Error = False
-        Get_Par(False)
-        Ds_Fic = New DataSet
-        Clv = New DataSet
-        For Each Fila As Match In Regex.Matches(File.ReadAllText(Fichero_Programa("CONFIG.SQL")), "INSERT INTO FIC \(CODFIC, CLAFIC\) VALUES \('(\w+)', '([\w|]+)'\)")
-            Dim Tabla As New DataTable(Fila.Groups(1).Value)
-            For Each Campo As String In Split(Fila.Groups(2).Value, "|")
-                Tabla.Columns.Add(Campo)
-            Next
-            If Clv.Tables.Contains(Tabla.TableName) Then Clv.Tables.Remove(Tabla.TableName)
-            Clv.Tables.Add(Tabla)
+    ''' <summary>Another company, NEGOCIO2B, from the template, with customers 7 and 8 of its own
+    ''' agent and way of payment and an article B1.</summary>
+    Private Shared Sub Otra_Empresa()
+        E("RESTORE DATABASE NEGOCIO2B FROM DISK = '" & Fichero_Programa("VACIA12.bak") & "' WITH REPLACE", "master")
+        For Each Sentencia As String In {"INSERT INTO AGE (CODAGE, NOMAGE) VALUES (7, 'VENTAS')", "INSERT INTO FPA (CODFPA, DESFPA, ESTFPA) VALUES (7, 'CONTADO', 'A')",
+                                         "INSERT INTO FAM (CODFAM, NOMFAM) VALUES (7, 'GENERAL')", "INSERT INTO CLI (CODCLI, NOMCLI, AGECLI, FPACLI, IVACLI) VALUES (7, 'SIETE', 7, 7, 'S')",
+                                         "INSERT INTO CLI (CODCLI, NOMCLI, AGECLI, FPACLI, IVACLI) VALUES (8, 'OCHO', 7, 7, 'N')", "INSERT INTO ART (CODART, DESART, FAMART) VALUES ('B1', 'DE LA OTRA', 7)"}
+            E(Sentencia, "NEGOCIO2B")
         Next
     End Sub
 
@@ -96,25 +39,23 @@ Public Class Negocio2Tests
         Directory.Delete(Carpeta, True)
     End Sub
 
-    Private Shared Sub Cliente(ByVal Codigo As Integer)
-        E("INSERT INTO CLI (CODCLI, NOMCLI, FPACLI, AGECLI, DCOCLI, DPPCLI, DESCLI, IVACLI, REQCLI, DIXCLI, TARCLI, TTACLI) VALUES (" & Codigo & ", 'CLIENTE " & Codigo & "', 1, 1, 0, 0, 0, 'S', 'N', 1, 0, 0)")
-    End Sub
-
     ''' <summary>J42: the measurements of a customer's works in a period become one delivery
     ''' note numbered by counter 2, one line per article and price with the summed quantity, its
     ''' reference naming the period; a second run finds that reference and makes no other.</summary>
     <Fact>
     Public Sub J42_Albaran_Desde_Mediciones()
-        Cliente(1)
+        Alta_Cliente(1)
         E("INSERT INTO ACU (DRNACU, NUMACU, DESACU) VALUES (2, 40, 'ALBARANES')")
-        E("INSERT INTO ART (CODART, DESART, IVAART) VALUES ('A1', 'LADRILLO', '1')")
+        Alta_Articulo("A1", "LADRILLO")
+        ' The measurements' lines name no article of their own: the company's article "-".
+        Alta_Articulo("-", "VARIOS")
         E("INSERT INTO CCO (CODCCO, DESCCO, CLICCO) VALUES ('OBRA1', 'OBRA UNO', 1)")
-        E("INSERT INTO CMED (NUMCMED, CCOCMED, FECCMED) VALUES (1, 'OBRA1', '10/01/2025')")
-        E("INSERT INTO CMED (NUMCMED, CCOCMED, FECCMED) VALUES (2, 'OBRA1', '20/01/2025')")
-        E("INSERT INTO CMED (NUMCMED, CCOCMED, FECCMED) VALUES (3, 'OBRA1', '20/02/2025')")
-        E("INSERT INTO DMED (NUMDMED, LINDMED, ARTDMED, CANDMED, PREDMED) VALUES (1, 10, 'A1', 3, 12.5)")
-        E("INSERT INTO DMED (NUMDMED, LINDMED, ARTDMED, CANDMED, PREDMED) VALUES (2, 10, 'A1', 2, 12.5)")
-        E("INSERT INTO DMED (NUMDMED, LINDMED, ARTDMED, CANDMED, PREDMED) VALUES (3, 10, 'A1', 7, 12.5)")
+        E("INSERT INTO CMED (NUMCMED, CCOCMED, FECCMED, ESTCMED) VALUES (1, 'OBRA1', '10/01/2025', 'P')")
+        E("INSERT INTO CMED (NUMCMED, CCOCMED, FECCMED, ESTCMED) VALUES (2, 'OBRA1', '20/01/2025', 'P')")
+        E("INSERT INTO CMED (NUMCMED, CCOCMED, FECCMED, ESTCMED) VALUES (3, 'OBRA1', '20/02/2025', 'P')")
+        E("INSERT INTO DMED (NUMDMED, LINDMED, OPEDMED, SUBDMED, ARTDMED, DIXDMED, DIYDMED, DIZDMED, PORDMED, CANDMED, PREDMED) VALUES (1, 10, 0, '', 'A1', 0, 0, 0, 0, 3, 12.5)")
+        E("INSERT INTO DMED (NUMDMED, LINDMED, OPEDMED, SUBDMED, ARTDMED, DIXDMED, DIYDMED, DIZDMED, PORDMED, CANDMED, PREDMED) VALUES (2, 10, 0, '', 'A1', 0, 0, 0, 0, 2, 12.5)")
+        E("INSERT INTO DMED (NUMDMED, LINDMED, OPEDMED, SUBDMED, ARTDMED, DIXDMED, DIYDMED, DIZDMED, PORDMED, CANDMED, PREDMED) VALUES (3, 10, 0, '', 'A1', 0, 0, 0, 0, 7, 12.5)")
         Using Dialogos As New Contestador, Panta As New FR_MANT
             Llama(Panta, "Genera_Albaran_Desde_Dmed", "01/01/2025", "31/01/2025", "1", "1", "", "")
             Llama(Panta, "Genera_Albaran_Desde_Dmed", "01/01/2025", "31/01/2025", "1", "1", "", "")
@@ -129,25 +70,59 @@ Public Class Negocio2Tests
 
     ''' <summary>J44: the action HAZ-COBROS loads the pending collections that meet its condition
     ''' into the user's CO1 with what is still owed (amount less what was paid, plus the charges
-    ''' when they go to the customer, SGA S), then the pending advances of those customers; what
-    ''' the user had left pending is cleared first, and advances stay out of the first pass.</summary>
+    ''' when they go to the customer, SGA S), their notice and their invoice's exchange rate, then
+    ''' the pending advances of those customers; what the user had left pending is cleared first,
+    ''' and advances stay out of the first pass. HAZ-PAGOS- loads the pending payments into PA1
+    ''' the same way; a paid one stays out.</summary>
     <Fact>
-    Public Sub J44_Carga_Los_Cobros_Pendientes()
-        Dim Recibo = Sub(Doc As String, Num As Integer, Cli As Integer, Imp As Integer, Pag As Integer, Sga As String, Gas As String) E("INSERT INTO CAR (DOCCAR, TIPCAR, CDCCAR, NRCCAR, CLICAR, BDECAR, ESTCAR, FPACAR, FEVCAR, IMPCAR, PAGCAR, SGACAR, GASCAR) VALUES ('" & Doc & "', '0', " & Num & ", 1, " & Cli & ", 'B1', 'P', 1, '10/03/2025', " & Imp & ", " & Pag & ", '" & Sga & "', " & Gas & ")")
+    Public Sub J44_Carga_Los_Cobros_Y_Pagos_Pendientes()
+        Alta_Cliente(1)
+        Alta_Cliente(2)
+        E("INSERT INTO MAE (CLVMAE, NOMMAE) VALUES ('4300000001', 'CLIENTES')")
+        Dim Recibo = Sub(Doc As String, Num As Integer, Cli As Integer, Imp As Integer, Pag As Integer, Sga As String, Gas As String) E("INSERT INTO CAR (DOCCAR, TIPCAR, CDCCAR, NRCCAR, CLICAR, CUECAR, BDECAR, ESTCAR, FPACAR, AGECAR, AVICAR, FEVCAR, IMPCAR, PAGCAR, SGACAR, GASCAR) VALUES ('" & Doc & "', '0', " & Num & ", 1, " & Cli & ", '4300000001', 'B1', 'P', 7, 7, 'LLAMAR ANTES', '10/03/2025', " & Imp & ", " & Pag & ", '" & Sga & "', " & Gas & ")")
         Recibo("FAC", 7, 1, 100, 30, "S", "2.5")
         Recibo("FAC", 9, 1, 20, 0, "N", "4")
         Recibo("FAC", 8, 2, 50, 0, "N", "0")
         Recibo("ANT", 3, 1, 0, 40, "N", "0")
-        E("INSERT INTO CFC (DOCCFC, TIPCFC, NUMCFC, CAMCFC) VALUES ('FAC', '0', 7, 1)")
+        E("INSERT INTO CFC (DOCCFC, TIPCFC, NUMCFC, CLICFC, DIECFC, FPACFC, AGECFC, FECCFC, ESTCFC, BAICFC, DCOCFC, DESCFC, DPPCFC, NRECFC, SRECFC, CAMCFC) VALUES ('FAC', '0', 7, 1, 1, 7, 7, '10/02/2025', 'P', 100, 0, 0, 0, '', '', 1.1)")
         E("INSERT INTO CO1 (USUCO1, CODCO1, DOCCO1, ESTCCO1, IMPCO1) VALUES ('ADMIN', 1, 'FAC', 'P', 5)")
+        E("INSERT INTO MAE (CLVMAE, NOMMAE) VALUES ('4000000001', 'PROVEEDORES')")
+        E("INSERT INTO PRO (CODPRO, NOMPRO, AGEPRO, FPAPRO) VALUES (1, 'PROVEEDOR 1', 7, 7)")
+        Dim Pago = Sub(Num As Integer, Est As String) E("INSERT INTO CPR (DOCCPR, TIPCPR, CDPCPR, NRCCPR, PROCPR, CUECPR, BDECPR, ESTCPR, FPACPR, SRECPR, FEVCPR, IMPCPR, PAGCPR, SGACPR, GASCPR) VALUES ('FAC', '0', " & Num & ", 1, 1, '4000000001', 'B1', '" & Est & "', 7, 'F-" & Num & "', '15/03/2025', 60, 10, 'N', 0)")
+        Pago(4, "P")
+        Pago(5, "X")
+        E("INSERT INTO CFP (DOCCFP, TIPCFP, NUMCFP, PROCFP, DIECFP, FPACFP, FECCFP, ESTCFP, BAICFP, DCOCFP, DESCFP, DPPCFP, NRECFP, SRECFP, CAMCFP) VALUES ('FAC', '0', 4, 1, 1, 7, '15/02/2025', 'P', 60, 0, 0, 0, '', '', 1.2)")
         Using Panta As New FR_MANT
             Panta.Procesa_Funcion("(FUN-HAZ-COBROS=ESTCAR < 'X' AND CLICAR = 1)")
+            Panta.Procesa_Funcion("(FUN-HAZ-PAGOS-=ESTCPR < 'X')")
         End Using
         Assert.Equal(3, CInt(E("SELECT COUNT(*) FROM CO1")))
         Assert.Equal(72.5D, CDec(E("SELECT IRECO1 FROM CO1 WHERE DOCCO1 = 'FAC' AND CDCCO1 = 7")))
+        Assert.Equal("LLAMAR ANTES|1.1", CStr(E("SELECT CAST(AVICO1 AS VARCHAR) + '|' + CAST(CAST(CAMCO1 AS FLOAT) AS VARCHAR) FROM CO1 WHERE CDCCO1 = 7")))
         Assert.Equal(20D, CDec(E("SELECT IRECO1 FROM CO1 WHERE DOCCO1 = 'FAC' AND CDCCO1 = 9")))
         Assert.Equal(7, CInt(E("SELECT CONCO1 FROM CO1 WHERE CDCCO1 = 7")))
         Assert.Equal(-40D, CDec(E("SELECT IRECO1 FROM CO1 WHERE DOCCO1 = 'ANT'")))
+        Assert.Equal("4|50|1.2|F-4", CStr(E("SELECT CAST(CDPPA1 AS VARCHAR) + '|' + CAST(CAST(IREPA1 AS FLOAT) AS VARCHAR) + '|' + CAST(CAST(CAMPA1 AS FLOAT) AS VARCHAR) + '|' + RTRIM(JUSPA1) FROM PA1")))
+    End Sub
+
+    ''' <summary>J45: the action PROCESATRA runs the company's transfer of that code (CFGTRA) for
+    ''' the administrator the login marked: its start instructions on this company, then the rows
+    ''' its source query reads in another company under the action's condition, saved into its
+    ''' table here; a code with no transfer gets the code's notice and NO.</summary>
+    <Fact>
+    Public Sub J45_Traspaso_Desde_Otra_Empresa()
+        Otra_Empresa()
+        Alta_Cliente(1)
+        E("INSERT INTO CFGTRA (CODCFGTRA, DESCFGTRA, EN1CFGTRA, EN2CFGTRA, EN3CFGTRA, SA1CFGTRA, SA2CFGTRA, SA3CFGTRA, GRACFGTRA, TIPCFGTRA, INICFGTRA, OBSCFGTRA) VALUES ('CLI-OTRA', 'CLIENTES DE LA OTRA', " &
+          "'SQLSERVER|" & Glo_Dns & "|NEGOCIO2B|sa|sa', 'CLI', 'SELECT CODCLI, NOMCLI, AGECLI, FPACLI FROM CLI', '', 'CLI', 'CODCLI,NOMCLI,AGECLI,FPACLI', '', '', 'UPDATE CLI SET NOMCLI = ''ANTES'' WHERE CODCLI = 1', '')")
+        Using Dialogos As New Contestador, Panta As New FR_MANT
+            Assert.Equal("SI", Panta.Procesa_Funcion("(FUN-PROCESATRA=CLI-OTRA|CODCLI > 7)"))
+            Assert.Equal("NO", Panta.Procesa_Funcion("(FUN-PROCESATRA=NO-EXISTE|)"))
+            Assert.Contains("Código trasvase NO-EXISTE no encontrado", Dialogos.Avisos)
+        End Using
+        Assert.Equal("OCHO", Trim(CStr(E("SELECT NOMCLI FROM CLI WHERE CODCLI = 8"))))
+        Assert.Equal(0, CInt(E("SELECT COUNT(*) FROM CLI WHERE CODCLI = 7")))
+        Assert.Equal("ANTES", Trim(CStr(E("SELECT NOMCLI FROM CLI WHERE CODCLI = 1"))))
     End Sub
 
     ''' <summary>J46: the action IMPRIMEEAN fills the label format once per label the user has
@@ -156,10 +131,10 @@ Public Class Negocio2Tests
     ''' in for the printer and keeps what it is sent).</summary>
     <Fact>
     Public Sub J46_Etiquetas_Del_Usuario_A_La_Impresora()
-        Cliente(1)
-        Cliente(2)
+        Alta_Cliente(1)
+        Alta_Cliente(2)
         E("UPDATE CLI SET IDICLI = 'EN' WHERE CODCLI = 2")
-        E("INSERT INTO ART (CODART, DESART, IVAART) VALUES ('A1', 'TOMATE', '1')")
+        Alta_Articulo("A1", "TOMATE")
         E("INSERT INTO ETX (CODETX, USUETX, ARTETX, CANETX, LOTETX, CLIETX) VALUES (1, 'ADMIN', 'A1', 2, 'L-77', 1)")
         E("INSERT INTO ETX (CODETX, USUETX, ARTETX, CANETX, LOTETX, CLIETX) VALUES (2, 'ADMIN', 'A1', 1, 'L-78', 2)")
         E("INSERT INTO ETX (CODETX, USUETX, ARTETX, CANETX, LOTETX, CLIETX) VALUES (3, 'OTRO', 'A1', 1, 'L-79', 1)")
@@ -177,7 +152,7 @@ Public Class Negocio2Tests
         While Not File.Exists(Impresora) AndAlso Now < Espera
             Threading.Thread.Sleep(100)
         End While
-        Assert.Equal({"^XA", "^FDTOMATE^FS", "^FDL-77^FS", "^XZ", "^XA", "^FDLOT L-78^FS", "^XZ"}, File.ReadAllLines(Impresora))
+        Assert.Equal({"^XA", "^FDTOMATE^FS", "^FDL-77" & Space(16) & "^FS", "^XZ", "^XA", "^FDLOT L-78" & Space(16) & "^FS", "^XZ"}, File.ReadAllLines(Impresora))
     End Sub
 
     ''' <summary>A shell script of the test's folder that the program runs as its print or
@@ -201,8 +176,8 @@ Public Class Negocio2Tests
         Dim Recibido As String = Path.Combine(Carpeta, "balanza01.txt")
         Guion("BIZERBA/BALANZAS/BIZERBASOFYS.BAT", "cd " & Balanzas & "/'TO BIZERBA'", "mv Product_enviar.txt " & Recibido, "rm enviar.txt", "exec sleep 30")
         E("INSERT INTO BAL (CODBAL, DESBAL, MODBAL, ACTBAL, DNSBAL, PUEBAL, PVPBAL) VALUES ('01', 'MOSTRADOR', 'BIZERBA', 'S', '127.0.0.1', '1025', '1')")
-        E("INSERT INTO ART (CODART, DESART, PV1ART, IVAART, FAMART, CO1ART, REDART, KOUART, TE1ART) VALUES ('A1', 'TERNERA', 10, '1', 4, 'PLU000123', 2, 'K', 'FILETE')")
-        E("INSERT INTO ART (CODART, DESART, PV1ART, IVAART, FAMART, CO1ART, REDART, KOUART, TE1ART) VALUES ('A2', 'SIN PLU', 5, '1', 4, '', 2, 'U', '')")
+        E("INSERT INTO ART (CODART, DESART, PV1ART, IVAART, FAMART, CO1ART, REDART, KOUART, TE1ART) VALUES ('A1', 'TERNERA', 10, '1', 7, 'PLU000123', 2, 'K', 'FILETE')")
+        E("INSERT INTO ART (CODART, DESART, PV1ART, IVAART, FAMART, CO1ART, REDART, KOUART, TE1ART) VALUES ('A2', 'SIN PLU', 5, '1', 7, '', 2, 'U', '')")
         File.WriteAllText(Balanzas & "/BIZERBA01.XML", "<config/>")
         Using Panta As New FR_MANT
             Dim Id As Short = Forms.Nuevo("U-BIZERBA")
@@ -210,33 +185,23 @@ Public Class Negocio2Tests
             Bizerba.Bizerba_Enviar_Datos(Id, "", "N", "01", "01")
             Forms(Id).Estado = "X"
         End Using
-        Assert.Equal({"0|000123|000123|1|4|0|0001210|0|0|0|0|0|0|1|0|1|FILETE|"}, File.ReadAllLines(Recibido))
+        Assert.Equal({"0|000123|000123|1|7|0|0001210|0|0|0|0|0|0|1|0|1|FILETE" & Space(9) & "|"}, File.ReadAllLines(Recibido))
         Assert.StartsWith("Enviados 1 artículos", CStr(E("SELECT DUEBAL FROM BAL WHERE CODBAL = '01'")))
     End Sub
 
     ''' <summary>J50: the touch till TPV-TAC builds, when it opens, a touch picture for every
-    ''' article, family and user of its lists, laid out by the company's TPVTAC parameters; a
-    ''' family's button (FUN-TPV-TACFUN=FAMACT|family) shows that family's articles only, and an
-    ''' article's picture carries the sale of that article at its price.</summary>
+    ''' article, family and user of its lists, laid out by the template's TPVTAC settings and selling
+    ''' at the price its TPVTACPVP names; a family's button (FUN-TPV-TACFUN=FAMACT|family) shows that
+    ''' family's articles only, and an article's picture carries the sale of that article at its price.</summary>
     <Fact>
     Public Sub J50_Tpv_Tactil_Por_Familias()
-        PantallasTests.Prepara()
-        Entra()
-        Carga_Config_Pantallas()
+        Carga_Teclado()
         File.Copy(Fichero_Programa("BpcBot01.png"), Path.Combine(WsofysPath, "BpcBot01.png"))
-        Dim Distancias As Integer() = {5, 5, 4, 3, 120, 80, 10, 10, 4, 1, 120, 80, 10, 300, 4, 1, 120, 80, 10, 400}
-        For I As Integer = 1 To 20
-            E("INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'TPVTAC" & Format(I, "000") & "', '" & Distancias(I - 1) & "')")
-        Next
-        E("INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'TPVTACPVP', '1')")
-        Get_Par(False)
-        E("INSERT INTO FAM (CODFAM, NOMFAM) VALUES (1, 'FRUTA')")
-        E("INSERT INTO FAM (CODFAM, NOMFAM) VALUES (2, 'PAN')")
-        For Each A As String In {"A1|MANZANA|1|1.5", "A2|PERA|1|2", "B1|BARRA|2|0.9"}
+        E("INSERT INTO FAM (CODFAM, NOMFAM) VALUES (8, 'PAN')")
+        For Each A As String In {"A1|MANZANA|7|1.5", "A2|PERA|7|2", "B1|BARRA|8|0.9"}
             Dim C = Split(A, "|")
             E("INSERT INTO ART (CODART, DESART, FAMART, PV1ART, KOUART) VALUES ('" & C(0) & "', '" & C(1) & "', " & C(2) & ", " & C(3) & ", 'U')")
         Next
-        E("INSERT INTO USU (CODUSU, NOMUSU) VALUES ('ADMIN', 'ADMINISTRADOR')")
         Dim Panta As FR_MANT = Abre_Form("TPV-TAC", False, False)
         Try
             Application.DoEvents()
@@ -245,13 +210,13 @@ Public Class Negocio2Tests
             Llama(Panta, "Scr_Init", True, False)
             Llama(Panta, "TpvTac_Inicio")
             Dim Dibujos = Panta.Controls.OfType(Of TabControl).Single().TabPages(0).Controls.OfType(Of PictureBox).ToDictionary(Function(P) P.Name)
-            Assert.Equal({"ART00000010101", "ART00000010102", "ART00000020101"}, Dibujos.Keys.Where(Function(N) N.StartsWith("ART")).OrderBy(Function(N) N))
-            Panta.Procesa_Funcion("(FUN-TPV-TACFUN=FAMACT|2)")
-            Assert.True(Dibujos("ART00000020101").Visible)
-            Assert.False(Dibujos("ART00000010101").Visible)
-            Dim Barra As MiButton = Panta.Controls.OfType(Of TabControl).Single().TabPages(0).Controls.OfType(Of MiButton).Single(Function(B) B.Nombre = "ART00000020101")
-            Assert.Equal("B1", Barra.Def)
-            Assert.Contains("(FUN-ASIGNACION=CODDAC|B1)", Barra.Acc)
+            Assert.Equal({"ART00000070101", "ART00000070102", "ART00000080101"}, Dibujos.Keys.Where(Function(N) N.StartsWith("ART")).OrderBy(Function(N) N))
+            Panta.Procesa_Funcion("(FUN-TPV-TACFUN=FAMACT|8)")
+            Assert.True(Dibujos("ART00000080101").Visible)
+            Assert.False(Dibujos("ART00000070101").Visible)
+            Dim Barra As MiButton = Panta.Controls.OfType(Of TabControl).Single().TabPages(0).Controls.OfType(Of MiButton).Single(Function(B) B.Nombre = "ART00000080101")
+            Assert.Equal("B1", Trim(Barra.Def))
+            Assert.Contains("(FUN-ASIGNACION=CODDAC|B1 ", Barra.Acc)
             Assert.Contains("(FUN-ASIGNACION=PV1ART|0.9", Replace(Barra.Acc, ",", "."))
         Finally
             Panta.Close()
@@ -310,8 +275,8 @@ Public Class Negocio2Tests
     <Fact>
     Public Sub J49_Enviar_Email_Desde_Una_Accion()
         Dim Correo As New Servidor_Correo
-        E("INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'EMASMTP', '127.0.0.1:" & Correo.Puerto & "')")
-        E("INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'EMAEMAIL', 'ventas@empresa.example')")
+        E("UPDATE PAR SET VALPAR = '127.0.0.1:" & Correo.Puerto & "' WHERE CODPAR = 'EMASMTP'")
+        E("UPDATE PAR SET VALPAR = 'ventas@empresa.example' WHERE CODPAR = 'EMAEMAIL'")
         Get_Par(False)
         Dim Respuesta As String
         Using Panta As New FR_MANT
@@ -336,15 +301,16 @@ Public Class Negocio2Tests
         Dim Tickets As String = Carpeta & "/BIZERBA/BALANZAS/TICKETS/BALANZA01"
         Directory.CreateDirectory(Tickets)
         File.WriteAllText(Carpeta & "/BIZERBA/BALANZAS/BIZERBA_BRALETRO.XML", "<config><ip>BALANZAXX</ip><puerto>PUERTOXX</puerto></config>")
-        Cliente(1)
+        Alta_Cliente(1)
         E("INSERT INTO ACU (DRNACU, NUMACU, DESACU) VALUES (2, 200, 'ALBARANES')")
-        E("INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'IVAPREC', 'I')")
+        E("UPDATE PAR SET VALPAR = 'I' WHERE CODPAR = 'IVAPREC'")
         Get_Par(False)
         E("INSERT INTO BAL (CODBAL, DESBAL, MODBAL, ACTBAL, DNSBAL, PUEBAL, PVPBAL, SERBAL, CAJBAL, ALMBAL) VALUES ('01', 'MOSTRADOR', 'BIZERBA', 'S', '127.0.0.1', '1025', '1', '', 1, 1)")
         For Each A As String In {"A1|HUEVOS|7.5|U", "A2|TERNERA|2|K"}
             Dim C = Split(A, "|")
-            E("INSERT INTO ART (CODART, DESART, PV1ART, PV2ART, PV3ART, PV4ART, PV5ART, PV6ART, IVAART, FAMART, PROART, UNCART, DT1ART, UPCART, GLOART, MEDART, KOUART, TE1ART) VALUES ('" & C(0) & "', '" & C(1) & "', " & C(2) & ", 0, 0, 0, 0, 0, '1', 1, 0, 0, 0, 0, 'N', '" & C(3) & "', '" & C(3) & "', '')")
+            Alta_Articulo(C(0), C(1), ", PV1ART, PV2ART, PV3ART, PV4ART, PV5ART, PV6ART, PROART, UNCART, DT1ART, UPCART, GLOART, MEDART, KOUART, TE1ART", ", " & C(2) & ", 0, 0, 0, 0, 0, 0, 0, 0, 0, 'N', '" & C(3) & "', '" & C(3) & "', ''")
         Next
+        Alta_Articulo("-", "VARIOS")
         Dim Ticket As String() = {"1|||T0001||5|1|||||1751|||||202501101030|202501101031|||", "2||||||A1||2|0|750|1500|0|||||||", "2||||||A2||0|1250|200|250|0|||||||", "10000"}
         File.WriteAllLines(Tickets & "/T0001", Ticket)
         Using Dialogos As New Contestador, Panta As New FR_MANT
@@ -373,7 +339,7 @@ Public Class Negocio2Tests
     Public Sub J51_Archivo_Guardado_En_La_Base_Y_Recuperado()
         Dim Contenido As Byte() = Enumerable.Range(0, 300).Select(Function(I) CByte(I Mod 256)).ToArray()
         File.WriteAllBytes(Path.Combine(Carpeta, "contrato.pdf"), Contenido)
-        E("INSERT INTO ARC (CODARC, FICARC, CLVARC) VALUES (4, 'ART', 'A1')")
+        E("INSERT INTO ARC (CODARC, FICARC, CLVARC, FECARC) VALUES (4, 'ART', 'A1', '01/02/2025')")
         Dim Werr As Boolean
         Datos.Guarda_Archivo(Werr, 0, "CLI", "1", Carpeta & "\contrato.pdf")
         Assert.Equal("CLI|1|pdf", CStr(E("SELECT FICARC + '|' + CLVARC + '|' + EXTARCARC FROM ARC WHERE CODARC = 5")))
@@ -388,9 +354,9 @@ Public Class Negocio2Tests
     ''' fails is shown and skipped while the ones after it still run.</summary>
     <Fact>
     Public Sub Ejecuta_Fichero_Sql_Sigue_Tras_Un_Error()
-        Cliente(1)
+        Alta_Cliente(1)
         File.WriteAllLines(Path.Combine(Carpeta, "guion.sql"), {"-- nombre de la empresa", "UPDATE CLI SET NOMCLI = 'EMPRESA'", "WHERE CODCLI = 1", "GO",
-                                                               "INSERT INTO NO_EXISTE VALUES (1)", "GO", "INSERT INTO ART (CODART, DESART) VALUES ('Z1', 'DESPUES')", "GO"})
+                                                               "INSERT INTO NO_EXISTE VALUES (1)", "GO", "INSERT INTO FAM (CODFAM, NOMFAM) VALUES (9, 'DESPUES')", "GO"})
         Using Dialogos As New Contestador, Panta As New FR_MANT
             Dim Id As Short = Forms.Nuevo("U-GUION")
             Forms(Id).Panta = Panta
@@ -398,8 +364,8 @@ Public Class Negocio2Tests
             Forms(Id).Estado = "X"
             Assert.Single(Dialogos.Avisos, Function(A) A.Contains("NO_EXISTE"))
         End Using
-        Assert.Equal("NEGOCIO2", CStr(E("SELECT NOMCLI FROM CLI WHERE CODCLI = 1")))
-        Assert.Equal("DESPUES", CStr(E("SELECT DESART FROM ART WHERE CODART = 'Z1'")))
+        Assert.Equal("NEGOCIO", Trim(CStr(E("SELECT NOMCLI FROM CLI WHERE CODCLI = 1"))))
+        Assert.Equal("DESPUES", Trim(CStr(E("SELECT NOMFAM FROM FAM WHERE CODFAM = 9"))))
     End Sub
 
     ''' <summary>J48: the company's data go to the FTP channel's /datos as one ARJ archive made
@@ -410,11 +376,11 @@ Public Class Negocio2Tests
     ''' the Windows paths the program hands it.</summary>
     <Fact>
     Public Sub J48_Copia_De_Los_Datos_Por_El_Canal_Ftp()
-        Glo_EmpDir = "NEGOCIO2"
-        Glo_PathSin = Carpeta & "\SOFYSDAT\NEGOCIO2"
+        Glo_EmpDir = "NEGOCIO"
+        Glo_PathSin = Carpeta & "\SOFYSDAT\NEGOCIO"
         File.WriteAllText(Glo_Path & "DATOS.TXT", "hola")
         Directory.CreateDirectory("/tmp/meltavia-ftp/datos")
-        File.Delete("/tmp/meltavia-ftp/datos/negocio2.arj")
+        File.Delete("/tmp/meltavia-ftp/datos/negocio.arj")
         Guion("WSOFYS-7/ARJ", "op=$1; arc=$(echo ""$2"" | tr '\\' /); shift 2", "set -- $(echo ""$*"" | tr '\\' /)",
               "case $op in A) exec arj a -y ""$arc.ARJ"" ""$@"" >/dev/null ;; E) exec arj e -y ""$arc.ARJ"" ""$1/"" >/dev/null ;; esac")
         Dim Abierta As Boolean
@@ -422,9 +388,9 @@ Public Class Negocio2Tests
             FtpBraletro.Abre_Internet(False)
             FtpBraletro.ConectaFtp("127.0.0.1", "tv", "tv", Abierta, False)
             FtpBraletro.Envia_Datos7("")
-            Assert.True(File.Exists("/tmp/meltavia-ftp/datos/negocio2.arj"))
+            Assert.True(File.Exists("/tmp/meltavia-ftp/datos/negocio.arj"))
             File.Delete(Glo_Path & "DATOS.TXT")
-            File.Delete(WsofysPath & "/NEGOCIO2.ARJ")
+            File.Delete(WsofysPath & "/NEGOCIO.ARJ")
             FtpBraletro.Abre_Internet(False)
             FtpBraletro.ConectaFtp("127.0.0.1", "tv", "tv", Abierta, False)
             FtpBraletro.Recibe_Datos7()
@@ -441,8 +407,8 @@ Public Class Negocio2Tests
     ''' names, and is read back from it as an image; a record without one reads as a failure.</summary>
     <Fact>
     Public Sub Imagen_Guardada_En_El_Registro_Y_Leida()
-        E("INSERT INTO ART (CODART, DESART) VALUES ('A1', 'CON FOTO')")
-        E("INSERT INTO ART (CODART, DESART) VALUES ('A2', 'SIN FOTO')")
+        Alta_Articulo("A1", "CON FOTO")
+        Alta_Articulo("A2", "SIN FOTO")
         Using Foto As New Drawing.Bitmap(40, 30)
             Foto.Save(Path.Combine(Carpeta, "foto.png"), Drawing.Imaging.ImageFormat.Png)
         End Using
@@ -461,16 +427,9 @@ Public Class Negocio2Tests
     ''' refilled with the other company's rows; the others stay as they were.</summary>
     <Fact>
     Public Sub J52_Trasvase_De_Tablas_Desde_Otra_Empresa()
-        E("IF DB_ID('NEGOCIO2B') IS NOT NULL DROP DATABASE NEGOCIO2B", "master")
-        E("CREATE DATABASE NEGOCIO2B", "master")
-        For Each T As String In Tablas.Where(Function(D) D.StartsWith("CLI ") Or D.StartsWith("ART "))
-            E("CREATE TABLE " & T, "NEGOCIO2B")
-        Next
-        E("INSERT INTO CLI (CODCLI, NOMCLI, IVACLI) VALUES (7, 'SIETE', 'S')", "NEGOCIO2B")
-        E("INSERT INTO CLI (CODCLI, NOMCLI, IVACLI) VALUES (8, 'OCHO', 'N')", "NEGOCIO2B")
-        E("INSERT INTO ART (CODART, DESART) VALUES ('B1', 'DE LA OTRA')", "NEGOCIO2B")
-        Cliente(1)
-        E("INSERT INTO ART (CODART, DESART) VALUES ('A1', 'PROPIO')")
+        Otra_Empresa()
+        Alta_Cliente(1)
+        Alta_Articulo("A1", "PROPIO")
         Glo_SqlUser = "ADMIN"
         Dim Puerto As String = Environment.GetEnvironmentVariable("MELTAVIA_SQL_PORT")
         If String.IsNullOrEmpty(Puerto) Then Puerto = "1433"
@@ -481,7 +440,7 @@ Public Class Negocio2Tests
             Forms(Id).Estado = "X"
         End Using
         Assert.Equal(15, CInt(E("SELECT SUM(CODCLI) FROM CLI")))
-        Assert.Equal("OCHO N", CStr(E("SELECT NOMCLI + ' ' + IVACLI FROM CLI WHERE CODCLI = 8")))
+        Assert.Equal("OCHO N", CStr(E("SELECT RTRIM(NOMCLI) + ' ' + IVACLI FROM CLI WHERE CODCLI = 8")))
         Assert.Equal("PROPIO", CStr(E("SELECT DESART FROM ART")))
     End Sub
 

@@ -1,85 +1,96 @@
-''' <summary>
-''' The business routines (J40, J41, J43) through the program's own code, and the rules they rest
-''' on: prices, counters and document totals. Catalog NEGOCIO of the SQL Server stand-in
-''' (127.0.0.1, port MELTAVIA_SQL_PORT, 1433 when unset) holds the tables the routines read.
-''' </summary>
-Public Class NegocioTests
+Imports System.Reflection
 
-    Private Shared Function E(ByVal Sentencia As String, Optional ByVal Catalogo As String = "NEGOCIO") As Object
+''' <summary>
+''' The set-up the business test classes share: company NEGOCIO of the SQL Server stand-in
+''' (127.0.0.1, port MELTAVIA_SQL_PORT, 1433 when unset) restored from the company template, then
+''' opened as the login opens it as ADMIN (Carga_Cfg: the user, the administrator and the table keys
+''' of the CONFIG catalog's FIC rows; the company's parameters), errors to the log; and what a user
+''' writes before the first documents: an agent, a way of payment and a family of his own (7),
+''' customers (their address 1 the one the company makes with them) and articles.
+''' </summary>
+Friend Module Negocio
+
+    Public Function E(ByVal Sentencia As String, Optional ByVal Catalogo As String = "NEGOCIO") As Object
         Return Ejecuta(Catalogo, Sentencia)
     End Function
 
-    Private Shared ReadOnly Tablas As String() = {
-        "PAR (USUPAR VARCHAR(10), CODPAR VARCHAR(10), VALPAR VARCHAR(100))",
-        "ACU (DRNACU SMALLINT, NUMACU INT, DESACU VARCHAR(40))",
-        "BLQ (FICBLQ CHAR(5), DOCBLQ CHAR(3), TIPBLQ CHAR(1), NUMBLQ INT, USUBLQ CHAR(10), SERBLQ CHAR(3))",
-        "ART (CODART VARCHAR(15) PRIMARY KEY, DESART VARCHAR(65), PV1ART DECIMAL(19,6), PV2ART DECIMAL(19,6), DT1ART DECIMAL(19,6), IVAART CHAR(1), FAMART INT, PROART INT, UPCART DECIMAL(19,6), INVART CHAR(1))",
-        "CLI (CODCLI INT PRIMARY KEY, NOMCLI VARCHAR(40), IVACLI CHAR(1), REQCLI CHAR(1), TARCLI INT, TTACLI INT)",
-        "CLN (CLICLN INT, ARTCLN VARCHAR(15), NETCLN DECIMAL(19,6), PRECLN DECIMAL(19,6), DT1CLN DECIMAL(19,6))",
-        "CLA (CLICLA INT, CLFCLA INT, ARICLA VARCHAR(15), ARFCLA VARCHAR(15), FEICLA DATETIME, FEFCLA DATETIME, CAICLA DECIMAL(19,6), CAFCLA DECIMAL(19,6), NETCLA DECIMAL(19,6), DT1CLA DECIMAL(19,6))",
-        "CAC (DOCCAC CHAR(3), TIPCAC CHAR(1), NUMCAC INT, CLICAC INT, FECCAC DATETIME, ESTCAC CHAR(1), IVACAC CHAR(1), REQCAC CHAR(1), DCOCAC DECIMAL(19,6), DPPCAC DECIMAL(19,6), BRUCAC DECIMAL(19,6), IDCCAC DECIMAL(19,6), BAICAC DECIMAL(19,6), IIVCAC DECIMAL(19,6), IRECAC DECIMAL(19,6), TOTCAC DECIMAL(19,6), BA1CAC DECIMAL(19,6), IV1CAC DECIMAL(19,6), RQ1CAC DECIMAL(19,6), TXTCAC VARCHAR(60), NRECAC VARCHAR(20))",
-        "DAC (DOCDAC CHAR(3), TIPDAC CHAR(1), CDCDAC INT, LINDAC INT, CODDAC VARCHAR(15), CANDAC DECIMAL(19,6), PREDAC DECIMAL(19,6), TOTDAC DECIMAL(19,6))",
-        "NECFAB (CODNECFAB INT, USUNECFAB VARCHAR(10), ARTNECFAB VARCHAR(15), DESNECFAB VARCHAR(65), FABCNECFAB DECIMAL(19,6), FABPNECFAB DECIMAL(19,6))",
-        "CFA (DOCCFA CHAR(3), TIPCFA CHAR(1), NUMCFA INT, ESTCFA CHAR(1), FECCFA DATETIME, HORCFA DECIMAL(6,2), ORICFA INT, DESCFA INT, EMPCFA VARCHAR(10), TXTCFA VARCHAR(60), PROCFA INT, CLICFA INT)",
-        "DF1 (DOCDF1 CHAR(3), TIPDF1 CHAR(1), CFADF1 INT, LINDF1 INT, FECDF1 DATETIME, CODDF1 VARCHAR(15), DESDF1 VARCHAR(65), ALMDF1 INT, CANDF1 DECIMAL(19,6), PESDF1 DECIMAL(19,6), IMPDF1 DECIMAL(19,6), PVPDF1 DECIMAL(19,6))",
-        "DF2 (DOCDF2 CHAR(3), TIPDF2 CHAR(1), CFADF2 INT, LINDF2 INT, DF1DF2 VARCHAR(15), CODDF2 VARCHAR(15), DESDF2 VARCHAR(65), ALMDF2 INT, CANDF2 DECIMAL(19,6), PESDF2 DECIMAL(19,6), PREDF2 DECIMAL(19,6), IMPDF2 DECIMAL(19,6), FECDF2 DATETIME)",
-        "DES (ARTDES VARCHAR(15), CLIDES INT, TIPDES CHAR(1), LINDES INT, MATDES VARCHAR(15), CANDES DECIMAL(19,6), PESDES DECIMAL(19,6))"}
-
-    Private Shared ReadOnly Claves As String() = {"ART CODART", "CAC DOCCAC|TIPCAC|NUMCAC", "DAC DOCDAC|TIPDAC|CDCDAC|LINDAC", "CFA DOCCFA|TIPCFA|NUMCFA",
-                                                  "DF1 DOCDF1|TIPDF1|CFADF1|LINDF1", "DF2 DOCDF2|TIPDF2|CFADF2|LINDF2"}
-
-    ''' <summary>A company NEGOCIO with the tables above, the counter procedure of the template,
-    ''' the parameters the routines read, and the keys of the tables they save (as the FIC rows
-    ''' of the CONFIG catalog give them at login).</summary>
-    Public Sub New()
+    Public Sub Abre_Empresa()
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
-        E("IF DB_ID('NEGOCIO') IS NOT NULL DROP DATABASE NEGOCIO", "master")
-        E("CREATE DATABASE NEGOCIO", "master")
-        For Each T As String In Tablas
-            E("CREATE TABLE " & T)
-        Next
-        Dim Plantilla As String = IO.File.ReadAllText(Fichero_Programa("VACIA12.bak"))
-        Dim Inicio As Integer = Plantilla.IndexOf("CREATE PROCEDURE PA_CONTADOR_ACU")
-        E(Plantilla.Substring(Inicio, Plantilla.IndexOf(vbLf & "GO", Inicio) - Inicio))
-        For Each P As String In {"IV1|21", "RQ1|5.2", "WAL|1", "FABTIPORD|FAB", "CFAALMORI|!P-WAL"}
-            E("INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', '" & Split(P, "|")(0) & "', '" & Split(P, "|")(1) & "')")
-        Next
+        Prepara_Config()
+        E("RESTORE DATABASE NEGOCIO FROM DISK = '" & Fichero_Programa("VACIA12.bak") & "' WITH REPLACE", "master")
         SqlServer = True
+        Config_Sql = True
+        Config_ConnSql = ""
         Glo_Catalogo = "NEGOCIO"
         Glo_Usu = "ADMIN"
+        Glo_Pass = "ADMIN"
+        ' The server's line of the company's SOFYSSQL.TXT, as the login reads it.
+        Glo_Dns = Split(Split(Conexion(""), "=")(1), ";")(0)
+        Glo_SqlUser = "sa"
+        Glo_SqlPass = "sa"
         SqlDatos = Conexion("NEGOCIO")
         Datos.Conecta(SqlDatos)
+        ' The login's loader keeps what it loaded per user: another company's table definitions go.
+        GetType(FR_INICIO).Assembly.GetType("Meltavia.Comun_Publico").GetField("Cargado_Para", BindingFlags.Static Or BindingFlags.NonPublic).SetValue(Nothing, "")
+        Dim Abierta As Boolean = True
+        Carga_Cfg(True, Abierta)
+        Get_Par(True)
+        Glo_Hoy = Format(Today, "dd/MM/yyyy")
         Ejecutando_Tarea = True
         Avisa_Error = False
-        Get_Par(False)
-        Ds_Fic = New DataSet
-        Clv = New DataSet
-        For Each C As String In Claves
-            Dim Tabla As New DataTable(Split(C, " ")(0))
-            For Each Campo As String In Split(Split(C, " ")(1), "|")
-                Tabla.Columns.Add(Campo)
-            Next
-            Clv.Tables.Add(Tabla)
-        Next
+        E("INSERT INTO AGE (CODAGE, NOMAGE) VALUES (7, 'VENTAS')")
+        E("INSERT INTO FPA (CODFPA, DESFPA, ESTFPA) VALUES (7, 'CONTADO', 'A')")
+        E("INSERT INTO FAM (CODFAM, NOMFAM) VALUES (7, 'GENERAL')")
     End Sub
 
+    Public Sub Alta_Cliente(ByVal Codigo As Integer)
+        E("INSERT INTO CLI (CODCLI, NOMCLI, AGECLI, FPACLI, IVACLI, REQCLI, DIXCLI) VALUES (" & Codigo & ", 'CLIENTE " & Codigo & "', 7, 7, 'S', 'N', 1)")
+    End Sub
 
+    ''' <summary>An article of family 7 and its stock row in warehouse 1; Campos/Valores: more columns.</summary>
+    Public Sub Alta_Articulo(ByVal Codigo As String, ByVal Nombre As String, Optional ByVal Campos As String = "", Optional ByVal Valores As String = "")
+        E("INSERT INTO ART (CODART, DESART, FAMART, IVAART" & Campos & ") VALUES ('" & Codigo & "', '" & Nombre & "', 7, '1'" & Valores & ")")
+        E("INSERT INTO ARA (ARTARA, ALMARA, LOTARA) VALUES ('" & Codigo & "', 1, '')")
+    End Sub
+
+End Module
+
+''' <summary>
+''' The business routines (J40, J41, J43, J45) through the program's own code on a company restored
+''' from the template, and the rules they rest on: prices, counters and document totals.
+''' </summary>
+Public Class NegocioTests
+
+    Public Sub New()
+        Abre_Empresa()
+    End Sub
+
+    ''' <summary>A delivery note of customer 1 with two lines, 2 x 50 of A1 and 1 x 20 of A2.</summary>
     Private Shared Sub Albaran(ByVal Tip As String, ByVal Num As Integer, ByVal Iva As String)
-        E("INSERT INTO CAC (DOCCAC, TIPCAC, NUMCAC, CLICAC, FECCAC, ESTCAC, IVACAC, REQCAC, DCOCAC, DPPCAC) VALUES ('ALB', '" & Tip & "', " & Num & ", 1, '03/02/2025', 'P', '" & Iva & "', 'N', 10, 0)")
-        E("INSERT INTO DAC (DOCDAC, TIPDAC, CDCDAC, LINDAC, CODDAC, CANDAC, PREDAC, TOTDAC) VALUES ('ALB', '" & Tip & "', " & Num & ", 10, 'A1', 2, 50, 100)")
-        E("INSERT INTO DAC (DOCDAC, TIPDAC, CDCDAC, LINDAC, CODDAC, CANDAC, PREDAC, TOTDAC) VALUES ('ALB', '" & Tip & "', " & Num & ", 20, '-', 1, 20, 20)")
+        E("INSERT INTO CAC (DOCCAC, TIPCAC, NUMCAC, CLICAC, AGECAC, FPACAC, FECCAC, ESTCAC, IVACAC, REQCAC, DCOCAC, DPPCAC) VALUES ('ALB', '" & Tip & "', " & Num & ", 1, 7, 7, '03/02/2025', 'P', '" & Iva & "', 'N', 10, 0)")
+        E("INSERT INTO DAC (DOCDAC, TIPDAC, CDCDAC, LINDAC, CODDAC, ALMDAC, CANDAC, PREDAC, TOTDAC) VALUES ('ALB', '" & Tip & "', " & Num & ", 10, 'A1', 1, 2, 50, 100)")
+        E("INSERT INTO DAC (DOCDAC, TIPDAC, CDCDAC, LINDAC, CODDAC, ALMDAC, CANDAC, PREDAC, TOTDAC) VALUES ('ALB', '" & Tip & "', " & Num & ", 20, 'A2', 1, 1, 20, 20)")
+    End Sub
+
+    Private Shared Sub Albaranes(ByVal Tip As String, ByVal Num As Integer, ByVal Iva As String)
+        Alta_Cliente(1)
+        Alta_Articulo("A1", "UNO")
+        Alta_Articulo("A2", "DOS")
+        Albaran(Tip, Num, Iva)
     End Sub
 
     ''' <summary>J40: finishing a new delivery note works out its totals from its lines (10 %
-    ''' commercial discount, VAT 21 of the company's parameters) and frees the user's edit lock.</summary>
+    ''' commercial discount, VAT 21 of the company's parameters) and frees the user's edit lock;
+    ''' a note that was not made gets the code's notice and no header.</summary>
     <Fact>
     Public Sub J40_Fin_Creacion_Doc_Calcula_Totales_Y_Desbloquea()
-        E("INSERT INTO ART (CODART, DESART, IVAART) VALUES ('A1', 'UNO', '1')")
-        Albaran("0", 7, "S")
+        Albaranes("0", 7, "S")
         E("INSERT INTO BLQ (FICBLQ, DOCBLQ, TIPBLQ, NUMBLQ, USUBLQ) VALUES ('CAC', 'ALB', '0', 7, 'ADMIN')")
-        Using Panta As New FR_MANT
+        Using Dialogos As New Contestador, Panta As New FR_MANT
             Dim Cabecera As DataRow = Panta.Fin_Creacion_Doc("E", "ALB", "0", "7", 0, Nothing, 0, 0, False, "")
             Assert.Equal(120D, CDec(Cabecera("BRUCAC")))
+            Assert.Null(Panta.Fin_Creacion_Doc("E", "ALB", "0", "8", 0, Nothing, 0, 0, False, ""))
+            Assert.Contains("AVISO: No se creó el documento ALB-0-8", Dialogos.Avisos)
         End Using
         Assert.Equal(108D, CDec(E("SELECT BAICAC FROM CAC WHERE NUMCAC = 7")))
         Assert.Equal(130.68D, CDec(E("SELECT TOTCAC FROM CAC WHERE NUMCAC = 7")))
@@ -90,9 +101,8 @@ Public Class NegocioTests
     ''' counter 2, takes its lines and totals, and the old one is closed pointing at it.</summary>
     <Fact>
     Public Sub J41_Cambia_Tipo_Albaran_De_1_A_0()
-        E("INSERT INTO CLI (CODCLI, NOMCLI, IVACLI, REQCLI) VALUES (1, 'CLIENTE', 'S', 'N')")
         E("INSERT INTO ACU (DRNACU, NUMACU, DESACU) VALUES (2, 40, 'ALBARANES')")
-        Albaran("1", 5, "S")
+        Albaranes("1", 5, "S")
         Using Panta As New FR_MANT
             Llama(Panta, "Cambia_Tipo_Albaran_Cliente_10", "", "ALB", "1", "5")
         End Using
@@ -106,10 +116,13 @@ Public Class NegocioTests
     ''' 96, whose product line gets the materials of its bill (DES) and their cost.</summary>
     <Fact>
     Public Sub J43_Orden_De_Fabricacion_Segun_Necesidades()
-        E("INSERT INTO ART (CODART, DESART, IVAART, UPCART) VALUES ('M1', 'MATERIAL', '1', 1.5)")
+        E("UPDATE PAR SET VALPAR = 'FAB' WHERE CODPAR = 'FABTIPORD'")
+        Get_Par(False)
+        Alta_Articulo("M1", "MATERIAL", ", UPCART", ", 1.5")
+        Alta_Articulo("P1", "PRODUCTO")
         E("INSERT INTO DES (ARTDES, CLIDES, TIPDES, LINDES, MATDES, CANDES, PESDES) VALUES ('P1', 0, '0', 1, 'M1', 2, 0)")
         E("INSERT INTO ACU (DRNACU, NUMACU, DESACU) VALUES (96, 9, 'FABRICACION')")
-        E("INSERT INTO NECFAB (CODNECFAB, USUNECFAB, ARTNECFAB, DESNECFAB, FABCNECFAB, FABPNECFAB) VALUES (1, 'ADMIN', 'P1', 'PRODUCTO', 3, 0)")
+        E("INSERT INTO NECFAB (CODNECFAB, USUNECFAB, ARTNECFAB, DESNECFAB, ALMNECFAB, NECCNECFAB, FABCNECFAB, NECPNECFAB, FABPNECFAB) VALUES (1, 'ADMIN', 'P1', 'PRODUCTO', 1, 3, 3, 0, 0)")
         Using Dialogos As New Contestador, Panta As New FR_MANT
             Panta.Genera_Ordenes_Segun_NecFab()
         End Using
@@ -126,9 +139,9 @@ Public Class NegocioTests
         Dim Fichero As String = IO.Path.Combine(IO.Path.GetTempPath(), "NEGOCIO_ART.xlsx")
         Using Libro As New ClosedXML.Excel.XLWorkbook
             Dim Hoja = Libro.AddWorksheet("Hoja1")
-            Hoja.Cell(1, 1).Value = "CODART" : Hoja.Cell(1, 2).Value = "DESART" : Hoja.Cell(1, 3).Value = "PV1ART"
-            Hoja.Cell(2, 1).Value = "X1" : Hoja.Cell(2, 2).Value = "PRIMERO" : Hoja.Cell(2, 3).Value = 2.5
-            Hoja.Cell(3, 1).Value = "X2" : Hoja.Cell(3, 2).Value = "SEGUNDO" : Hoja.Cell(3, 3).Value = 4
+            Hoja.Cell(1, 1).Value = "CODART" : Hoja.Cell(1, 2).Value = "DESART" : Hoja.Cell(1, 3).Value = "PV1ART" : Hoja.Cell(1, 4).Value = "FAMART"
+            Hoja.Cell(2, 1).Value = "X1" : Hoja.Cell(2, 2).Value = "PRIMERO" : Hoja.Cell(2, 3).Value = 2.5 : Hoja.Cell(2, 4).Value = 7
+            Hoja.Cell(3, 1).Value = "X2" : Hoja.Cell(3, 2).Value = "SEGUNDO" : Hoja.Cell(3, 3).Value = 4 : Hoja.Cell(3, 4).Value = 7
             Libro.SaveAs(Fichero)
         End Using
         Using Panta As New FR_MANT
@@ -142,6 +155,8 @@ Public Class NegocioTests
     ''' customer's own price, which wins over the price of the customer's tariff.</summary>
     <Fact>
     Public Sub Precio_Convenio_Antes_Que_Precio_Cliente_Antes_Que_Tarifa()
+        Alta_Cliente(1)
+        Alta_Articulo("A1", "UNO")
         Dim Precio, D1, D2, D3, D4 As Double, Especial As Boolean, Origen As String = ""
         Dim Calcula = Sub() Version7.Precios("E", "A1", 1, 1, "03/02/2025", "", "CAC", 0, 0, 1, 10, 8, 0, 0, 0, 0, "1", 0, 5, 2, 0,
                                              Precio, D1, D2, D3, D4, Especial, "", "", "", 0, 0, False, 0, Origen, 1)
@@ -150,7 +165,7 @@ Public Class NegocioTests
         E("INSERT INTO CLN (CLICLN, ARTCLN, NETCLN) VALUES (1, 'A1', 6.5)")
         Calcula()
         Assert.Equal({6.5, 0.0}, {Precio, D1})
-        E("INSERT INTO CLA (CLICLA, CLFCLA, ARICLA, ARFCLA, FEICLA, FEFCLA, CAICLA, CAFCLA, NETCLA, DT1CLA) VALUES (1, 1, 'A', 'B', '01/01/2025', '31/12/2025', 0, 0, 4.25, 0)")
+        E("INSERT INTO CLA (CODCLA, CLICLA, CLFCLA, ARICLA, ARFCLA, FEICLA, FEFCLA, CAICLA, CAFCLA, NETCLA, DT1CLA) VALUES (1, 1, 1, 'A', 'B', '01/01/2025', '31/12/2025', 0, 0, 4.25, 0)")
         Calcula()
         Assert.Equal("NETCLA", Origen)
         Assert.Equal(4.25, Precio)
@@ -174,7 +189,7 @@ Public Class NegocioTests
     ''' base is taken out of it; a document that does not exist gives no header.</summary>
     <Fact>
     Public Sub Totales_Con_Iva_Incluido_Y_Documento_Que_No_Existe()
-        Albaran("0", 8, "I")
+        Albaranes("0", 8, "I")
         Dim Cabecera As DataRow = Version7.Actualiza_Totales_Doc("E", "ALB", "0", 8)
         Assert.Equal(108D, CDec(Cabecera("TOTCAC")))
         Assert.Equal(89.26D, CDec(Cabecera("BAICAC")))
