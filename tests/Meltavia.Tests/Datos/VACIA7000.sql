@@ -367,6 +367,7 @@ CREATE TABLE CAR (
     FECCAR DATETIME,
     MODCAR CHAR(1),
     AGECAR INT,
+    AVICAR TEXT,
     BDECAR CHAR(12),
     BUSCAR VARCHAR(50),
     CL1CAR DECIMAL(19,6),
@@ -441,6 +442,7 @@ CREATE TABLE CFC (
     TIPCFC CHAR(1) NOT NULL,
     NUMCFC INT NOT NULL,
     AGECFC INT,
+    CAMCFC DECIMAL(19,6),
     BAICFC DECIMAL(19,6),
     BRUCFC DECIMAL(19,6),
     CLICFC INT,
@@ -474,6 +476,7 @@ CREATE TABLE CFP (
     TIPCFP CHAR(1) NOT NULL,
     NUMCFP INT NOT NULL,
     AGECFP INT,
+    CAMCFP DECIMAL(19,6),
     BAICFP DECIMAL(19,6),
     DCOCFP DECIMAL(19,6),
     DESCFP DECIMAL(19,6),
@@ -499,10 +502,10 @@ GO
 CREATE TABLE CLA (
     ARFCLA VARCHAR(50),
     ARICLA VARCHAR(50),
-    CAFCLA VARCHAR(50),
-    CAICLA VARCHAR(50),
+    CAFCLA DECIMAL(19,6),
+    CAICLA DECIMAL(19,6),
     CATM_CLA VARCHAR(50),
-    CLFCLA VARCHAR(50),
+    CLFCLA INT,
     CLICLA INT,
     CODCLA CHAR(2),
     CORM_CLA VARCHAR(50),
@@ -512,13 +515,13 @@ CREATE TABLE CLA (
     DT1CLA DECIMAL(19,6),
     DT2CLA DECIMAL(19,6),
     DT3CLA DECIMAL(19,6),
-    FAFCLA VARCHAR(50),
-    FAICLA VARCHAR(50),
+    FAFCLA INT,
+    FAICLA INT,
     MARM_CLA VARCHAR(50),
     NETCLA DECIMAL(19,6),
     POSM_CLA VARCHAR(50),
-    PRFCLA VARCHAR(50),
-    PRICLA CHAR(1),
+    PRFCLA INT,
+    PRICLA INT,
     SPEM_CLA VARCHAR(50)
 )
 GO
@@ -1317,7 +1320,7 @@ CREATE TABLE ITE (
 )
 GO
 CREATE TABLE MAE (
-    CLVMAE CHAR(1) NOT NULL,
+    CLVMAE CHAR(10) NOT NULL,
     CIFMAE CHAR(20),
     CPOMAE CHAR(8),
     DAOMAE VARCHAR(50),
@@ -2442,4 +2445,33 @@ INSERT INTO PAR (CODPAR, NOMPAR, VALPAR) VALUES
     ('X08', '', ''),
     ('XLSDPCN', '', ''),
     ('XLSDPCS', '', '')
+GO
+-- The settings the routines read that no upgrade step adds: the production orders' origin warehouse
+-- (CFAALMORI, !P-WAL: the company's warehouse WAL); the touch till's (TPV-TAC, TpvTac_Inicio) price
+-- column (TPVTACPVP 1 reads PV1ART) and layout, TPVTAC001 to TPVTAC020 in X/Y pairs: the gap between
+-- buttons, then for the articles, the families and the users each the grid's columns and rows, the
+-- button's size and the grid's origin.
+INSERT INTO PAR (CODPAR, NOMPAR, VALPAR, CATPAR) VALUES
+    ('CFAALMORI', '', '!P-WAL', 'FABRI'),
+    ('TPVTACPVP', '', '1', 'TPV'),
+    ('TPVTAC001', '', '5', 'TPV'),
+    ('TPVTAC002', '', '5', 'TPV'),
+    ('TPVTAC003', '', '4', 'TPV'),
+    ('TPVTAC004', '', '3', 'TPV'),
+    ('TPVTAC005', '', '120', 'TPV'),
+    ('TPVTAC006', '', '80', 'TPV'),
+    ('TPVTAC007', '', '10', 'TPV'),
+    ('TPVTAC008', '', '10', 'TPV'),
+    ('TPVTAC009', '', '4', 'TPV'),
+    ('TPVTAC010', '', '1', 'TPV'),
+    ('TPVTAC011', '', '120', 'TPV'),
+    ('TPVTAC012', '', '80', 'TPV'),
+    ('TPVTAC013', '', '10', 'TPV'),
+    ('TPVTAC014', '', '300', 'TPV'),
+    ('TPVTAC015', '', '4', 'TPV'),
+    ('TPVTAC016', '', '1', 'TPV'),
+    ('TPVTAC017', '', '120', 'TPV'),
+    ('TPVTAC018', '', '80', 'TPV'),
+    ('TPVTAC019', '', '10', 'TPV'),
+    ('TPVTAC020', '', '400', 'TPV')
 GO
