@@ -33,7 +33,7 @@ Partial Module Version7
     Public Function Des_Catalogo_Usuario_Password(ByVal Catalogo As String, ByVal Password As String) As String
         Dim P As Integer = InStr(Password, "##")
         If P = 0 Then Return Password
-        Dim Hex As String = Trim(Mid(Password, P + 2))
+        Dim Hex As String = Mid(Password, P + 2).Trim()
         If Hex.Length Mod 2 <> 0 Then Return Password
         Dim Clave() As Byte = Clave_Catalogo(Catalogo)
         Dim Datos(Hex.Length \ 2 - 1) As Byte

@@ -41,8 +41,9 @@ Public Class VersionTests
 
     ''' <summary>
     ''' Answers the program's dialogs while it runs: an input box with Respuesta, a question about
-    ''' repeating an interrupted step with Yes, any other with No (or OK). Errores keeps the step (Paso)
-    ''' at which each failed statement asked to be tried again.
+    ''' repeating an interrupted step and Crear Empresa's questions (¿Desea conectar/crear ...?) with Yes,
+    ''' any other with No (or OK). Errores keeps the step (Paso) at which each failed statement asked to
+    ''' be tried again.
     ''' </summary>
     Private Class Contestador
         Implements IDisposable
@@ -65,7 +66,7 @@ Public Class VersionTests
                         Ventana.DialogResult = DialogResult.OK
                     Else
                         If Texto.Contains("¿Desea reintentar?") Then Errores.Add(Paso)
-                        Ventana.DialogResult = If(Texto.Contains("versión anterior"), DialogResult.Yes, DialogResult.No)
+                        Ventana.DialogResult = If(Texto.Contains("versión anterior") Or Texto.StartsWith("¿Desea c"), DialogResult.Yes, DialogResult.No)
                     End If
                 End If
             Next
@@ -152,9 +153,11 @@ Public Class VersionTests
     End Sub
 
     ''' <summary>
-    ''' J5: Crear Empresa on a server restores the template (through osql) into a new catalog named after
-    ''' the folder asked for, marks it in its PAR (osql's report shows the mark), makes the folder with
-    ''' its SOFYSSQL.TXT and lists it in CONFIG.TXT.
+    ''' J5: Crear Empresa offers the server of a company opened before (its SOFYSSQL.TXT as the login
+    ''' rewrites it, password encoded); accepted, it restores the template (through osql) into a new
+    ''' catalog named after the folder asked for, marks it in its PAR (osql's report shows the mark),
+    ''' makes the folder with its SOFYSSQL.TXT, the server's password encoded for the new catalog, and
+    ''' lists it in CONFIG.TXT.
     ''' </summary>
     <Fact>
     Public Sub Crear_Empresa_Deja_La_Empresa_Lista()
@@ -175,15 +178,19 @@ Public Class VersionTests
             Dim Osql As String = IO.Path.Combine(IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(Plantilla()))), "stubs", "osql")
             Environment.SetEnvironmentVariable("PATH", Osql & ":" & Raiz & ":" & Antes.Ruta)
 
+            IO.Directory.CreateDirectory(IO.Path.Combine(Raiz, "SOFYSDAT", "OTRA"))
+            IO.File.WriteAllText(IO.Path.Combine(Raiz, "SOFYSDAT", "OTRA", "SOFYSSQL.TXT"), "SQLSERVER|" & Split(Split(Conexion(""), "=")(1), ";")(0) & "|OTRA|sa|" & Mod_Catalogo_Usuario_Password("OTRA", "sa") & vbCrLf)
+
             Dim Inicio As New FR_INICIO
             Using Dialogos As New Contestador(AppDrive & "\SOFYSDAT\" & Nombre)
-                Inicio.Nueva_Empresa_SqlServer("SQLSERVER|" & Split(Split(Conexion(""), "=")(1), ";")(0) & "||sa|sa")
+                GetType(FR_INICIO).GetMethod("Nueva_Click", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(Inicio, {Inicio, EventArgs.Empty})
             End Using
             Inicio.Dispose()
 
             Dim Linea As String = IO.File.ReadAllText(IO.Path.Combine(Raiz, "SOFYSDAT", Nombre, "SOFYSSQL.TXT")).Trim()
             Assert.StartsWith("SQLSERVER|127.0.0.1,", Linea)
             Assert.Equal(Nombre, Get_Campos(Linea)(3))
+            Assert.Equal("sa", Des_Catalogo_Usuario_Password(Nombre, Get_Campos(Linea)(5)))
             Assert.Contains(Nombre & "|" & AppDrive & "\SOFYSDAT\" & Nombre, IO.File.ReadAllText(IO.Path.Combine(Raiz, "WSOFYS-7", "CONFIG.TXT")))
             Assert.Equal("7.1112", Trim(CStr(Ejecuta(Nombre, "SELECT VER FROM VERSION"))))
             Assert.Contains("*** EMPRESA CREADA CORRECTAMENTE ***", IO.File.ReadAllText(IO.Path.Combine(Raiz, "WSOFYS-7", "INFORME.TXT")))
