@@ -19,6 +19,9 @@ Partial Module Datos
 
    Sub Sql(Sentencia As String, Optional ConnStr As String = "", Optional ByRef Ok As Boolean = False, Optional ByRef AvisaError As Boolean = True)
 
+      ' "-N" (upgrade steps that add columns which may already be there): the company's
+      ' connection, and a failure is not reported.
+      If ConnStr = "-N" Then ConnStr = "" : AvisaError = False
 
       If InStr(Sentencia, "[GENERA_CNN_SERVIDORCN].") > 0 Then
          Sentencia = Replace(Sentencia, "[GENERA_CNN_SERVIDORCN].", "")

@@ -35,7 +35,7 @@ Partial Public Class FR_INICIO
         If Iniciando7 Then
             On Error Resume Next
         End If
-        Sql(Arregla_Sql("ALTER TABLE ART ADD TE3ART CHAR(65)"), "", False, True)
+        Sql(Arregla_Sql("ALTER TABLE ART ADD TE3ART CHAR(65)"), "-N")
 
         ' MiVersion is advanced here because the next step derives its own target from it.
         MiVersion = NuevaVer
@@ -65,14 +65,14 @@ Partial Public Class FR_INICIO
         If Iniciando7 Then
             On Error Resume Next
         End If
-        Sql(Arregla_Sql("ALTER TABLE Crc ADD CLPCRC INT"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE Cpc ADD CLPCPC INT"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE Cac ADD CLPCAC INT"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE Cfc ADD CLPCFC INT"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE Crp ADD PRPCRP INT"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE Cpp ADD PRPCPP INT"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE Cap ADD PRPCAP INT"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE Cfp ADD PRPCFP INT"), "", False, True)
+        Sql(Arregla_Sql("ALTER TABLE Crc ADD CLPCRC INT"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE Cpc ADD CLPCPC INT"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE Cac ADD CLPCAC INT"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE Cfc ADD CLPCFC INT"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE Crp ADD PRPCRP INT"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE Cpp ADD PRPCPP INT"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE Cap ADD PRPCAP INT"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE Cfp ADD PRPCFP INT"), "-N")
 
         MiVersion = NuevaVer
         Sql("UPDATE VERSION SET VER = '" & NuevaVer & "'")
@@ -98,7 +98,7 @@ Partial Public Class FR_INICIO
         If Iniciando7 Then
             On Error Resume Next
         End If
-        Sql(Arregla_Sql("ALTER TABLE CORTC ADD MODCORTC CHAR(15)"), "", False, True)
+        Sql(Arregla_Sql("ALTER TABLE CORTC ADD MODCORTC CHAR(15)"), "-N")
 
         MiVersion = NuevaVer
         Sql("UPDATE VERSION SET VER = '" & NuevaVer & "'")
@@ -140,46 +140,46 @@ Partial Public Class FR_INICIO
         ' ****************************************************************************************************************
         ' COMENTARIO: Fecha de vencimiento diferido
         ' ****************************************************************************************************************
-        Sql(Arregla_Sql("ALTER TABLE CRC ADD FECVACRC DATE"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE CPC ADD FECVACPC DATE"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE CAC ADD FECVACAC DATE"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE CFC ADD FECVACFC DATE"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE CRP ADD FECVACRP DATE"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE CPP ADD FECVACPP DATE"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE CAP ADD FECVACAP DATE"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE CFP ADD FECVACFP DATE"), "", False, True)
+        Sql(Arregla_Sql("ALTER TABLE CRC ADD FECVACRC DATE"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE CPC ADD FECVACPC DATE"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE CAC ADD FECVACAC DATE"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE CFC ADD FECVACFC DATE"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE CRP ADD FECVACRP DATE"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE CPP ADD FECVACPP DATE"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE CAP ADD FECVACAP DATE"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE CFP ADD FECVACFP DATE"), "-N")
 
         ' ****************************************************************************************************************
         ' COMENTARIO: Crearemos campos para asociar DIE con BCO
         ' ****************************************************************************************************************
-        Sql(Arregla_Sql("ALTER TABLE DIE ADD ENTDIE CHAR(4)"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE DIE ADD SUCDIE CHAR(4)"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE DIE ADD DIGDIE CHAR(2)"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE DIE ADD CCBDIE CHAR(10)"), "", False, True)
+        Sql(Arregla_Sql("ALTER TABLE DIE ADD ENTDIE CHAR(4)"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE DIE ADD SUCDIE CHAR(4)"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE DIE ADD DIGDIE CHAR(2)"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE DIE ADD CCBDIE CHAR(10)"), "-N")
 
         ' ****************************************************************************************************************
         ' COMENTARIO: Diferencia en CFP
         ' ****************************************************************************************************************
-        Sql(Arregla_Sql("ALTER TABLE CFP ADD DIFBAICFP DECIMAL"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE CFP ADD DIFIVACFP DECIMAL"), "", False, True)
+        Sql(Arregla_Sql("ALTER TABLE CFP ADD DIFBAICFP DECIMAL"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE CFP ADD DIFIVACFP DECIMAL"), "-N")
 
         ' ****************************************************************************************************************
         ' COMENTARIO: OPEART para el TicketBai
         ' ****************************************************************************************************************
-        Sql(Arregla_Sql("ALTER TABLE ART ADD OPEART INT"), "", False, True)
+        Sql(Arregla_Sql("ALTER TABLE ART ADD OPEART INT"), "-N")
 
         ' ****************************************************************************************************************
         ' COMENTARIO: AGC para el Intrastat
         ' ****************************************************************************************************************
-        Sql(Arregla_Sql("ALTER TABLE AGC ADD TXTAGC CHAR(50)"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE AGC ADD CLAAGC CHAR(1)"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE AGC ADD FECAGC DATE"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE AGC ADD RETAGC CHAR(1)"), "", False, True)
+        Sql(Arregla_Sql("ALTER TABLE AGC ADD TXTAGC CHAR(50)"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE AGC ADD CLAAGC CHAR(1)"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE AGC ADD FECAGC DATE"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE AGC ADD RETAGC CHAR(1)"), "-N")
 
         ' ****************************************************************************************************************
         ' COMENTARIO: Calculo de comision por margen
         ' ****************************************************************************************************************
-        Sql(Arregla_Sql("ALTER TABLE AGE ADD CALCOMAGE CHAR(1)"), "", False, True)
+        Sql(Arregla_Sql("ALTER TABLE AGE ADD CALCOMAGE CHAR(1)"), "-N")
 
         MiVersion = NuevaVer
         Sql("UPDATE VERSION SET VER = '" & NuevaVer & "'")
@@ -208,16 +208,16 @@ Partial Public Class FR_INICIO
         ' ****************************************************************************************************************
         ' COMENTARIO: Calculo de dias en alquileres, maquinas, etc
         ' ****************************************************************************************************************
-        Sql(Arregla_Sql("ALTER TABLE ART ADD DIAALQART INT"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE ART ADD ALQ1ART DECIMAL"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE ART ADD DIAALQ1ART INT"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE ART ADD ALQ2ART DECIMAL"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE ART ADD DIAALQ2ART INT"), "", False, True)
+        Sql(Arregla_Sql("ALTER TABLE ART ADD DIAALQART INT"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE ART ADD ALQ1ART DECIMAL"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE ART ADD DIAALQ1ART INT"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE ART ADD ALQ2ART DECIMAL"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE ART ADD DIAALQ2ART INT"), "-N")
 
         ' ****************************************************************************************************************
         ' COMENTARIO: Columna para agrupar facturas de clientes
         ' ****************************************************************************************************************
-        Sql(Arregla_Sql("ALTER TABLE CLI ADD CLIFACCLI INT"), "", False, True)
+        Sql(Arregla_Sql("ALTER TABLE CLI ADD CLIFACCLI INT"), "-N")
 
         MiVersion = NuevaVer
         Sql("UPDATE VERSION SET VER = '" & NuevaVer & "'")
@@ -249,26 +249,26 @@ Partial Public Class FR_INICIO
         If SqlServer Then
             ' SQL Server takes the table.index form of DROP INDEX, while the other engine takes
             ' DROP INDEX ... ON table.
-            Sql("DROP INDEX PDDET.[I_PDDET]", "", False, True)
+            Sql("DROP INDEX PDDET.[I_PDDET]", "-N")
         Else
-            Sql("DROP INDEX I_PDDET ON PDDET", "", False, True)
+            Sql("DROP INDEX I_PDDET ON PDDET", "-N")
         End If
         ' The old index is dropped first because the new one reuses the name I_PDDET. The unique
         ' index rejects a second PDDET row with the same document, type, number and line. Creation
         ' fails if existing rows already repeat those four values.
-        Sql("CREATE UNIQUE INDEX I_PDDET ON PDDET(DOCPDDET, TIPPDDET, NUMPDDET, LINPDDET)", "", False, True)
+        Sql("CREATE UNIQUE INDEX I_PDDET ON PDDET(DOCPDDET, TIPPDDET, NUMPDDET, LINPDDET)", "-N")
 
-        Sql(Arregla_Sql("ALTER TABLE TC1 ADD ESTTC1 CHAR(1)"), "", False, True)
+        Sql(Arregla_Sql("ALTER TABLE TC1 ADD ESTTC1 CHAR(1)"), "-N")
 
         ' ****************************************************************************************************************
         ' COMENTARIO: Para asignar horas a pedidos
         ' ****************************************************************************************************************
-        Sql(Arregla_Sql("ALTER TABLE PDCAB ADD HORPDCAB DECIMAL"), "", False, True)
+        Sql(Arregla_Sql("ALTER TABLE PDCAB ADD HORPDCAB DECIMAL"), "-N")
 
-        Sql(Arregla_Sql("ALTER TABLE DF2 ADD DF1DF2 CHAR(15)"), "", False, True)
+        Sql(Arregla_Sql("ALTER TABLE DF2 ADD DF1DF2 CHAR(15)"), "-N")
         ' Fills the column added just above from DF1 rows that match on document, type and CFA,
         ' taking only DF1 lines below 20. It has to run after the ALTER.
-        Sql("UPDATE DF2,DF1 SET DF1DF2 = CODDF1 WHERE DOCDF1 = DOCDF2 AND TIPDF1 = TIPDF2 AND CFADF1 = CFADF2 AND LINDF1 < 20", "", False, True)
+        Sql("UPDATE DF2,DF1 SET DF1DF2 = CODDF1 WHERE DOCDF1 = DOCDF2 AND TIPDF1 = TIPDF2 AND CFADF1 = CFADF2 AND LINDF1 < 20", "-N")
 
         MiVersion = NuevaVer
         Sql("UPDATE VERSION SET VER = '" & NuevaVer & "'")
@@ -294,11 +294,11 @@ Partial Public Class FR_INICIO
         If Iniciando7 Then
             On Error Resume Next
         End If
-        Sql(Arregla_Sql("ALTER TABLE CORTC ADD SERMOCORTC CHAR(20)"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE CORTC ADD PRE1CORTC CHAR(20)"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE CORTC ADD PRE2CORTC CHAR(20)"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE CORTC ADD PRE3CORTC CHAR(20)"), "", False, True)
-        Sql(Arregla_Sql("ALTER TABLE CORTC ADD TOTCCORTC INT"), "", False, True)
+        Sql(Arregla_Sql("ALTER TABLE CORTC ADD SERMOCORTC CHAR(20)"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE CORTC ADD PRE1CORTC CHAR(20)"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE CORTC ADD PRE2CORTC CHAR(20)"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE CORTC ADD PRE3CORTC CHAR(20)"), "-N")
+        Sql(Arregla_Sql("ALTER TABLE CORTC ADD TOTCCORTC INT"), "-N")
 
         MiVersion = NuevaVer
         Sql("UPDATE VERSION SET VER = '" & NuevaVer & "'")
@@ -327,7 +327,7 @@ Partial Public Class FR_INICIO
         ' ****************************************************************************************************************
         ' COMENTARIO: Creamos un campo para asignar el lugar de recogida a los pedidos de compra
         ' ****************************************************************************************************************
-        Sql(Arregla_Sql("ALTER TABLE DORTM ADD COLDORTM CHAR(4)"), "", False, True)
+        Sql(Arregla_Sql("ALTER TABLE DORTM ADD COLDORTM CHAR(4)"), "-N")
 
         MiVersion = NuevaVer
         Sql("UPDATE VERSION SET VER = '" & NuevaVer & "'")

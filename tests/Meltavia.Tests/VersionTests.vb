@@ -135,6 +135,25 @@ Public Class VersionTests
     End Sub
 
     ''' <summary>
+    ''' J10: a step left marked X is offered again (Open_Version, as Check_Version calls it) and, run
+    ''' over columns already there, shows no dialog: its ALTER TABLE ... ADD lines go through Sql with
+    ''' "-N" (the company's connection, a failure not reported), and the step records its version.
+    ''' </summary>
+    <Fact>
+    Public Sub Un_Paso_Repetido_Sobre_Columnas_Que_Ya_Estan_No_Pregunta()
+        Empresa_Nueva("VERSIONN")
+        Ejecuta("VERSIONN", "UPDATE VERSION SET VER = 'X7.204'")
+        Dim Inicio As New FR_INICIO
+        Using Dialogos As New Contestador
+            Open_Version(False)
+            Inicio.Version_204_205()
+            Assert.Empty(Dialogos.Errores)
+        End Using
+        Inicio.Dispose()
+        Assert.Equal("7.205", Trim(CStr(Ejecuta("VERSIONN", "SELECT VER FROM VERSION"))))
+    End Sub
+
+    ''' <summary>
     ''' A step that stops before its end ends the upgrade: Version_306_307 stops when it can't add
     ''' CO1.ORDCO1, which a company at the template's version already has, so it leaves VERSION marked
     ''' X7.306 and no later step runs.
