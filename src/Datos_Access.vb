@@ -38,11 +38,16 @@ Partial Module Datos_Access
         If ConexionAccess IsNot Nothing AndAlso ConexionAccess.State <> ConnectionState.Closed Then ConexionAccess.Close()
     End Sub
 
-    ' The connection a routine works on: the file of ConnStr, or the company's.
+    ' The connection a routine works on: the file of ConnStr, or the company's. It comes from the
+    ' OLE DB provider's factory: where there is no provider (Mono) that fails with an ordinary
+    ' exception, while a failed OleDbConnection constructor leaves an object whose finalizer ends
+    ' the program.
     Private Function Conexion(ByVal ConnStr As String) As OleDbConnection
-        If ConnStr <> "" Then Return New OleDbConnection(ConnStr)
-        If ConexionAccess Is Nothing Then ConexionAccess = New OleDbConnection(Datos.Genera_Cnn(""))
-        Return ConexionAccess
+        If ConnStr = "" And ConexionAccess IsNot Nothing Then Return ConexionAccess
+        Dim Cn As OleDbConnection = CType(Common.DbProviderFactories.GetFactory("System.Data.OleDb").CreateConnection(), OleDbConnection)
+        Cn.ConnectionString = If(ConnStr <> "", ConnStr, Datos.Genera_Cnn(""))
+        If ConnStr = "" Then ConexionAccess = Cn
+        Return Cn
     End Function
 
     Private Sub Abre(ByVal Cn As OleDbConnection)
@@ -61,16 +66,17 @@ Partial Module Datos_Access
     ''' <summary>Runs a SELECT on an Access file. A DataSet without tables means the query failed.</summary>
     Public Function Access_Sel(ByVal Query As String, ByVal Parametros As String, ByVal ConnStr As String, ByVal Coge_Ram As Boolean, Optional ByRef Ha_grabado As Boolean = False, Optional ByRef Datos_Ant As Object = "", Optional ByVal Modificados As String = "") As DataSet
         Dim Ds As New DataSet
-        Dim Cn As OleDbConnection = Conexion(ConnStr)
+        Dim Cn As OleDbConnection = Nothing
         Depura("AccesoDatos: " & Query, False)
         Try
+            Cn = Conexion(ConnStr)
             Dim Da As New OleDbDataAdapter(Query, Cn)
             Da.SelectCommand.CommandTimeout = 300
             Da.Fill(Ds)
         Catch ex As Exception
             Error_Access(ex, Query)
         Finally
-            Cierra(Cn)
+            If Cn IsNot Nothing Then Cierra(Cn)
         End Try
         Return Ds
     End Function

@@ -97,6 +97,8 @@ Partial Public Class FR_INICIO
         If iDs.Tables.Count = 0 Then iDs = Sel("SELECT * FROM USU", "", Genera_Cnn("BRALETRO.MDB", ""), False, False, "", "", False)
         Depura_Fic = VDF
         Depura_Men = VDM
+        ' A BRALETRO.MDB that can't be read (no table at all) is a company not found.
+        If iDs.Tables.Count = 0 Then Exit Function
 
         Depura("Ha seleccionado el usuario", False)
 

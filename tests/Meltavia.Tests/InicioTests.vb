@@ -272,6 +272,30 @@ Public Class InicioTests
     End Sub
 
     ''' <summary>
+    ''' J3: an Access company (its folder holds BRALETRO.MDB) whose file can't be read (here Mono has
+    ''' no OLE DB provider) gets the data layer's message for each query of the user check, then the
+    ''' login's "Empresa no encontrada"; the form stays usable and the program goes on.
+    ''' </summary>
+    <Fact>
+    Public Sub Una_Empresa_Access_Que_No_Abre_Deja_El_Formulario_Usable()
+        IO.Directory.CreateDirectory(Unidad & "/SOFYSDAT/ACCESO")
+        IO.File.WriteAllText(Unidad & "/SOFYSDAT/ACCESO/BRALETRO.MDB", "")
+        IO.File.AppendAllText(Unidad & "/WSOFYS-7/CONFIG.TXT", "ACCESO|" & Unidad & "\SOFYSDAT\ACCESO" & vbCrLf)
+        Dim F As FR_INICIO = Abre_Inicio()
+        Using Dialogos As New Contestador
+            F.Controls.OfType(Of MiButton).Single(Function(B) B.Text = "ACCESO").PerformClick()
+            Assert.Equal(3, Dialogos.Avisos.Count)
+            Assert.EndsWith(" en " & vbCr & "SELECT * FROM USU", Dialogos.Avisos(1))
+            Assert.StartsWith("*** AVISO: Empresa no encontrada en " & UCase(Unidad) & "\SOFYSDAT\ACCESO\ ***", Dialogos.Avisos(2))
+        End Using
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
+        Assert.True(F.Visible)
+        Assert.True(Caja(F, "USUARIO").Enabled)
+        Assert.False(CBool(Campo(F, "Iniciando")))
+    End Sub
+
+    ''' <summary>
     ''' J4: Buscar Empresa logs in as ADMIN when nothing is typed and looks in AppDrive\SOFYSDAT; the
     ''' BRALETRO*.TXT picked (the dialog gives it with "/") opens its folder's company, named on the
     ''' program's drive as CONFIG.TXT names it.
