@@ -68,6 +68,8 @@ Public Class InicioTests
         Config_Sql = True
         Haz_Susti_Tablas = False
         Control = False
+        Avisa_Error = True
+        Ejecutando_Tarea = False
         Glo_Desarrollo = False
         Glo_DesarrolloBraletro = False
     End Sub
