@@ -67,6 +67,8 @@ Public Class InicioTests
         Config_Sql = True
         Haz_Susti_Tablas = False
         Control = False
+        Avisa_Error = True
+        Ejecutando_Tarea = False
         Glo_Desarrollo = False
         Glo_DesarrolloBraletro = False
     End Sub
@@ -268,6 +270,30 @@ Public Class InicioTests
         End Using
         Assert.Equal("NUEVA1", Trim(CStr(Ejecuta("INICIO", "SELECT PASUSU FROM USU WHERE CODUSU = 'ANA'"))))
         Assert.Equal(Date.Today, CDate(Ejecuta("INICIO", "SELECT FULPASUSU FROM USU WHERE CODUSU = 'ANA'")).Date)
+    End Sub
+
+    ''' <summary>
+    ''' J3: an Access company (its folder holds BRALETRO.MDB) whose file can't be read (here Mono has
+    ''' no OLE DB provider) gets the data layer's message for each query of the user check, then the
+    ''' login's "Empresa no encontrada"; the form stays usable and the program goes on.
+    ''' </summary>
+    <Fact>
+    Public Sub Una_Empresa_Access_Que_No_Abre_Deja_El_Formulario_Usable()
+        IO.Directory.CreateDirectory(Unidad & "/SOFYSDAT/ACCESO")
+        IO.File.WriteAllText(Unidad & "/SOFYSDAT/ACCESO/BRALETRO.MDB", "")
+        IO.File.AppendAllText(Unidad & "/WSOFYS-7/CONFIG.TXT", "ACCESO|" & Unidad & "\SOFYSDAT\ACCESO" & vbCrLf)
+        Dim F As FR_INICIO = Abre_Inicio()
+        Using Dialogos As New Contestador
+            F.Controls.OfType(Of MiButton).Single(Function(B) B.Text = "ACCESO").PerformClick()
+            Assert.Equal(3, Dialogos.Avisos.Count)
+            Assert.EndsWith(" en " & vbCr & "SELECT * FROM USU", Dialogos.Avisos(1))
+            Assert.StartsWith("*** AVISO: Empresa no encontrada en " & UCase(Unidad) & "\SOFYSDAT\ACCESO\ ***", Dialogos.Avisos(2))
+        End Using
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
+        Assert.True(F.Visible)
+        Assert.True(Caja(F, "USUARIO").Enabled)
+        Assert.False(CBool(Campo(F, "Iniciando")))
     End Sub
 
     ''' <summary>
