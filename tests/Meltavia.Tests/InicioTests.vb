@@ -442,15 +442,20 @@ Public Class InicioTests
     <DllImport("libX11")> Private Shared Function XCloseDisplay(ByVal Pantalla As IntPtr) As Integer
     End Function
 
-    ' The top-level windows whose name starts with Nombre.
-    Private Shared Function Ventanas(ByVal Pantalla As IntPtr, ByVal Nombre As String) As List(Of IntPtr)
+    ' The top-level windows whose name starts with Nombre (in a window manager's frame too).
+    Private Shared Function Ventanas(ByVal Pantalla As IntPtr, ByVal Nombre As String, Optional ByVal Marco As IntPtr = Nothing) As List(Of IntPtr)
         Dim Res As New List(Of IntPtr)
         Dim Raiz, Padre, Hijas As IntPtr, Cuantas As Integer
-        XQueryTree(Pantalla, XDefaultRootWindow(Pantalla), Raiz, Padre, Hijas, Cuantas)
+        XQueryTree(Pantalla, If(Marco = IntPtr.Zero, XDefaultRootWindow(Pantalla), Marco), Raiz, Padre, Hijas, Cuantas)
         For I As Integer = 0 To Cuantas - 1
             Dim V As IntPtr = Marshal.ReadIntPtr(Hijas, I * IntPtr.Size)
             Dim Texto As IntPtr
-            If XFetchName(Pantalla, V, Texto) <> 0 AndAlso Texto <> IntPtr.Zero AndAlso Marshal.PtrToStringAnsi(Texto).StartsWith(Nombre) Then Res.Add(V)
+            If XFetchName(Pantalla, V, Texto) <> 0 AndAlso Texto <> IntPtr.Zero AndAlso Marshal.PtrToStringAnsi(Texto).StartsWith(Nombre) Then
+                Res.Add(V)
+            ElseIf Marco = IntPtr.Zero Then
+                ' The window manager's frame holds the program's window.
+                Res.AddRange(Ventanas(Pantalla, Nombre, V))
+            End If
         Next
         Return Res
     End Function
