@@ -22,16 +22,7 @@ Public Class PantallasTests
         If Not Preparado Then
             Prepara_Config()
             Ejecuta("master", "RESTORE DATABASE PANTALLAS FROM DISK = '" & Fichero_Programa("VACIA12.bak") & "' WITH REPLACE")
-            ' What a company has before its first customer and article, besides the template's
-            ' warehouse 1: a family, an agent and a way of payment (the company's keys and rules want
-            ' them; the screens' hidden fields give 1).
-            For Each Sentencia As String In {
-                "INSERT INTO FAM (CODFAM, NOMFAM) VALUES (1, 'GENERAL')",
-                "INSERT INTO AGE (CODAGE, NOMAGE) VALUES (1, 'OFICINA')",
-                "INSERT INTO FPA (CODFPA, DESFPA, ESTFPA) VALUES (1, 'CONTADO', 'A')",
-                "INSERT INTO CLI (CODCLI, NOMCLI, POBCLI, TELCLI, AGECLI, FPACLI) VALUES (1, 'CLIENTE UNO', 'LUGO', '900', 1, 1)"}
-                Ejecuta("PANTALLAS", Sentencia)
-            Next
+            Ejecuta("PANTALLAS", "INSERT INTO CLI (CODCLI, NOMCLI, POBCLI, TELCLI, AGECLI, FPACLI) VALUES (1, 'CLIENTE UNO', 'LUGO', '900', 1, 1)")
             Preparado = True
         End If
         SqlServer = True
@@ -379,11 +370,8 @@ Public Class PantallasTests
         Ejecuta("PANTALLAS", "DELETE FROM DPC")
         Ejecuta("PANTALLAS", "DELETE FROM CPC")
         Ejecuta("PANTALLAS", "DELETE FROM ART")
-        Ejecuta("PANTALLAS", "DELETE FROM ARA")
         For Each Articulo In {"'A1', 'ARTICULO UNO', 3.5", "'A2', 'ARTICULO DOS', 10"}
             Ejecuta("PANTALLAS", "INSERT INTO ART (CODART, DESART, PV1ART) VALUES (" & Articulo & ")")
-            ' The article's stock row in warehouse 1 (INIARA given, as the template binds "0" to it).
-            Ejecuta("PANTALLAS", "INSERT INTO ARA (ARTARA, ALMARA, LOTARA, INIARA) VALUES (" & Articulo.Split(","c)(0) & ", 1, '', NULL)")
         Next
         Dim Panta As FR_MANT = Tras_La_Licencia("M-CPC")
 

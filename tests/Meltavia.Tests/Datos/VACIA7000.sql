@@ -1902,6 +1902,14 @@ INSERT INTO USU (CODUSU, NOMUSU, PASUSU) VALUES ('ADMIN', 'ADMINISTRADOR', 'ADMI
 GO
 INSERT INTO ALM (CODALM, NOMALM) VALUES (1, 'ALMACEN PRINCIPAL')
 GO
+-- Beside the main warehouse, the agent, way of payment and family 1 that a new customer, article
+-- and order take (the template's DEF_UNO and the screens' hidden fields give 1).
+INSERT INTO AGE (CODAGE, NOMAGE) VALUES (1, 'OFICINA')
+GO
+INSERT INTO FPA (CODFPA, DESFPA, ESTFPA) VALUES (1, 'CONTADO', 'A')
+GO
+INSERT INTO FAM (CODFAM, NOMFAM) VALUES (1, 'GENERAL')
+GO
 -- The company settings a new company starts with (PAR): the ones the upgrade steps change but never add;
 -- empty but for the working year and first month, the main warehouse, the VAT and surcharge rates
 -- and the ones the program reads as numbers.
@@ -2301,7 +2309,7 @@ INSERT INTO PAR (CODPAR, NOMPAR, VALPAR) VALUES
     ('MODIFCPR', '', ''),
     ('MOVALM', '', ''),
     ('OBLCCODCO', '', ''),
-    ('OBLCLIARA', '', ''),
+    ('OBLCLIARA', '', 'N'),
     ('OBLDATCLI', '', ''),
     ('OBLDATPRO', '', ''),
     ('OBLDCODOCU', '', ''),
