@@ -49,6 +49,11 @@ Public Class MiDataGrid
         Set(ByVal Valor As String)
             MyBase.SetDataBinding(Fuente, Valor)
             Filas_Pintadas = Filas_Enlazadas()
+            ' Mono's grid edits its current cell on Enter even with no row to edit, when the bound
+            ' view allows new rows, and fails there (IndexOutOfRangeException); the screens' grids
+            ' are read-only and never add rows through the grid, as the framework's read-only grid.
+            Dim Gestor As CurrencyManager = If(BindingContext Is Nothing OrElse Fuente Is Nothing, Nothing, TryCast(BindingContext(Fuente, Valor), CurrencyManager))
+            If Gestor IsNot Nothing AndAlso TypeOf Gestor.List Is DataView Then CType(Gestor.List, DataView).AllowNew = Not Me.ReadOnly
         End Set
     End Property
 
@@ -99,34 +104,41 @@ Public Class MiDataGrid
         End Set
     End Property
 
-    ' Mono's DataGrid opens its cell editor on every change of row, and the editor takes the focus,
-    ' so a row chosen from code (a line added, a search) raised the grid's Enter and the screen
-    ' saved the line being edited in its texts. The framework's grid leaves the focus where it is;
-    ' while the focus is elsewhere, the editors can't take it during the change of row.
+    ' Row -1 is no row (a grid whose table has none, as the getter gives): Mono's grid would
+    ' scroll to it and fail (IndexOutOfRangeException); the framework's grid keeps no current row.
     Private Sub Pon_Fila(ByVal Valor As Integer)
         If Not IsHandleCreated Then
             Fila_Pendiente = Valor
             Exit Sub
         End If
         Fila_Pendiente = -1
-        If ContainsFocus Then
-            MyBase.CurrentRowIndex = Valor
-            Exit Sub
-        End If
-        Dim Editores As New List(Of Control)
+        If Valor >= 0 Then MyBase.CurrentRowIndex = Valor
+    End Sub
+
+    ' Mono's DataGrid opens its cell editor on every change of row, also one its bound table makes
+    ' (a row added, the table's AcceptChanges), and the editor takes the focus, so a row chosen from
+    ' code raised the grid's Enter and the screen saved again, or cancelled, the line being edited
+    ' in its texts. The framework's grid leaves the focus where it is: the editors are kept disabled
+    ' while the focus is outside the grid, and take it once the grid has it.
+    Protected Overrides Sub OnControlAdded(ByVal e As ControlEventArgs)
+        MyBase.OnControlAdded(e)
+        If TypeOf e.Control Is DataGridTextBox AndAlso Not ContainsFocus Then e.Control.Enabled = False
+    End Sub
+
+    Protected Overrides Sub OnEnter(ByVal e As EventArgs)
+        Editores(True)
+        MyBase.OnEnter(e)
+    End Sub
+
+    Protected Overrides Sub OnLeave(ByVal e As EventArgs)
+        MyBase.OnLeave(e)
+        Editores(False)
+    End Sub
+
+    Private Sub Editores(ByVal Activos As Boolean)
         For Each Hijo As Control In Controls
-            If TypeOf Hijo Is DataGridTextBox AndAlso Hijo.Enabled Then Editores.Add(Hijo)
+            If TypeOf Hijo Is DataGridTextBox Then Hijo.Enabled = Activos
         Next
-        For Each Editor In Editores
-            Editor.Enabled = False
-        Next
-        Try
-            MyBase.CurrentRowIndex = Valor
-        Finally
-            For Each Editor In Editores
-                Editor.Enabled = True
-            Next
-        End Try
     End Sub
 
     ' Mono's DataGrid can leave on its internal mark "setting the current cell" when a read-only
