@@ -393,6 +393,9 @@ Partial Public Class FR_MANT
             If Col_ds <> -1 Then
                 COLUMNA.Text = RCadena(Grid(Num_Grid).Item(Grid(Num_Grid).CurrentRowIndex, Col_ds))  'OJO
                 Edita_Texto(COLUMNA)
+                ' The link marks follow the line loaded, as a record's do (Copy_Dt_Mk), so that
+                ' saving the line checks them for its own values.
+                If COLUMNA.En1 <> "" Then Haz_Enlazas(COLUMNA, False, True)
                 Campos.Columns(COLUMNA.Nombre).Caption = Set_Campos_Mod(Campos.Columns(COLUMNA.Nombre).Caption, False, Campos.Columns(COLUMNA.Nombre).ColumnName)
             Else
                 COLUMNA.ReadOnly = True
