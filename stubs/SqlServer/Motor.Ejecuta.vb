@@ -109,6 +109,8 @@ Partial Public Class Motor
                     Throw
                 End If
                 ctx.Resultados.Add(Mensaje(ex))
+                ' As SQL Server, the statement it ends is reported after the error (the program cuts its messages there).
+                If TypeOf st Is DataModificationStatement Then ctx.Resultados.Add(New ResultadoSql With {.Mensaje = New ErrorSql With {.Numero = 3621, .Severidad = 0, .Estado = 1, .Texto = "Se terminó la instrucción."}})
             End Try
         Next
     End Sub
