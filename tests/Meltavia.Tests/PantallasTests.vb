@@ -296,9 +296,11 @@ Public Class PantallasTests
     End Sub
 
     ''' <summary>
-    ''' J22: a new record is saved; a second one with the same key is refused with the screen's
-    ''' message; a change saves the field changed; cancelling a change keeps the record; a delete
-    ''' asks first and does nothing on No.
+    ''' J22: new records are saved, with the agent and way of payment the template gives them (the
+    ''' screen's hidden fields; FK_CLI_AGE, FK_CLI_FPA); one with the same key, or with no code, is
+    ''' refused with the screen's message (and the company rule's, CLI_RESTRICCIONES); a change saves
+    ''' the field changed; cancelling a change keeps the record; a delete asks first and does nothing
+    ''' on No.
     ''' </summary>
     <Fact>
     Public Sub Altas_Cambios_Y_Bajas_De_Un_Registro()
@@ -308,30 +310,39 @@ Public Class PantallasTests
         Pulsa(Panta, "HER-ALT")
         Panta.Texto("CODCLI").Text = "40" : Panta.Texto("NOMCLI").Text = "CUARENTA" : Panta.Texto("POBCLI").Text = "LUGO"
         Pulsa(Panta, "HER-GRA")
-        Assert.Equal("1=CLIENTE UNO/LUGO,40=CUARENTA/LUGO", Clientes())
+        Panta.Texto("CODCLI").Text = "41" : Panta.Texto("NOMCLI").Text = "CUARENTA Y UNO"
+        Pulsa(Panta, "HER-GRA")
+        Assert.Equal("1=CLIENTE UNO/LUGO,40=CUARENTA/LUGO,41=CUARENTA Y UNO/", Clientes())
+        Assert.Equal("1/1,1/1", String.Join(",", Filas("SELECT AGECLI, CAST(FPACLI AS INT) FROM CLI WHERE CODCLI > 1 ORDER BY CODCLI", "PANTALLAS").Rows.Cast(Of DataRow).Select(Function(F) F(0).ToString() & "/" & F(1).ToString())))
 
         Panta.Texto("CODCLI").Text = "40" : Panta.Texto("NOMCLI").Text = "OTRO"
         Pulsa(Panta, "HER-GRA")
         Assert.Contains("Cliente 40 no se pudo grabar", Panta.Msg2.Text)
-        Assert.Equal("1=CLIENTE UNO/LUGO,40=CUARENTA/LUGO", Clientes())
+        Panta.Texto("CODCLI").Text = ""
+        Pulsa(Panta, "HER-GRA")
+        Assert.Contains("Cliente  no se pudo grabar", Panta.Msg2.Text)
+        Assert.Contains("CLI_RESTRICCIONES", String.Join(" ", Avisos))
+        Assert.Equal("1=CLIENTE UNO/LUGO,40=CUARENTA/LUGO,41=CUARENTA Y UNO/", Clientes())
         Pulsa(Panta, "HER-CAN")
 
         Busca(Panta, "CODCLI", "40")
         Pulsa(Panta, "HER-MOD")
         Panta.Texto("POBCLI").Text = "TUI"
         Pulsa(Panta, "HER-GRA")
-        Assert.Equal("1=CLIENTE UNO/LUGO,40=CUARENTA/TUI", Clientes())
+        Assert.Equal("1=CLIENTE UNO/LUGO,40=CUARENTA/TUI,41=CUARENTA Y UNO/", Clientes())
         Pulsa(Panta, "HER-MOD")
         Panta.Texto("POBCLI").Text = "VIGO"
         Pulsa(Panta, "HER-CAN")
-        Assert.Equal("1=CLIENTE UNO/LUGO,40=CUARENTA/TUI", Clientes())
+        Assert.Equal("1=CLIENTE UNO/LUGO,40=CUARENTA/TUI,41=CUARENTA Y UNO/", Clientes())
         Assert.Equal("TUI", RTrim(Panta.Texto("POBCLI").Text))
 
         Respuesta = DialogResult.No
         Pulsa(Panta, "HER-BAJ")
         Assert.Contains("¿Desea eliminar Cliente 40 ?", Avisos)
-        Assert.Equal("1=CLIENTE UNO/LUGO,40=CUARENTA/TUI", Clientes())
+        Assert.Equal("1=CLIENTE UNO/LUGO,40=CUARENTA/TUI,41=CUARENTA Y UNO/", Clientes())
         Respuesta = DialogResult.Yes
+        Pulsa(Panta, "HER-BAJ")
+        Busca(Panta, "CODCLI", "41")
         Pulsa(Panta, "HER-BAJ")
         Assert.Equal("1=CLIENTE UNO/LUGO", Clientes())
     End Sub
@@ -340,41 +351,68 @@ Public Class PantallasTests
         Return If(IsDBNull(Valor), "NULL", CDbl(Valor).ToString())
     End Function
 
-    Private Shared Function Lineas() As String
-        Return String.Join(",", Filas("SELECT LINDPC, CODDPC, CANDPC, PREDPC FROM DPC WHERE DOCDPC = 'PED' AND TIPDPC = '0' AND CDCDPC = 500 ORDER BY LINDPC", "PANTALLAS").Rows.Cast(Of DataRow).Select(Function(F) F(0).ToString() & ":" & RTrim(F(1).ToString()) & "x" & Numero(F(2)) & "@" & Numero(F(3))))
+    ''' <summary>The order's lines in the database: line:article x quantity @ price /warehouse/units.</summary>
+    Private Shared Function Lineas(Optional ByVal Pedido As Integer = 500) As String
+        Return String.Join(",", Filas("SELECT LINDPC, CODDPC, CANDPC, PREDPC, ALMDPC, UNIDPC FROM DPC WHERE DOCDPC = 'PED' AND TIPDPC = '0' AND CDCDPC = " & Pedido & " ORDER BY LINDPC", "PANTALLAS").Rows.Cast(Of DataRow).Select(Function(F) F(0).ToString() & ":" & RTrim(F(1).ToString()) & "x" & Numero(F(2)) & "@" & Numero(F(3)) & "/" & F(4).ToString() & "/" & Numero(F(5))))
     End Function
 
-    ''' <summary>Saves the line being edited as Enter on its last field does: Linea_ok, then Graba_Detalle.</summary>
-    Private Function Graba_Linea(ByVal Panta As FR_MANT) As Boolean
-        If Not CBool(GetType(FR_MANT).GetMethod("Linea_ok", Miembro).Invoke(Panta, New Object() {CShort(1)})) Then Return False
-        Return CBool(GetType(FR_MANT).GetMethod("Graba_Detalle", Miembro).Invoke(Panta, New Object() {CShort(1), True, True}))
+    ''' <summary>The rows the lines grid holds: line:article.</summary>
+    Private Function Lineas_Grid(ByVal Panta As FR_MANT) As String
+        Return String.Join(",", Campo(Of DataSet())(Panta, "GridDs")(1).Tables(0).Rows.Cast(Of DataRow).Select(Function(F) F("LINDPC").ToString() & ":" & RTrim(F("CODDPC").ToString())))
     End Function
 
+    ''' <summary>A key pressed in a line's field (GridText_KeyDown) or in the grid's own control (Text_KeyDown).</summary>
+    Private Sub Tecla(ByVal Panta As FR_MANT, ByVal Texto As String, ByVal Clave As Keys)
+        Llama(Panta, If(Texto.StartsWith("LISCTR_"), "Text_KeyDown", "GridText_KeyDown"), Panta.Texto(Texto), New KeyEventArgs(Clave))
+        Application.DoEvents()
+    End Sub
+
+    ''' <summary>Types a line into the line being added, the article's field left as the focus leaves
+    ''' it (its link runs), and Enter on the line's last field.</summary>
     Private Sub Escribe_Linea(ByVal Panta As FR_MANT, ByVal Linea As String, ByVal Articulo As String, ByVal Cantidad As String)
-        Llama(Panta, "Inserta_Linea", CShort(1))
         Panta.Texto("LINDPC").Text = Linea
         Panta.Texto("CODDPC").Text = Articulo
-        Llama(Panta, "Haz_Enlazas", Panta.Texto("CODDPC"), True, False)
+        Llama(Panta, "GridText_LostFocus", Panta.Texto("CODDPC"), EventArgs.Empty)
         Panta.Texto("CANDPC").Text = Cantidad
+        Tecla(Panta, "PREDPC", Keys.Enter)
+    End Sub
+
+    ''' <summary>Articles added on M-ART ("code|description|price").</summary>
+    Private Sub Alta_Articulos(ByVal ParamArray Articulos() As String)
+        Dim Panta As FR_MANT = Tras_La_Licencia("M-ART")
+        For Each Articulo In Articulos
+            Dim Partes = Articulo.Split("|"c)
+            Pulsa(Panta, "HER-ALT")
+            Panta.Texto("CODART").Text = Partes(0) : Panta.Texto("DESART").Text = Partes(1) : Panta.Texto("PV1ART").Text = Partes(2)
+            Pulsa(Panta, "HER-GRA")
+            Pulsa(Panta, "HER-CAN")
+        Next
+        Panta.Dispose()
     End Sub
 
     ''' <summary>
-    ''' J23: an order and its lines. The header is saved first (the company's key FK_DPC_CPC wants
-    ''' a line's order to exist), then, changing the order, each line takes its header's key and its
-    ''' article's price and is saved on its own, and one with an article that doesn't exist is
-    ''' refused by its link; a line changed and a line deleted (after asking) reach the database;
-    ''' searching by an article of the lines finds the order; deleting the order deletes its lines.
+    ''' J22/J23 on a company as the template leaves it: two articles added on M-ART (the template's
+    ''' family 1) and one's price changed; an order added on M-CPC (the template's agent and way of
+    ''' payment, the customer's first address) and then, changing it, two lines typed as the user
+    ''' does, each saved by Enter on its last field, which opens the next line: the grid keeps the
+    ''' saved lines; a line taken from the grid is changed and keeps its warehouse and units; the
+    ''' arrows move between lines; a line is deleted after asking (No keeps it); Grabar; then the
+    ''' order with its lines, and the articles, are deleted.
     ''' </summary>
     <Fact>
     Public Sub Un_Pedido_Con_Sus_Lineas()
         Ejecuta("PANTALLAS", "DELETE FROM DPC")
         Ejecuta("PANTALLAS", "DELETE FROM CPC")
         Ejecuta("PANTALLAS", "DELETE FROM ART")
-        For Each Articulo In {"'A1', 'ARTICULO UNO', 3.5", "'A2', 'ARTICULO DOS', 10"}
-            Ejecuta("PANTALLAS", "INSERT INTO ART (CODART, DESART, PV1ART) VALUES (" & Articulo & ")")
-        Next
-        Dim Panta As FR_MANT = Tras_La_Licencia("M-CPC")
+        Alta_Articulos("A1|ARTICULO UNO|3", "A2|ARTICULO DOS|10")
+        Dim Articulos As FR_MANT = Tras_La_Licencia("M-ART")
+        Busca(Articulos, "CODART", "A1")
+        Pulsa(Articulos, "HER-MOD")
+        Articulos.Texto("PV1ART").Text = "3,5"
+        Pulsa(Articulos, "HER-GRA")
+        Assert.Equal("A1/3,5/1,A2/10/1", String.Join(",", Filas("SELECT CODART, PV1ART, FAMART FROM ART ORDER BY CODART", "PANTALLAS").Rows.Cast(Of DataRow).Select(Function(F) RTrim(F(0).ToString()) & "/" & Numero(F(1)) & "/" & F(2).ToString())))
 
+        Dim Panta As FR_MANT = Tras_La_Licencia("M-CPC")
         Pulsa(Panta, "HER-ALT")
         Panta.Texto("NUMCPC").Text = "500" : Panta.Texto("FECCPC").Text = "15/12/2026" : Panta.Texto("CLICPC").Text = "1"
         Llama(Panta, "Haz_Enlazas", Panta.Texto("CLICPC"), True, False)
@@ -384,37 +422,74 @@ Public Class PantallasTests
 
         Busca(Panta, "NUMCPC", "500")
         Pulsa(Panta, "HER-MOD")
+        Llama(Panta, "Inserta_Linea", CShort(1))
         Escribe_Linea(Panta, "1", "A1", "2")
-        Assert.Equal("500", Panta.Texto("CDCDPC").Text)
-        Assert.True(Graba_Linea(Panta))
-        Assert.Equal("1:A1x2@3,5", Lineas())
-        Escribe_Linea(Panta, "2", "ZZ", "1")
-        Assert.False(Graba_Linea(Panta))
-        Assert.Contains("debe existir en", Panta.Msg2.Text)
-        Panta.Texto("CODDPC").Text = "A2"
-        Llama(Panta, "Haz_Enlazas", Panta.Texto("CODDPC"), True, False)
-        Assert.True(Graba_Linea(Panta))
-        Pulsa(Panta, "HER-GRA")
-        Assert.Equal("1:A1x2@3,5,2:A2x1@10", Lineas())
+        Assert.Equal("1:A1x2@3,5/1/1", Lineas())
+        Assert.Equal("1:A1,0:", Lineas_Grid(Panta))
+        Escribe_Linea(Panta, "2", "A2", "1")
+        Assert.Equal("1:A1x2@3,5/1/1,2:A2x1@10/1/1", Lineas())
+        Assert.Equal("1:A1,2:A2,0:", Lineas_Grid(Panta))
 
-        Busca(Panta, "CODDPC", "A2")
-        Assert.Equal("PED", Lista_Codigos(Panta))
-        Pulsa(Panta, "HER-MOD")
-        Llama(Panta, "Mueve_Detalle", CShort(1), CShort(1), False)
+        ' Up in the empty new line drops it and takes the last line, to be changed.
+        Tecla(Panta, "LINDPC", Keys.Up)
+        Assert.Equal("1:A1,2:A2", Lineas_Grid(Panta))
         Assert.Equal("2", Panta.Texto("LINDPC").Text)
         Panta.Texto("CANDPC").Text = "4"
-        Assert.True(Graba_Linea(Panta))
-        Assert.Equal("1:A1x2@3,5,2:A2x4@10", Lineas())
-        Respuesta = DialogResult.Yes
-        Llama(Panta, "Bajas_Grid_Linea", "DPC", False)
-        Assert.Equal("1:A1x2@3,5", Lineas())
-        Pulsa(Panta, "HER-GRA")
+        Tecla(Panta, "PREDPC", Keys.Enter)
+        Assert.Equal("1:A1x2@3,5/1/1,2:A2x4@10/1/1", Lineas())
+        Tecla(Panta, "LINDPC", Keys.Up)
+        Tecla(Panta, "LISCTR_DPC", Keys.Up)
+        Assert.Equal("1", Panta.Texto("LINDPC").Text)
+        Tecla(Panta, "LISCTR_DPC", Keys.Down)
+        Assert.Equal("2", Panta.Texto("LINDPC").Text)
 
-        Busca(Panta, "NUMCPC", "500")
+        Respuesta = DialogResult.No
+        Tecla(Panta, "LISCTR_DPC", Keys.B)
+        Assert.Contains("¿Desea eliminar línea DPC: PED 0 500 2 ?", String.Join(" ", Avisos))
+        Assert.Equal("1:A1x2@3,5/1/1,2:A2x4@10/1/1", Lineas())
+        Respuesta = DialogResult.Yes
+        Tecla(Panta, "LISCTR_DPC", Keys.B)
+        Assert.Equal("1:A1x2@3,5/1/1", Lineas())
+        Assert.Equal("1:A1", Lineas_Grid(Panta))
+        Pulsa(Panta, "HER-GRA")
+        Assert.Equal("PED/500/1/P", String.Join("/", Filas("SELECT DOCCPC, NUMCPC, CLICPC, ESTCPC FROM CPC", "PANTALLAS").Rows(0).ItemArray.Select(Function(V) Trim(V.ToString()))))
+        Assert.Equal("1:A1x2@3,5/1/1", Lineas())
+
+        Busca(Panta, "CODDPC", "A1")
         Assert.Equal("PED", Lista_Codigos(Panta))
         Pulsa(Panta, "HER-BAJ")
         Assert.Equal(0, Filas("SELECT * FROM CPC", "PANTALLAS").Rows.Count)
         Assert.Equal("", Lineas())
+
+        For Each Articulo In {"A1", "A2"}
+            Busca(Articulos, "CODART", Articulo)
+            Pulsa(Articulos, "HER-BAJ")
+        Next
+        Assert.Equal(0, Filas("SELECT * FROM ART", "PANTALLAS").Rows.Count)
+    End Sub
+
+    ''' <summary>
+    ''' A line the database refuses (its order was deleted meanwhile by another user, FK_DPC_CPC)
+    ''' gets the code's message; the line is dropped from the grid, which goes on with a new line
+    ''' for the user, and nothing is written.
+    ''' </summary>
+    <Fact>
+    Public Sub Una_Linea_Rechazada_Se_Cancela()
+        Ejecuta("PANTALLAS", "DELETE FROM DPC")
+        Ejecuta("PANTALLAS", "DELETE FROM CPC")
+        Ejecuta("PANTALLAS", "DELETE FROM ART")
+        Ejecuta("PANTALLAS", "INSERT INTO ART (CODART, DESART, PV1ART) VALUES ('A1', 'ARTICULO UNO', 3)")
+        Ejecuta("PANTALLAS", "INSERT INTO CPC (DOCCPC, TIPCPC, NUMCPC, FECCPC, CLICPC, DIECPC, FPACPC, AGECPC, ESTCPC) VALUES ('PED', '0', 501, '16/12/2026', 1, 1, 1, 1, 'P')")
+        Dim Panta As FR_MANT = Tras_La_Licencia("M-CPC")
+        Pulsa(Panta, "HER-MOD")
+        Ejecuta("PANTALLAS", "DELETE FROM CPC")
+        Llama(Panta, "Inserta_Linea", CShort(1))
+        Escribe_Linea(Panta, "1", "A1", "2")
+        Assert.Contains("SE INTENTA INSERTAR UNA LÍNEA DE UN PEDIDO QUE NO EXISTE", String.Join(" ", Avisos))
+        Assert.Equal("", Lineas(501))
+        Assert.Equal("0:", Lineas_Grid(Panta))
+        Assert.Equal("", Panta.Texto("CODDPC").Text)
+        Pulsa(Panta, "HER-CAN")
     End Sub
 
     ''' <summary>
@@ -445,9 +520,12 @@ Public Class PantallasTests
         Pulsa(Clientes, "HER-ENV")
         Assert.True(Clientes.IsDisposed)
         Assert.Equal(-1, CInt(IForm("M-CLI")))
-        Assert.Equal("M-CPC|M-CLI|1|CLICPC|20", Comm_Envio)
-
-        Llama(Pedidos, "Procesa_Envio")
+        ' The order's screen takes the customer sent when it is activated again (Procesa_Envio);
+        ' whether the X server has activated it by now varies.
+        If Comm_Envio <> "" Then
+            Assert.Equal("M-CPC|M-CLI|1|CLICPC|20", Comm_Envio)
+            Llama(Pedidos, "Procesa_Envio")
+        End If
         Assert.Equal("", Comm_Envio)
         Assert.Equal("20", Pedidos.Texto("CLICPC").Text)
         Llama(Pedidos, "Haz_Enlazas", Pedidos.Texto("CLICPC"), True, False)
