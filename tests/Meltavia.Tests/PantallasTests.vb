@@ -32,6 +32,8 @@ Public Class PantallasTests
         SqlDatos = Conexion("PANTALLAS")
         Datos.Conecta(SqlDatos)
         Config_ConnSql = ""
+        Avisa_Error = True
+        Ejecutando_Tarea = False
         Ejecuta("PANTALLAS", "DELETE FROM CFGPRE")
         Get_Par(True)
         Carga_Tareas()
