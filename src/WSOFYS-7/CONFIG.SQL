@@ -511,7 +511,7 @@ INSERT INTO BOT (FRMBOT, NOMBOT, TXTBOT, ACCBOT, POXBOT, POYBOT, TAXBOT, TAYBOT,
 INSERT INTO BOT (FRMBOT, NOMBOT, TXTBOT, POXBOT, POYBOT, TAXBOT, TAYBOT, ORDBOT) VALUES ('U-CFG', 'HER-SAL', 'Salir', 360, 140, 90, 30, 1)
 -- The screen the CONFIG button of every screen opens in design mode: the way to the screen configuration.
 INSERT INTO FRM (NOMFRM, TITFRM, POSFRM, TAXFRM, TAYFRM) VALUES ('U-CONFIG', 'Configuración', '1', 480, 240)
-INSERT INTO BOT (FRMBOT, NOMBOT, TXTBOT, ENLBOT, POXBOT, POYBOT, TAXBOT, TAYBOT, ORDBOT) VALUES ('U-CONFIG', 'CFG', 'Configuración de pantallas', 'U-CFG', 30, 140, 220, 30, 2)
+INSERT INTO BOT (FRMBOT, NOMBOT, TXTBOT, ENLBOT, POXBOT, POYBOT, TAXBOT, TAYBOT, ORDBOT) VALUES ('U-CONFIG', 'CFG', 'Pantallas', 'U-CFG', 30, 140, 220, 30, 2)
 INSERT INTO BOT (FRMBOT, NOMBOT, TXTBOT, POXBOT, POYBOT, TAXBOT, TAYBOT, ORDBOT) VALUES ('U-CONFIG', 'HER-SAL', 'Salir', 360, 140, 90, 30, 1)
 -- Screens the program opens by name whose own definitions are not part of this catalog yet: they
 -- open with their title and an exit button.

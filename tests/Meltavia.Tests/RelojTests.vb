@@ -498,15 +498,19 @@ Public Class RelojTests
     End Class
 
     ''' <summary>
-    ''' J30: a screen copied from the configuration screen U-CFG (its button runs FUN-COPIARPANT):
-    ''' after the warning, the source and target screens and tables and one more change are asked
-    ''' for; the target gets every row of the source with the names changed, and opens with them.
+    ''' J30: a screen copied from the configuration screen U-CFG, which U-CONFIG opens in design
+    ''' mode (its button runs FUN-COPIARPANT): after the warning, the source and target screens and
+    ''' tables and one more change are asked for; the target gets every row of the source with the names changed, and opens with them.
     ''' Copying over a screen that exists asks first; "No" leaves it as it was.
     ''' </summary>
     <Fact>
     Public Sub Copia_Una_Pantalla_Con_Otros_Nombres()
         Ejecuta("CONFIG", "DELETE FROM FRM WHERE NOMFRM = 'U-PIST-CL2'")
-        Dim Panta As FR_MANT = Abre("U-CFG")
+        Glo_Diseño = True
+        Pulsa(Abre("U-CONFIG"), "CFG")
+        Glo_Diseño = False
+        Dim Panta As FR_MANT = Forms(IForm("U-CFG")).Panta
+        Abiertas.Add(Panta)
         Using Usuario As New Contestador(DialogResult.OK, {"U-PIST-CLU", "EMPLEADO", "U-PIST-CL2", "OPERARIO", "Fichaje", "Marcaje"})
             Pulsa(Panta, "COPIARPANT")
             Assert.Equal(2, Usuario.Mensajes.Count)
