@@ -98,43 +98,6 @@ Public Class AccionesTests
     End Sub
 
     ''' <summary>
-    ''' A user who answers the message boxes that open, in order, and notes their text. Mono's
-    ''' message box is a form of its own, with a button per answer.
-    ''' </summary>
-    Private Class Usuario
-        Implements IDisposable
-        Private ReadOnly Reloj As New Timer With {.Interval = 50}
-        Private ReadOnly Respuestas As Queue(Of DialogResult)
-        Public ReadOnly Mensajes As New List(Of String)
-
-        Public Sub New(ByVal ParamArray Respuestas() As DialogResult)
-            Me.Respuestas = New Queue(Of DialogResult)(Respuestas)
-            AddHandler Reloj.Tick, AddressOf Mira
-            Reloj.Start()
-        End Sub
-
-        Private Sub Mira(ByVal sender As Object, ByVal e As EventArgs)
-            For Each Ventana As Form In Application.OpenForms.Cast(Of Form).ToArray()
-                If Ventana.GetType().Name.Contains("MessageBox") AndAlso Ventana.Visible Then
-                    Dim Texto As String = Ventana.Text
-                    For Each Campo As FieldInfo In Ventana.GetType().GetFields(Miembro)
-                        If Campo.FieldType Is GetType(String) AndAlso Campo.Name.ToLower.Contains("text") Then Texto = Texto & "|" & CStr(Campo.GetValue(Ventana))
-                    Next
-                    Mensajes.Add(Texto)
-                    Dim Respuesta As DialogResult = If(Respuestas.Count > 0, Respuestas.Dequeue(), DialogResult.OK)
-                    Dim Boton As Button = Ventana.Controls.OfType(Of Button).FirstOrDefault(Function(B) B.DialogResult = Respuesta)
-                    If Boton IsNot Nothing Then Boton.PerformClick() Else Ventana.DialogResult = Respuesta
-                End If
-            Next
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Reloj.Stop()
-            Reloj.Dispose()
-        End Sub
-    End Class
-
-    ''' <summary>
     ''' Assignment and calculation: the CALCULOS button fills a blank name and a zero code
     ''' (ASIGNACIO1/2), works out 7*3+1, the NIF letter, the account with its zeros, a date plus 30
     ''' days, a replacement, and a concatenation of year, rounded 10% rise, maximum, date check and
@@ -209,18 +172,18 @@ Public Class AccionesTests
         Dim Panta As FR_MANT = Abre("U-PRU-ACC")
         Pon(Panta, "NOMBRE", "ANA")
 
-        Using Quien As New Usuario(DialogResult.Yes, DialogResult.No)
+        Using Quien As New Contestador(DialogResult.Yes, DialogResult.No)
             Pulsa(Panta, "PREGUNTA")
-            Assert.Equal(2, Quien.Mensajes.Count)
-            Assert.Contains("¿Seguir con ANA?", Quien.Mensajes(0))
+            Assert.Equal(2, Quien.Avisos.Count)
+            Assert.Contains("¿Seguir con ANA?", Quien.Avisos(0))
         End Using
         Assert.Equal("SI", Panta.TextoText("RESULTADO"))
         Assert.Equal("NO", Panta.TextoText("DATO"))
 
         Ejecutando_Tarea = True
-        Using Quien As New Usuario()
+        Using Quien As New Contestador()
             Pulsa(Panta, "PREGUNTA")
-            Assert.Empty(Quien.Mensajes)
+            Assert.Empty(Quien.Avisos)
         End Using
         Assert.Equal("NO", Panta.TextoText("RESULTADO"))
         Assert.Equal("SI", Panta.TextoText("DATO"))
@@ -348,9 +311,9 @@ Public Class AccionesTests
         Assert.Equal("NUEVE", CStr(Fila("NOMCLI")))
         Assert.Equal("LINEA", CStr(Fila("POBCLI")))
 
-        Using Quien As New Usuario(DialogResult.Yes)
+        Using Quien As New Contestador(DialogResult.Yes)
             Pulsa(Panta, "BORRALIN")
-            Assert.Single(Quien.Mensajes)
+            Assert.Single(Quien.Avisos)
         End Using
         Assert.Equal(0, Lee("SELECT * FROM CLI WHERE CODCLI = 1").Rows.Count)
         Assert.Equal(2, Lee("SELECT * FROM CLI").Rows.Count)

@@ -36,26 +36,53 @@ Public Class Vigilante
     End Sub
 End Class
 
-''' <summary>Answers every dialog the program opens while it runs, and keeps its text.</summary>
+''' <summary>
+''' Answers the dialogs the program opens while it lives, as its user would, and keeps the texts of
+''' its messages (Avisos): a message box gets the next answer given that is a DialogResult (else
+''' what Decide says of its text, else Respuesta) through its own button, or OK where it has none;
+''' an input box gets the next answer given that is a String (else "") and OK. The screens the
+''' program opens modally are left to the test.
+''' </summary>
 Public Class Contestador
     Implements IDisposable
     Public ReadOnly Avisos As New List(Of String)
-    Private ReadOnly Respuesta As DialogResult
-    Private WithEvents Reloj As New Timer With {.Interval = 100}
-    Public Sub New(Optional ByVal Respuesta As DialogResult = DialogResult.Yes)
-        Me.Respuesta = Respuesta
+    Public Respuesta As DialogResult = DialogResult.Yes
+    Public Decide As Func(Of String, DialogResult)
+    Private ReadOnly Respuestas As New Queue(Of Object)
+    Private WithEvents Reloj As New Timer With {.Interval = 50}
+
+    Public Sub New(ByVal ParamArray Respuestas() As Object)
+        For Each R As Object In Respuestas
+            Me.Respuestas.Enqueue(R)
+        Next
         Reloj.Start()
     End Sub
+
+    Private Function Siguiente(Of T)(ByVal Si_No As T) As T
+        Return If(Respuestas.Count > 0 AndAlso TypeOf Respuestas.Peek() Is T, CType(Respuestas.Dequeue(), T), Si_No)
+    End Function
+
     Private Sub Reloj_Tick(sender As Object, e As EventArgs) Handles Reloj.Tick
         For Each Ventana As Form In Application.OpenForms.Cast(Of Form).ToArray()
-            If Ventana.Modal Then
-                Dim Texto = Ventana.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
-                Avisos.Add(If(Texto Is Nothing, Ventana.Text, CStr(Texto.GetValue(Ventana))))
-                Ventana.DialogResult = Respuesta
+            If Not Ventana.Visible OrElse Not Ventana.Modal OrElse TypeOf Ventana Is FR_MANT Then Continue For
+            Dim Texto As FieldInfo = Ventana.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
+            Dim Caja As TextBox = Ventana.Controls.OfType(Of TextBox).FirstOrDefault()
+            If Texto IsNot Nothing Then
+                Dim Mensaje As String = CStr(Texto.GetValue(Ventana))
+                Avisos.Add(Mensaje)
+                Dim Res As DialogResult = Siguiente(If(Decide Is Nothing, Respuesta, Decide(Mensaje)))
+                Dim Boton As Button = Ventana.Controls.OfType(Of Button).FirstOrDefault(Function(B) B.DialogResult = Res)
+                If Boton Is Nothing Then Boton = Ventana.Controls.OfType(Of Button).FirstOrDefault(Function(B) B.DialogResult = DialogResult.OK)
+                If Boton IsNot Nothing Then Boton.PerformClick() Else Ventana.DialogResult = Res
+            ElseIf Caja IsNot Nothing Then
+                Caja.Text = Siguiente("")
+                Ventana.DialogResult = DialogResult.OK
             End If
         Next
     End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
+        Reloj.Stop()
         Reloj.Dispose()
     End Sub
 End Class

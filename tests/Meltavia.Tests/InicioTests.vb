@@ -120,44 +120,6 @@ Public Class InicioTests
         Return Split(Trim(IO.File.ReadAllLines(Unidad & "/SOFYSDAT/INICIO/SOFYSSQL.TXT")(0)), "|")(4)
     End Function
 
-    ''' <summary>Answers the program's dialogs while it runs: a message box with the next answer
-    ''' given (No when none is left), an input box with the next text (cancelled when none is left),
-    ''' any other dialog is cancelled. It keeps the texts the message boxes showed.</summary>
-    Private Class Contestador
-        Implements IDisposable
-        Public ReadOnly Avisos As New List(Of String)
-        Public ReadOnly Respuestas As New Queue(Of Object)
-        Private WithEvents Reloj As New Timer With {.Interval = 100}
-
-        Public Sub New(ParamArray Respuestas() As Object)
-            For Each R As Object In Respuestas
-                Me.Respuestas.Enqueue(R)
-            Next
-            Reloj.Start()
-        End Sub
-
-        Private Sub Reloj_Tick(sender As Object, e As EventArgs) Handles Reloj.Tick
-            For Each Ventana As Form In Application.OpenForms.Cast(Of Form).ToArray()
-                If Not Ventana.Modal Then Continue For
-                Dim Texto As FieldInfo = Ventana.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
-                Dim Caja As TextBox = Ventana.Controls.OfType(Of TextBox).FirstOrDefault()
-                If Texto IsNot Nothing Then
-                    Avisos.Add(CStr(Texto.GetValue(Ventana)))
-                    Ventana.DialogResult = If(Respuestas.Count > 0 AndAlso TypeOf Respuestas.Peek() Is DialogResult, CType(Respuestas.Dequeue(), DialogResult), DialogResult.No)
-                ElseIf Caja IsNot Nothing AndAlso Respuestas.Count > 0 AndAlso TypeOf Respuestas.Peek() Is String Then
-                    Caja.Text = CStr(Respuestas.Dequeue())
-                    Ventana.DialogResult = DialogResult.OK
-                Else
-                    Ventana.DialogResult = DialogResult.Cancel
-                End If
-            Next
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Reloj.Dispose()
-        End Sub
-    End Class
-
     ''' <summary>
     ''' J2: the company button opens the company with the user and password typed: the user is
     ''' checked, the form closes with the user's start screen, and SOFYSSQL.TXT keeps the password

@@ -44,31 +44,18 @@ Public Class PantallasTests
         Carga_Config_Pantallas()
     End Sub
 
-    ''' <summary>The answer the next question of the program gets, and the messages it showed.</summary>
-    Private Respuesta As DialogResult = DialogResult.No
-    Private ReadOnly Avisos As New List(Of String)
-    Private WithEvents Reloj As New Timer With {.Interval = 100}
+    ''' <summary>The user: the next question of the program gets Respuesta; the messages it showed.</summary>
+    Private ReadOnly Dialogos As New Contestador With {.Respuesta = DialogResult.No}
 
     Public Sub New()
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
         Prepara()
-        Reloj.Start()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Reloj.Dispose()
+        Dialogos.Dispose()
         For Each Ventana As Form In Abiertas
             If Not Ventana.IsDisposed Then Ventana.Dispose()
-        Next
-    End Sub
-
-    Private Sub Reloj_Tick(sender As Object, e As EventArgs) Handles Reloj.Tick
-        For Each Ventana As Form In Application.OpenForms.Cast(Of Form).ToArray()
-            If Ventana.Modal AndAlso Not TypeOf Ventana Is FR_MANT Then
-                Dim Texto = Ventana.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic)
-                Avisos.Add(If(Texto Is Nothing, Ventana.Text, CStr(Texto.GetValue(Ventana))))
-                Ventana.DialogResult = Respuesta
-            End If
         Next
     End Sub
 
@@ -323,7 +310,7 @@ Public Class PantallasTests
         Panta.Texto("CODCLI").Text = ""
         Pulsa(Panta, "HER-GRA")
         Assert.Contains("Cliente  no se pudo grabar", Panta.Msg2.Text)
-        Assert.Contains("CLI_RESTRICCIONES", String.Join(" ", Avisos))
+        Assert.Contains("CLI_RESTRICCIONES", String.Join(" ", Dialogos.Avisos))
         Assert.Equal("1=CLIENTE UNO/LUGO,40=CUARENTA/LUGO,41=CUARENTA Y UNO/", Clientes())
         Pulsa(Panta, "HER-CAN")
 
@@ -338,11 +325,11 @@ Public Class PantallasTests
         Assert.Equal("1=CLIENTE UNO/LUGO,40=CUARENTA/TUI,41=CUARENTA Y UNO/", Clientes())
         Assert.Equal("TUI", RTrim(Panta.Texto("POBCLI").Text))
 
-        Respuesta = DialogResult.No
+        Dialogos.Respuesta = DialogResult.No
         Pulsa(Panta, "HER-BAJ")
-        Assert.Contains("¿Desea eliminar Cliente 40 ?", Avisos)
+        Assert.Contains("¿Desea eliminar Cliente 40 ?", Dialogos.Avisos)
         Assert.Equal("1=CLIENTE UNO/LUGO,40=CUARENTA/TUI,41=CUARENTA Y UNO/", Clientes())
-        Respuesta = DialogResult.Yes
+        Dialogos.Respuesta = DialogResult.Yes
         Pulsa(Panta, "HER-BAJ")
         Busca(Panta, "CODCLI", "41")
         Pulsa(Panta, "HER-BAJ")
@@ -445,11 +432,11 @@ Public Class PantallasTests
         Tecla(Panta, "LISCTR_DPC", Keys.Down)
         Assert.Equal("2", Panta.Texto("LINDPC").Text)
 
-        Respuesta = DialogResult.No
+        Dialogos.Respuesta = DialogResult.No
         Tecla(Panta, "LISCTR_DPC", Keys.B)
-        Assert.Contains("¿Desea eliminar línea DPC: PED 0 500 2 ?", String.Join(" ", Avisos))
+        Assert.Contains("¿Desea eliminar línea DPC: PED 0 500 2 ?", String.Join(" ", Dialogos.Avisos))
         Assert.Equal("1:A1x2@3,5/1/1,2:A2x4@10/1/1", Lineas())
-        Respuesta = DialogResult.Yes
+        Dialogos.Respuesta = DialogResult.Yes
         Tecla(Panta, "LISCTR_DPC", Keys.B)
         Assert.Equal("1:A1x2@3,5/1/1", Lineas())
         Assert.Equal("1:A1", Lineas_Grid(Panta))
@@ -487,7 +474,7 @@ Public Class PantallasTests
         Ejecuta("PANTALLAS", "DELETE FROM CPC")
         Llama(Panta, "Inserta_Linea", CShort(1))
         Escribe_Linea(Panta, "1", "A1", "2")
-        Assert.Contains("SE INTENTA INSERTAR UNA LÍNEA DE UN PEDIDO QUE NO EXISTE", String.Join(" ", Avisos))
+        Assert.Contains("SE INTENTA INSERTAR UNA LÍNEA DE UN PEDIDO QUE NO EXISTE", String.Join(" ", Dialogos.Avisos))
         Assert.Equal("", Lineas(501))
         Assert.Equal("0:", Lineas_Grid(Panta))
         Assert.Equal("", Panta.Texto("CODDPC").Text)

@@ -455,48 +455,6 @@ Public Class RelojTests
         Assert.All(Dibujos, Sub(P) Assert.True(P.Visible AndAlso P.Image IsNot Nothing))
     End Sub
 
-    ''' <summary>Answers the message boxes that open while it lives (OK, or the one answer given)
-    ''' and keeps their texts. Mono's message box is a form of its own with a button per answer.</summary>
-    Private Class Contestador
-        Implements IDisposable
-        Private ReadOnly Reloj As New Timer With {.Interval = 50}
-        Private ReadOnly Respuesta As DialogResult
-        Private ReadOnly Textos As Queue(Of String)
-        Public ReadOnly Mensajes As New List(Of String)
-
-        ''' <summary>Respuesta answers the message boxes that ask; Textos are typed, in turn, in
-        ''' the input boxes.</summary>
-        Public Sub New(Optional ByVal Respuesta As DialogResult = DialogResult.OK, Optional ByVal Textos() As String = Nothing)
-            Me.Respuesta = Respuesta
-            Me.Textos = New Queue(Of String)(If(Textos, {}))
-            AddHandler Reloj.Tick, AddressOf Mira
-            Reloj.Start()
-        End Sub
-
-        Private Sub Mira(ByVal sender As Object, ByVal e As EventArgs)
-            For Each Ventana As Form In Application.OpenForms.Cast(Of Form).ToArray()
-                If Not Ventana.Visible Or Not Ventana.Modal Then Continue For
-                Dim Texto As FieldInfo = Ventana.GetType().GetField("msgbox_text", Miembro)
-                Dim Caja As TextBox = Ventana.Controls.OfType(Of TextBox).FirstOrDefault()
-                If Texto IsNot Nothing Then
-                    Mensajes.Add(CStr(Texto.GetValue(Ventana)))
-                    Dim Boton As Button = Ventana.Controls.OfType(Of Button).FirstOrDefault(Function(B) B.DialogResult = Respuesta)
-                    Dim Aceptar As Button = Ventana.Controls.OfType(Of Button).FirstOrDefault(Function(B) B.DialogResult = DialogResult.OK)
-                    If Boton Is Nothing Then Boton = Aceptar
-                    If Boton IsNot Nothing Then Boton.PerformClick() Else Ventana.DialogResult = Respuesta
-                ElseIf Caja IsNot Nothing Then
-                    Caja.Text = If(Textos.Count > 0, Textos.Dequeue(), "")
-                    Ventana.DialogResult = DialogResult.OK
-                End If
-            Next
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Reloj.Stop()
-            Reloj.Dispose()
-        End Sub
-    End Class
-
     ''' <summary>
     ''' J30: a screen copied from the configuration screen U-CFG, which U-CONFIG opens in design
     ''' mode (its button runs FUN-COPIARPANT): after the warning, the source and target screens and
@@ -511,9 +469,9 @@ Public Class RelojTests
         Glo_Diseño = False
         Dim Panta As FR_MANT = Forms(IForm("U-CFG")).Panta
         Abiertas.Add(Panta)
-        Using Usuario As New Contestador(DialogResult.OK, {"U-PIST-CLU", "EMPLEADO", "U-PIST-CL2", "OPERARIO", "Fichaje", "Marcaje"})
+        Using Usuario As New Contestador("U-PIST-CLU", "EMPLEADO", "U-PIST-CL2", "OPERARIO", "Fichaje", "Marcaje")
             Pulsa(Panta, "COPIARPANT")
-            Assert.Equal(2, Usuario.Mensajes.Count)
+            Assert.Equal(2, Usuario.Avisos.Count)
         End Using
 
         Assert.Equal("Marcaje con lector", Lee("CONFIG", "SELECT TITFRM FROM FRM WHERE NOMFRM = 'U-PIST-CL2'").Rows(0)(0))
@@ -526,9 +484,9 @@ Public Class RelojTests
         Assert.False(Copia.Existe_Texto("EMPLEADO"))
 
         Ejecuta("CONFIG", "UPDATE FRM SET TITFRM = 'Mía' WHERE NOMFRM = 'U-PIST-CL2'")
-        Using Usuario As New Contestador(DialogResult.No, {"U-PIST-CLU", "EMPLEADO", "U-PIST-CL2", "OPERARIO"})
+        Using Usuario As New Contestador("U-PIST-CLU", "EMPLEADO", "U-PIST-CL2", "OPERARIO") With {.Respuesta = DialogResult.No}
             Panta.Procesa_Funcion("(FUN-COPIARPANT=)")
-            Assert.Contains(Usuario.Mensajes, Function(M) M.Contains("ya existe"))
+            Assert.Contains(Usuario.Avisos, Function(M) M.Contains("ya existe"))
         End Using
         Assert.Equal("Mía", Lee("CONFIG", "SELECT TITFRM FROM FRM WHERE NOMFRM = 'U-PIST-CL2'").Rows(0)(0))
     End Sub

@@ -39,48 +39,26 @@ Public Class VersionTests
         Datos.Conecta(SqlDatos)
     End Sub
 
-    ''' <summary>
-    ''' Answers the program's dialogs while it runs: an input box with Respuesta, a question about
-    ''' repeating an interrupted step and Crear Empresa's questions (¿Desea conectar/crear ...?) with Yes,
-    ''' any other with No (or OK). Errores keeps the step (Paso) at which each failed statement asked to
-    ''' be tried again.
-    ''' </summary>
-    Private Class Contestador
-        Implements IDisposable
-        Public Paso As Integer
-        Public ReadOnly Errores As New List(Of Integer)
-        Private ReadOnly Respuesta As String
-        Private WithEvents Reloj As New Timer With {.Interval = 100}
-        Public Sub New(Optional ByVal Respuesta As String = "")
-            Me.Respuesta = Respuesta
-            Reloj.Start()
-        End Sub
-        Private Sub Reloj_Tick(sender As Object, e As EventArgs) Handles Reloj.Tick
-            For Each Ventana As Form In Application.OpenForms.Cast(Of Form).ToArray()
-                If Ventana.Modal Then
-                    Dim Entrada = Ventana.Controls.OfType(Of TextBox).FirstOrDefault()
-                    Dim Campo = Ventana.GetType().GetField("msgbox_text", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-                    Dim Texto As String = If(Campo Is Nothing, Ventana.Text, CStr(Campo.GetValue(Ventana)))
-                    If Entrada IsNot Nothing Then
-                        Entrada.Text = Respuesta
-                        Ventana.DialogResult = DialogResult.OK
-                    Else
-                        If Texto.Contains("¿Desea reintentar?") Then Errores.Add(Paso)
-                        Ventana.DialogResult = If(Texto.Contains("versión anterior") Or Texto.StartsWith("¿Desea c"), DialogResult.Yes, DialogResult.No)
-                    End If
-                End If
-            Next
-        End Sub
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Reloj.Dispose()
-        End Sub
-    End Class
+    ''' <summary>The step the Abriendo label of the form shows (n + 1 while step n_n+1 runs), and the
+    ''' steps that failed statements asked to be tried again at.</summary>
+    Private Paso As Integer
+    Private ReadOnly Errores As New List(Of Integer)
 
-    ''' <summary>The step the Abriendo label of the form shows (n + 1 while step n_n+1 runs), given to the answerer.</summary>
-    Private Shared Sub Sigue_Pasos(ByVal Inicio As FR_INICIO, ByVal Dialogos As Contestador, Optional ByVal Nuevas As List(Of Integer) = Nothing)
+    ''' <summary>
+    ''' The user of the upgrade: the question about repeating an interrupted step and Crear
+    ''' Empresa's questions get Yes, any other No; an input box gets the text given.
+    ''' </summary>
+    Private Function Usuario(ByVal ParamArray Textos() As Object) As Contestador
+        Return New Contestador(Textos) With {.Decide = Function(Texto)
+                                                            If Texto.Contains("¿Desea reintentar?") Then Errores.Add(Paso)
+                                                            Return If(Texto.Contains("versión anterior") Or Texto.StartsWith("¿Desea c"), DialogResult.Yes, DialogResult.No)
+                                                        End Function}
+    End Function
+
+    Private Sub Sigue_Pasos(ByVal Inicio As FR_INICIO, Optional ByVal Nuevas As List(Of Integer) = Nothing)
         Dim Abriendo As Label = CType(GetType(FR_INICIO).GetProperty("Abriendo", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(Inicio), Label)
         AddHandler Abriendo.TextChanged, Sub()
-                                             If Abriendo.Text Like "(*) Actualizando versión 7.* a 7.*" Then Dialogos.Paso = CInt(Val(Mid(Abriendo.Text, InStrRev(Abriendo.Text, " a 7.") + 5)))
+                                             If Abriendo.Text Like "(*) Actualizando versión 7.* a 7.*" Then Paso = CInt(Val(Mid(Abriendo.Text, InStrRev(Abriendo.Text, " a 7.") + 5)))
                                              If Nuevas IsNot Nothing AndAlso Abriendo.Text Like "Nueva versión 7.* actualizada*" Then Nuevas.Add(CInt(Val(Mid(Abriendo.Text, 17))))
                                          End Sub
     End Sub
@@ -97,13 +75,13 @@ Public Class VersionTests
         Ejecuta("VERSIONJ10", "UPDATE VERSION SET VER = 'X7.1112'")
         Dim Inicio As New FR_INICIO
         Dim Nuevas As New List(Of Integer)
-        Using Dialogos As New Contestador
-            Sigue_Pasos(Inicio, Dialogos, Nuevas)
+        Using Dialogos As Contestador = Usuario()
+            Sigue_Pasos(Inicio, Nuevas)
             Inicio.Check_Version()
             Assert.Equal("7.1181", Trim(CStr(Ejecuta("VERSIONJ10", "SELECT VER FROM VERSION"))))
             Dim Esperadas = Enumerable.Range(1112, 1181 - 1112).Where(Function(n) Not Sin_Paso.Contains(n)).Select(Function(n) n + 1).ToList()
             Assert.Equal(Esperadas, Nuevas)
-            Assert.Empty(Dialogos.Errores)
+            Assert.Empty(Errores)
 
             Nuevas.Clear()
             Inicio.Check_Version()
@@ -123,9 +101,9 @@ Public Class VersionTests
         Dim Inicio As New FR_INICIO
         Ejecutando_Tarea = True
         Try
-            Using Dialogos As New Contestador
+            Using Dialogos As Contestador = Usuario()
                 Inicio.Check_Version()
-                Assert.Empty(Dialogos.Errores)
+                Assert.Empty(Errores)
             End Using
         Finally
             Ejecutando_Tarea = False
@@ -144,10 +122,10 @@ Public Class VersionTests
         Empresa_Nueva("VERSIONN")
         Ejecuta("VERSIONN", "UPDATE VERSION SET VER = 'X7.204'")
         Dim Inicio As New FR_INICIO
-        Using Dialogos As New Contestador
+        Using Dialogos As Contestador = Usuario()
             Open_Version(False)
             Inicio.Version_204_205()
-            Assert.Empty(Dialogos.Errores)
+            Assert.Empty(Errores)
         End Using
         Inicio.Dispose()
         Assert.Equal("7.205", Trim(CStr(Ejecuta("VERSIONN", "SELECT VER FROM VERSION"))))
@@ -163,7 +141,7 @@ Public Class VersionTests
         Empresa_Nueva("VERSIONPARA")
         Ejecuta("VERSIONPARA", "UPDATE VERSION SET VER = '7.306'")
         Dim Inicio As New FR_INICIO
-        Using Dialogos As New Contestador
+        Using Dialogos As Contestador = Usuario()
             Inicio.Check_Version()
         End Using
         Inicio.Dispose()
@@ -201,7 +179,7 @@ Public Class VersionTests
             IO.File.WriteAllText(IO.Path.Combine(Raiz, "SOFYSDAT", "OTRA", "SOFYSSQL.TXT"), "SQLSERVER|" & Split(Split(Conexion(""), "=")(1), ";")(0) & "|OTRA|sa|" & Mod_Catalogo_Usuario_Password("OTRA", "sa") & vbCrLf)
 
             Dim Inicio As New FR_INICIO
-            Using Dialogos As New Contestador(AppDrive & "\SOFYSDAT\" & Nombre)
+            Using Dialogos As Contestador = Usuario(AppDrive & "\SOFYSDAT\" & Nombre)
                 GetType(FR_INICIO).GetMethod("Nueva_Click", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(Inicio, {Inicio, EventArgs.Empty})
             End Using
             Inicio.Dispose()
@@ -217,6 +195,7 @@ Public Class VersionTests
             AppDrive = Antes.AppDrive
             WsofysPath = Antes.WsofysPath
             Environment.SetEnvironmentVariable("PATH", Antes.Ruta)
+            IO.Directory.Delete(Raiz, True)
         End Try
     End Sub
 
