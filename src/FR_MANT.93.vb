@@ -27,9 +27,9 @@ Partial Public Class FR_MANT
         Datos_Imagen_Tpv = Img
         Dim Linea(3) As String
         Try
-            ' Graphics.FromImage draws onto the caller's image itself, so the returned image is
-            ' the same object with the text added. An image with an indexed pixel format makes
-            ' FromImage throw, and the catch then returns it untouched.
+            ' Graphics.FromImage draws onto the caller's image itself, which is returned with the
+            ' text added (a 24-bit one as a copy, below). An image with an indexed pixel format
+            ' makes FromImage throw, and the catch then returns it untouched.
             Dim Mg As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(Img)
             Dim Desc As String
             Dim I As Int16
@@ -143,6 +143,9 @@ Partial Public Class FR_MANT
         Catch EX As Exception
 
         End Try
+        ' Mono's WinForms (Debian's 6.8) leaves a borderless picture box blank where a 24-bit picture
+        ' fills it, as the tiles' BpcBot01.png and the families' JPEG do: a 32-bit copy is shown.
+        If Img IsNot Nothing AndAlso Img.PixelFormat = System.Drawing.Imaging.PixelFormat.Format24bppRgb Then Img = New Bitmap(Img)
         Return Img
     End Function
 
