@@ -1,7 +1,7 @@
 ''' <summary>
-''' The business jobs J42, J44, J45 (transfers), J46-J52 through the program's own routines, as its
-''' screens and actions reach them, on company NEGOCIO restored from the template (the set-up of
-''' module Negocio); the program's folders in a folder of the test's own.
+''' The business jobs J42, J44, J45 (transfers), J46-J49, J51 and J52 through the program's own
+''' routines, as its screens and actions reach them, on company NEGOCIO restored from the template
+''' (the set-up of module Negocio); the program's folders in a folder of the test's own.
 ''' </summary>
 Public Class Negocio2Tests
     Implements IDisposable
@@ -187,41 +187,6 @@ Public Class Negocio2Tests
         End Using
         Assert.Equal({"0|000123|000123|1|7|0|0001210|0|0|0|0|0|0|1|0|1|FILETE" & Space(9) & "|"}, File.ReadAllLines(Recibido))
         Assert.StartsWith("Enviados 1 artículos", CStr(E("SELECT DUEBAL FROM BAL WHERE CODBAL = '01'")))
-    End Sub
-
-    ''' <summary>J50: the touch till TPV-TAC builds, when it opens, a touch picture for every
-    ''' article, family and user of its lists, laid out by the template's TPVTAC settings and selling
-    ''' at the price its TPVTACPVP names; a family's button (FUN-TPV-TACFUN=FAMACT|family) shows that
-    ''' family's articles only, and an article's picture carries the sale of that article at its price.</summary>
-    <Fact>
-    Public Sub J50_Tpv_Tactil_Por_Familias()
-        Carga_Teclado()
-        File.Copy(Fichero_Programa("BpcBot01.png"), Path.Combine(WsofysPath, "BpcBot01.png"))
-        E("INSERT INTO FAM (CODFAM, NOMFAM) VALUES (8, 'PAN')")
-        For Each A As String In {"A1|MANZANA|7|1.5", "A2|PERA|7|2", "B1|BARRA|8|0.9"}
-            Dim C = Split(A, "|")
-            E("INSERT INTO ART (CODART, DESART, FAMART, PV1ART, KOUART) VALUES ('" & C(0) & "', '" & C(1) & "', " & C(2) & ", " & C(3) & ", 'U')")
-        Next
-        Dim Panta As FR_MANT = Abre_Form("TPV-TAC", False, False)
-        Try
-            Application.DoEvents()
-            ' The licence server refuses, so the screen stops loading before its lists; what the
-            ' load does next, behind the check: the lists filled and the till built.
-            Llama(Panta, "Scr_Init", True, False)
-            Llama(Panta, "TpvTac_Inicio")
-            Dim Dibujos = Panta.Controls.OfType(Of TabControl).Single().TabPages(0).Controls.OfType(Of PictureBox).ToDictionary(Function(P) P.Name)
-            Assert.Equal({"ART00000070101", "ART00000070102", "ART00000080101"}, Dibujos.Keys.Where(Function(N) N.StartsWith("ART")).OrderBy(Function(N) N))
-            Panta.Procesa_Funcion("(FUN-TPV-TACFUN=FAMACT|8)")
-            Assert.True(Dibujos("ART00000080101").Visible)
-            Assert.False(Dibujos("ART00000070101").Visible)
-            Dim Barra As MiButton = Panta.Controls.OfType(Of TabControl).Single().TabPages(0).Controls.OfType(Of MiButton).Single(Function(B) B.Nombre = "ART00000080101")
-            Assert.Equal("B1", Trim(Barra.Def))
-            Assert.Contains("(FUN-ASIGNACION=CODDAC|B1 ", Barra.Acc)
-            Assert.Contains("(FUN-ASIGNACION=PV1ART|0.9", Replace(Barra.Acc, ",", "."))
-        Finally
-            Panta.Close()
-            Panta.Dispose()
-        End Try
     End Sub
 
     ''' <summary>A mail server on this machine for one session: it takes what it is sent and

@@ -421,38 +421,59 @@ Public Class RelojTests
     End Sub
 
     ''' <summary>
-    ''' J50: the touch till of the company OKAYCON, whose articles C03, C05, C06 and C07 take the
-    ''' pictures BpcBot02 to BpcBot05 that the program ships (the start copies them to its folder),
-    ''' shows each article of the family chosen on its picture.
+    ''' J50: the touch till TPV-TAC of a company restored from the template (its layout and price
+    ''' settings), here OKAYCON, whose articles C03, C05, C06 and C07 take the pictures BpcBot02 to
+    ''' BpcBot05 that the program ships. Its load lays a tile for each family, user and article; the
+    ''' family's tile is seen on screen, and touched shows its articles on their pictures (not those
+    ''' of the other family); the user's tile picks the employee, and a touch on an article makes
+    ''' the first line of a new ticket of that employee at the till's price, which the ticket's list
+    ''' shows. No touch names a field or button the screen lacks.
     ''' </summary>
     <Fact>
-    Public Sub La_Caja_Tactil_Muestra_Los_Articulos_Con_Su_Dibujo()
+    Public Sub La_Caja_Tactil_Vende_Los_Articulos_De_La_Familia_Tocada()
         Ejecuta("master", "RESTORE DATABASE OKAYCON FROM DISK = '" & Fichero_Programa("VACIA12.bak") & "' WITH REPLACE")
         For Each Dibujo As String In IO.Directory.GetFiles(IO.Path.GetDirectoryName(Fichero_Programa("VACIA12.bak")), "BpcBot*.png")
             IO.File.Copy(Dibujo, IO.Path.Combine(Carpeta, IO.Path.GetFileName(Dibujo)), True)
         Next
-        Dim Distancias As Integer() = {5, 5, 4, 3, 120, 80, 10, 10, 4, 1, 120, 80, 10, 300, 4, 1, 120, 80, 10, 400}
-        Ejecuta("OKAYCON", "DELETE FROM PAR WHERE CODPAR LIKE 'TPVTAC%'")
-        For I As Integer = 1 To 20
-            Ejecuta("OKAYCON", "INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'TPVTAC" & Format(I, "000") & "', '" & Distancias(I - 1) & "')")
-        Next
-        Ejecuta("OKAYCON", "INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'TPVTACPVP', '1')")
         Ejecuta("OKAYCON", "INSERT INTO FAM (CODFAM, NOMFAM) VALUES (7, 'CAFETERIA')")
         For Each Articulo As String In {"A0101", "C0301", "C0501", "C0601", "C0701"}
             Ejecuta("OKAYCON", "INSERT INTO ART (CODART, DESART, FAMART, PV1ART, KOUART) VALUES ('" & Articulo & "', 'ARTICULO " & Articulo & "', 7, 1.5, 'U')")
         Next
+        Ejecuta("OKAYCON", "INSERT INTO ART (CODART, DESART, FAMART, PV1ART, KOUART) VALUES ('B0101', 'BARRA', 1, 0.9, 'U')")
         Glo_Catalogo = "OKAYCON"
         SqlDatos = Conexion("OKAYCON")
         Datos.Conecta(SqlDatos)
         Get_Par(True)
         Dim Panta As FR_MANT = Abre("TPV-TAC")
+        ' The rest of the load, which the licence check ended: the fields' defaults and the tiles.
         Llama(Panta, "Scr_Init", True, False)
         Llama(Panta, "TpvTac_Inicio")
-        Panta.Procesa_Funcion("(FUN-TPV-TACFUN=FAMACT|7)")
+        Espera_Activa(Panta)
+        Dim Teselas = Campo(Of TabControl)(Panta, "Tab").TabPages(0).Controls.OfType(Of PictureBox)()
+        Dim Familia As PictureBox = Teselas.Single(Function(P) P.Name = "FAM02")
+        Dim Punto As Drawing.Point = Familia.PointToScreen(New Drawing.Point(Familia.Width - 10, Familia.Height - 10))
+        Using Pantallazo As New Drawing.Bitmap(1, 1), Lienzo As Drawing.Graphics = Drawing.Graphics.FromImage(Pantallazo)
+            Lienzo.CopyFromScreen(Punto, Drawing.Point.Empty, Pantallazo.Size)
+            Assert.Equal(Drawing.Color.White.ToArgb, Pantallazo.GetPixel(0, 0).ToArgb)
+        End Using
 
-        Dim Dibujos = Campo(Of TabControl)(Panta, "Tab").TabPages(0).Controls.OfType(Of PictureBox).Where(Function(P) P.Name.StartsWith("ART")).ToList()
-        Assert.Equal(5, Dibujos.Count)
-        Assert.All(Dibujos, Sub(P) Assert.True(P.Visible AndAlso P.Image IsNot Nothing))
+        Using Usuario As New Contestador()
+            Llama(Panta, "Boton_Click", Panta.Boton("USU01"), EventArgs.Empty)
+            Llama(Panta, "PictureBox_Click", Familia, EventArgs.Empty)
+            Dim Articulos = Teselas.Where(Function(P) P.Name.StartsWith("ART0000007")).ToList()
+            Assert.Equal(5, Articulos.Count)
+            Assert.All(Articulos, Sub(P) Assert.True(P.Visible AndAlso P.Image IsNot Nothing))
+            Assert.False(Teselas.Single(Function(P) P.Name.StartsWith("ART0000001")).Visible)
+            Llama(Panta, "PictureBox_Click", Articulos(0), EventArgs.Empty)
+            Assert.Empty(Usuario.Avisos)
+        End Using
+        Dim Ticket As DataRow = Lee("OKAYCON", "SELECT NUMCAC, EMPCAC FROM CAC WHERE DOCCAC = 'TIC'").Rows.Cast(Of DataRow).Single()
+        Assert.Equal("ADMIN", Trim(Ticket("EMPCAC")))
+        Dim Linea As DataRow = Lee("OKAYCON", "SELECT CODDAC, PREDAC FROM DAC WHERE CDCDAC = " & Ticket("NUMCAC")).Rows.Cast(Of DataRow).Single()
+        Assert.Equal("A0101", Trim(Linea("CODDAC")))
+        Assert.Equal(1.5, CDbl(Linea("PREDAC")))
+        Assert.Equal(CInt(Ticket("NUMCAC")), CInt(Panta.TextoText("NUMCAC")))
+        Assert.Equal(1, Campo(Of DataSet())(Panta, "GridDs")(Panta.Gi("DAC")).Tables(0).Rows.Count)
     End Sub
 
     ''' <summary>
