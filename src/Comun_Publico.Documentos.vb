@@ -733,7 +733,7 @@ Partial Module Comun_Publico
 
     ' Splits production order Doc-Tip-Num so that each order makes Unidades of its product: every
     ' product line (DF1) above that keeps Unidades, and the rest goes, Unidades at a time, to new
-    ' orders of the same kind (numbered after the last one), copies of its header that name it as
+    ' orders of the same kind (numbered by the production orders' counter), copies of its header that name it as
     ' the order they come from (DO2-TI2-CD2-LI2), the weight shared in proportion. Each order
     ' touched loads its materials again (unless Par DF1DF2 is "X") and is costed.
     Public Sub Desdobla_Cfa(ByVal Doc As String, ByVal Tip As String, ByVal Num As Double, ByVal Unidades As Double)
@@ -752,7 +752,8 @@ Partial Module Comun_Publico
             Do While Cantidad > 0
                 Dim Parte As Double = Math.Min(Unidades, Cantidad)
                 Dim Nueva As DataRow = Datos.Copy_Row(Cfa, "CFA", "CFA")
-                Nueva("NUMCFA") = 1 + Valor(Datos.Sel_Parametros("SELECT MAX(NUMCFA) FROM CFA WHERE DOCCFA = @P0 AND TIPCFA = @P1", Doc, Tip).Tables(0).Rows(0)(0))
+                Nueva("NUMCFA") = Numero_Cfa(Doc, Tip)
+                If Nueva("NUMCFA") = 0 Then Exit Sub
                 Pon(Nueva, "DO2CFA", Doc)
                 Pon(Nueva, "TI2CFA", Tip)
                 Pon(Nueva, "CD2CFA", Num)
@@ -792,6 +793,17 @@ Partial Module Comun_Publico
         Next
     End Sub
 
+    ' The next number of the production orders' counter (96) that no order Doc-Tip has; 0 when
+    ' the counter gives none.
+    Private Function Numero_Cfa(ByVal Doc As Object, ByVal Tip As Object) As Long
+        Dim Sin_Numero As Boolean
+        Dim Numero As Long
+        Do
+            Numero = Contador_Acu(Sin_Numero, "", "G", 96)
+        Loop While Not Sin_Numero AndAlso Datos.Existe_Cfa(Doc, Tip, Numero)
+        Return Numero
+    End Function
+
     ' One production order (type FABTIPORD) for what was sold between the two dates of the
     ' articles that have a production bill (CES): a product line per article with the units and
     ' weight sold, its materials loaded and costed.
@@ -801,17 +813,12 @@ Partial Module Comun_Publico
                                                       "WHERE FECCAC >= @P0 AND FECCAC <= @P1 AND ESTCAC <> 'X' AND CODDAC IN (SELECT ARTCES FROM CES) GROUP BY CODDAC",
                                                       CDate(Fecha_Inicial).Date, CDate(Fecha_Final).Date)
         If Vendido.Tables(0).Rows.Count = 0 Then Exit Sub
-        Dim Sin_Numero As Boolean
         Dim Cfa As DataRow = Datos.New_row("CFA")
         If Cfa Is Nothing Then Exit Sub
         Cfa("DOCCFA") = Par("FABTIPORD")
         Cfa("TIPCFA") = "0"
-        Cfa("NUMCFA") = Contador_Acu(Sin_Numero, "", "G", 96)
-        If Sin_Numero Then Exit Sub
-        Do While Datos.Existe_Cfa(Cfa("DOCCFA"), Cfa("TIPCFA"), Cfa("NUMCFA"))
-            Cfa("NUMCFA") = Contador_Acu(Sin_Numero, "", "G", 96)
-            If Sin_Numero Then Exit Sub
-        Loop
+        Cfa("NUMCFA") = Numero_Cfa(Cfa("DOCCFA"), Cfa("TIPCFA"))
+        If Cfa("NUMCFA") = 0 Then Exit Sub
         Cfa("ESTCFA") = "P"
         Cfa("FECCFA") = CDate(Fecha_Final).Date
         Pon(Cfa, "HORCFA", Valor_00(Version7.Dato_Especial("!HORA", "", "", True)))
