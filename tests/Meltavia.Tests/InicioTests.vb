@@ -35,6 +35,8 @@ Public Class InicioTests
     ''' folder with SOFYSSQL.TXT (plain password) and CONFIG.TXT listing it.</summary>
     Public Sub New()
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
+        ' The installed program's screen catalog, which the login loads.
+        Prepara_Config()
         Ejecuta("master", "RESTORE DATABASE INICIO FROM DISK = '" & IO.Path.GetTempFileName() & "' WITH REPLACE")
         For Each Sentencia As String In {
             "CREATE TABLE VERSION (VER CHAR(10))", "INSERT INTO VERSION (VER) VALUES ('7.1181')",
@@ -65,6 +67,7 @@ Public Class InicioTests
         Glo_MainEmpresa = ""
         Iniciando7 = False
         Config_Sql = True
+        Config_ConnSql = ""
         Haz_Susti_Tablas = False
         Control = False
         Avisa_Error = True

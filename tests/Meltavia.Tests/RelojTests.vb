@@ -42,32 +42,22 @@ Public Class RelojTests
 
     ''' <summary>
     ''' CONFIG with this part's screens, the company
-    ''' catalog RELOJ with the tables the jobs read as the upgrade steps leave them, and the state a
+    ''' catalog RELOJ restored from the company template with a second user, and the state a
     ''' login into it as ADMIN leaves (its keyboard map loaded).
     ''' </summary>
     Public Sub New()
         Prepara_Config()
         If Not Preparado Then
-            Ejecuta("master", "CREATE DATABASE RELOJ")
-            Ejecuta("RELOJ", "CREATE TABLE USU (CODUSU VARCHAR(10) PRIMARY KEY, PASUSU VARCHAR(20), INVUSU CHAR(1))")
-            Ejecuta("RELOJ", "CREATE TABLE PAR (USUPAR VARCHAR(10), CODPAR VARCHAR(10), VALPAR VARCHAR(100))")
-            Ejecuta("RELOJ", "CREATE TABLE CFGPRE (USUCFGPRE CHAR(8), CLACFGPRE CHAR(35), VALCFGPRE VARCHAR(4000))")
-            Ejecuta("RELOJ", "CREATE TABLE CLI (CODCLI INT PRIMARY KEY, NOMCLI VARCHAR(40), POBCLI VARCHAR(30), TELCLI VARCHAR(15))")
-            Ejecuta("RELOJ", "CREATE TABLE CFGTAR (USUCFGTAR CHAR(10), NOMCFGTAR CHAR(35), ACCCFGTAR TEXT, SEMCFGTAR CHAR(1), FEICFGTAR DATE, FEFCFGTAR DATE, " &
-                             "CONCFGTAR DECIMAL(18,0), DIACFGTAR INT, FULCFGTAR DATE, ACTCFGTAR CHAR(1), PRGCFGTAR TEXT, HULCFGTAR DECIMAL(19,6), HFICFGTAR DECIMAL(19,6), " &
-                             "HINCFGTAR DECIMAL(19,6), CADCFGTAR DECIMAL(19,6), DESCFGTAR VARCHAR(150))")
-            Ejecuta("RELOJ", "CREATE TABLE CFGSEM (CODCFGSEM CHAR(10), DESCFGSEM CHAR(60), CONCFGSEM TEXT, AMACFGSEM DECIMAL(19,6), ROJCFGSEM DECIMAL(19,6), ACCCFGSEM TEXT, MENCFGSEM CHAR(250))")
-            Ejecuta("RELOJ", "CREATE TABLE CTS (CODCTS DECIMAL(19,6), ACCCTS CHAR(15), USUCTS CHAR(8), HORCTS CHAR(25), TXTCTS CHAR(250))")
-            Ejecuta("RELOJ", "CREATE TABLE POB (CPTPOB VARCHAR(200), ESTPOB CHAR(1), FEEPOB DATETIME, TE1POB VARCHAR(200), TE2POB VARCHAR(200), TE3POB VARCHAR(200), USUPOB CHAR(10))")
-            Ejecuta("RELOJ", "CREATE TABLE VCLI (CLIVCLI INT NOT NULL, LINVCLI SMALLINT NOT NULL, FECVCLI DATETIME NOT NULL, HORVCLI DECIMAL(19,6) NOT NULL, OBSVCLI TEXT, PRIMARY KEY (CLIVCLI, LINVCLI))")
-            Ejecuta("RELOJ", "INSERT INTO USU (CODUSU, PASUSU, INVUSU) VALUES ('ADMIN', 'ADMIN', 'N')")
+            Ejecuta("master", "RESTORE DATABASE RELOJ FROM DISK = '" & Fichero_Programa("VACIA12.bak") & "' WITH REPLACE")
             Ejecuta("RELOJ", "INSERT INTO USU (CODUSU, PASUSU, INVUSU) VALUES ('1234', '1234', 'N')")
             IO.Directory.CreateDirectory(Carpeta)
             Preparado = True
         End If
-        For Each Tabla As String In {"CLI", "CFGTAR", "CFGSEM", "CTS", "POB", "PAR", "VCLI"}
+        For Each Tabla As String In {"CLI", "CFGTAR", "CTS", "POB", "VCLI"}
             Ejecuta("RELOJ", "DELETE FROM " & Tabla)
         Next
+        Ejecuta("RELOJ", "DELETE FROM PAR WHERE CODPAR = 'TECTAC'")
+        Ejecuta("RELOJ", "DELETE FROM CFGSEM WHERE CODCFGSEM = 'CLIENTES'")
         Ejecuta("RELOJ", "INSERT INTO CLI (CODCLI, NOMCLI, POBCLI) VALUES (1, 'CLIENTE UNO', 'LUGO')")
         Ejecuta("RELOJ", "INSERT INTO CLI (CODCLI, NOMCLI, POBCLI) VALUES (2, 'CLIENTE DOS', 'SORIA')")
         ' The program runs in Spanish (start.sh: LANG=es_ES.UTF-8): dd/MM/yyyy dates.
@@ -228,18 +218,25 @@ Public Class RelojTests
         Panta.Boton("HER-IM1").Enabled = True
         Tecla(Panta, Keys.I Or Keys.Control)
         Dim Ficha As String = IO.Directory.GetFiles(Listados, "CLI_010_*.CSV").Single()
-        Assert.Equal({"CODCLI;NOMCLI;POBCLI;TELCLI", "2;CLIENTE DOS;SORIA;"}, IO.File.ReadAllLines(Ficha))
+        Assert.Equal({"2;CLIENTE DOS;SORIA"}, Clientes(Ficha))
 
         Panta.Boton("HER-IMP").Enabled = True
         Tecla(Panta, Keys.P Or Keys.Control)
         Panta.Texto("POBCLI").Text = "LUGO"
         Pulsa(Panta, "HER-ACE")
         Dim Listado As String = IO.Directory.GetFiles(Listados, "CLI_*.CSV").Single(Function(F) Not F.Contains("_010_"))
-        Assert.Equal({"CODCLI;NOMCLI;POBCLI;TELCLI", "1;CLIENTE UNO;LUGO;"}, IO.File.ReadAllLines(Listado))
+        Assert.Equal({"1;CLIENTE UNO;LUGO"}, Clientes(Listado))
 
         Panta.Procesa_Funcion("(FUN-IMPRIMELIS=CLI_020.RPT|(FUN-CONSTRUYE-=S|CODCLI|2:9|N)|)")
-        Assert.Equal("2;CLIENTE DOS;SORIA;", IO.File.ReadAllLines(IO.Directory.GetFiles(Listados, "CLI_020_*.CSV").Single())(1))
+        Assert.Equal({"2;CLIENTE DOS;SORIA"}, Clientes(IO.Directory.GetFiles(Listados, "CLI_020_*.CSV").Single()))
     End Sub
+
+    ''' <summary>The code, name and town of each customer a report wrote.</summary>
+    Private Shared Function Clientes(ByVal Fichero As String) As String()
+        Dim Lineas As String() = IO.File.ReadAllLines(Fichero)
+        Dim Cabecera As String() = Lineas(0).Split(";"c)
+        Return Lineas.Skip(1).Select(Function(L) String.Join(";", {"CODCLI", "NOMCLI", "POBCLI"}.Select(Function(C) Trim(L.Split(";"c)(Array.IndexOf(Cabecera, C)))))).ToArray()
+    End Function
 
     ''' <summary>A task of CFGTAR for the user, active, due now: every weekday of a range that holds
     ''' today, all day, every minute, last run yesterday.</summary>
@@ -404,7 +401,8 @@ Public Class RelojTests
     <InlineData(2, 5, "ama")>
     <InlineData(1, 2, "roj")>
     Public Sub Los_Semaforos_Muestran_Su_Luz(ByVal Ambar As Integer, ByVal Rojo As Integer, ByVal Luz As String)
-        Ejecuta("RELOJ", "INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'SEM01', 'CLIENTES')")
+        Ejecuta("RELOJ", "UPDATE PAR SET VALPAR = 'CLIENTES' WHERE CODPAR = 'SEM01'")
+        Ejecuta("RELOJ", "UPDATE PAR SET VALPAR = '' WHERE CODPAR = 'SEM02'")
         Ejecuta("RELOJ", "INSERT INTO CFGSEM (CODCFGSEM, DESCFGSEM, CONCFGSEM, AMACFGSEM, ROJCFGSEM, ACCCFGSEM, MENCFGSEM) VALUES " &
                          "('CLIENTES', 'Clientes de alta', 'SELECT COUNT(*) FROM CLI', " & Ambar & ", " & Rojo & ", '(FUN-ABRE-PANTA=M-CLI)', 'Clientes')")
         Get_Par(True)
@@ -540,7 +538,7 @@ Public Class RelojTests
     <Fact>
     Public Sub El_Calendario_De_Visitas_Muestra_El_Dia_Elegido()
         For Each Visita As String In {"1, 1, '15/01/2024', 9.3", "2, 1, '15/01/2024', 11", "1, 2, '20/01/2024', 10", "2, 2, '03/02/2024', 10"}
-            Ejecuta("RELOJ", "INSERT INTO VCLI (CLIVCLI, LINVCLI, FECVCLI, HORVCLI) VALUES (" & Visita & ")")
+            Ejecuta("RELOJ", "INSERT INTO VCLI (CLIVCLI, LINVCLI, FECVCLI, HORVCLI, ASIVCLI, ARTVCLI, CANVCLI, DT1VCLI, IMPVCLI, TOTVCLI) VALUES (" & Visita & ", 'N', '', 0, 0, 0, 0)")
         Next
         Dim Panta As FR_MANT = Abre("M-CLI-OFTA")
         Using Usuario As New Contestador
@@ -553,13 +551,13 @@ Public Class RelojTests
 
         Mes.SetDate(New Date(2024, 1, 15))
         Assert.Equal({"15/01/2024 2", "20/01/2024 1"}, Lista("CAL").Rows.Cast(Of DataRow).Select(Function(F) Format(F("FECCAL"), "dd/MM/yyyy") & " " & F("TOTVIS")))
-        Assert.Equal({"9.3 CLIENTE UNO", "11 CLIENTE DOS"}, Lista("VCLITOT").Rows.Cast(Of DataRow).Select(Function(F) Str(CDbl(F("HORVCLI"))).Trim & " " & F("NOMCLI")))
+        Assert.Equal({"9.3 CLIENTE UNO", "11 CLIENTE DOS"}, Lista("VCLITOT").Rows.Cast(Of DataRow).Select(Function(F) Str(CDbl(F("HORVCLI"))).Trim & " " & Trim(F("NOMCLI"))))
 
         Panta.Boton("HER-GRA").Enabled = True
         Panta.Procesa_Funcion("(FUN-AÑADELINEA=VCLI)")
         Mes.SetDate(New Date(2024, 2, 3))
         Assert.Equal("03/02/2024", Panta.TextoText("FECVCLI"))
-        Assert.Equal({"10 CLIENTE DOS"}, Lista("VCLITOT").Rows.Cast(Of DataRow).Select(Function(F) Str(CDbl(F("HORVCLI"))).Trim & " " & F("NOMCLI")))
+        Assert.Equal({"10 CLIENTE DOS"}, Lista("VCLITOT").Rows.Cast(Of DataRow).Select(Function(F) Str(CDbl(F("HORVCLI"))).Trim & " " & Trim(F("NOMCLI"))))
     End Sub
 
 End Class
