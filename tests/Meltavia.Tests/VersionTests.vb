@@ -14,6 +14,8 @@ Public Class VersionTests
     Public Sub New()
         ' The program runs with the Spanish settings (dd/MM/yyyy dates).
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
+        ' The installed program's screen catalog, which some steps add list columns to.
+        Prepara_Config()
     End Sub
 
     Private Shared Function Plantilla() As String
