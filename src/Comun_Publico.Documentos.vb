@@ -262,7 +262,8 @@ Partial Module Comun_Publico
         Pon(Fila, "TOT" & Cab, Math.Round(Total + Otros, 2, MidpointRounding.AwayFromZero))
     End Sub
 
-    Private Sub Pon(Fila As DataRow, Columna As String, Dato As Object)
+    ' Sets a column of a row when the row's table has it.
+    Friend Sub Pon(Fila As DataRow, Columna As String, Dato As Object)
         If Fila.Table.Columns.Contains(Columna) Then Fila(Columna) = Dato
     End Sub
 

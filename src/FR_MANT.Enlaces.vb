@@ -205,13 +205,13 @@ Partial Public Class FR_MANT
                 Factura("NUM" & Cdc_fin) = Numero
                 Factura("FEC" & Cdc_fin) = CDate(Fecha)
                 Factura("EST" & Cdc_fin) = "P"
-                Pon_Columna(Factura, "HOR" & Cdc_fin, Hora())
-                Pon_Columna(Factura, "EMP" & Cdc_fin, Glo_Usu)
-                Pon_Columna(Factura, "VD0" & Cdc_fin, Origen("DOC" & Cdc_ini))
-                Pon_Columna(Factura, "VD1" & Cdc_fin, Origen("TIP" & Cdc_ini))
-                Pon_Columna(Factura, "VD2" & Cdc_fin, Origen("NUM" & Cdc_ini))
+                Pon(Factura, "HOR" & Cdc_fin, Hora())
+                Pon(Factura, "EMP" & Cdc_fin, Glo_Usu)
+                Pon(Factura, "VD0" & Cdc_fin, Origen("DOC" & Cdc_ini))
+                Pon(Factura, "VD1" & Cdc_fin, Origen("TIP" & Cdc_ini))
+                Pon(Factura, "VD2" & Cdc_fin, Origen("NUM" & Cdc_ini))
                 For Each Columna As String In {"VA0", "VA1", "VA2", "VA3"}
-                    Pon_Columna(Factura, Columna & Cdc_fin, DBNull.Value)
+                    Pon(Factura, Columna & Cdc_fin, DBNull.Value)
                 Next
                 Graba(Cdc_fin, Factura, "A", "", Grabado)
                 If Not Grabado Then Exit For
@@ -222,8 +222,7 @@ Partial Public Class FR_MANT
             End If
 
             ' The lines, after the last one the document has.
-            Lin = Valor(Sel_Parametros("SELECT MAX(LIN" & Ddc_fin & ") FROM " & Ddc_fin & " WHERE DOC" & Ddc_fin & " = @P0 AND TIP" & Ddc_fin & " = @P1 AND " & Cdc & Ddc_fin & " = @P2",
-                                       Factura("DOC" & Cdc_fin), Factura("TIP" & Cdc_fin), Factura("NUM" & Cdc_fin)).Tables(0).Rows(0)(0))
+            Lin = Ultima_Linea(Ddc_fin, Cdc, Factura("DOC" & Cdc_fin), Factura("TIP" & Cdc_fin), Factura("NUM" & Cdc_fin))
             Lineas = Sel_Parametros("SELECT * FROM " & Ddc_ini & " WHERE DOC" & Ddc_ini & " = @P0 AND TIP" & Ddc_ini & " = @P1 AND " & Cdc & Ddc_ini & " = @P2 ORDER BY LIN" & Ddc_ini,
                                     Origen("DOC" & Cdc_ini), Origen("TIP" & Cdc_ini), Origen("NUM" & Cdc_ini))
             For Each Fila As DataRow In Lineas.Tables(0).Rows
@@ -243,11 +242,11 @@ Partial Public Class FR_MANT
                 Lin += 10
                 Linea("LIN" & Ddc_fin) = Lin
                 Linea("CAN" & Ddc_fin) = Can
-                Pon_Columna(Linea, "PES" & Ddc_fin, Pes)
-                Pon_Columna(Linea, "CA1" & Ddc_fin, 0)
-                Pon_Columna(Linea, "PE1" & Ddc_fin, 0)
-                If Parcial And Comm_Par4 <> "" Then Pon_Columna(Linea, "LOT" & Ddc_fin, Comm_Par4)
-                If Parcial And Comm_Par5 <> "" Then Pon_Columna(Linea, "CA2" & Ddc_fin, Valor(Comm_Par5))
+                Pon(Linea, "PES" & Ddc_fin, Pes)
+                Pon(Linea, "CA1" & Ddc_fin, 0)
+                Pon(Linea, "PE1" & Ddc_fin, 0)
+                If Parcial And Comm_Par4 <> "" Then Pon(Linea, "LOT" & Ddc_fin, Comm_Par4)
+                If Parcial And Comm_Par5 <> "" Then Pon(Linea, "CA2" & Ddc_fin, Valor(Comm_Par5))
                 Linea("TOT" & Ddc_fin) = Total_Linea(Linea, Ddc_fin)
                 Inserta(Ddc_fin, Linea, Error_Alta)
                 If Error_Alta Then Continue For
@@ -315,8 +314,7 @@ Partial Public Class FR_MANT
                 Return 0
             End If
         Next
-        Dim Lin As Double = Valor(Sel_Parametros("SELECT MAX(LIN" & Det2 & ") FROM " & Det2 & " WHERE DOC" & Det2 & " = @P0 AND TIP" & Det2 & " = @P1 AND " & Cdc2 & Det2 & " = @P2",
-                                                 Doc2, Tip2, Valor(Num2)).Tables(0).Rows(0)(0))
+        Dim Lin As Double = Ultima_Linea(Det2, Cdc2, Doc2, Tip2, Valor(Num2))
         For Each Fila As DataRow In Get_Det_All(No_Hay, Doc, Tip, Valor(Num), Eor, "*", False).Tables(0).Rows
             Dim Linea As DataRow = Copy_Row(Fila, Det, Det2)
             Linea("DOC" & Det2) = Doc2
@@ -324,8 +322,8 @@ Partial Public Class FR_MANT
             Linea(Cdc2 & Det2) = Valor(Num2)
             Lin += 10
             Linea("LIN" & Det2) = Lin
-            Pon_Columna(Linea, "CA1" & Det2, 0)
-            Pon_Columna(Linea, "PE1" & Det2, 0)
+            Pon(Linea, "CA1" & Det2, 0)
+            Pon(Linea, "PE1" & Det2, 0)
             Inserta(Det2, Linea, Error_Alta)
             If Not Error_Alta Then Copiadas += 1
         Next
@@ -333,9 +331,9 @@ Partial Public Class FR_MANT
         Return Copiadas
     End Function
 
-    ''' <summary>Sets a column of a row when the row's table has it.</summary>
-    Private Sub Pon_Columna(ByVal Fila As DataRow, ByVal Columna As String, ByVal Dato As Object)
-        If Fila.Table.Columns.Contains(Columna) Then Fila(Columna) = Dato
-    End Sub
+    ''' <summary>The last line of document Doc-Tip-Num in detail table Det (0 with none); Cdc names its number column.</summary>
+    Private Function Ultima_Linea(ByVal Det As String, ByVal Cdc As String, ByVal Doc As Object, ByVal Tip As Object, ByVal Num As Object) As Double
+        Return Valor(Sel_Parametros("SELECT MAX(LIN" & Det & ") FROM " & Det & " WHERE DOC" & Det & " = @P0 AND TIP" & Det & " = @P1 AND " & Cdc & Det & " = @P2", Doc, Tip, Num).Tables(0).Rows(0)(0))
+    End Function
 
 End Class

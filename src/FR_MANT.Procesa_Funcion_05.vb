@@ -361,7 +361,7 @@ Partial Public Class FR_MANT
         Linea("DOCDAC") = Doc
         Linea("TIPDAC") = Tip
         Linea("CDCDAC") = Num
-        Linea("LINDAC") = 10 + Valor(Datos.Sel_Parametros("SELECT MAX(LINDAC) FROM DAC WHERE DOCDAC = @P0 AND TIPDAC = @P1 AND CDCDAC = @P2", Doc, Tip, Num).Tables(0).Rows(0)(0))
+        Linea("LINDAC") = 10 + Ultima_Linea("DAC", "CDC", Doc, Tip, Num)
         Linea("CODDAC") = TextoText("CODDAC")
         Linea("DESDAC") = Mid(TextoText("DESDAC"), 1, 65)
         Linea("CANDAC") = IIf(Existe_Texto("CANDAC") AndAlso Valor(TextoText("CANDAC")) <> 0, Valor(TextoText("CANDAC")), 1)
