@@ -322,7 +322,10 @@ Partial Public Class FR_MANT
 				Exit Function
 			End If
 
-			RsDestino_Busca_Campos = Sel("SELECT * FROM " & MTablaDestFin & " WHERE 1=0")
+			' An FTP destination is a file (sent below), not a table to look up.
+			If InStr(Cadena(If(Reana, RsDescripcion.Tables(0).Rows(0).Item("SA1CFGTRA"), MDestino)), "FTP|") = 0 Then
+				RsDestino_Busca_Campos = Sel("SELECT * FROM " & MTablaDestFin & " WHERE 1=0")
+			End If
 
 			Usa_Conexion = CnWms
 

@@ -108,7 +108,8 @@ Public Class Negocio2Tests
     ''' <summary>J45: the action PROCESATRA runs the company's transfer of that code (CFGTRA) for
     ''' the administrator the login marked: its start instructions on this company, then the rows
     ''' its source query reads in another company under the action's condition, saved into its
-    ''' table here; a code with no transfer gets the code's notice and NO.</summary>
+    ''' table here; a code with no transfer gets the code's notice and NO. J48: a transfer to an
+    ''' FTP file writes the rows into the file it sends, with no error box.</summary>
     <Fact>
     Public Sub J45_Traspaso_Desde_Otra_Empresa()
         Otra_Empresa()
@@ -119,7 +120,18 @@ Public Class Negocio2Tests
             Assert.Equal("SI", Panta.Procesa_Funcion("(FUN-PROCESATRA=CLI-OTRA|CODCLI > 7)"))
             Assert.Equal("NO", Panta.Procesa_Funcion("(FUN-PROCESATRA=NO-EXISTE|)"))
             Assert.Contains("Código trasvase NO-EXISTE no encontrado", Dialogos.Avisos)
+            ' The file's path is upper-cased, as the program reads it; errors are shown, as in a
+            ' user's session. The screen is not loaded: IdPantalla 0.
+            Forms(0).Panta = Panta
+            Directory.CreateDirectory("/MELTAVIA_PRUEBAS")
+            Ejecutando_Tarea = False
+            Avisa_Error = True
+            E("INSERT INTO CFGTRA (CODCFGTRA, EN2CFGTRA, EN3CFGTRA, SA1CFGTRA, SA2CFGTRA, SA3CFGTRA) VALUES ('CLI-FTP', 'CLI', 'CODCLI', 'FTP|', '/MELTAVIA_PRUEBAS\CLI.TXT', 'CODCLI,NOMCLI')")
+            Panta.Procesa_Funcion("(FUN-PROCESATRA=CLI-FTP|CODCLI = 1)")
+            Assert.DoesNotContain(Dialogos.Avisos, Function(A) A.Contains("1=0"))
         End Using
+        Assert.Equal({"CODCLI" & vbTab & "NOMCLI", "1" & vbTab & "ANTES"}, File.ReadAllLines("/MELTAVIA_PRUEBAS/CLI.TXT"))
+        File.Delete("/MELTAVIA_PRUEBAS/CLI.TXT")
         Assert.Equal("OCHO", Trim(CStr(E("SELECT NOMCLI FROM CLI WHERE CODCLI = 8"))))
         Assert.Equal(0, CInt(E("SELECT COUNT(*) FROM CLI WHERE CODCLI = 7")))
         Assert.Equal("ANTES", Trim(CStr(E("SELECT NOMCLI FROM CLI WHERE CODCLI = 1"))))
