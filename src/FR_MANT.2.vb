@@ -1017,6 +1017,9 @@ Partial Public Class FR_MANT
             Activa_Calculos()
             If Pantalla = "M-CLI-OFTA" Then
                 Cal = New MonthCalendar
+                ' The screen's font, as U-CAL's calendar has: the tab page's (RESTAMPES, 10 by
+                ' default) leaves the calendar under Mono without its day numbers.
+                Cal.Font = Me.Font
                 Cal.Location = New System.Drawing.Point(Resolu(CStr(780), "X", PantaOriginalX, PantaOriginalY, "CALENDARLOCATION"), Resolu(0, "Y", PantaOriginalX, PantaOriginalY, "CALENDARLOCATION"))
                 AddHandler Cal.DateChanged, AddressOf Calendario_FechaCambiada
                 AddHandler Cal.MouseDown, AddressOf Calendario_MouseDown

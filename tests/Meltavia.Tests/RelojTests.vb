@@ -131,6 +131,11 @@ Public Class RelojTests
         Panta.Procesa_Acciones("(BOT-" & Nombre & ")")
     End Sub
 
+    ''' <summary>The screen's status lines leave every button of the screen clear to be clicked.</summary>
+    Private Shared Sub Botones_Libres(ByVal Panta As FR_MANT)
+        Assert.Empty(Panta.Controls.OfType(Of Button).Where(Function(B) B.Bounds.IntersectsWith(Panta.Msg1.Bounds) OrElse B.Bounds.IntersectsWith(Panta.Msg2.Bounds)).Select(Function(B) B.Text))
+    End Sub
+
     ''' <summary>
     ''' J26: the keyboard map. FUN-CARGATECLA gives keys actions in the screen's own copy of the
     ''' login's map (Teclado); a key pressed alone or with Ctrl runs its own, and the login's map
@@ -351,6 +356,7 @@ Public Class RelojTests
         Carga_Tareas()
         Ultima_Tarea = "OTRA" : Ultima_Fecha_Tarea = Today : Ultima_Hora_Tarea = 9.05 : Num_Tareas = 3
         Dim Panta As FR_MANT = Abre("U-M_TAREAS")
+        Botones_Libres(Panta)
         Tic(Panta)
 
         Assert.Equal(0, Lee("RELOJ", "SELECT * FROM CTS").Rows.Count)
@@ -367,6 +373,7 @@ Public Class RelojTests
     <Fact>
     Public Sub El_Calendario_Devuelve_La_Fecha_Elegida()
         Dim Mensajes As FR_MANT = Abre("M-POB")
+        Botones_Libres(Mensajes)
         Using Usuario As New Contestador
             Mensajes.Procesa_Acciones("(FUN-PREP-ENVIO=M-POB|U-CAL|0|FEEPOB|FECHA)(FUN-ABRE-PANTA=U-CAL)")
         End Using
@@ -532,8 +539,10 @@ Public Class RelojTests
     End Sub
 
     ''' <summary>
-    ''' The customers' visit calendar (M-CLI-OFTA): a day picked reads again the month's days with
-    ''' visits and that day's visits, and a visit line being added takes the day.
+    ''' The customers' visit calendar (M-CLI-OFTA): its buttons clear of the status lines and its days
+    ''' drawn on screen; a day picked reads again the month's days with visits and that day's visits;
+    ''' a visit line being added takes the day, Enter on its hour saves it with the next line number,
+    ''' and the day then lists it; the customer's name (CHAR(50)) saves untruncated.
     ''' </summary>
     <Fact>
     Public Sub El_Calendario_De_Visitas_Muestra_El_Dia_Elegido()
@@ -541,12 +550,23 @@ Public Class RelojTests
             Ejecuta("RELOJ", "INSERT INTO VCLI (CLIVCLI, LINVCLI, FECVCLI, HORVCLI, ASIVCLI, ARTVCLI, CANVCLI, DT1VCLI, IMPVCLI, TOTVCLI) VALUES (" & Visita & ", 'N', '', 0, 0, 0, 0)")
         Next
         Dim Panta As FR_MANT = Abre("M-CLI-OFTA")
+        Botones_Libres(Panta)
         Using Usuario As New Contestador
-            Campo(Of TabControl)(Panta, "Tab").SelectedIndex = 12
             Pulsa(Panta, "HER-BUS")
             Pulsa(Panta, "HER-ACE")
+            Pulsa(Panta, "HER-MOD")
+            Pulsa(Panta, "HER-GRA")
+            Assert.DoesNotContain(Usuario.Avisos, Function(A) A.Contains("truncado"))
         End Using
         Dim Mes As MonthCalendar = Campo(Of MonthCalendar)(Panta, "Cal")
+        Panta.Show()
+        Campo(Of TabControl)(Panta, "Tab").SelectedIndex = 12
+        Espera_Activa(Panta)
+        Mes.Refresh()
+        Using Dias As New Drawing.Bitmap(Mes.Width, Mes.Height \ 2), G As Drawing.Graphics = Drawing.Graphics.FromImage(Dias)
+            G.CopyFromScreen(Mes.PointToScreen(New Drawing.Point(0, Mes.Height \ 3)), Drawing.Point.Empty, Dias.Size)
+            Assert.True(Enumerable.Range(0, Dias.Width * Dias.Height).Any(Function(I) Dias.GetPixel(I Mod Dias.Width, I \ Dias.Width).GetBrightness() < 0.3), "the calendar's days are not drawn")
+        End Using
         Dim Lista = Function(Nombre As String) Campo(Of DataSet())(Panta, "GridDs")(CInt(Campo(Of Collection)(Panta, "Gi")(Nombre))).Tables(0)
 
         Mes.SetDate(New Date(2024, 1, 15))
@@ -558,6 +578,12 @@ Public Class RelojTests
         Mes.SetDate(New Date(2024, 2, 3))
         Assert.Equal("03/02/2024", Panta.TextoText("FECVCLI"))
         Assert.Equal({"10 CLIENTE DOS"}, Lista("VCLITOT").Rows.Cast(Of DataRow).Select(Function(F) Str(CDbl(F("HORVCLI"))).Trim & " " & Trim(F("NOMCLI"))))
+        Panta.Texto("HORVCLI").Text = "12"
+        Llama(Panta, "GridText_KeyDown", Panta.Texto("HORVCLI"), New KeyEventArgs(Keys.Enter))
+        Assert.Equal("3 03/02/2024 12", String.Join(" ", Lee("RELOJ", "SELECT LINVCLI, FECVCLI, HORVCLI FROM VCLI WHERE CLIVCLI = 1 AND LINVCLI > 2").Rows(0).ItemArray.Select(Function(V) If(TypeOf V Is Date, Format(V, "dd/MM/yyyy"), CDbl(V).ToString()))))
+        Mes.SetDate(New Date(2024, 2, 4))
+        Mes.SetDate(New Date(2024, 2, 3))
+        Assert.Equal({"10 CLIENTE DOS", "12 CLIENTE UNO"}, Lista("VCLITOT").Rows.Cast(Of DataRow).Select(Function(F) Str(CDbl(F("HORVCLI"))).Trim & " " & Trim(F("NOMCLI"))))
     End Sub
 
 End Class
