@@ -4,9 +4,9 @@ Imports System.Reflection
 ''' <summary>
 ''' The action names that the program's own code sends (ENLACE-C-A, DESDOB-CFA, LINDPCFRUT, TAC-LINDAC,
 ''' TPV-FR-PRE, RECALC-PRE, COMPROBAR-, DESACTIVAR) or that the designer's catalogue documents
-''' (COPIAR-DOC, COPIAR-ESC, COPIAR-TAR, MEDIDA-DES, REC-SALDOS), each pressed from a button of the
-''' test screen U-PRU-FUN, whose CONFIG rows the set-up writes, on company FUNCIONES restored from the
-''' company template. The buttons are pressed behind the licence check, as AccionesTests does.
+''' (COPIAR-DOC, COPIAR-ESC, COPIAR-TAR, MEDIDA-DES, REC-SALDOS, GRAB-REGIS), each pressed from a
+''' button of the test screen U-PRU-FUN, whose CONFIG rows the set-up writes, on company FUNCIONES
+''' restored from the company template. The buttons are pressed behind the licence check, as AccionesTests does.
 ''' </summary>
 Public Class FuncionesTests
     Implements IDisposable
@@ -40,7 +40,8 @@ Public Class FuncionesTests
         {"LINDAC", "(FUN-TAC-LINDAC=)"},
         {"DESACT", "(FUN-DESACTIVAR=)"},
         {"COMPRUEBA", "(FUN-COMPROBAR-=)"},
-        {"MAL", "(FUN-ENLACE-CA=CPC|PED)"}}
+        {"MAL", "(FUN-ENLACE-CA=CPC|PED)"},
+        {"APUNTE", "(FUN-GRAB-REGIS=DAS;TIPDAS|ASIDAS|LINDAS|CUEDAS|COADAS|IMPDAS|FECDAS;;1|1|2|7|H|25|(FUN-CALC-FECHA=!HOY|-|10))"}}
 
     ''' <summary>The 35 fields of an ENLACE-C-A as the program's callers write it: source, target, the
     ''' numbers, link kind E, the date of today, the partial line, its units and target, the selection.</summary>
@@ -297,6 +298,7 @@ Public Class FuncionesTests
     ''' RECALC-PRE, as the BRALETRO-RECPRE task sends it, works the ledger's months of the last 360
     ''' days out again from the journal, and leaves an older month as it was (without its S it does
     ''' nothing); REC-SALDOS works out the whole journal. Both log the run for the reminder at login.
+    ''' A line GRAB-REGIS writes without PUNDAS takes the template's default N.
     ''' </summary>
     <Fact>
     Public Sub Los_Saldos_Se_Rehacen_Desde_El_Diario()
@@ -304,13 +306,14 @@ Public Class FuncionesTests
         Uno("INSERT INTO MAE (CLVMAE, NOMMAE) VALUES ('7', 'VENTAS')")
         Uno("INSERT INTO CAS (TIPCAS, ASICAS, FECCAS) VALUES ('1', 1, '" & Format(Reciente, "dd/MM/yyyy") & "')")
         Uno("INSERT INTO CAS (TIPCAS, ASICAS, FECCAS) VALUES ('1', 2, '" & Format(Antigua, "dd/MM/yyyy") & "')")
-        Uno("INSERT INTO DAS (TIPDAS, ASIDAS, LINDAS, CUEDAS, COADAS, IMPDAS, PUNDAS, FECDAS) VALUES ('1', 1, 1, '7', 'H', 100, 0, '" & Format(Reciente, "dd/MM/yyyy") & "')")
-        Uno("INSERT INTO DAS (TIPDAS, ASIDAS, LINDAS, CUEDAS, COADAS, IMPDAS, PUNDAS, FECDAS) VALUES ('1', 1, 2, '7', 'H', 25, 0, '" & Format(Reciente, "dd/MM/yyyy") & "')")
-        Uno("INSERT INTO DAS (TIPDAS, ASIDAS, LINDAS, CUEDAS, COADAS, IMPDAS, PUNDAS, FECDAS) VALUES ('1', 2, 1, '7', 'D', 30, 0, '" & Format(Antigua, "dd/MM/yyyy") & "')")
+        Uno("INSERT INTO DAS (TIPDAS, ASIDAS, LINDAS, CUEDAS, COADAS, IMPDAS, FECDAS) VALUES ('1', 1, 1, '7', 'H', 100, '" & Format(Reciente, "dd/MM/yyyy") & "')")
+        Uno("INSERT INTO DAS (TIPDAS, ASIDAS, LINDAS, CUEDAS, COADAS, IMPDAS, FECDAS) VALUES ('1', 2, 1, '7', 'D', 30, '" & Format(Antigua, "dd/MM/yyyy") & "')")
         Uno("INSERT INTO PRE (ANOPRE, CUEPRE, DEOPRE_" & Format(Antigua.Month, "00") & ") VALUES (" & Antigua.Year & ", '7', 999)")
         Dim Panta As FR_MANT = Abre()
         Dim Haber As String = "SELECT HEOPRE_" & Format(Reciente.Month, "00") & " FROM PRE WHERE CUEPRE = '7' AND ANOPRE = " & Reciente.Year
         Dim Debe As String = "SELECT DEOPRE_" & Format(Antigua.Month, "00") & " FROM PRE WHERE CUEPRE = '7' AND ANOPRE = " & Antigua.Year
+        Pulsa(Panta, "APUNTE")
+        Assert.Equal("N", Uno("SELECT PUNDAS FROM DAS WHERE LINDAS = 2"))
 
         Panta.Procesa_Acciones("(FUN-RECALC-PRE=01/01/2000|!HOY|N|||)")
         Assert.Null(Uno(Haber))
