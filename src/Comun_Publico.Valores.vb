@@ -15,10 +15,11 @@ Partial Module Comun_Publico
         Return RTrim(CStr(Dato))
     End Function
 
-    ''' <summary>A value as text, as it stands; Nothing and DBNull give "".</summary>
+    ''' <summary>A value as text without the blanks and line breaks that end it (the padding of a
+    ''' CHAR column, the line break of a line read whole); Nothing and DBNull give "".</summary>
     Public Function RCadena(ByVal Dato As Object) As String
         If Dato Is Nothing OrElse IsDBNull(Dato) Then Return ""
-        Return CStr(Dato)
+        Return CStr(Dato).TrimEnd(" "c, ControlChars.Cr, ControlChars.Lf)
     End Function
 
     ''' <summary>A value as a number: Nothing, DBNull, blank or non-numeric text give 0; text takes

@@ -152,9 +152,9 @@ Public Class VersionTests
     End Sub
 
     ''' <summary>
-    ''' J5: Crear Empresa offers the server of a company opened before (its SOFYSSQL.TXT as the login
-    ''' rewrites it, password encoded); accepted, it restores the template (through osql) into a new
-    ''' catalog named after the folder asked for, marks it in its PAR (osql's report shows the mark),
+    ''' J5: Crear Empresa offers the server of a company (its SOFYSSQL.TXT as start.sh writes it before
+    ''' any login, plain password and a line break); accepted, it restores the template (through osql)
+    ''' into a new catalog named after the folder asked for, marks it in its PAR (osql's report shows the mark),
     ''' makes the folder with its SOFYSSQL.TXT, the server's password encoded for the new catalog, and
     ''' lists it in CONFIG.TXT.
     ''' </summary>
@@ -178,7 +178,7 @@ Public Class VersionTests
             Environment.SetEnvironmentVariable("PATH", Osql & ":" & Raiz & ":" & Antes.Ruta)
 
             IO.Directory.CreateDirectory(IO.Path.Combine(Raiz, "SOFYSDAT", "OTRA"))
-            IO.File.WriteAllText(IO.Path.Combine(Raiz, "SOFYSDAT", "OTRA", "SOFYSSQL.TXT"), "SQLSERVER|" & Split(Split(Conexion(""), "=")(1), ";")(0) & "|OTRA|sa|" & Mod_Catalogo_Usuario_Password("OTRA", "sa") & vbCrLf)
+            IO.File.WriteAllText(IO.Path.Combine(Raiz, "SOFYSDAT", "OTRA", "SOFYSSQL.TXT"), "SQLSERVER|" & Split(Split(Conexion(""), "=")(1), ";")(0) & "|OTRA|sa|sa" & vbLf)
 
             Dim Inicio As New FR_INICIO
             Using Dialogos As Contestador = Usuario(AppDrive & "\SOFYSDAT\" & Nombre)
