@@ -1,11 +1,13 @@
 ''' <summary>The registry of open screens' states, and the file chooser screens use.</summary>
 Partial Module Version7
 
-    ''' <summary>Records the state of the screen in slot IdPantalla: "-" browsing, "M" adding or modifying, "X" closed.</summary>
+    ''' <summary>Records the state of the screen in slot IdPantalla: "-" browsing, "M" adding or modifying,
+    ''' "X" closed (a closed touch keyboard is no longer the registered one, Glo_PantaTacTec).</summary>
     Public Sub Cambia_Estado_Pantalla(ByVal IdPantalla As Short, ByVal Estado As String)
         If IdPantalla < 1 OrElse IdPantalla > UBound(Forms) Then Exit Sub
         Forms(IdPantalla).Estado = Estado
         If Estado = "X" Then Forms(IdPantalla).Panta = Nothing
+        If Estado = "X" And IdPantalla = Glo_PantaTacTec Then Glo_PantaTacTec = 0
     End Sub
 
     ''' <summary>

@@ -180,6 +180,8 @@ Public Class RelojTests
     ''' The touch keyboard (parameter TECTAC): a double click on a field opens TAC-TEC with the
     ''' field's text; its keys write there, and Intro takes the text to the field and presses Enter
     ''' on it. The user's start screen, the barcode clock-in screen, records the employee typed.
+    ''' Closed with Salir, it leaves no registration: the next field focused goes on. A customer's
+    ''' name being changed opens it without the column's padding, so F10 saves what was typed.
     ''' </summary>
     <Fact>
     Public Sub El_Teclado_Tactil_Escribe_En_El_Campo_Que_Lo_Abre()
@@ -203,6 +205,25 @@ Public Class RelojTests
         Dim Fichajes As DataTable = Lee("RELOJ", "SELECT USUCTS, TXTCTS FROM CTS")
         Assert.Equal("1234", Trim(Fichajes.Rows.Cast(Of DataRow).Single()("USUCTS")))
         Assert.StartsWith("ENTRADA 1234", Fichajes.Rows(0)("TXTCTS"))
+
+        Pulsa(Tactil, "HER-SAL")
+        Llama(Panta, "Text_GotFocus", Panta.Texto("EMPLEADO"), EventArgs.Empty)
+        Dim Clientes As FR_MANT = Abre("M-CLI")
+        Espera_Activa(Clientes)
+        Pulsa(Clientes, "HER-BUS")
+        Clientes.Texto("CODCLI").Text = "1"
+        Pulsa(Clientes, "HER-ACE")
+        Pulsa(Clientes, "HER-MOD")
+        Llama(Clientes, "Text_GotFocus", Clientes.Texto("NOMCLI"), EventArgs.Empty)
+        Llama(Clientes, "Text_DoubleClick", Clientes.Texto("NOMCLI"), EventArgs.Empty)
+        Tactil = Forms(Glo_PantaTacTec).Panta
+        Abiertas.Add(Tactil)
+        Assert.Equal("CLIENTE UNO", Tactil.TextoText("TEXTO"))
+        Pulsa(Tactil, "TEC7")
+        Pulsa(Tactil, "TECINTRO")
+        Clientes.Boton("HER-GRA").Enabled = True
+        Tecla(Clientes, Keys.F10)
+        Assert.Equal("CLIENTE UNO7", Trim(Lee("RELOJ", "SELECT NOMCLI FROM CLI WHERE CODCLI = 1").Rows(0)(0)))
     End Sub
 
     ''' <summary>
