@@ -180,6 +180,8 @@ Partial Public Class Motor
             Case Else
                 Ddl(E, ctx, st)
         End Select
+        ' As SQL Server, @@ERROR tells of the last statement only: one that ran clears it.
+        If TypeOf st Is SelectStatement OrElse TypeOf st Is DataModificationStatement OrElse TypeOf st Is SetVariableStatement Then E.UltimoError = 0
     End Sub
 #End Region
 
