@@ -705,9 +705,9 @@ Partial Module Comun_Publico
         Next
     End Sub
 
-    ' Costs of production order Doc-Tip-Num: each material line's amount (IMPDF2) is its
-    ' quantity by its price (the article's last cost UPCART when it has none); each product's
-    ' amount (IMPDF1) is the sum of its materials and its unit cost (PVPDF1) that sum by unit.
+    ' Costs of production order Doc-Tip-Num: each material line keeps its price (PREDF2; the
+    ' article's last cost UPCART when it has none); each product's unit cost (PVPDF1) is the sum
+    ' of its materials' quantity by price, by unit. IMPDF1 and IMPDF2 are flags and stay as they are.
     Public Sub Actualiza_Cfa(ByVal Doc As Object, ByVal Tip As Object, ByVal Num As Object, Optional ByVal P4 As Integer = 0)
         Dim Materiales As DataSet = Datos.Sel_Parametros("SELECT DF2.*, UPCART FROM DF2 LEFT OUTER JOIN ART ON CODDF2 = CODART WHERE DOCDF2 = @P0 AND TIPDF2 = @P1 AND CFADF2 = @P2",
                                                          Cadena(Doc), Cadena(Tip), Valor(Num))
@@ -716,8 +716,8 @@ Partial Module Comun_Publico
             Dim Precio As Double = Col(M, "PREDF2")
             If Precio = 0 Then Precio = Col(M, "UPCART")
             Dim Importe As Double = Math.Round(Col(M, "CANDF2") * Precio, 2, MidpointRounding.AwayFromZero)
-            Datos.Sql_Parametros("UPDATE DF2 SET PREDF2 = @P0, IMPDF2 = @P1 WHERE DOCDF2 = @P2 AND TIPDF2 = @P3 AND CFADF2 = @P4 AND LINDF2 = @P5",
-                                 Precio, Importe, Cadena(Doc), Cadena(Tip), Valor(Num), Valor(M("LINDF2")))
+            Datos.Sql_Parametros("UPDATE DF2 SET PREDF2 = @P0 WHERE DOCDF2 = @P1 AND TIPDF2 = @P2 AND CFADF2 = @P3 AND LINDF2 = @P4",
+                                 Precio, Cadena(Doc), Cadena(Tip), Valor(Num), Valor(M("LINDF2")))
             Dim Producto As String = Cadena(M("DF1DF2"))
             If Not Por_Producto.ContainsKey(Producto) Then Por_Producto(Producto) = 0
             Por_Producto(Producto) += Importe
@@ -727,8 +727,8 @@ Partial Module Comun_Publico
             Dim Importe As Double = 0
             Por_Producto.TryGetValue(Cadena(P("CODDF1")), Importe)
             Dim Unitario As Double = If(Valor(P("CANDF1")) <> 0, Math.Round(Importe / Valor(P("CANDF1")), 4, MidpointRounding.AwayFromZero), 0)
-            Datos.Sql_Parametros("UPDATE DF1 SET IMPDF1 = @P0, PVPDF1 = @P1 WHERE DOCDF1 = @P2 AND TIPDF1 = @P3 AND CFADF1 = @P4 AND LINDF1 = @P5",
-                                 Importe, Unitario, Cadena(Doc), Cadena(Tip), Valor(Num), Valor(P("LINDF1")))
+            Datos.Sql_Parametros("UPDATE DF1 SET PVPDF1 = @P0 WHERE DOCDF1 = @P1 AND TIPDF1 = @P2 AND CFADF1 = @P3 AND LINDF1 = @P4",
+                                 Unitario, Cadena(Doc), Cadena(Tip), Valor(Num), Valor(P("LINDF1")))
         Next
     End Sub
 

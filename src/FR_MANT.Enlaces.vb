@@ -117,8 +117,8 @@ Partial Public Class FR_MANT
     ''' (CAN less CA1, PES less PE1), to a document Doc_fin-Tip_fin of table Cdc_fin: document
     ''' WNum_Destino when it exists, else a new one per source, or with Tipo_Enlace "U" one per
     ''' customer (and address with Forma_Enlace "DIR"). A new document copies the source's header,
-    ''' keeps where it comes from (VD0-VD2), is dated Fecha, pending (P) and numbered after the
-    ''' last of its kind; the lines follow its last one. The source lines count what went (CA1,
+    ''' keeps where it comes from (VD0-VD2), is dated Fecha, pending (P) and numbered as its kind
+    ''' is (Numero_Enlace); the lines follow its last one. The source lines count what went (CA1,
     ''' PE1); the source header, and its fields on the screen, keep the target (VA0-VA2) and,
     ''' linked whole, turn to state X. A partial link (WParcial_Lin) takes only that line, with
     ''' WParcial_Can units and WParcial_Pes weight when given, and Comm_Par4 and Comm_Par5 as its lot
@@ -195,10 +195,8 @@ Partial Public Class FR_MANT
             If Factura Is Nothing OrElse (Valor(WNum_Destino) = 0 AndAlso Not (Tipo_Enlace = "U" AndAlso Valor(Factura(Cli_Pro & Cdc_fin)) = Valor(Origen(Cli_Pro & Cdc_ini)) _
                                                                                 AndAlso (Forma_Enlace <> "DIR" OrElse Valor(Factura("DIE" & Cdc_fin)) = Valor(Origen("DIE" & Cdc_ini))))) Then
                 If Factura IsNot Nothing Then Fin_Enlace_Doc(Eor, Cdc_fin, Factura, Cliente_Factura, Origen_Factura, Cdc_ini, Parcial)
-                Numero = 1 + Valor(Sel_Parametros("SELECT MAX(NUM" & Cdc_fin & ") FROM " & Cdc_fin & " WHERE DOC" & Cdc_fin & " = @P0 AND TIP" & Cdc_fin & " = @P1", Doc_fin, Tip_fin).Tables(0).Rows(0)(0))
-                Do While Existe_Cab(Doc_fin, Tip_fin, Numero, Eor)
-                    Numero += 1
-                Loop
+                Numero = Numero_Enlace(Eor, Cdc_fin, Doc_fin, Tip_fin)
+                If Numero = 0 Then Exit Sub
                 Factura = Copy_Row(Origen, Cdc_ini, Cdc_fin)
                 Factura("DOC" & Cdc_fin) = Doc_fin
                 Factura("TIP" & Cdc_fin) = Tip_fin
@@ -284,6 +282,37 @@ Partial Public Class FR_MANT
             End If
         End If
     End Sub
+
+    ''' <summary>The number of a new document Doc_fin-Tip_fin of table Cdc_fin, as the program gives
+    ''' it by kind: a delivery note (CAC) from counter 2; an invoice from its series counter (SERIE-FAC,
+    ''' for suppliers 14 for type 1 and 4 otherwise under CYG, else SERIE-FAR), as Enlace_Doc_Tyc gives
+    ''' it; the others after the last of their kind. Numbers taken are passed over; a counter that
+    ''' gives none is told and 0 returned.</summary>
+    Private Function Numero_Enlace(ByVal Eor As String, ByVal Cdc_fin As String, ByVal Doc_fin As String, ByVal Tip_fin As String) As Double
+        Dim Drn As Integer = 0
+        Dim Serie As String = ""
+        Dim Sin_Numero As Boolean
+        Dim Numero As Double
+        If Cdc_fin = "CAC" Then
+            Drn = 2
+        ElseIf Doc_fin = "FAC" And Eor = "R" And Par("CYG") = "S" Then
+            Drn = IIf(Tip_fin = "1", 14, 4)
+        ElseIf Doc_fin = "FAC" Then
+            Serie = "SERIE-" & IIf(Eor = "E", "FAC", "FAR") & Tip_fin & "-"
+        End If
+        Do
+            If Drn = 0 And Serie = "" Then
+                Numero = 1 + Valor(Sel_Parametros("SELECT MAX(NUM" & Cdc_fin & ") FROM " & Cdc_fin & " WHERE DOC" & Cdc_fin & " = @P0 AND TIP" & Cdc_fin & " = @P1", Doc_fin, Tip_fin).Tables(0).Rows(0)(0))
+            Else
+                Numero = Contador_Acu(Sin_Numero, "", "G", Drn, "", "", "", "", "", Serie, "")
+                If Sin_Numero Then
+                    MsgBox("El contador " & IIf(Serie = "", Drn, Serie) & " está a cero. Indique una numeración", MsgBoxStyle.OkOnly)
+                    Return 0
+                End If
+            End If
+        Loop While Existe_Cab(Doc_fin, Tip_fin, Numero, Eor)
+        Return Numero
+    End Function
 
     ''' <summary>A document the link made is finished: Fin_Creacion_Doc with the customer (or
     ''' supplier) and the source it comes from; a partial link only has its totals worked out.</summary>

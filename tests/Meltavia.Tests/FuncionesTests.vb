@@ -169,10 +169,11 @@ Public Class FuncionesTests
     End Function
 
     ''' <summary>
-    ''' ENLACE-C-A, as the callers send it: order 1 becomes a delivery note with the order's lines,
-    ''' the order served (CA1) and done (X) with the note's number in VA2, on the screen too; that
-    ''' note becomes an invoice and is done in turn. An order of a blocked customer is refused with
-    ''' the code's message and nothing is written.
+    ''' ENLACE-C-A, as the callers send it: order 1 becomes a delivery note numbered by counter 2, with
+    ''' the order's lines, the order served (CA1) and done (X) with the note's number in VA2, on the
+    ''' screen too; a note the type change makes next takes the counter's next number. The note
+    ''' becomes an invoice numbered by its series counter (none yet: told, nothing made) and is done in
+    ''' turn. An order of a blocked customer is refused with the code's message and nothing is written.
     ''' </summary>
     <Fact>
     Public Sub Un_Pedido_Pasa_A_Albaran_Y_El_Albaran_A_Factura()
@@ -194,10 +195,21 @@ Public Class FuncionesTests
         Assert.Equal(Numero, CInt(Pedido("VA2CPC")))
         Assert.Equal(0, CInt(Uno("SELECT COUNT(*) FROM DPC WHERE CDCDPC = 1 AND CA1DPC <> CANDPC")))
         Assert.Equal(Numero, CInt(Valor(Panta.TextoText("VA2CPC"))))
+        Assert.Equal(Numero, CInt(Uno("SELECT NUMACU FROM ACU WHERE DRNACU = 2")))
+        Uno("INSERT INTO CAC (DOCCAC, TIPCAC, NUMCAC, CLICAC, AGECAC, FPACAC, DIECAC, FECCAC, ESTCAC, BAICAC, DCOCAC, DESCAC, DPPCAC, NRECAC, SRECAC) " &
+            "VALUES ('ALB', '1', 5, 1, 7, 7, 1, '01/03/2024', 'P', 0, 0, 0, 0, '', '')")
+        Llama(Panta, "Cambia_Tipo_Albaran_Cliente_10", "", "ALB", "1", "5")
+        Assert.Equal(CStr(Numero + 1), Trim(CStr(Uno("SELECT NRECAC FROM CAC WHERE TIPCAC = '1' AND NUMCAC = 5"))))
+        Assert.Equal(Numero + 1, CInt(Uno("SELECT NUMACU FROM ACU WHERE DRNACU = 2")))
 
+        Pulsa(Panta, "FACTURA")
+        Assert.Contains("El contador SERIE-FAC0- está a cero. Indique una numeración", Usuario.Avisos)
+        Assert.Equal(0, CInt(Uno("SELECT COUNT(*) FROM CFC")))
+        Uno("INSERT INTO ACU (DRNACU, NUMACU, DESACU) VALUES (30, 700, 'SERIE-FAC0-')")
         Pulsa(Panta, "FACTURA")
 
         Dim Factura As DataRow = Lee("SELECT * FROM CFC WHERE DOCCFC = 'FAC' AND VD0CFC = 'ALB' AND VD2CFC = " & Numero).Rows(0)
+        Assert.Equal(701, CInt(Factura("NUMCFC")))
         Assert.Equal(40.0, CDbl(Factura("BAICFC")))
         Assert.Equal(2, CInt(Uno("SELECT COUNT(*) FROM DFC WHERE DOCDFC = 'FAC' AND CDCDFC = " & CInt(Factura("NUMCFC")))))
         Assert.Equal("X", CStr(Uno("SELECT ESTCAC FROM CAC WHERE DOCCAC = 'ALB' AND NUMCAC = " & Numero)))
@@ -329,14 +341,16 @@ Public Class FuncionesTests
     End Sub
 
     ''' <summary>
-    ''' DESDOB-CFA, as the production routines send it: an order that makes 3 units of A1 keeps one
-    ''' and two new orders of one unit each name it as their origin, the weight shared; an order that
-    ''' does not exist changes nothing.
+    ''' DESDOB-CFA, as the production routines send it: an order that makes 3 units of A2 keeps one
+    ''' and two new orders of one unit each name it as their origin, the weight shared, each with its
+    ''' materials costed (price and unit cost) and its flags (IMPDF1, IMPDF2) as they were; an order
+    ''' that does not exist changes nothing.
     ''' </summary>
     <Fact>
     Public Sub La_Orden_De_Fabricacion_Se_Desdobla_En_Unidades()
+        Uno("INSERT INTO DES (ARTDES, LINDES, MATDES, CANDES, CLIDES, TIPDES) VALUES ('A2', 10, 'M1', 2, 0, '0')")
         Uno("INSERT INTO CFA (DOCCFA, TIPCFA, NUMCFA, ESTCFA, FECCFA, ORICFA, CLICFA) VALUES ('FAB', '0', 1, 'P', '01/03/2024', 1, 1)")
-        Uno("INSERT INTO DF1 (DOCDF1, TIPDF1, CFADF1, LINDF1, CODDF1, CANDF1, PESDF1, ALMDF1, FECDF1) VALUES ('FAB', '0', 1, 10, 'A1', 3, 6, 1, '01/03/2024')")
+        Uno("INSERT INTO DF1 (DOCDF1, TIPDF1, CFADF1, LINDF1, CODDF1, CANDF1, PESDF1, ALMDF1, FECDF1) VALUES ('FAB', '0', 1, 10, 'A2', 3, 6, 1, '01/03/2024')")
         Dim Panta As FR_MANT = Abre()
 
         Pulsa(Panta, "DESDOB", "NUMERO", "1")
@@ -347,6 +361,8 @@ Public Class FuncionesTests
         Assert.All(Lineas.Rows.Cast(Of DataRow), Sub(F) Assert.Equal(2.0, CDbl(F("PESDF1"))))
         Assert.Equal({2, 3}, Lineas.Rows.Cast(Of DataRow).Where(Function(F) CInt(F("CFADF1")) <> 1).Select(Function(F) CInt(F("CFADF1"))).ToArray())
         Assert.All(Lineas.Rows.Cast(Of DataRow).Where(Function(F) CInt(F("CFADF1")) <> 1), Sub(F) Assert.Equal(1, CInt(F("CD2CFA"))))
+        Assert.Equal(3, CInt(Uno("SELECT COUNT(*) FROM DF1 WHERE PVPDF1 = 24 AND IMPDF1 = 'S'")))
+        Assert.Equal(3, CInt(Uno("SELECT COUNT(*) FROM DF2 WHERE CODDF2 = 'M1' AND CANDF2 = 2 AND PREDF2 = 12 AND IMPDF2 = 'S'")))
 
         Pulsa(Panta, "DESDOB", "NUMERO", "99")
         Assert.Equal(3, CInt(Uno("SELECT COUNT(*) FROM CFA")))

@@ -128,7 +128,7 @@ Public Class NegocioTests
         End Using
         Assert.Equal("P", Trim(CStr(E("SELECT ESTCFA FROM CFA WHERE DOCCFA = 'FAB' AND NUMCFA = 10"))))
         Assert.Equal(6D, CDec(E("SELECT CANDF2 FROM DF2 WHERE CFADF2 = 10 AND DF1DF2 = 'P1' AND CODDF2 = 'M1'")))
-        Assert.Equal(9D, CDec(E("SELECT IMPDF1 FROM DF1 WHERE CFADF1 = 10 AND CODDF1 = 'P1'")))
+        Assert.Equal(3D, CDec(E("SELECT PVPDF1 FROM DF1 WHERE CFADF1 = 10 AND CODDF1 = 'P1'")))
         Assert.Equal(0, CInt(E("SELECT COUNT(*) FROM NECFAB")))
     End Sub
 
