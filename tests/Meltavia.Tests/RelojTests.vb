@@ -589,22 +589,23 @@ Public Class RelojTests
             Assert.True(Enumerable.Range(0, Dias.Width * Dias.Height).Any(Function(I) Dias.GetPixel(I Mod Dias.Width, I \ Dias.Width).GetBrightness() < 0.3), "the calendar's days are not drawn")
         End Using
         Dim Lista = Function(Nombre As String) Campo(Of DataSet())(Panta, "GridDs")(CInt(Campo(Of Collection)(Panta, "Gi")(Nombre))).Tables(0)
+        Dim Del_Dia = Function() Lista("VCLITOT").Rows.Cast(Of DataRow).Select(Function(F) Str(CDbl(F("HORVCLI"))).Trim & " " & Trim(F("NOMCLI")))
 
         Mes.SetDate(New Date(2024, 1, 15))
         Assert.Equal({"15/01/2024 2", "20/01/2024 1"}, Lista("CAL").Rows.Cast(Of DataRow).Select(Function(F) Format(F("FECCAL"), "dd/MM/yyyy") & " " & F("TOTVIS")))
-        Assert.Equal({"9.3 CLIENTE UNO", "11 CLIENTE DOS"}, Lista("VCLITOT").Rows.Cast(Of DataRow).Select(Function(F) Str(CDbl(F("HORVCLI"))).Trim & " " & Trim(F("NOMCLI"))))
+        Assert.Equal({"9.3 CLIENTE UNO", "11 CLIENTE DOS"}, Del_Dia())
 
         Panta.Boton("HER-GRA").Enabled = True
         Panta.Procesa_Funcion("(FUN-AÑADELINEA=VCLI)")
         Mes.SetDate(New Date(2024, 2, 3))
         Assert.Equal("03/02/2024", Panta.TextoText("FECVCLI"))
-        Assert.Equal({"10 CLIENTE DOS"}, Lista("VCLITOT").Rows.Cast(Of DataRow).Select(Function(F) Str(CDbl(F("HORVCLI"))).Trim & " " & Trim(F("NOMCLI"))))
+        Assert.Equal({"10 CLIENTE DOS"}, Del_Dia())
         Panta.Texto("HORVCLI").Text = "12"
         Llama(Panta, "GridText_KeyDown", Panta.Texto("HORVCLI"), New KeyEventArgs(Keys.Enter))
         Assert.Equal("3 03/02/2024 12", String.Join(" ", Lee("RELOJ", "SELECT LINVCLI, FECVCLI, HORVCLI FROM VCLI WHERE CLIVCLI = 1 AND LINVCLI > 2").Rows(0).ItemArray.Select(Function(V) If(TypeOf V Is Date, Format(V, "dd/MM/yyyy"), CDbl(V).ToString()))))
         Mes.SetDate(New Date(2024, 2, 4))
         Mes.SetDate(New Date(2024, 2, 3))
-        Assert.Equal({"10 CLIENTE DOS", "12 CLIENTE UNO"}, Lista("VCLITOT").Rows.Cast(Of DataRow).Select(Function(F) Str(CDbl(F("HORVCLI"))).Trim & " " & Trim(F("NOMCLI"))))
+        Assert.Equal({"10 CLIENTE DOS", "12 CLIENTE UNO"}, Del_Dia())
     End Sub
 
 End Class
