@@ -254,6 +254,12 @@ Module Bizerba
                             Next i3
                         Next i2
                     Next i1
+                    Try
+                        FileOpen(1, DirWin2 & "TO HOST\recuperardatos.txt", OpenMode.Output)
+                    Catch ex2 As Exception
+                        Depura("No pudo crear el fichero " & DirWin2 & "TO HOST\recuperardatos.txt" & "   IP:" & Reg.Item("DNSBAL") & " " & ex2.Message, False)
+                        Continue For
+                    End Try
                 End Try
 
                 FileClose(1)
@@ -294,6 +300,12 @@ Module Bizerba
                         Next i3
                     Next i2
                 Next i1
+                Try
+                    FileOpen(1, DirWin2 & "TO HOST\Product_.txt", OpenMode.Input)
+                Catch ex2 As Exception
+                    Depura("No pudo abrir el fichero de Productos. " & DirWin2 & "TO HOST\Product_.txt" & "   IP:" & Reg.Item("DNSBAL") & " " & ex2.Message, False)
+                    Continue For
+                End Try
             End Try
 
             Informe("*** RECOGER ARTÍCULOS", True, True)
@@ -389,6 +401,7 @@ Module Bizerba
         Dim Primer_Dia As String = "", Ultimo_Dia As String = ""
         Dim PrimerDia As String = "", UltimoDia As String = ""
         Dim ArtEspecial As Boolean
+        Dim Duplicado As Boolean
         Dim PVP As Double, DtoEngen As Double, DtoEspe As Double, D3 As Double, D4 As Double, MostrarDto As Boolean, CantArt As Double
         Dim Rs2 As DataSet, NCliente As String, Rs3 As DataSet, Rs As DataSet, Reg2 As DataRow
         Dim RsCli As DataSet, Rs4 As DataSet, Rs5 As DataSet, RsCaj As DataSet, Reg3 As DataSet
@@ -456,6 +469,12 @@ Module Bizerba
                                 Next Espera3
                             Next Espera2
                         Next Espera1
+                        Try
+                            FileOpen(1, DirWin2 & "TICKETS\BALANZA" & Reg2.Item("CODBAL") & "\recuperartickets.txt", OpenMode.Output)
+                        Catch ex2 As Exception
+                            Depura("No pudo crear el fichero " & DirWin2 & "TICKETS\BALANZA" & Reg2.Item("CODBAL") & "\recuperartickets.txt" & "   IP:" & Reg2.Item("DNSBAL") & " " & ex2.Message, False)
+                            Continue For
+                        End Try
                     End Try
                     FileClose(1)
                     Depura("Llamada a recuperación de tickets", False)
@@ -556,16 +575,26 @@ Module Bizerba
                             Next Espera3
                         Next Espera2
                     Next Espera1
+                    Try
+                        FileOpen(1, DirWin2 + "TICKETS\BALANZA" & Reg2.Item("CODBAL") & "\" & ListaFics(I2), OpenMode.Input)
+                    Catch ex2 As Exception
+                        Depura("No pudo abrir el fichero de tickets " & ListaFics(I2) & " " & ex2.Message, False)
+                        Continue For
+                    End Try
                 End Try
                 ArtEspecial = False
+                Duplicado = False
                 Do While Not EOF(1)
                     Dato = Get_Campos(LineInput(1))
+                    If Duplicado And Dato(1) <> "1" Then Continue Do
                     ' Record types: "1" ticket header, "2" sold line, "10000" end of ticket, "8"
                     ' ignored. Any other type shows a warning and is skipped.
                     Select Case Dato(1)
 
                         Case "1" 'PONER CABECERAS
 
+                            ArtEspecial = False
+                            Duplicado = False
                             RegCab = New_row("CAC")
                             RegCab.Item("DOCCAC") = "TIC"
                             RegCab.Item("TIPCAC") = "0"
@@ -615,9 +644,9 @@ Module Bizerba
                             HoraFin = Valor(Dato(12)) / 100
                             RegCab.Item("CAJCAC") = Reg2.Item("CAJBAL")
                             ' A ticket is a duplicate when date, time, cash register, scale ticket
-                            ' number and an empty NRECAC all match. Exit Do stops reading the
-                            ' whole file, not just this ticket, so later tickets in the same file
-                            ' are skipped, and the file is still renamed to .bak below.
+                            ' number and an empty NRECAC all match. Its remaining lines are
+                            ' skipped until the next header, and the file is still renamed to
+                            ' .bak below.
                             Rs5 = Sel("SELECT NUMCAC FROM CAC WHERE FECCAC = '" & Replace(RegCab.Item("FECCAC"), "'", "''") & "' " &
                                       "AND HORCAC = " & Valor_Update(RegCab.Item("HORCAC")) & " " &
                                       "AND CAJCAC = " & RegCab.Item("CAJCAC") & " " &
@@ -627,7 +656,8 @@ Module Bizerba
                                 Forms(IdPantalla).Panta.Msg2.Text = "Rechazando duplicado ..." & RegCab.Item("SRECAC")
                                 Application.DoEvents()
                                 Cursor.Current = Cursors.WaitCursor
-                                Exit Do
+                                Duplicado = True
+                                Continue Do
                             End If
 
                             ' Earliest and latest ticket dates are tracked across all scales to
@@ -740,9 +770,8 @@ Module Bizerba
                             Else
                                 RegDac.Item("DESDAC") = Rs4.Tables(0).Rows(0)("DESART")
 
-                                ' The flag is reset once per file, not per ticket. Once a "NO
-                                ' COBRADO" article shows up, no payment is created for it or for
-                                ' the following tickets in the same file.
+                                ' The flag is reset at each ticket header. Once a "NO COBRADO"
+                                ' article shows up, no payment is created for that ticket.
                                 If Mid(Cadena(Rs4.Tables(0).Rows(0)("TE1ART")), 1, 10) = "NO COBRADO" Then ArtEspecial = True
 
                                 ' An article whose text is "CLIENTE:<n>" moves the whole ticket to

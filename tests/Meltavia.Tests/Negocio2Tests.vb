@@ -307,6 +307,16 @@ Public Class Negocio2Tests
         Assert.Equal(0.01D, CDec(E("SELECT PREDAC FROM DAC WHERE CDCDAC = 201 AND DESDAC = 'CUADRE TICKET'")))
         Assert.True(File.Exists(Tickets & "/T0001.bak"))
         Assert.True(File.Exists(Tickets & "/T0002.bak"))
+        ' A file that begins with the ticket taken before still gives the new ticket after it.
+        File.WriteAllLines(Tickets & "/T0003", Ticket.Concat(Ticket.Select(Function(L) Replace(L, "T0001", "T0002"))))
+        Threading.Thread.Sleep(1100)
+        Using Dialogos As New Contestador, Panta As New FR_MANT
+            Dim Id As Short = Forms.Nuevo("U-BIZERBA")
+            Forms(Id).Panta = Panta
+            Bizerba.Bizerba_Recoger_Tickets(Id, "01", "01", "S")
+            Forms(Id).Estado = "X"
+        End Using
+        Assert.Equal(1, CInt(E("SELECT COUNT(*) FROM CAC WHERE DOCCAC = 'TIC' AND SRECAC = 'T0002'")))
     End Sub
 
     ''' <summary>J51: a file attached to a record is kept in ARC under the next code, with the
