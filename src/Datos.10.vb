@@ -162,7 +162,7 @@ Partial Module Datos
                 ' The linked server is created on Des_Cnn, and the layout read at 200 uses the
                 ' same connection.
                 If InStr(Des, "203.0.113.10") > 0 Or InStr(UCase(Des), UCase("remotesql3")) > 0 Then
-                    Des_Cnn = Genera_Cnn("SQLSERVER|remotesql3.example\sql2019,1484|" & Bda & "|appuser|<password>", "")
+                    Des_Cnn = Genera_Cnn("SQLSERVER|remotesql3.example\sql2019,1484|" & Bda & "|" & Usu & "|" & Res, "")
                 Else
                     Des_Cnn = ""
                 End If
@@ -271,9 +271,9 @@ Partial Module Datos
                                 dr("NAME") <> "INM" And dr("NAME") <> "HVEI" And dr("NAME") <> "IMA" And dr("NAME") <> "BCO" And dr("NAME") <> "ARA" Then
                                 If Ds.Tables(0).Columns.IndexOf("FEC" & dr("NAME")) <> -1 Then
                                     ' For a table ABC with a FECABC column this gives " WHERE
-                                    ' FECABC >= '<date>'". The date goes in as typed text, so SQL
-                                    ' Server reads it under the session's date format.
-                                    Fec = " WHERE FEC" & dr("NAME") & " >= '" & Fecha_Desde & "'"
+                                    ' FECABC >= '<date>'". The date goes in as ISO 8601 text, so SQL
+                                    ' Server reads it the same under any session date format.
+                                    Fec = " WHERE FEC" & dr("NAME") & " >= '" & Format(CDate(Fecha_Desde), "yyyy-MM-dd'T'HH:mm:ss") & "'"
                                     ' CLN and PRM also keep older rows that have a SRE value or a
                                     ' non-zero NET value.
                                     If dr("NAME") = "CLN" Then Fec = Fec & " OR ISNULL(SRECLN,'') <> '' OR ISNULL(NETCLN,0) <> 0 "
@@ -286,7 +286,7 @@ Partial Module Datos
                                         ' Tables without their own date column but with
                                         ' CDC/CDP<name> keep only rows whose number belongs to a
                                         ' header row of Des_Fic_Cab dated from Fecha_Desde.
-                                        Fec = " WHERE " & Des_Cdc_Cdp & dr("NAME") & " IN (SELECT NUM" & Des_Fic_Cab & " FROM " & Des_Fic_Cab & " WHERE FEC" & Des_Fic_Cab & " >= '" & Fecha_Desde & "') "
+                                        Fec = " WHERE " & Des_Cdc_Cdp & dr("NAME") & " IN (SELECT NUM" & Des_Fic_Cab & " FROM " & Des_Fic_Cab & " WHERE FEC" & Des_Fic_Cab & " >= '" & Format(CDate(Fecha_Desde), "yyyy-MM-dd'T'HH:mm:ss") & "') "
 
                                     End If
 
