@@ -190,8 +190,6 @@ Partial Module Datos
                             ' Only tables known to Clv are emptied and refilled.
                             If Not Clv.Tables.IndexOf(Rw_Tab("NAME")) = -1 Then
 
-                                Sql("DELETE FROM " & Rw_Tab.Item("NAME"), "", False, True)
-
                                 ' The whole source table is loaded into memory before its rows are
                                 ' written one at a time.
                                 Dim Ds_Ori As DataSet = Sel("SELECT * FROM " & Catalogo & ".dbo." & Rw_Tab.Item("NAME"), "", Genera_Cnn(Servidor_Origen))
@@ -199,6 +197,8 @@ Partial Module Datos
                                 If Ds_Ori.Tables.Count = 0 Then
                                     MsgBox("Tabla " & Rw_Tab.Item("NAME") & " no encontrada en " & Dns)
                                 Else
+                                    Sql("DELETE FROM " & Rw_Tab.Item("NAME"), "", False, True)
+
                                     For Each Grabar In Ds_Ori.Tables(0).Rows
 
                                         Dim Grabar_Nuevo As DataRow = Copy_Row(Grabar, Rw_Tab.Item("NAME"), Rw_Tab.Item("NAME"))

@@ -411,7 +411,8 @@ Public Class Negocio2Tests
 
     ''' <summary>J52: bringing tables from another company's database (a login other than sa
     ''' copies row by row through the program's own save): the tables named are emptied and
-    ''' refilled with the other company's rows; the others stay as they were.</summary>
+    ''' refilled with the other company's rows; the others stay as they were. A table the other
+    ''' company lacks is told and keeps its rows.</summary>
     <Fact>
     Public Sub J52_Trasvase_De_Tablas_Desde_Otra_Empresa()
         Otra_Empresa()
@@ -429,6 +430,16 @@ Public Class Negocio2Tests
         Assert.Equal(15, CInt(E("SELECT SUM(CODCLI) FROM CLI")))
         Assert.Equal("OCHO N", CStr(E("SELECT RTRIM(NOMCLI) + ' ' + IVACLI FROM CLI WHERE CODCLI = 8")))
         Assert.Equal("PROPIO", CStr(E("SELECT DESART FROM ART")))
+
+        E("DROP TABLE PAI", "NEGOCIO2B")
+        Using Dialogos As New Contestador, Panta As New FR_MANT
+            Dim Id As Short = Forms.Nuevo("U-TRASVASE")
+            Forms(Id).Panta = Panta
+            Datos.Trasvase_Sql_Sql_Automatico_Dest_Loc(Id, "SQLSERVER|127.0.0.1," & Puerto & "|NEGOCIO2B|sa|sa", "PAI")
+            Forms(Id).Estado = "X"
+            Assert.Contains("Tabla PAI no encontrada en 127.0.0.1," & Puerto, Dialogos.Avisos)
+        End Using
+        Assert.Equal(1, CInt(E("SELECT COUNT(*) FROM PAI WHERE CODPAI = 'ES'")))
     End Sub
 
 End Class
