@@ -128,6 +128,7 @@ Partial Module Datos
         ' Empty input returns the starting value without querying.
         If Nada(DatoPaiAni, False) Then Exit Function
         Dim Paiani As DataSet
+        Paiani_cod = 0
 
         ' Each lookup runs only while the code is still 0.
         If Paiani_cod = 0 Then
@@ -151,6 +152,7 @@ Partial Module Datos
                 Paiani_cod = Paiani.Tables(0).Rows(0)("CODPAIANI")
             End If
         End If
+        If Paiani_cod = 0 Then Paiani_cod = 5
     End Function
     ''' <summary>
     ''' Removes each forbidden field's assignment after " SET ", including its value and trailing
@@ -183,7 +185,7 @@ Partial Module Datos
                         ' An unquoted value ends at the next comma. A quoted one is skipped to its
                         ' closing quote first, so commas inside the text are not taken as
                         ' separators.
-                        Do While Mid(Sentencia, FinPos, 1) <> "'" And Mid(Sentencia, FinPos, 1) <> "," And FinPos < Len(Sentencia)
+                        Do While Mid(Sentencia, FinPos, 1) <> "'" And Mid(Sentencia, FinPos, 1) <> "," And Mid(Sentencia, FinPos + 1, 5) <> "WHERE" And FinPos < Len(Sentencia)
                             FinPos = FinPos + 1
                         Loop
                         If Mid(Sentencia, FinPos, 1) = "'" Then
@@ -290,6 +292,7 @@ Partial Module Datos
         Dim Paso As Integer
 
         Conn_CONFIG.Open()
+        Try
 
         Dim FechaUpload As String
 
@@ -301,8 +304,9 @@ Partial Module Datos
 
             FicheroBLOB = GetFicheroParaUpload(MiPath & "\" & Carpeta & "\" & Ficheros(Paso))
             FechaUpload = My.Computer.FileSystem.GetFileInfo(MiPath & "\" & Carpeta & "\" & Ficheros(Paso)).LastWriteTime.ToString("yyyyMMddHHmmss") 'Si no me creo la fecha, ésta la da en horario de verano
-            If Carpeta = "" Then Carpeta = "ZACT7"
-            If GuardaEnCARFICH <> "" Then Carpeta = GuardaEnCARFICH
+            Dim CarFich As String = Carpeta
+            If CarFich = "" Then CarFich = "ZACT7"
+            If GuardaEnCARFICH <> "" Then CarFich = GuardaEnCARFICH
             If MiFiltro = "CYNONIA.EXE" Then
                 RegistrosOrigen = Sel("SELECT NOMFICH, OBSFICH FROM FICH WHERE NOMFICH LIKE 'Cynonia.exe-%' ORDER BY OBSFICH, NOMFICH", "", Conn_CONFIG.ConnectionString, False, False, "", "", False)
                 For Each Reg In RegistrosOrigen.Tables(0).Rows
@@ -330,7 +334,7 @@ Partial Module Datos
             Cmd.Parameters.Add("@BLOBData", SqlDbType.Image, FicheroBLOB.Length).Value = FicheroBLOB
             Cmd.Parameters.AddWithValue("@OBSFICH", FechaUpload)
             Cmd.Parameters.AddWithValue("@NOMFICH", Ficheros(Paso))
-            Cmd.Parameters.AddWithValue("@CARFICH", Carpeta)
+            Cmd.Parameters.AddWithValue("@CARFICH", CarFich)
 
             Cmd.ExecuteNonQuery()
 
@@ -345,11 +349,13 @@ Partial Module Datos
                 ' The dated copy is named after the file plus a two-digit number, e.g. Exes 4
                 ' gives "-04".
                 Cmd2.Parameters.AddWithValue("@NOMFICH", Ficheros(Paso) & "-" & Format(Exes, "00"))
-                Cmd2.Parameters.AddWithValue("@CARFICH", Carpeta)
+                Cmd2.Parameters.AddWithValue("@CARFICH", CarFich)
                 Cmd2.ExecuteNonQuery()
             End If
         Next
 
-        Conn_CONFIG.Close()
+        Finally
+            Conn_CONFIG.Close()
+        End Try
     End Sub
 End Module
