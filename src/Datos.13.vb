@@ -14,13 +14,16 @@ Partial Module Datos
 
         ' ConexionSQL must be set and closed on entry, because Open fails on an open connection.
         ConexionSQL.Open()
-        SQLComm.ExecuteNonQuery()
-        ConexionSQL.Close()
+        Try
+            SQLComm.ExecuteNonQuery()
+        Finally
+            ConexionSQL.Close()
+        End Try
     End Sub
 
     Public Sub Descargar_Ficheros_CONFIGCLI(ByVal Patron_Nomfich As String, ByVal CliFich As String, ByVal Carpeta As String, ByVal Ubicacion As String, ByVal IdPanta As Short)
 
-        Dim Dfs As FileStream
+        Dim Dfs As FileStream = Nothing
         Dim DBwrite As BinaryWriter
 
         Dim BufferSize As Integer = 100
@@ -48,7 +51,9 @@ Partial Module Datos
                                              "packet size=4096;Connect Timeout=300;" &
                                              "APP=Jalmera_ADMIN;WSID=CONFIGCLISTD|CONFIGCLI")
         End If
+        Dim sqlread As SqlDataReader = Nothing
         Co.Open()
+        Try
         Dim c As SqlCommand = New SqlClient.SqlCommand("SELECT '' AS A, NOMFICH, CARFICH, OBSFICH, DATFICH FROM FICH WHERE NOMFICH LIKE @Patron" & SentCarpeta & " ORDER BY NOMFICH", Co)
         ' The pattern follows SQL LIKE rules, so "%" and "_" act as wildcards.
         c.Parameters.AddWithValue("@Patron", If(Patron_Nomfich, ""))
@@ -56,7 +61,6 @@ Partial Module Datos
             c.Parameters.AddWithValue("@Carpeta", Carpeta)
         End If
 
-        Dim sqlread As SqlDataReader
         ' SequentialAccess makes columns readable only in ascending order, so names 1 to 3 must be
         ' read before the bytes in column 4, and no earlier column can be read afterwards.
         sqlread = c.ExecuteReader(CommandBehavior.SequentialAccess)
@@ -127,16 +131,21 @@ Partial Module Datos
             Dfs.Close()
 
         Loop
-        ' Close the reader and the connection.
-        sqlread.Close()
-        Co.Close()
+        Finally
+            ' Close the output file, the reader and the connection.
+            If Dfs IsNot Nothing Then Dfs.Close()
+            If sqlread IsNot Nothing Then sqlread.Close()
+            Co.Close()
+        End Try
 
         ' This runs once after the loop, so only the last row read gets its date. Obse is read as
         ' yyyyMMddHHmmss and needs at least 14 digits. For example, "20211123143005" gives 23 Nov
         ' 2021 14:30:05.
         If Ubicacion = "" AndAlso Obse <> "" AndAlso Ruta_Valida Then
-            If InStr(UCase(Nofi), "EXE") > 0 Then
+            If Carp = "ZACT7" AndAlso InStr(UCase(Nofi), "EXE") > 0 Then
                 My.Computer.FileSystem.GetFileInfo(Comun_Publico.WsofysPath & "\" & Replace(UCase(Nofi), "EXE", "EXEOK")).LastWriteTime = New DateTime(CInt(Mid(Obse, 1, 4)), CInt(Mid(Obse, 5, 2)), CInt(Mid(Obse, 7, 2)), CInt(Mid(Obse, 9, 2)), CInt(Mid(Obse, 11, 2)), CInt(Mid(Obse, 13, 2)))
+            ElseIf Carp = "ZACT7" Then
+                My.Computer.FileSystem.GetFileInfo(Comun_Publico.Glo_Unidad & "\WSOFYS-7\" & Nofi).LastWriteTime = New DateTime(CInt(Mid(Obse, 1, 4)), CInt(Mid(Obse, 5, 2)), CInt(Mid(Obse, 7, 2)), CInt(Mid(Obse, 9, 2)), CInt(Mid(Obse, 11, 2)), CInt(Mid(Obse, 13, 2)))
             Else
                 My.Computer.FileSystem.GetFileInfo(Comun_Publico.Glo_Unidad & "\" & Carp & "\" & Nofi).LastWriteTime = New DateTime(CInt(Mid(Obse, 1, 4)), CInt(Mid(Obse, 5, 2)), CInt(Mid(Obse, 7, 2)), CInt(Mid(Obse, 9, 2)), CInt(Mid(Obse, 11, 2)), CInt(Mid(Obse, 13, 2)))
             End If
@@ -176,7 +185,7 @@ Partial Module Datos
     Public Sub Download_Fichero_SQL()
         Dim Rpt2 As SqlCommand = New SqlClient.SqlCommand("SELECT CODIMA, IMAIMA FROM IMA WHERE CODIMA = 1 ", ConexionSQL)
 
-        Dim Dfs As FileStream
+        Dim Dfs As FileStream = Nothing
         Dim DBwrite As BinaryWriter
 
         Dim BufferSize As Integer = 100
@@ -184,8 +193,9 @@ Partial Module Datos
         Dim RetBytes As Long
         Dim StartPos As Long = 0
 
+        Dim sqlread As SqlDataReader = Nothing
         ConexionSQL.Open()
-        Dim sqlread As SqlDataReader
+        Try
         sqlread = Rpt2.ExecuteReader(CommandBehavior.SequentialAccess)
 
         Do While sqlread.Read
@@ -216,8 +226,11 @@ Partial Module Datos
             DBwrite.Close()
             Dfs.Close()
         Loop
-        sqlread.Close()
-        ConexionSQL.Close()
+        Finally
+            If Dfs IsNot Nothing Then Dfs.Close()
+            If sqlread IsNot Nothing Then sqlread.Close()
+            ConexionSQL.Close()
+        End Try
 
     End Sub
 
