@@ -49,11 +49,11 @@ Partial Module Datos
                 If SqlServer Or Es_Config_o_Tsql Then
                     Cada = Campos(Dc.ColumnName).ToString.Trim
                     If Cada = "" Then Cada = " "
-                    Cada = Replace(Cada, "'", "''")
                     If Dc.MaxLength > 0 And Len(Cada) > Dc.MaxLength Then
                         Cada = Mid(Cada, 1, Dc.MaxLength)
                         If Avisa Then MsgBox("AVISO: El texto " & vbCr & Cada & vbCr & " ha sido truncado por exceso de tamaño")
                     End If
+                    Cada = Replace(Cada, "'", "''")
                     Dato = Sep & Cada & Sep
                 Else
                     Cada = Replace(RCadena(Campos(Dc.ColumnName)), Chr(34), "''")
@@ -171,7 +171,7 @@ Partial Module Datos
             For I = 0 To objDs.Tables(0).Columns.Count - 1
                 Select Case objDs.Tables(0).Columns(I).DataType.ToString
                     Case "System.String"
-                        SelCsv = SelCsv & Chr(34) & Rw(I) & Chr(34) & ";"
+                        SelCsv = SelCsv & Chr(34) & Replace(Rw(I).ToString, Chr(34), Chr(34) & Chr(34)) & Chr(34) & ";"
                     Case Else
                         SelCsv = SelCsv & Rw(I) & ";"
                 End Select
@@ -246,7 +246,7 @@ Partial Module Datos
 
         Depura("Accesodatos: " & Sent1, False)
         Ha_Borrado = True  'Luego lo ponemos a false si genera error.
-        If CTSTiempos <> 0 Then Tiempo_Test = 1000 * Now.Second + Now.Millisecond
+        If CTSTiempos <> 0 Then Tiempo_Test = Environment.TickCount And Integer.MaxValue
         If ConnStr <> "" Then
             Dim conn As New SqlConnection(ConnStr)
             comm = New SqlCommand(Sent1, conn)
@@ -264,6 +264,7 @@ Partial Module Datos
                     If InStr(ex.ToString, "tiempo de espera") > 0 AndAlso Reintentos < 5 Then
                         Continue Do
                     End If
+                    Ha_Borrado = False
                 End Try
                 Exit Do
             Loop
@@ -317,7 +318,7 @@ Reint_:
         End If
         If InStr(Fics_Ram, Fic) > 0 Then Carga_Ram(Fic, "*")
         If CTSTiempos <> 0 Then
-            Tiempo_Test2 = 1000 * Now.Second + Now.Millisecond
+            Tiempo_Test2 = Environment.TickCount And Integer.MaxValue
             If Tiempo_Test2 - Tiempo_Test > CTSTiempos Then
                 Controla_Braletro("Segundos-" & CStr(Tiempo_Test2 - Tiempo_Test) & vbCrLf &
                     Sent1, "TIEMPOS")
@@ -341,7 +342,7 @@ Reint_:
         Instruc = "INSERT INTO " & Fic & " (" & Lista_Campos & ") VALUES(" & Lista_Valores & ")"
         Depura("AccesoDatos: " & Instruc, False)
 Rei1:
-        If CTSTiempos <> 0 Then Tiempo_Test = 1000 * Now.Second + Now.Millisecond
+        If CTSTiempos <> 0 Then Tiempo_Test = Environment.TickCount And Integer.MaxValue
         comm = New SqlCommand(Instruc, ConexionSQL)
         comm.CommandTimeout = 0
         If ConexionSQL.State = ConnectionState.Closed Then
@@ -370,9 +371,9 @@ Rei1:
             End If
         End Try
 
-        ConexionSQL.Close()
+        If Not Siempre_Abierta Then ConexionSQL.Close()
         If CTSTiempos <> 0 Then
-            Tiempo_Test2 = 1000 * Now.Second + Now.Millisecond
+            Tiempo_Test2 = Environment.TickCount And Integer.MaxValue
             If Tiempo_Test2 - Tiempo_Test > CTSTiempos Then
                 Controla_Braletro("Segundos-" & CStr(Tiempo_Test2 - Tiempo_Test) & vbCrLf &
                     Instruc, "TIEMPOS")
