@@ -51,7 +51,7 @@ Partial Module Datos
 
 
       Dim Cmd As Data.SqlClient.SqlCommand = Nothing
-      Dim Tiempo_Inicio As Integer
+      Dim Tiempo_Inicio As Date
       Ok = True
 
       If (InStr(UCase(Sentencia), "UPDATE") > 0 Or InStr(UCase(Sentencia), "DELETE") > 0 Or InStr(UCase(Sentencia), "INSERT") > 0) And Permiso_Solo_Consultas Then
@@ -72,8 +72,8 @@ Partial Module Datos
       End If
       If Par("PORTA") = "S" Then
          If InStr(UCase(Sentencia), ".DBO.ART") > 0 Then
-            Sentencia = Replace(UCase(Sentencia), ".CELDA.DBO.ART", ".CCH0.DBO.ART")
-            Sentencia = Replace(UCase(Sentencia), ".PROFESA.DBO.ART", ".CCH0.DBO.ART")
+            Sentencia = Replace(Sentencia, ".CELDA.DBO.ART", ".CCH0.DBO.ART", 1, -1, CompareMethod.Text)
+            Sentencia = Replace(Sentencia, ".PROFESA.DBO.ART", ".CCH0.DBO.ART", 1, -1, CompareMethod.Text)
          End If
       End If
 
@@ -95,6 +95,7 @@ Partial Module Datos
 
                   Else
                      P = InStr(UCase(Sentencia), "WHERE")
+                     If P = 0 Then P = Len(Sentencia) + 2
                      If InStr(Sentencia, ".dbo.") <= 0 Then
                         Sentencia = Mid(Sentencia, 1, M - 1) + " " +
                                Mid(Sentencia, N, P - N - 1) + " FROM " +
@@ -136,15 +137,16 @@ Partial Module Datos
 
       Dim Segundos_Final As Integer, NumIntentos As Short
 
-      If CTSTiempos <> 0 Then Tiempo_Inicio = (1000 * Date.Now.Second + Date.Now.Millisecond)
+      If CTSTiempos <> 0 Then Tiempo_Inicio = Date.Now
       If ConnStr <> "" Then
 
 Repite_Cnn:
          Depura("AccesoDatos: " + Sentencia, False)
          NumIntentos = 0
          Do While True
+            Dim MiConexionSql As Data.SqlClient.SqlConnection = Nothing
             Try '*** con parametro ConnStr -------------------------------
-               Dim MiConexionSql As New Data.SqlClient.SqlConnection(ConnStr)
+               MiConexionSql = New Data.SqlClient.SqlConnection(ConnStr)
                Cmd = New SqlCommand(Sentencia, MiConexionSql)
 
                If InStr(Sentencia, "BACKUP") > 0 Then
@@ -160,6 +162,7 @@ Repite_Cnn:
                MiConexionSql.Close()
                MiConexionSql.Dispose() : MiConexionSql = Nothing
             Catch ex As Exception
+               If MiConexionSql IsNot Nothing Then MiConexionSql.Dispose() : MiConexionSql = Nothing
                Ok = False
                NumIntentos = NumIntentos + 1   ' Incrementa contador.
 
@@ -316,9 +319,9 @@ Repite: ' *** Sin ConnStr coge la conexión por defecto ConexionSQL ------------
 
 Fin_sub:
       If CTSTiempos <> 0 Then
-         Segundos_Final = (1000 * Date.Now.Second + Date.Now.Millisecond)
-         If Segundos_Final - Tiempo_Inicio > CTSTiempos Then
-            Controla_Braletro("Segundos-" + CStr(Segundos_Final - Tiempo_Inicio) + Chr(13) + Chr(10) + Sentencia, "TIEMPOS")
+         Segundos_Final = CInt((Date.Now - Tiempo_Inicio).TotalMilliseconds)
+         If Segundos_Final > CTSTiempos Then
+            Controla_Braletro("Segundos-" + CStr(Segundos_Final) + Chr(13) + Chr(10) + Sentencia, "TIEMPOS")
          End If
       End If
 
