@@ -37,6 +37,8 @@ Partial Module Datos
             OdrS.Close()
         Catch e As Exception
             MsgBox(e.ToString)
+            cnn.Close()
+            Throw
         End Try
 
         cnn.Close()
