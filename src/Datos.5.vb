@@ -159,13 +159,15 @@ Partial Module Datos
                         Ha_grabado = True
                         Do
                             Try
+                                Ha_grabado = True
 
                                 If Cnn_Str <> "" Then
-                                    Dim cn As New SqlConnection(Cnn_Str)
-                                    da = New SqlCommand(sentencia_insert, cn) With {.CommandTimeout = 0}
-                                    cn.Open()
-                                    da.ExecuteNonQuery()
-                                    cn.Close()
+                                    Using cn As New SqlConnection(Cnn_Str)
+                                        da = New SqlCommand(sentencia_insert, cn) With {.CommandTimeout = 0}
+                                        cn.Open()
+                                        da.ExecuteNonQuery()
+                                        cn.Close()
+                                    End Using
                                 Else
                                     da = New SqlCommand(sentencia_insert, ConexionSQL) With {.CommandTimeout = 0}
                                     If Siempre_Abierta = False Then
@@ -326,11 +328,12 @@ Partial Module Datos
 
                                     If Cnn_Str <> "" Then
                                         Try
-                                            Dim cn As New SqlConnection(Cnn_Str)
-                                            da = New SqlCommand(sentencia_insert, cn) With {.CommandTimeout = 0}
-                                            cn.Open()
-                                            da.ExecuteNonQuery()
-                                            cn.Close()
+                                            Using cn As New SqlConnection(Cnn_Str)
+                                                da = New SqlCommand(sentencia_insert, cn) With {.CommandTimeout = 0}
+                                                cn.Open()
+                                                da.ExecuteNonQuery()
+                                                cn.Close()
+                                            End Using
                                             Ha_grabado = True
                                         Catch ex As Exception
                                             Ha_grabado = False
@@ -379,6 +382,7 @@ Partial Module Datos
                                     Do
                                         Try
                                             Ha_grabado = True
+                                            If Siempre_Abierta = False AndAlso ConexionSQL.State = ConnectionState.Closed Then ConexionSQL.Open()
                                             da.ExecuteNonQuery()
                                         Catch ex As Exception
                                             Ha_grabado = False
@@ -480,13 +484,15 @@ Partial Module Datos
                                 Do
 
                                     Try
+                                        Ha_grabado = True
 
                                         If Cnn_Str <> "" Then
-                                            Dim cn As New SqlConnection(Cnn_Str)
-                                            da = New SqlCommand(sentencia_insert, cn) With {.CommandTimeout = 0}
-                                            cn.Open()
-                                            da.ExecuteNonQuery()
-                                            cn.Close()
+                                            Using cn As New SqlConnection(Cnn_Str)
+                                                da = New SqlCommand(sentencia_insert, cn) With {.CommandTimeout = 0}
+                                                cn.Open()
+                                                da.ExecuteNonQuery()
+                                                cn.Close()
+                                            End Using
                                         Else
                                             da = New SqlCommand(sentencia_insert, ConexionSQL) With {.CommandTimeout = 0}
                                             If Siempre_Abierta = False Then
