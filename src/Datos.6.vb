@@ -42,7 +42,7 @@ Partial Module Datos
                     Cm.ExecuteNonQuery()
                 Else
                     If Existe_fic(Glo_Path + "VERSION7.DAT") Then FileSystem.Kill(Glo_Path + "VERSION7.DAT")
-                    MiVersion = Trim(Ds.Tables(0).Rows(0).Item(0))
+                    If Ds.Tables(0).Rows.Count > 0 Then MiVersion = Trim(Ds.Tables(0).Rows(0).Item(0))
                 End If
             Catch ex As Exception
                 If Err.Number <> 0 Then
@@ -79,7 +79,7 @@ Partial Module Datos
                     MiVersion = Replace(MiVersion, "X", "")
                     Sql("UPDATE VERSION SET VER = '" + MiVersion + "'", "", True)
                 Else
-                    Stop
+                    End
                 End If
             End If
         End If
@@ -106,6 +106,7 @@ Partial Module Datos
 
         Dim StreamLogo As New MemoryStream(DatoCampoImagen, 0, DatoCampoImagen.Length)
         StreamLogo.Write(DatoCampoImagen, 0, DatoCampoImagen.Length)
+        StreamLogo.Position = 0
         PB.Image = Image.FromStream(StreamLogo)
 
         Dim Cm As New SqlCommand("UPDATE " + Tabla + " SET " + CampoImagen + " = @BLOBData WHERE " + Condicion, ConexionSQL)
@@ -119,8 +120,11 @@ Partial Module Datos
         Dim Param As New SqlParameter("@BLOBData", SqlDbType.VarBinary, Data.Length, ParameterDirection.Input, False, 0, 0, Nothing, DataRowVersion.Current, Data)
         Cm.Parameters.Add(Param)
         ConexionSQL.Open()
-        Cm.ExecuteNonQuery()
-        ConexionSQL.Close()
+        Try
+            Cm.ExecuteNonQuery()
+        Finally
+            ConexionSQL.Close()
+        End Try
     End Sub
 
     Public Sub Guarda_Imagen(ByRef Werr As Boolean, Tabla As String, CamposClave As String, CampoImagen As String, Condicion As String, Fichero As String)
@@ -142,8 +146,11 @@ Partial Module Datos
             Dim Param As New SqlParameter("@BLOBData", SqlDbType.VarBinary, Data.Length, ParameterDirection.Input, False, 0, 0, Nothing, DataRowVersion.Current, Data)
             Cm.Parameters.Add(Param)
             ConexionSQL.Open()
-            Cm.ExecuteNonQuery()
-            ConexionSQL.Close()
+            Try
+                Cm.ExecuteNonQuery()
+            Finally
+                ConexionSQL.Close()
+            End Try
         Else
             If Cadena(Fichero) <> "" Then
                 If SqlServer Then
@@ -156,8 +163,11 @@ Partial Module Datos
                     Dim Param As New SqlParameter("@BLOBData", SqlDbType.VarBinary, Data.Length, ParameterDirection.Input, False, 0, 0, Nothing, DataRowVersion.Current, Data)
                     Cm.Parameters.Add(Param)
                     ConexionSQL.Open()
-                    Cm.ExecuteNonQuery()
-                    ConexionSQL.Close()
+                    Try
+                        Cm.ExecuteNonQuery()
+                    Finally
+                        ConexionSQL.Close()
+                    End Try
                 Else
                     Guarda_Imagen_Access(Werr, Tabla, CamposClave, CampoImagen, Condicion, Fichero)
                 End If
@@ -319,7 +329,7 @@ Partial Module Datos
             Try
                 .ExecuteNonQuery()
                 myTran.Commit()
-            Catch ex As OleDbException
+            Catch ex As SqlException
                 myTran.Rollback()
             Finally
                 myTran = Nothing
@@ -351,7 +361,6 @@ Partial Module Datos
             Using proc As New Process()
                 proc.StartInfo = New ProcessStartInfo(str)
                 proc.Start()
-                proc.WaitForExit()
             End Using
 
 
@@ -385,8 +394,14 @@ Partial Module Datos
             Cm.Parameters.AddWithValue("@Tip", Tip)
             Cm.Parameters.AddWithValue("@Num", Trim(Num))
             ConexionSQL.Open()
-            Cm.ExecuteNonQuery()
-            ConexionSQL.Close()
+            Try
+                Cm.ExecuteNonQuery()
+            Finally
+                ConexionSQL.Close()
+                mStream.Dispose()
+                qrImage.Dispose()
+                txtQrCode.Dispose()
+            End Try
         End If
     End Sub
 
@@ -415,8 +430,14 @@ Partial Module Datos
             Cm.Parameters.AddWithValue("@Tip", Tip)
             Cm.Parameters.AddWithValue("@Num", Trim(Num))
             ConexionSQL.Open()
-            Cm.ExecuteNonQuery()
-            ConexionSQL.Close()
+            Try
+                Cm.ExecuteNonQuery()
+            Finally
+                ConexionSQL.Close()
+                mStream.Dispose()
+                qrImage.Dispose()
+                txtQrCode.Dispose()
+            End Try
         End If
     End Sub
 
