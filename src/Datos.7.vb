@@ -11,7 +11,7 @@ Partial Module Datos
         Dim Qr As String
 
         ' Article and warehouse are both required. Without them nothing is written.
-        If Nada(Art, False) Or Nada(Alm, False) Then Exit Sub
+        If Nada(Art, False) Or Nada(Alm, False) Then QRIARA_Control.Dispose() : Exit Sub
 
 
         ' Only runs against SQL Server. Otherwise the call does nothing.
@@ -41,9 +41,16 @@ Partial Module Datos
             ' Open throws if the connection is already open, so this expects the module
             ' connection to be closed.
             ConexionSQL.Open()
-            Sql.ExecuteNonQuery()
-            ConexionSQL.Close()
-
+            Try
+                Sql.ExecuteNonQuery()
+            Finally
+                ConexionSQL.Close()
+                stream.Dispose()
+                img.Dispose()
+                QRIARA_Control.Dispose()
+            End Try
+        Else
+            QRIARA_Control.Dispose()
         End If
     End Sub
 
@@ -246,7 +253,7 @@ Reintenta:
                     ' Only these two counters are brought back to 1. Others keep growing past
                     ' seven digits.
                     If (Drn_Acu = 80 Or Drn_Acu = 81) Then
-                        Sql("UPDATE ACU SET NUMACU = 1 WHERE NUMACU = " & CStr(WContador), "", False, True)
+                        Sql("UPDATE ACU SET NUMACU = 1 WHERE DRNACU = " & CStr(Drn_Acu) & " AND NUMACU = " & CStr(WContador), "", False, True)
                         WContador = 1
                     End If
                 End If
@@ -327,7 +334,7 @@ Reintenta:
         Dim WArt As Boolean
 
         ' Si es un backoffice abierto:
-        If Fpa = 0 Then
+        If Val(Fpa) = 0 Then
             ' El fpago 0 no es válido porque es el cobro del ticket
             ' Mira si tiene una forma de pago en el detalle (cuando hay varios)
             Fichero = Set_Fic_Cab(Doc, "E")

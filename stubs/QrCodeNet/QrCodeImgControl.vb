@@ -7,6 +7,8 @@ Imports QRCoder
 Namespace Windows.Forms
 
     Public Class QrCodeImgControl
+        Implements IDisposable
+
         Private Const PIXELES_MODULO As Integer = 4
 
         Private _Text As String = ""
@@ -27,6 +29,10 @@ Namespace Windows.Forms
                 Return _Image
             End Get
         End Property
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If _Image IsNot Nothing Then _Image.Dispose()
+        End Sub
 
         Private Shared Function Dibuja(Texto As String) As Bitmap
             Dim Matriz = New QRCodeGenerator().CreateQrCode(Texto, QRCodeGenerator.ECCLevel.M).ModuleMatrix
