@@ -24,6 +24,10 @@ Partial Module Datos
             FileOpen(1, Fichero, OpenMode.Input)
             Do While Not EOF(1)
                 Linea = LineInput(1)
+                If EOF(1) And Linea <> "GO" Then
+                    If Mid(Linea, 1, 2) <> "--" Then Instruccion = Instruccion & Linea & vbCr
+                    If Trim(Replace(Instruccion, vbCr, "")) <> "" Then Linea = "GO"
+                End If
                 ' Si es el final, Ejecuta la instrucción
                 If Linea = "GO" Then
                     ' EMPRESA anywhere in the text, even inside names or literals, becomes the
@@ -84,10 +88,11 @@ Partial Module Datos
                     End If
                 End If
             Loop
-            FileClose(1)
-            mConexion.Close()
         Catch except As Exception
             MsgBox(except.ToString, MsgBoxStyle.Critical, "No se ha podido abrir la base de datos")
+        Finally
+            FileClose(1)
+            mConexion.Close()
         End Try
         If GeneraInforme Then
             ' The report opens even when execution stopped on an error.
@@ -100,8 +105,8 @@ Partial Module Datos
 
     Sub Ejecuta_Instrucciones_Sql(ByVal Instrucciones As String, Optional ByVal ConnStr As String = "")
         Dim Arraysql(), Linea As String
-        ' Intento is set once and never reset, so the retry limits below count failures across the
-        ' whole list, not per statement.
+        ' Intento is reset for each statement, so the retry limits below count failures per
+        ' statement.
         Dim Intento As Short
         Dim mConexion As SqlClient.SqlConnection
 
@@ -157,10 +162,16 @@ Partial Module Datos
         ' Text after the last GO is run too, with a trailing GO cut the same way.
         If Not Nada(Linea, False) And Len(Linea) > 1 Then
             If Mid(Linea, Len(Linea) - 1, 2) = "GO" Then
-                Linea = Mid(Linea, 1, Len(Linea) - 4)
+                If Len(Linea) >= 4 AndAlso (Mid(Linea, Len(Linea) - 2, 1) = " " Or Mid(Linea, Len(Linea) - 2, 1) = vbLf) Then
+                    Linea = Mid(Linea, 1, Len(Linea) - 4)
+                ElseIf Replace(Linea, " ", "") = vbLf & "GO" Or Replace(Linea, " ", "") = "GO" Then
+                    Linea = ""
+                End If
             End If
-            ReDim Preserve Arraysql(UBound(Arraysql) + 1)
-            Arraysql(UBound(Arraysql)) = Linea
+            If Linea <> "" Then
+                ReDim Preserve Arraysql(UBound(Arraysql) + 1)
+                Arraysql(UBound(Arraysql)) = Linea
+            End If
         End If
         Try
             mConexion.Open()
@@ -179,6 +190,7 @@ Partial Module Datos
                     Arraysql(I) = Replace(Arraysql(I), "#d#", """")
                 End If
                 Depura("AccesoDatos: " & Arraysql(I), False)
+                Intento = 0
                 Do
                     Try
 

@@ -336,9 +336,9 @@ Public Class Negocio2Tests
         Assert.Equal(Contenido, File.ReadAllBytes(Path.Combine(Carpeta, "copia.pdf")))
     End Sub
 
-    ''' <summary>A script file runs statement by statement, each ended by a GO line: lines that
-    ''' start with -- are left out, EMPRESA becomes the company's catalog, and a statement that
-    ''' fails is shown and skipped while the ones after it still run.</summary>
+    ''' <summary>A script file runs statement by statement, each ended by a GO line (the last one
+    ''' also without it): lines that start with -- are left out, EMPRESA becomes the company's
+    ''' catalog, and a statement that fails is shown and skipped while the ones after it still run.</summary>
     <Fact>
     Public Sub Ejecuta_Fichero_Sql_Sigue_Tras_Un_Error()
         Alta_Cliente(1)
@@ -348,11 +348,14 @@ Public Class Negocio2Tests
             Dim Id As Short = Forms.Nuevo("U-GUION")
             Forms(Id).Panta = Panta
             Datos.Ejecuta_Fichero_Sql(Carpeta & "\guion.sql", Id, False, "")
+            File.WriteAllLines(Path.Combine(Carpeta, "guion2.sql"), {"INSERT INTO FAM (CODFAM, NOMFAM) VALUES (10, 'SIN GO')"})
+            Datos.Ejecuta_Fichero_Sql(Carpeta & "\guion2.sql", Id, False, "")
             Forms(Id).Estado = "X"
             Assert.Single(Dialogos.Avisos, Function(A) A.Contains("NO_EXISTE"))
         End Using
         Assert.Equal("NEGOCIO", Trim(CStr(E("SELECT NOMCLI FROM CLI WHERE CODCLI = 1"))))
         Assert.Equal("DESPUES", Trim(CStr(E("SELECT NOMFAM FROM FAM WHERE CODFAM = 9"))))
+        Assert.Equal("SIN GO", Trim(CStr(E("SELECT NOMFAM FROM FAM WHERE CODFAM = 10"))))
     End Sub
 
     ''' <summary>J48: the company's data go to the FTP channel's /datos as one ARJ archive made
