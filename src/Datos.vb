@@ -32,8 +32,8 @@ Partial Module Datos
 
     Public Function Sel(ByVal Query As String, Optional ByVal Parametros As String = "", Optional ByVal ConnStr As String = "", Optional ByVal Coge_Ram As Boolean = False, Optional ByRef Ha_grabado As Boolean = False, Optional ByRef Datos_Ant As Object = "", Optional ByVal Modificados As String = "", Optional No_Cambies_Comillas As Boolean = False) As DataSet
 
-        Dim T2 As Integer
-        Dim CTIni As Integer
+        Dim T2 As Long
+        Dim CTIni As Long
         Dim Ds As New DataSet
         Dim sp As Short, Sp1 As Short
         Dim Tabla, Sql As String
@@ -78,7 +78,7 @@ Partial Module Datos
                 Sql = Trim(Mid(Query, sp + 5, Len(Query) - sp - 4))
             End If
 
-            If InStr(Fics_Ram, Tabla) > 0 Then
+            If Tabla <> "" And InStr(Fics_Ram, Tabla) > 0 Then
                 C = Get_Ram(Tabla, Sql)
                 If C.Tables(0).Rows.Count <> 0 Then
                     Sel = C
@@ -119,16 +119,16 @@ Partial Module Datos
                         Query = Replace(Query, "(DOCCFC = 'FAC') and", "")
                         Query = Replace(Query, "(DOCCFC = 'FAC') AND", "")
                     End If
-                    If InStr(Query, "FROM DFC") > 0 And InStr(Query, " TOP 500 ") = 0 And Mid(Query, 1, 7) = "SELECT " Then
+                    If InStr(Query, "FROM DFC") > 0 And InStr(Query, " TOP ") = 0 And Mid(Query, 1, 7) = "SELECT " Then
                         Query = "SELECT TOP 500 " & Mid(Query, 8, Len(Query))
                     End If
-                    If InStr(Query, "CFC INNER JOIN") > 0 And InStr(Query, " TOP 500 ") = 0 And Mid(Query, 1, 7) = "SELECT " Then
+                    If InStr(Query, "CFC INNER JOIN") > 0 And InStr(Query, " TOP ") = 0 And Mid(Query, 1, 7) = "SELECT " Then
                         Query = "SELECT TOP 500 " & Mid(Query, 8, Len(Query))
                     End If
-                    If InStr(Query, "ORDER BY FECCFC") > 0 And InStr(Query, " TOP 500 ") = 0 And Mid(Query, 1, 7) = "SELECT " Then
+                    If InStr(Query, "ORDER BY FECCFC") > 0 And InStr(Query, " TOP ") = 0 And Mid(Query, 1, 7) = "SELECT " Then
                         Query = "SELECT TOP 500 " & Mid(Query, 8, Len(Query))
                     End If
-                    If InStr(Query, "ARA INNER JOIN") > 0 And InStr(Query, " TOP 5000 ") = 0 And Mid(Query, 1, 7) = "SELECT " Then
+                    If InStr(Query, "ARA INNER JOIN") > 0 And InStr(Query, " TOP ") = 0 And Mid(Query, 1, 7) = "SELECT " Then
                         Query = "SELECT TOP 5000 " & Mid(Query, 8, Len(Query))
                     End If
                 End If
@@ -181,7 +181,7 @@ Partial Module Datos
             Veces = 0
             Do
                 If CTSTiempos Then
-                    CTIni = DateTime.Now.Minute * 1E+05 + DateTime.Now.Second * 1000 + DateTime.Now.Millisecond
+                    CTIni = DateTime.Now.Ticks \ TimeSpan.TicksPerMillisecond
                 End If
                 Veces_Ora = 0
                 MensSql = ""
@@ -245,7 +245,7 @@ Partial Module Datos
             Loop
             ' Control de Timepos - 06/08/2012
             If CTSTiempos Then
-                T2 = DateTime.Now.Minute * 1E+05 + DateTime.Now.Second * 1000 + DateTime.Now.Millisecond
+                T2 = DateTime.Now.Ticks \ TimeSpan.TicksPerMillisecond
                 If (T2 - CTIni) > CTSTiempos Then
                     Controla_Braletro("Segundos-" & (T2 - CTIni) & vbCrLf & Query, "TIEMPOS")
                 End If
