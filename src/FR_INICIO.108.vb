@@ -338,6 +338,7 @@ Partial Public Class FR_INICIO
     Sub Version_357_358()
         Dim MV As String, MV1 As Integer
         Dim SQL As String, i As Integer, iDS As DataSet
+        Dim Copiado As Boolean
         MV1 = CInt(Val(Mid(MiVersion, 3, 3)) + 1)
         MV = Mid(MiVersion, 1, 2) & Format(MV1, "000")
         Datos.Sql("UPDATE VERSION SET VER = 'X" & MiVersion & "'", "", False, True)
@@ -357,6 +358,7 @@ Partial Public Class FR_INICIO
             Else
                 SQL = "ALTER TABLE INM ADD ACUINM_" & i & " DECIMAL NOT NULL"
                 Datos.Sql(Arregla_Sql(SQL), "", False, True)
+                Datos.Sql("UPDATE INM SET ACUINM_" & i & " = 0 WHERE ACUINM_" & i & " IS NULL", "", False, True)
             End If
         Next
         ' NULLs are cleared first because ACUINM_0 is NOT NULL and copying a NULL into it would
@@ -364,18 +366,20 @@ Partial Public Class FR_INICIO
         Datos.Sql("UPDATE INM SET IMPINM_0 = 0 WHERE IMPINM_0 IS NULL", "", False, True)
         ' The value must be copied before IMPINM_0 is dropped further down; after the drop it is
         ' lost.
-        Datos.Sql("UPDATE INM SET ACUINM_0 = IMPINM_0", "", False, True)
-        If SqlServer = True Then
-            ' SQL Server refuses DROP COLUMN while a default constraint is bound to the column.
-            ' The constraint name is therefore looked up by pattern, and only the first match is
-            ' dropped.
-            iDS = Datos.Sel("SELECT NAME FROM SYSOBJECTS WHERE PARENT_OBJ = OBJECT_ID('INM') AND NAME LIKE '%IMPINM_0%'", "", "", False, False, "", "", False)
-            If iDS.Tables(0).Rows.Count > 0 Then
-                Datos.Sql("ALTER TABLE INM DROP CONSTRAINT " & iDS.Tables(0).Rows(0).Item(0), "", False, True)
+        Datos.Sql("UPDATE INM SET ACUINM_0 = IMPINM_0", "", Copiado, True)
+        If Copiado Then
+            If SqlServer = True Then
+                ' SQL Server refuses DROP COLUMN while a default constraint is bound to the column.
+                ' The constraint name is therefore looked up by pattern, and only the first match is
+                ' dropped.
+                iDS = Datos.Sel("SELECT NAME FROM SYSOBJECTS WHERE PARENT_OBJ = OBJECT_ID('INM') AND NAME LIKE '%IMPINM_0%'", "", "", False, False, "", "", False)
+                If iDS.Tables(0).Rows.Count > 0 Then
+                    Datos.Sql("ALTER TABLE INM DROP CONSTRAINT " & iDS.Tables(0).Rows(0).Item(0), "", False, True)
+                End If
             End If
+            SQL = "ALTER TABLE INM DROP COLUMN IMPINM_0"
+            Datos.Sql(Arregla_Sql(SQL), "", False, True)
         End If
-        SQL = "ALTER TABLE INM DROP COLUMN IMPINM_0"
-        Datos.Sql(Arregla_Sql(SQL), "", False, True)
         MiVersion = MV
         Datos.Sql("UPDATE VERSION SET VER = '" & MV & "'", "", False, True)
         Abriendo.Text = "Nueva versión " & MV & " actualizada"
