@@ -63,9 +63,11 @@ Partial Public Class FR_INICIO
             Sql("ALTER TABLE DMO ADD LOTDMO VARCHAR(20) NOT NULL DEFAULT ''")
         Else
             ' This branch has no default, so the UPDATE that follows gives existing rows an empty
-            ' lot. The key on ARA is not rebuilt in this branch.
+            ' lot. The unique index on ARA is then rebuilt to include LOTARA.
             Sql("ALTER TABLE ARA ADD LOTARA CHAR(20) NOT NULL", "", False)
             Sql("UPDATE ARA SET LOTARA = ''")
+            Sql("DROP INDEX [I_ARA] ON [ARA]")
+            Sql("CREATE UNIQUE INDEX [I_ARA] ON [ARA]([ARTARA],[ALMARA],[LOTARA])", "", False)
             Sql("ALTER TABLE DMO ADD LOTDMO CHAR(20) NOT NULL", "", False)
             Sql("UPDATE DMO SET LOTDMO = ''")
         End If
