@@ -128,7 +128,8 @@ Partial Public Class FR_INICIO
         Datos.Sql(Arregla_Sql(Sql), "", False, True)
         Sql = "ALTER TABLE PA1 ADD ESTCPA1 CHAR(1)"
         Datos.Sql(Arregla_Sql(Sql), "", False, True)
-        Datos.Sql("UPDATE PAR SET VALPAR = 'SQLSERVER|servidor|empresa|sa|password' WHERE CODPAR = 'SERVIDOR'", "", False, True)
+        ' Only the placeholder Version_263_264 left is given the new form; a server already set stays.
+        Datos.Sql("UPDATE PAR SET VALPAR = 'SQLSERVER|servidor|empresa|sa|password' WHERE CODPAR = 'SERVIDOR' AND VALPAR = 'SERVIDOR'", "", False, True)
         ' These lists do not yet include the ESTC columns. Version_273_274 replaces them with
         ' lists that do.
         Datos.Sql("UPDATE PAR SET VALPAR = 'DOCCOB,TIPCOB,CDCCOB,NRCCOB,ORDCOB,CLICOB,FECCOB,FEVCOB,HOYCOB,OPECOB,IMPCOB,BDECOB,AGECOB,OBSCOB,JUSCOB,FPACOB,USUCOB,CAJCOB,HORCOB' WHERE CODPAR = 'ERDATOSCOB'", "", False, True)

@@ -133,6 +133,22 @@ Public Class VersionTests
         Assert.Equal("7.205", Trim(CStr(Ejecuta("VERSIONN", "SELECT VER FROM VERSION"))))
     End Sub
 
+    ''' <summary>J10: step 272 to 273 leaves a send-receive server already set (PAR SERVIDOR) as it is.</summary>
+    <Fact>
+    Public Sub El_Paso_272_273_Conserva_El_Servidor_Puesto()
+        Empresa_Nueva("VERSIONSER")
+        Ejecuta("VERSIONSER", "UPDATE PAR SET VALPAR = 'SQLSERVER|127.0.0.1|CENTRAL|envios|clave' WHERE CODPAR = 'SERVIDOR'")
+        Ejecuta("VERSIONSER", "UPDATE VERSION SET VER = '7.272'")
+        Dim Inicio As New FR_INICIO
+        Using Dialogos As Contestador = Usuario()
+            Open_Version(False)
+            Inicio.Version_272_273()
+        End Using
+        Inicio.Dispose()
+        Assert.Equal("7.273", Trim(CStr(Ejecuta("VERSIONSER", "SELECT VER FROM VERSION"))))
+        Assert.Equal("SQLSERVER|127.0.0.1|CENTRAL|envios|clave", Trim(CStr(Ejecuta("VERSIONSER", "SELECT VALPAR FROM PAR WHERE CODPAR = 'SERVIDOR'"))))
+    End Sub
+
     ''' <summary>
     ''' A step that stops before its end ends the upgrade: Version_306_307 stops when it can't add
     ''' CO1.ORDCO1, which a company at the template's version already has, so it leaves VERSION marked
