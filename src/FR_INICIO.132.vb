@@ -171,7 +171,7 @@ Partial Public Class FR_INICIO
         Cursor.Current = Cursors.WaitCursor
         Application.DoEvents()
         If Iniciando7 Then On Error Resume Next
-        Sql(Arregla_Sql("DROP     "), "", False, True)
+        Sql(Arregla_Sql("DROP TABLE CTAR"), "", False, True)
         Sql(Arregla_Sql("CREATE TABLE CTAR ( CODCTAR CHAR(4),  DESCTAR CHAR(35), TEPCTAR CHAR(1),  IEPCTAR CHAR(1),  ABOCTAR DECIMAL, MONCTAR INT, INCCTAR CHAR(35))"), "", False, True)
         Sql("CREATE UNIQUE INDEX [I_CTAR] ON [CTAR]([CODCTAR])", "", False, True)
         Sql(Arregla_Sql("ALTER TABLE CLI ADD ADECLI CHAR(1)"), "", False, True)
