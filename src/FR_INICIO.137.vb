@@ -114,7 +114,7 @@ Partial Public Class FR_INICIO
         Sql(txt2, "", False, True)
         txt2 = "INSERT INTO CLR (CODCLR, NOMCLR, ABRCLR) VALUES ('26', 'MARRON BLANCO', 'MB')"
         Sql(txt2, "", False, True)
-        txt2 = "INSERT INTO CLR (CODCLR, NOMCLR, ABRCLR) VALUES ('27', 'MARRON BLANCO', 'MB')"
+        txt2 = "INSERT INTO CLR (CODCLR, NOMCLR, ABRCLR) VALUES ('27', 'MARRON VERDE', 'MV')"
         Sql(txt2, "", False, True)
         txt2 = "INSERT INTO CLR (CODCLR, NOMCLR, ABRCLR) VALUES ('28', 'MARRON GRIS', 'MG')"
         Sql(txt2, "", False, True)
