@@ -243,16 +243,22 @@ Partial Public Class FR_INICIO
         'CYNONIA.2
         On Error Resume Next
         If SqlServer = True Then
-            SqlAux = "DROP INDEX PAR.[I_PAR]"
-            Sql(Arregla_Sql(SqlAux), "", False, True)
-            ' A unique index on (USUPAR, CODPAR) cannot be built while PAR holds duplicate pairs;
-            ' since errors are trapped here, the sub then goes on with I_PAR dropped and not
-            ' recreated.
-            Sql("CREATE UNIQUE INDEX [I_PAR] ON [PAR]([USUPAR],[CODPAR])", "", False, True)
+            Dim rs As DataSet
+            ' A unique index on (USUPAR, CODPAR) cannot be built while PAR holds duplicate pairs,
+            ' so then I_PAR is kept as it is rather than dropped.
+            rs = Sel("SELECT USUPAR, CODPAR FROM PAR GROUP BY USUPAR, CODPAR HAVING COUNT(*) > 1", "", "", False, False, "", "", False)
+            If rs.Tables(0).Rows.Count = 0 Then
+                SqlAux = "DROP INDEX PAR.[I_PAR]"
+                Sql(Arregla_Sql(SqlAux), "", False, True)
+                Sql("CREATE UNIQUE INDEX [I_PAR] ON [PAR]([USUPAR],[CODPAR])", "", False, True)
+            End If
         End If
-        ' From here on errors are not trapped even when Iniciando7 is True, so an error raised by
+        ' From here on errors are trapped only when Iniciando7 is True; otherwise an error raised by
         ' an ALTER below leaves the sub with the stored version still carrying the X mark.
         On Error GoTo 0
+        If Iniciando7 = True Then
+            On Error Resume Next
+        End If
         SqlAux = "ALTER TABLE CFGLIS ADD PAPCFGLIS DECIMAL"
         Sql(Arregla_Sql(SqlAux), "", False, True)
         SqlAux = "ALTER TABLE CFGLIS ADD ORICFGLIS CHAR(1)"
