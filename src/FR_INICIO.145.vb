@@ -62,6 +62,7 @@ Partial Public Class FR_INICIO
     Public Sub Version_66_67()
         Dim MiVersI As String
         Dim NumericaI As Integer
+        Dim Copiado As Boolean
         NumericaI = Val(Mid(MiVersion, 3, 3)) + 1
         MiVersI = Mid(MiVersion, 1, 2) & Format(NumericaI, "000")
         Sql("UPDATE VERSION SET VER = 'X" & MiVersion & "'", "", False, True)
@@ -116,9 +117,11 @@ Partial Public Class FR_INICIO
             Sql(Arregla_Sql("ALTER TABLE DIE ADD IMPDIE DECIMAL"), "", False, True)
 
             ' CANDMO is copied into CANDMOX before it is dropped and re-created as DECIMAL, then
-            ' copied back. Dropping it first would lose the quantities.
+            ' copied back. Dropping it first would lose the quantities, so when the copy fails the
+            ' step stops there, the version still marked X.
             Sql(Arregla_Sql("ALTER TABLE DMO ADD CANDMOX DECIMAL"), "", False, True)
-            Sql("UPDATE DMO SET CANDMOX = CANDMO", "", False, True)
+            Sql("UPDATE DMO SET CANDMOX = CANDMO", "", Copiado, True)
+            If Not Copiado Then Exit Sub
             Sql(Arregla_Sql("ALTER TABLE DMO DROP COLUMN CANDMO"), "", False, True)
             Sql(Arregla_Sql("ALTER TABLE DMO ADD CANDMO DECIMAL"), "", False, True)
             Sql("UPDATE DMO SET CANDMO = CANDMOX", "", False, True)
@@ -244,10 +247,14 @@ Partial Public Class FR_INICIO
         ' error is skipped only when Iniciando7 is set, and otherwise it leaves this step before
         ' the version is recorded. D56 is checked after D34, so when both are "S" the value ends
         ' as 6.
-        If Sel("SELECT * FROM PAR WHERE CODPAR = 'D34'", "", "", False, False, "", "", False).Tables(0).Rows(0)(0) = "S" Then
+        Dim EsD34 As Boolean = False
+        EsD34 = (Sel("SELECT * FROM PAR WHERE CODPAR = 'D34'", "", "", False, False, "", "", False).Tables(0).Rows(0)(0) = "S")
+        If EsD34 Then
             Sql("UPDATE PAR SET VALPAR = '4' WHERE CODPAR = 'DEC'", "", False, True)
         End If
-        If Sel("SELECT * FROM PAR WHERE CODPAR = 'D56'", "", "", False, False, "", "", False).Tables(0).Rows(0)(0) = "S" Then
+        Dim EsD56 As Boolean = False
+        EsD56 = (Sel("SELECT * FROM PAR WHERE CODPAR = 'D56'", "", "", False, False, "", "", False).Tables(0).Rows(0)(0) = "S")
+        If EsD56 Then
             Sql("UPDATE PAR SET VALPAR = '6' WHERE CODPAR = 'DEC'", "", False, True)
         End If
 
