@@ -95,9 +95,9 @@ Partial Public Class FR_INICIO
         ' duplicates. The DPCPREP columns are aliased and ordered to match the VI_XEYS branch.
         Sql("CREATE VIEW " & SqlViewName & " AS " _
           & "SELECT DISTINCT ARTICULO, LOTE, FECHA, ALMACEN FROM " _
-          & " (SELECT ARTICULO, LOTE, FECHA, ALMACEN FROM VI_XEYS WHERE EOR = 'E') X " _
+          & " (SELECT ARTICULO, LOTE, FECHA, ALMACEN FROM VI_XEYS WHERE EOR = 'E' " _
           & " UNION ALL " _
-          & " (SELECT ARTDPCPREP AS ARTICULO, LOTDPCPREP AS LOTE, FECDPCPREP AS FECHA, ALMDPCPREP AS ALMACEN FROM DPCPREP) " _
+          & " SELECT ARTDPCPREP AS ARTICULO, LOTDPCPREP AS LOTE, FECDPCPREP AS FECHA, ALMDPCPREP AS ALMACEN FROM DPCPREP) X " _
           & " ")
         MiVersion = MiVersionNueva
         Sql("UPDATE VERSION SET VER = '" & MiVersionNueva & "'")
