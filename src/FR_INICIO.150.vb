@@ -100,21 +100,19 @@ Partial Public Class FR_INICIO
     Public Sub Version_16_17()
 
         Dim nvernum As String = ""
+        Dim i As Integer = Val(Mid(MiVersion, 3, 3)) + 1
+        nvernum = Mid(MiVersion, 1, 2) + Format(i, "000")
         Abriendo.Text = "(" + Glo_Catalogo + ") Actualizando versión " + MiVersion + " a " + nvernum + ". Espere..."
         Cursor.Current = Cursors.WaitCursor
         System.Windows.Forms.Application.DoEvents()
 
         If Iniciando7 Then On Error Resume Next
 
-        Dim i As Integer = Val(Mid(MiVersion, 3, 3)) + 1
-        nvernum = Mid(MiVersion, 1, 2) + Format(i, "000")
         Datos.Sql("UPDATE VERSION SET VER = 'X" + MiVersion + "'")
         Depura("Actualizando versión " + MiVersion + " a " + nvernum + " " + Datos_Catalogo_Usuario)
 
-        ' Dropping and re-adding DESCFGLIS empties every existing description, because the column
-        ' comes back with no data.
-        Datos.Sql("ALTER TABLE CFGLIS DROP DESCFGLIS")
-        Datos.Sql("ALTER TABLE CFGLIS ADD DESCFGLIS CHAR(50)")
+        ' DESCFGLIS is widened in place, so existing descriptions are kept.
+        Datos.Sql("ALTER TABLE CFGLIS ALTER COLUMN DESCFGLIS CHAR(50)")
 
         MiVersion = nvernum
         Datos.Sql("UPDATE VERSION SET VER = '" + nvernum + "'")
