@@ -216,7 +216,7 @@ Partial Public Class FR_INICIO
             End If
             ' Same 1 to 299 day window and date rule as the stock reminder; no Aviso text is added
             ' here.
-            If Par("AVIRECSYS") > 0 And Val(Par("AVIRECSYS")) < "300" Then
+            If Valor(Par("AVIRECSYS")) > 0 And Val(Par("AVIRECSYS")) < "300" Then
                 Dim Sql As String = "SELECT TXTCTS,HORCTS FROM CTS WHERE ACCCTS = 'RECALC-SALDOS' ORDER BY CODCTS DESC"
                 Dim Ds_C As DataSet = Datos.Sel(Sql, "", "", False, False, "", "", False)
                 If Ds_C.Tables.Item(0).Rows.Count > 0 Then
@@ -234,7 +234,7 @@ Partial Public Class FR_INICIO
                 End If
             End If
             ' Same window and date rule, applied to the RECALC-ECO runs.
-            If Par("AVIRECECO") > 0 And Val(Par("AVIRECECO")) < "300" Then
+            If Valor(Par("AVIRECECO")) > 0 And Val(Par("AVIRECECO")) < "300" Then
                 Dim Sql As String = "SELECT TXTCTS,HORCTS FROM CTS WHERE ACCCTS = 'RECALC-ECO' ORDER BY CODCTS DESC"
                 Dim Ds_C As DataSet = Datos.Sel(Sql, "", "", False, False, "", "", False)
                 If Ds_C.Tables.Item(0).Rows.Count > 0 Then
@@ -251,7 +251,7 @@ Partial Public Class FR_INICIO
                 End If
             End If
             ' Same window and date rule, applied to the database check (COMPROBACION).
-            If Par("AVICOMPRO") > 0 And Val(Par("AVICOMPRO")) < "300" Then
+            If Valor(Par("AVICOMPRO")) > 0 And Val(Par("AVICOMPRO")) < "300" Then
                 Dim Sql As String = "SELECT TXTCTS,HORCTS FROM CTS WHERE ACCCTS = 'COMPROBACION' ORDER BY CODCTS DESC"
                 Dim Ds_C As DataSet = Datos.Sel(Sql, "", "", False, False, "", "", False)
                 If Ds_C.Tables.Item(0).Rows.Count > 0 Then
