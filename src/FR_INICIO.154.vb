@@ -77,6 +77,7 @@ Partial Public Class FR_INICIO
         If Contenido_Ficheros = "" Then
             Contenido_Ficheros = "SQLSERVER|virtualserver.example\sqlexpress2017,1460|DEMOS|userdemos|##<ENCODED_PASSWORD>"
             Contenido_Ficheros = InputBox("Datos conexión:", "Conexión SqlServer", Contenido_Ficheros)
+            If Contenido_Ficheros = "" Then Exit Sub
         End If
 
         ' The folder is created only after every prompt has been answered, so cancelling earlier
@@ -199,7 +200,7 @@ Partial Public Class FR_INICIO
             ' SelectionStart is 0-based but Mid is 1-based, so this edits the character just
             ' before the caret. Example: "AB" with the caret after A (1) turns the A into B,
             ' giving "BB".
-            Texto = Mid(Texto, 1, PosText - 1) & Busca_Car(Mid(Texto, PosText, 1), 1) & Mid(Texto, PosText + 1, 10)
+            Texto = Mid(Texto, 1, PosText - 1) & Busca_Car(Mid(Texto, PosText, 1), 1) & Mid(Texto, PosText + 1)
         End If
         Tex.Text = Texto
         Tex.SelectionStart = PosText
@@ -222,7 +223,7 @@ Partial Public Class FR_INICIO
             Texto = "Z"
             PosText = 1
         Else
-            Texto = Mid(Texto, 1, PosText - 1) & Busca_Car(Mid(Texto, PosText, 1), -1) & Mid(Texto, PosText + 1, 10)
+            Texto = Mid(Texto, 1, PosText - 1) & Busca_Car(Mid(Texto, PosText, 1), -1) & Mid(Texto, PosText + 1)
         End If
         Tex.Text = Texto
         Tex.SelectionStart = PosText
@@ -244,7 +245,7 @@ Partial Public Class FR_INICIO
         Texto = Tex.Text
         If Texto = "" Then
         Else
-            Texto = Mid(Texto, 1, PosText - 1) & Mid(Texto, PosText + 1, 10)
+            Texto = Mid(Texto, 1, PosText - 1) & Mid(Texto, PosText + 1)
         End If
         Tex.Text = Texto
         Tex.SelectionStart = PosText

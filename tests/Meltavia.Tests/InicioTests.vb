@@ -328,6 +328,9 @@ Public Class InicioTests
         Assert.Equal("7ZZ", Password.Text)
         Llama(F, "AZBorra_Click", F, EventArgs.Empty)
         Assert.Equal("7Z", Password.Text)
+        Password.Text = "A123456789012" : Password.SelectionStart = 1
+        Llama(F, "AZArriba_Click", F, EventArgs.Empty)
+        Assert.Equal("B123456789012", Password.Text)
         Assert.Equal("", Caja(F, "USUARIO").Text)
         CType(Caja(F, "VerPassword"), CheckBox).Checked = True
         Assert.Equal(ChrW(0), Password.PasswordChar)
