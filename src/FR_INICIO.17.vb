@@ -486,19 +486,26 @@ Partial Public Class FR_INICIO
               "INSERT INTO COP_ORICOP3 VALUES (3, 'COPIA2') "
         ' Haz_Susti_Tablas is turned off while this batch is prepared and run, and then restored
         ' to its saved value. Other code that reads the flag sees the old value again afterwards.
-        Dim Umi As Boolean = Haz_Susti_Tablas
-        Haz_Susti_Tablas = False
-        SQL = Arregla_Sql(SQL)
-        Datos.SQL(SQL, "", False, True)
-        ' This must stay after the Datos.SQL call. Restoring the flag earlier would re-enable it
-        ' for this batch.
-        Haz_Susti_Tablas = Umi
+        Sql_Sin_Susti(SQL)
         '===================================================================================================================
         MiVersion = Minueva
         SQL = "UPDATE VERSION SET VER = '" & Minueva & "'"
         Datos.SQL(SQL, "", False, True)
         Abriendo.Text = "Nueva versión " & Minueva & " actualizada"
         Application.DoEvents()
+    End Sub
+
+    Private Sub Sql_Sin_Susti(ByVal SQL As String)
+        Dim Umi As Boolean = Haz_Susti_Tablas
+        Haz_Susti_Tablas = False
+        Try
+            SQL = Arregla_Sql(SQL)
+            Datos.SQL(SQL, "", False, True)
+        Finally
+            ' This must stay after the Datos.SQL call. Restoring the flag earlier would re-enable it
+            ' for this batch.
+            Haz_Susti_Tablas = Umi
+        End Try
     End Sub
 
     ''' <summary>
