@@ -146,7 +146,7 @@ Partial Public Class FR_INICIO
             ' branch adds nullable columns without defaults, so existing rows keep NULL there.
             St = "ALTER TABLE POR ADD FEIPOR DATE NOT NULL DEFAULT '01-01-1900'"
             Datos.Sql(Arregla_Sql(St))
-            St = "ALTER TABLE POR ADD FEFPOR DATE NOT NULL DEFAULT '31-12-2050'"
+            St = "ALTER TABLE POR ADD FEFPOR DATE NOT NULL DEFAULT '20501231'"
             Datos.Sql(Arregla_Sql(St))
         Else
             St = "ALTER TABLE POR ADD FEIPOR DATE"

@@ -56,12 +56,12 @@ Partial Public Class FR_INICIO
             ' Existing rows get a start date of 01/01/1900 and an end date of 31/12/2050.
             Sentencia = "ALTER TABLE CLA ADD FEICLA DATE NOT NULL DEFAULT '01/01/1900'"
             Sql(Arregla_Sql(Sentencia), "", False, True)
-            Sentencia = "ALTER TABLE CLA ADD FEFCLA DATE NOT NULL DEFAULT '31/12/2050'"
+            Sentencia = "ALTER TABLE CLA ADD FEFCLA DATE NOT NULL DEFAULT '20501231'"
             Sql(Arregla_Sql(Sentencia), "", False, True)
 
             Sentencia = "ALTER TABLE PRA ADD FEIPRA DATE NOT NULL DEFAULT '01/01/1900'"
             Sql(Arregla_Sql(Sentencia), "", False, True)
-            Sentencia = "ALTER TABLE PRA ADD FEFPRA DATE NOT NULL DEFAULT '31/12/2050'"
+            Sentencia = "ALTER TABLE PRA ADD FEFPRA DATE NOT NULL DEFAULT '20501231'"
             Sql(Arregla_Sql(Sentencia), "", False, True)
         Else
             Sentencia = "ALTER TABLE DPK ADD UNIDPK DECIMAL"
