@@ -462,6 +462,11 @@ Bucle0:
                 ElseIf InStr(ex.ToString, "No se pudo encontrar") <> 0 Then
                     Crea_Config()
                     GoTo Bucle0
+                Else
+                    MsgBox("No se pudo abrir " & WsofysPath & "\CONFIG.TXT" & vbCrLf & vbCrLf & ex.Message)
+                    ReDim Favoritos(1)
+                    Favoritos(1) = ""
+                    Exit Sub
                 End If
             End Try
             While Not EOF(1)
