@@ -215,7 +215,7 @@ Partial Public Class FR_INICIO
         ' Dropping and recreating TAR discards every existing task row.
         Sql(Arregla_Sql("DROP TABLE TAR"))
         ' Rows inserted without a state get ESTTAR = 'P'. I_TAR_EST below indexes that column.
-        Cadena = "CREATE TABLE TAR ( CODTAR VARCHAR(30) NOT NULL,  FECTAR DATE NOT NULL,  HORTAR DECIMAL NOT NULL,  USUTAR CHAR(10) NOT NULL,  ESTTAR CHAR(1) NOT NULL DEFAULT 'P',  ACCTAR CHAR(250) )  "
+        Cadena = "CREATE TABLE TAR ( CODTAR VARCHAR(30) NOT NULL,  FECTAR DATE NOT NULL,  HORTAR DECIMAL NOT NULL,  USUTAR CHAR(10) NOT NULL,  ESTTAR CHAR(1) NOT NULL DEFAULT 'P',  ACCTAR VARCHAR(1000) )  "
         Sql(Arregla_Sql(Cadena))
 
         ' SQL Server gets a clustered primary key named I_TAR, and other engines get a unique
