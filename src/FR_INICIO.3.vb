@@ -162,7 +162,10 @@ Partial Public Class FR_INICIO
 
         Margen_Bot = 60
         miPen = New System.Drawing.Pen(System.Drawing.Color.Black, 3)
-        CreateGraphics().DrawLine(miPen, Resolu(CStr(0), "X", PantaOriginalX, PantaOriginalY, "DRAWLINE"), Resolu(CStr(MarY + Margen_Bot), "Y", PantaOriginalX, PantaOriginalY, "DRAWLINE"), Resolu(CStr(Ancho_Pantalla), "X", PantaOriginalX, PantaOriginalY, "DRAWLINE"), Resolu(CStr(MarY + Margen_Bot), "Y", PantaOriginalX, PantaOriginalY, "DRAWLINE"))
+        Using g As System.Drawing.Graphics = CreateGraphics()
+            g.DrawLine(miPen, Resolu(CStr(0), "X", PantaOriginalX, PantaOriginalY, "DRAWLINE"), Resolu(CStr(MarY + Margen_Bot), "Y", PantaOriginalX, PantaOriginalY, "DRAWLINE"), Resolu(CStr(Ancho_Pantalla), "X", PantaOriginalX, PantaOriginalY, "DRAWLINE"), Resolu(CStr(MarY + Margen_Bot), "Y", PantaOriginalX, PantaOriginalY, "DRAWLINE"))
+        End Using
+        miPen.Dispose()
     End Sub
 
     Private Sub Boton_Click(ByVal sender As Object, ByVal e As System.EventArgs)
@@ -239,6 +242,12 @@ Partial Public Class FR_INICIO
 
             If Len(pass1) < 4 Then
                 MsgBox("Password demasiado corto. Mínimo 4 carácteres")
+                Continue Do
+            End If
+
+            Dim DTSPas As DataSet = Sel_Parametros("SELECT CODUSU FROM USU WHERE CODUSU = @P0 AND PASUSU = @P1", Glo_Usu, pass1)
+            If DTSPas.Tables(0).Rows.Count > 0 Then
+                MsgBox("El password nuevo debe ser diferente al actual")
                 Continue Do
             End If
 

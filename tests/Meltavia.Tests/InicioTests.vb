@@ -218,7 +218,7 @@ Public Class InicioTests
 
     ''' <summary>
     ''' J9: with Par SEGPASUSU=S and the password older than its days (CAMPASUSU), the login asks
-    ''' for a new one twice (4 to 8 characters) and stores it with today's date.
+    ''' for a new one twice (4 to 8 characters, not the current one) and stores it with today's date.
     ''' </summary>
     <Fact>
     Public Sub Cambia_El_Password_Caducado()
@@ -227,10 +227,11 @@ Public Class InicioTests
         Dim F As FR_INICIO = Abre_Inicio()
         Caja(F, "USUARIO").Text = "ANA"
         Caja(F, "PASSWORD").Text = "CLAVE1"
-        Using Dialogos As New Contestador(DialogResult.OK, "123", DialogResult.OK, "NUEVA1", "NUEVA1", DialogResult.OK)
+        Using Dialogos As New Contestador(DialogResult.OK, "123", DialogResult.OK, "CLAVE1", DialogResult.OK, "NUEVA1", "NUEVA1", DialogResult.OK)
             F.Controls.OfType(Of MiButton).Single().PerformClick()
             Assert.Equal({"AVISO: Su password actual ha caducado. Debe usar un password nuevo diferente al actual.",
                           "Password demasiado corto. Mínimo 4 carácteres",
+                          "El password nuevo debe ser diferente al actual",
                           "Password cambiado. Utilice el nuevo password para acceder la próxima vez"}, Dialogos.Avisos)
         End Using
         Assert.Equal("NUEVA1", Trim(CStr(Ejecuta("INICIO", "SELECT PASUSU FROM USU WHERE CODUSU = 'ANA'"))))
