@@ -262,10 +262,10 @@ Partial Public Class FR_INICIO
                        "CONSTRAINT [I_COSDES] PRIMARY KEY CLUSTERED " &
                              "([ARTCOSDES],[CLICOSDES],[TIPCOSDES],[LINCOSDES]) ON [PRIMARY]")
         Else
-            ' Unlike the SQL Server key, this index covers only ARTCOSDES and LINCOSDES. On this
-            ' engine that pair alone must be unique.
+            ' Like the SQL Server key, this index covers ARTCOSDES, CLICOSDES, TIPCOSDES and
+            ' LINCOSDES.
             Sql("CREATE UNIQUE INDEX [I_COSDES] ON [COSDES]" &
-                               "([ARTCOSDES],[LINCOSDES])")
+                               "([ARTCOSDES],[CLICOSDES],[TIPCOSDES],[LINCOSDES])")
         End If
 
         Sql_Update = "ALTER TABLE DES ADD LOTAUTDES CHAR(1)"
