@@ -48,7 +48,7 @@ Partial Module Comun_Publico
     Public Glo_Pass As String = ""
     Public Glo_Gru As String = ""
     Public Glo_EsAdmin As Boolean
-    ''' <summary>Stamp written to USU.ULTUSU at login (yyyyMMddhhmmss); Check_UltUsu compares it.</summary>
+    ''' <summary>Stamp written to USU.ULTUSU at login (yyyyMMddHHmmss); Check_UltUsu compares it.</summary>
     Public Glo_UltUsu As String = ""
     ''' <summary>The user's start screen (USU.FRMUSU, PRINCIPAL when empty).</summary>
     Public Pantalla_Inicial As String = "PRINCIPAL"

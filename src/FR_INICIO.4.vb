@@ -730,8 +730,8 @@ Partial Public Class FR_INICIO
                     FileClose(1)
                 End If
             ElseIf Par("SIISN") <> "S" And Not Glo_VeriFactu And Mid(Glo_Usu, 1, 6) <> "TAREAS" And Par("PORTA") <> "S" Then
-                ' The date text is converted with the current culture settings.
-                If Date.Now > "21-03-2025" Then
+                ' The current date is compared with a fixed calendar date.
+                If Date.Now > New Date(2025, 3, 21) Then
                     MsgBox("*** AVISO: Nueva Versión VERIFACTU ***" & vbCrLf & vbCrLf &
                      "   Existe una nueva versión que está desarrollando Braletro Informática VERIFACTU para cumplir con los requisitos de la nueva ley Antifraude 2025 " &
                      vbCrLf & vbCrLf & "   La versión actual VERIFACTU está en fase de pruebas. " &
@@ -1192,7 +1192,7 @@ Partial Public Class FR_INICIO
                 End If
 
                 If Empresa("XEVAMONT") Then
-                    Glo_linkadas = "DULMONT|LEVAMONT"
+                    Glo_linkadas = "DULMONT|XEVAMONT"
                     Susti_Tablas = New String(0 To 44) {}
                     Haz_Susti_Tablas = True
                     Susti_Tablas(1) = "ALM"
@@ -1587,7 +1587,7 @@ Partial Public Class FR_INICIO
             ElseIf Par("BRALETRO-USU") = "S" Or Par("BRALETRO-USU") = "X" Or Mid(Glo_Usu, 1, 6) = "TAREAS" Then
                 ' The timestamp is written to the user's row so the last login can be traced. In
                 ' development modes Glo_UltUsu stays empty and nothing is written.
-                Glo_UltUsu = Date.Now.ToString("yyyyMMddhhmmss")
+                Glo_UltUsu = Date.Now.ToString("yyyyMMddHHmmss")
                 Dim SC As String
                 ' Single quotes in the user code are doubled so that the value stays inside the
                 ' SQL string literal.
