@@ -259,7 +259,7 @@ Inherits System.Windows.Forms.Form
             Sql = Arregla_Sql("ALTER TABLE TC1 ADD DTTATC1 INTEGER")
             Datos.Sql(Sql, "", False, True)
 
-            Sql = Arregla_Sql("ALTER TABLE TC1 ADD HSUBTC1 INTEGER")
+            Sql = Arregla_Sql("ALTER TABLE TC1 ADD HTTATC1 INTEGER")
             Datos.Sql(Sql, "", False, True)
         End If
 
