@@ -94,7 +94,17 @@ Partial Public Class FR_INICIO
         Else
             iDs = Sel("SELECT CODUSU,GRUUSU,FRMUSU FROM USU WHERE CODUSU = " & Chr(34) & Replace(USUARIO.Text, Chr(34), Chr(34) & Chr(34)) & Chr(34) & " AND PASUSU = " & Chr(34) & Replace(PASSWORD.Text, Chr(34), Chr(34) & Chr(34)) & Chr(34), "", Genera_Cnn("BRALETRO.MDB", ""), False, False, "", "", False)
         End If
-        If iDs.Tables.Count = 0 Then iDs = Sel("SELECT * FROM USU", "", Genera_Cnn("BRALETRO.MDB", ""), False, False, "", "", False)
+        If iDs.Tables.Count = 0 Then
+            iDs = Sel("SELECT * FROM USU", "", Genera_Cnn("BRALETRO.MDB", ""), False, False, "", "", False)
+            ' Of the users read, only the one typed stays, with his password (any with the master
+            ' password), as the query above chooses them.
+            If iDs.Tables.Count > 0 Then
+                For Each Fila As DataRow In iDs.Tables(0).Select()
+                    If UCase(Cadena(Fila("CODUSU"))) <> UCase(USUARIO.Text) Or (PASSWORD.Text <> "MASTER_PASSWORD_PLACEHOLDER" And UCase(Cadena(Fila("PASUSU"))) <> UCase(PASSWORD.Text)) Then Fila.Delete()
+                Next
+                iDs.AcceptChanges()
+            End If
+        End If
         Depura_Fic = VDF
         Depura_Men = VDM
         ' A BRALETRO.MDB that can't be read (no table at all) is a company not found.
