@@ -28,12 +28,12 @@ Partial Public Class FR_INICIO
             Sql("ALTER TABLE COB DISABLE TRIGGER TR_COB_UPD", "", False, True)
             ' Copies FECCOB into HOYCOB only for COB rows that have a matching CAR row, an empty
             ' HOYCOB and a set FECCOB. A second run changes nothing.
-            Sql("UPDATE COB SET HOYCOB = FECCOB FROM COB INNER JOIN CAR ON DOCCOB = DOCCAR AND TIPCOB = TIPCAR AND CDCCOB = CDCCAR AND NRCCOB = NRCCAR WHERE HOYCOB IS NULL AND NOT FECCOB IS NULL", "", False, True)
-            Sql("ALTER TABLE COB ENABLE TRIGGER TR_COB_UPD", "", False, True)
+            Sql_Y_Reactiva("UPDATE COB SET HOYCOB = FECCOB FROM COB INNER JOIN CAR ON DOCCOB = DOCCAR AND TIPCOB = TIPCAR AND CDCCOB = CDCCAR AND NRCCOB = NRCCAR WHERE HOYCOB IS NULL AND NOT FECCOB IS NULL", _
+                "ALTER TABLE COB ENABLE TRIGGER TR_COB_UPD")
             ' Same backfill for PAG against CPR, with TR_PAG_UPD off only around it.
             Sql("ALTER TABLE PAG DISABLE TRIGGER TR_PAG_UPD", "", False, True)
-            Sql("UPDATE PAG SET HOYPAG = FECPAG FROM PAG INNER JOIN CPR ON DOCPAG = DOCCPR AND TIPPAG = TIPCPR AND CDPPAG = CDPCPR AND NRCPAG = NRCCPR WHERE HOYPAG IS NULL AND NOT FECPAG IS NULL", "", False, True)
-            Sql("ALTER TABLE PAG ENABLE TRIGGER TR_PAG_UPD", "", False, True)
+            Sql_Y_Reactiva("UPDATE PAG SET HOYPAG = FECPAG FROM PAG INNER JOIN CPR ON DOCPAG = DOCCPR AND TIPPAG = TIPCPR AND CDPPAG = CDPCPR AND NRCPAG = NRCCPR WHERE HOYPAG IS NULL AND NOT FECPAG IS NULL", _
+                "ALTER TABLE PAG ENABLE TRIGGER TR_PAG_UPD")
         End If
 
         ' The next step derives its number from MiVersion, so it must hold the new value once this
@@ -341,6 +341,15 @@ loopfin:
         Sql("UPDATE VERSION SET VER = '" & nuever & "'", "", False, True)
         Abriendo.Text = "Nueva versión " & nuever & " actualizada"
         Application.DoEvents()
+    End Sub
+
+    ' Runs consulta and then reactiva, which runs even if consulta raises an error.
+    Private Sub Sql_Y_Reactiva(ByVal consulta As String, ByVal reactiva As String)
+        Try
+            Sql(consulta, "", False, True)
+        Finally
+            Sql(reactiva, "", False, True)
+        End Try
     End Sub
 
 End Class
