@@ -157,11 +157,7 @@ Partial Public Class FR_INICIO
         If SqlServer Then
             ' The update trigger is switched off so the backfill below does not fire it for each
             ' changed row, and it is switched back on right after.
-            Sql("ALTER TABLE DMO DISABLE TRIGGER TR_DMO_UPD")
-            ' Only rows whose total is NULL or 0 are touched. For example, CANDMO 3 and UPCDMO 2.5
-            ' give TOTDMO 7.5.
-            Sql("UPDATE DMO SET TOTDMO = CANDMO * UPCDMO WHERE ISNULL(TOTDMO,0) = 0")
-            Sql("ALTER TABLE DMO ENABLE TRIGGER TR_DMO_UPD")
+            Rellena_Totales_DMO()
         End If
 
         MiVersion = MiNuevaVersion
@@ -169,6 +165,17 @@ Partial Public Class FR_INICIO
 
         Abriendo.Text = "Nueva versión " & MiNuevaVersion & " actualizada"
         System.Windows.Forms.Application.DoEvents()
+    End Sub
+
+    Private Sub Rellena_Totales_DMO()
+        Sql("ALTER TABLE DMO DISABLE TRIGGER TR_DMO_UPD")
+        Try
+            ' Only rows whose total is NULL or 0 are touched. For example, CANDMO 3 and UPCDMO 2.5
+            ' give TOTDMO 7.5.
+            Sql("UPDATE DMO SET TOTDMO = CANDMO * UPCDMO WHERE ISNULL(TOTDMO,0) = 0")
+        Finally
+            Sql("ALTER TABLE DMO ENABLE TRIGGER TR_DMO_UPD")
+        End Try
     End Sub
 
     ''' <summary>
@@ -281,11 +288,11 @@ Partial Public Class FR_INICIO
 
         If Iniciando7 Then On Error Resume Next
 
-        Sql(Arregla_Sql("ALTER TABLE ARAHIS ADD FECARAHIS DATE NOT NULL"))
-        Sql(Arregla_Sql("ALTER TABLE ARAHIS ADD HORARAHIS DECIMAL NOT NULL"))
+        Sql(Arregla_Sql("ALTER TABLE ARAHIS ADD FECARAHIS DATE"))
+        Sql(Arregla_Sql("ALTER TABLE ARAHIS ADD HORARAHIS DECIMAL"))
 
-        Sql(Arregla_Sql("ALTER TABLE ARAHIS ADD UPCAARAHIS DECIMAL NOT NULL"))
-        Sql(Arregla_Sql("ALTER TABLE ARAHIS ADD PMCAARAHIS DECIMAL NOT NULL"))
+        Sql(Arregla_Sql("ALTER TABLE ARAHIS ADD UPCAARAHIS DECIMAL"))
+        Sql(Arregla_Sql("ALTER TABLE ARAHIS ADD PMCAARAHIS DECIMAL"))
 
         MiVersion = MiNuevaVersion
 
