@@ -32,8 +32,10 @@ Partial Public Class FR_INICIO
         ' start while it is open.
         If Respuesta.Tables(0).Rows(0).Item(0) > 100000 Then MsgBox(MiVersion & " ---> " & MiVer & " *** AVISO *** Esta actualización conlleva operaciones con gran volumen de datos " & vbCr & "Espere a que termine y no la interrumpa en ningún caso. Puede tardar bastante tiempo." & vbCr & vbCr & "                 *** Pulse intro para continuar ***")
 
-        ' SP_BINDEFAULT binds the DEF_N default to CFP.SUSONCFP. This call runs for every engine.
-        Mi_Sql = "exec SP_BINDEFAULT DEF_N,'CFP.SUSONCFP'" : Datos.Sql(Mi_Sql, , , True)
+        ' SP_BINDEFAULT binds the DEF_N default to CFP.SUSONCFP. This call runs only on SQL Server.
+        If SqlServer Then
+            Mi_Sql = "exec SP_BINDEFAULT DEF_N,'CFP.SUSONCFP'" : Datos.Sql(Mi_Sql, , , True)
+        End If
 
 
         ' These columns must exist before the trigger is created further down, because its INSERT
