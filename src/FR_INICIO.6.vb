@@ -29,7 +29,7 @@ Partial Public Class FR_INICIO
         Campos = Get_Campos(DatosConexion)
         ' A non-empty third field is cleared, so DatosConexion connects to the server without a
         ' database. The password is first decrypted when it carries the "##" mark.
-        If Campos(3) <> "" Then
+        If UBound(Campos) >= 5 AndAlso Campos(3) <> "" Then
             'Demasiadas malas conexiones. Se fuerza a password cifrado en todas las conexiones
             If InStr(Campos(5), "##") > 0 Then
                 Campos(5) = Des_Catalogo_Usuario_Password(Campos(3), Campos(5))
@@ -53,6 +53,9 @@ Partial Public Class FR_INICIO
         Empresa = Nombre_Fichero(Directorio)
         If Nada(Empresa) Then Exit Sub
 
+        ' The data files go on the company folder's drive, as Glo_Unidad is set below.
+        Dim Unidad_Datos As String = Servidor
+        If Mid(Directorio, 2, 2) = ":\" Then Unidad_Datos = UCase(Mid(Directorio, 1, 2))
         Dim Msg As String
         Msg = "Si está intentando crear una empresa que ya existía con anterioridad siga estos pasos:" & vbCrLf & vbCrLf
         Msg = Msg & "1.- Renombre la carpeta " & vbCrLf
@@ -61,14 +64,14 @@ Partial Public Class FR_INICIO
         Msg = Msg & "    " & Replace(Directorio, Empresa, Empresa & "_ANT") & vbCrLf
         Msg = Msg & vbCrLf
         Msg = Msg & "2.- Renombre el archivo " & vbCrLf
-        Msg = Msg & "    " & Servidor & "\SQLDATOS\" & Empresa & "_LOG.ldf" & vbCrLf
+        Msg = Msg & "    " & Unidad_Datos & "\SQLDATOS\" & Empresa & "_LOG.ldf" & vbCrLf
         Msg = Msg & "             con el nombre " & vbCrLf
-        Msg = Msg & "    " & Servidor & "\SQLDATOS\" & Empresa & "_LOG.ldf_ANT" & vbCrLf
+        Msg = Msg & "    " & Unidad_Datos & "\SQLDATOS\" & Empresa & "_LOG.ldf_ANT" & vbCrLf
         Msg = Msg & vbCrLf
         Msg = Msg & "3.- Renombre el archivo " & vbCrLf
-        Msg = Msg & "    " & Servidor & "\SQLDATOS\" & Empresa & "_DATA.mdf" & vbCrLf
+        Msg = Msg & "    " & Unidad_Datos & "\SQLDATOS\" & Empresa & "_DATA.mdf" & vbCrLf
         Msg = Msg & "             con el nombre " & vbCrLf
-        Msg = Msg & "    " & Servidor & "\SQLDATOS\" & Empresa & "_DATA.mdf_ANT" & vbCrLf
+        Msg = Msg & "    " & Unidad_Datos & "\SQLDATOS\" & Empresa & "_DATA.mdf_ANT" & vbCrLf
         Msg = Msg & vbCrLf
         Msg = Msg & "3.- Cree la empresa como si fuera una empresa nueva (con el mismo nombre que tenía antes)" & vbCrLf
         Msg = Msg & vbCrLf
@@ -149,11 +152,13 @@ Partial Public Class FR_INICIO
         ' catalog field gets the company, e.g. "SQLSERVER|(local)||sa|x" becomes
         ' "SQLSERVER|PC01|ACME|sa|x".
         Empresa_Alta = DatosConexion
-        Empresa_Alta = Replace(Empresa_Alta, "local", Environment.MachineName)
+        Campos = Get_Campos(Empresa_Alta)
+        Campos(2) = Replace(Campos(2), "local", Environment.MachineName)
+        Campos(2) = Replace(Campos(2), "(", "")
+        Campos(2) = Replace(Campos(2), ")", "")
+        Empresa_Alta = Campos(1) & "|" & Campos(2) & "|" & Campos(3) & "|" & Campos(4) & "|" & Campos(5)
         Empresa_Alta = Replace(Empresa_Alta, "||sa", "|" & Empresa & "|sa")
         Empresa_Alta = Replace(Empresa_Alta, "||SA", "|" & Empresa & "|sa")
-        Empresa_Alta = Replace(Empresa_Alta, "(", "")
-        Empresa_Alta = Replace(Empresa_Alta, ")", "")
         If InStr(Empresa_Alta, "##") > 0 Then
             Campos = Comun_Publico.Get_Campos(Empresa_Alta)
             Campos(5) = Version7.Des_Catalogo_Usuario_Password(Campos(3), Campos(5))
