@@ -123,16 +123,15 @@ Partial Public Class FR_INICIO
             Sql(Arregla_Sql("ALTER TABLE DMO ADD KOUDMO CHAR(1) NOT NULL DEFAULT 'U'"), "", False, True)
             Sql(Arregla_Sql("ALTER TABLE DMO ADD TOTDMO DECIMAL NOT NULL DEFAULT 0"), "", False, True)
             ' TR_DMO_UPD is disabled so the bulk fill of TOTDMO does not fire it for every row. It
-            ' must be re-enabled afterwards, so keep the ENABLE after the UPDATE.
+            ' is re-enabled afterwards, even if the UPDATE fails.
             Sql("ALTER TABLE DMO DISABLE TRIGGER TR_DMO_UPD", "", False, True)
             ' Sets TOTDMO from CANDMO * UPCDMO for existing rows, since the default of 0 does not
             ' reflect the line total.
-            Sql("UPDATE DMO SET TOTDMO = CANDMO * UPCDMO", "", False, True)
-            Sql("ALTER TABLE DMO ENABLE TRIGGER TR_DMO_UPD", "", False, True)
+            Sql_Y_Reactiva("UPDATE DMO SET TOTDMO = CANDMO * UPCDMO", "ALTER TABLE DMO ENABLE TRIGGER TR_DMO_UPD")
         Else
-            Sql("UPDATE DMO SET TOTDMO = CANDMO * UPCDMO", "", False, True)
             Sql(Arregla_Sql("ALTER TABLE DMO ADD KOUDMO CHAR(1)"), "", False, True)
             Sql(Arregla_Sql("ALTER TABLE DMO ADD TOTDMO DECIMAL"), "", False, True)
+            Sql("UPDATE DMO SET TOTDMO = CANDMO * UPCDMO", "", False, True)
         End If
 
         ' Actualiza la versión
