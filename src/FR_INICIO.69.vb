@@ -96,6 +96,7 @@ Partial Public Class FR_INICIO
 
         'LOS CÓDIGOS A ACTUALIZAR
         Sql = "ALTER TABLE DPY ADD FASDPY CHAR(5) NOT NULL"
+        If SqlServer Then Sql = Sql & " DEFAULT ''"
         Call Datos.Sql(Sql, "", False, True)
 
         Sql = "ALTER TABLE CLI ADD CYCGRUCLI VARCHAR(10)"
