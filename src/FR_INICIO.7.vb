@@ -89,7 +89,7 @@ Partial Public Class FR_INICIO
                     End If
 
                     ' A connection already in the list is skipped, so it is offered only once.
-                    If InStr(Candidata, Fichero_util) = 0 Then
+                    If InStr(vbTab & Candidata, vbTab & Fichero_util & vbTab) = 0 Then
                         Candidata = Candidata & Fichero_util & vbTab
                     End If
                 End If
