@@ -30,7 +30,7 @@ Partial Public Class FR_INICIO
         If SqlServer Then
             Sentencia = "UPDATE ARA SET LOCARA = LOCART " & _
                         "FROM ART INNER JOIN ARA ON ARTARA = CODART " & _
-                        "WHERE ALMARA = 1 AND ISNULL(LOCARA,'') <> ''"
+                        "WHERE ALMARA = 1 AND ISNULL(LOCARA,'') = '' AND ISNULL(LOCART,'') <> ''"
             Sql(Sentencia, "", False, True)
         End If
 

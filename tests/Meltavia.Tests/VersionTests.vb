@@ -150,6 +150,30 @@ Public Class VersionTests
     End Sub
 
     ''' <summary>
+    ''' J10: Version_618_619 gives the rows of warehouse 1 without a location their article's
+    ''' location; a location a row has stays, also where its article has none.
+    ''' </summary>
+    <Fact>
+    Public Sub La_Ubicacion_Del_Almacen_1_Se_Completa_Sin_Pisar_La_Que_Hay()
+        Empresa_Nueva("VERSIONLOC")
+        For Each Sentencia As String In {"INSERT INTO ART (CODART, DESART, FAMART, LOCART) VALUES ('A1', 'UNO', 1, 'P1')",
+                                         "INSERT INTO ART (CODART, DESART, FAMART) VALUES ('A2', 'DOS', 1)",
+                                         "INSERT INTO ART (CODART, DESART, FAMART, LOCART) VALUES ('A3', 'TRES', 1, 'P3')",
+                                         "INSERT INTO ARA (ARTARA, ALMARA, LOTARA, LOCARA) VALUES ('A1', 1, '', 'X1')",
+                                         "INSERT INTO ARA (ARTARA, ALMARA, LOTARA, LOCARA) VALUES ('A2', 1, '', 'X2')",
+                                         "INSERT INTO ARA (ARTARA, ALMARA, LOTARA, LOCARA) VALUES ('A3', 1, '', '')"}
+            Ejecuta("VERSIONLOC", Sentencia)
+        Next
+        Dim Inicio As New FR_INICIO
+        Using Dialogos As Contestador = Usuario()
+            MiVersion = "7.618"
+            Inicio.Version_618_619()
+        End Using
+        Inicio.Dispose()
+        Assert.Equal("X1 X2 P3", CStr(Ejecuta("VERSIONLOC", "SELECT RTRIM(ISNULL((SELECT LOCARA FROM ARA WHERE ARTARA = 'A1'), '-')) + ' ' + RTRIM(ISNULL((SELECT LOCARA FROM ARA WHERE ARTARA = 'A2'), '-')) + ' ' + RTRIM(ISNULL((SELECT LOCARA FROM ARA WHERE ARTARA = 'A3'), '-'))")))
+    End Sub
+
+    ''' <summary>
     ''' A step that stops before its end ends the upgrade: Version_306_307 stops when it can't add
     ''' CO1.ORDCO1, which a company at the template's version already has, so it leaves VERSION marked
     ''' X7.306 and no later step runs.
