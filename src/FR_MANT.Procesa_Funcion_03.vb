@@ -194,10 +194,10 @@ Partial Public Class FR_MANT
                 Funcion_03 = Quita_and(Cond)
                 If Funcion = "CONSTRUYEW=" And Funcion_03 <> "" Then Funcion_03 = "WHERE " & Funcion_03
 
-            Case "DEPURAMEN="
+            Case "DEPURAMEN-=", "DEPURAMEN="
                 Depura_Men = Not Depura_Men
 
-            Case "DEPURAFIC="
+            Case "DEPURAFIC-=", "DEPURAFIC="
                 Depura_Fic = Not Depura_Fic
 
             Case Else
