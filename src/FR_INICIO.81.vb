@@ -55,12 +55,11 @@ Partial Public Class FR_INICIO
                 & "INNER JOIN DAS ON TIPDASC = TIPDAS AND ASIDASC = ASIDAS " _
                 & "WHERE (ISNULL(NOMDASC,'') = '' OR ISNULL(AMPDASC,'') = '' OR ISNULL(AMPDASC,'') <> AMPDAS ) AND CUEDAS LIKE '6%'"
             Datos.Sql(SQL, "", False, True)
-            ' Rows filled by the first pass drop out here, unless the NOMDAS or AMPDAS copied into
-            ' them was empty.
+            ' Rows filled by the first pass drop out here.
             SQL = "UPDATE DASC SET CUEDASC = CUEDAS, NOMDASC = NOMDAS, AMPDASC = AMPDAS " _
                 & "FROM DASC " _
                 & "INNER JOIN DAS ON TIPDASC = TIPDAS AND ASIDASC = ASIDAS " _
-                & "WHERE (ISNULL(NOMDASC,'') = '' OR ISNULL(AMPDASC,'') = '' OR ISNULL(AMPDASC,'') <> AMPDAS )"
+                & "WHERE (ISNULL(NOMDASC,'') = '' OR ISNULL(AMPDASC,'') = '' OR ISNULL(AMPDASC,'') <> AMPDAS ) AND ISNULL(CUEDASC,'') NOT LIKE '6%'"
             Datos.Sql(SQL, "", False, True)
         End If
 
