@@ -228,7 +228,7 @@ Partial Public Class FR_INICIO
                             Case 1
                                 Tabla = "DRC"
                             Case 2
-                                Tabla = "DPP"
+                                Tabla = "DPC"
                             Case 3
                                 Tabla = "DAC"
                             Case 4
