@@ -316,9 +316,8 @@ Partial Public Class FR_INICIO
             Datos.Sql(Sql, "", False, True)
         End If
 
-        ' Only SQL Server copies the old columns into MAQINM. The DROP COLUMN statements below run
-        ' on both backends, so on the other backend those values are not kept. The copies must
-        ' come before the drops.
+        ' Both backends copy the old columns into MAQINM before the DROP COLUMN statements below,
+        ' which run on both backends. The copies must come before the drops.
         If SqlServer Then
             ' A pair goes in when either of its two values is non-empty after ISNULL. LIN values
             ' 10 to 60 keep (MAQ, LIN) unique per machine, so rerunning these inserts breaks the
@@ -334,6 +333,19 @@ Partial Public Class FR_INICIO
             Sql = "INSERT INTO MAQINM SELECT CODMAQ, 50, IN5MAQ, GA5MAQ FROM MAQ WHERE ISNULL(IN5MAQ,'') <> '' OR ISNULL(GA5MAQ,'') <> ''"
             Datos.Sql(Sql, "", False, True)
             Sql = "INSERT INTO MAQINM SELECT CODMAQ, 60, IN6MAQ, GA6MAQ FROM MAQ WHERE ISNULL(IN6MAQ,'') <> '' OR ISNULL(GA6MAQ,'') <> ''"
+            Datos.Sql(Sql, "", False, True)
+        Else
+            Sql = "INSERT INTO MAQINM SELECT CODMAQ, 10, INMMAQ, GASMAQ FROM MAQ WHERE INMMAQ <> '' OR GASMAQ <> ''"
+            Datos.Sql(Sql, "", False, True)
+            Sql = "INSERT INTO MAQINM SELECT CODMAQ, 20, IN2MAQ, GA2MAQ FROM MAQ WHERE IN2MAQ <> '' OR GA2MAQ <> ''"
+            Datos.Sql(Sql, "", False, True)
+            Sql = "INSERT INTO MAQINM SELECT CODMAQ, 30, IN3MAQ, GA3MAQ FROM MAQ WHERE IN3MAQ <> '' OR GA3MAQ <> ''"
+            Datos.Sql(Sql, "", False, True)
+            Sql = "INSERT INTO MAQINM SELECT CODMAQ, 40, IN4MAQ, GA4MAQ FROM MAQ WHERE IN4MAQ <> '' OR GA4MAQ <> ''"
+            Datos.Sql(Sql, "", False, True)
+            Sql = "INSERT INTO MAQINM SELECT CODMAQ, 50, IN5MAQ, GA5MAQ FROM MAQ WHERE IN5MAQ <> '' OR GA5MAQ <> ''"
+            Datos.Sql(Sql, "", False, True)
+            Sql = "INSERT INTO MAQINM SELECT CODMAQ, 60, IN6MAQ, GA6MAQ FROM MAQ WHERE IN6MAQ <> '' OR GA6MAQ <> ''"
             Datos.Sql(Sql, "", False, True)
         End If
 
