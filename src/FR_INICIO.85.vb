@@ -119,7 +119,7 @@ Ya_Esta:
 
         ' Runs only on SQL Server. The OBJECT_ID test skips the drop when the object does not
         ' exist, so a repeated run does not fail on this line.
-        If SqlServer Then Sql("IF OBJECT_ID('FK_DES_CES','C') IS NOT NULL ALTER TABLE DES DROP CONSTRAINT FK_DES_CES", "", False, True)
+        If SqlServer Then Sql("IF OBJECT_ID('FK_DES_CES','F') IS NOT NULL ALTER TABLE DES DROP CONSTRAINT FK_DES_CES", "", False, True)
 
         MiVersion = Nueva_Version
         Sql("UPDATE VERSION SET VER = '" & Nueva_Version & "'", "", False, True)
