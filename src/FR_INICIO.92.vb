@@ -474,10 +474,11 @@ Error1:
             Fila.Item("CODEXT") = Cod
             Fila.Item("NOMEXT") = Dr(0)
             Graba("EXT", Fila, "A", "", False, "", "", "", "", "")
-            ' Single quotes in the old value are doubled so the text literal stays intact.
-            Sql = "UPDATE OPE SET EMPOPE = '" & Cod & "' WHERE EMPOPE = '" & Replace(Dr(0).ToString(), "'", "''") & "'"
-            Datos.Sql(Sql, "", False, True)
         Next
+        ' A single UPDATE joined to EXT recodes every OPE row at once from its original text.
+        Sql = "UPDATE OPE, EXT SET EMPOPE = CODEXT WHERE OPE.EMPOPE = EXT.NOMEXT"
+        Sql = Arregla_Sql(Sql)
+        Datos.Sql(Sql, "", False, True)
         ' This must come after the loop, because the conversion to INTEGER only works once every
         ' EMPOPE value is a digit string. If there are no values other than '0', the loop is
         ' skipped and the column is converted directly.
