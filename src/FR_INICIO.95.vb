@@ -178,7 +178,7 @@ Partial Public Class FR_INICIO
         Datos.Sql("UPDATE OPEC, OPE SET PREOPEC = PV1OPE WHERE CODOPE = OPEOPEC AND CLVOPEC = 'H'", "", False, True)
         Datos.Sql("UPDATE OPEC, OPE SET PREOPEC = PV2OPE WHERE CODOPE = OPEOPEC AND CLVOPEC = 'HE'", "", False, True)
         Datos.Sql("UPDATE OPEC, OPE SET PREOPEC = PV3OPE WHERE CODOPE = OPEOPEC AND CLVOPEC = 'HS'", "", False, True)
-        Datos.Sql("UPDATE OPEC, OPE SET PREOPEC = PV2OPE WHERE CODOPE = OPEOPEC AND CLVOPEC = 'HD'", "", False, True)
+        Datos.Sql("UPDATE OPEC, OPE SET PREOPEC = PV4OPE WHERE CODOPE = OPEOPEC AND CLVOPEC = 'HD'", "", False, True)
         Datos.Sql("UPDATE OPEC, OPE SET ARTOPEC = ARTOPE WHERE CODOPE = OPEOPEC", "", False, True)
         ' The columns are dropped only after their values have been copied into OPEC. Moving these
         ' drops earlier would lose the prices and articles.
