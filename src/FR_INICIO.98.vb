@@ -107,7 +107,7 @@ Partial Public Class FR_INICIO
             On Error Resume Next
         End If
         '---------Rellena los bloqueos nulos que ya estaban puestos
-        Sql("UPDATE DORTC SET BLQDORTC = 'N' WHERE BLQDORTC <> 'N' AND BLQDORTC <> 'S' AND BLQDORTC <> 'X'", "", False, True)
+        Sql("UPDATE DORTC SET BLQDORTC = 'N' WHERE BLQDORTC IS NULL OR (BLQDORTC <> 'N' AND BLQDORTC <> 'S' AND BLQDORTC <> 'X')", "", False, True)
         '----------Desc. artículo para reposi
         PE = "ALTER TABLE DHO ADD DESARTDHO VARCHAR(65)"
         Sql(Arregla_Sql(PE), "", False, True)
