@@ -303,6 +303,7 @@ Partial Public Class FR_INICIO
     Public Sub Version_140_141()
         Dim NewVersion As String
         Dim IntNewVer As Integer
+        Dim Copiado As Boolean
 
         IntNewVer = Val(Mid(MiVersion, 3, 3)) + 1
         NewVersion = Mid(MiVersion, 1, 2) & Format(IntNewVer, "000")
@@ -321,10 +322,11 @@ Partial Public Class FR_INICIO
 
         ' OBSCES is rebuilt as MEMO through a temporary column: add the temporary column, copy
         ' into it, drop the original, re-add it as MEMO, copy back, then drop the temporary
-        ' column. Each statement relies on the one before it, so a copy must never follow its
-        ' drop.
+        ' column. Each statement relies on the one before it, so when the first copy fails the
+        ' step stops there, the original column kept and the version still marked X.
         Sql(Arregla_Sql("ALTER TABLE CES ADD OBSXCES MEMO"), "", True, False)
-        Sql((Arregla_Sql("UPDATE CES SET OBSXCES = OBSCES")), "", True, False)
+        Sql((Arregla_Sql("UPDATE CES SET OBSXCES = OBSCES")), "", Copiado, False)
+        If Not Copiado Then Exit Sub
         Sql((Arregla_Sql("ALTER TABLE CES DROP COLUMN OBSCES")), "", True, False)
         Sql((Arregla_Sql("ALTER TABLE CES ADD OBSCES MEMO")), "", True, False)
         Sql((Arregla_Sql("UPDATE CES SET OBSCES = OBSXCES")), "", True, False)
@@ -334,7 +336,8 @@ Partial Public Class FR_INICIO
         ' MOTVEI was created as CHAR(65) when VEI was added. It is converted to MEMO with the same
         ' temporary-column sequence used for OBSCES.
         Sql(Arregla_Sql("ALTER TABLE VEI ADD MOTXVEI MEMO"), "", True, False)
-        Sql((Arregla_Sql("UPDATE VEI SET MOTXVEI = MOTVEI")), "", True, False)
+        Sql((Arregla_Sql("UPDATE VEI SET MOTXVEI = MOTVEI")), "", Copiado, False)
+        If Not Copiado Then Exit Sub
         Sql((Arregla_Sql("ALTER TABLE VEI DROP COLUMN MOTVEI")), "", True, False)
         Sql((Arregla_Sql("ALTER TABLE VEI ADD MOTVEI MEMO")), "", True, False)
         Sql((Arregla_Sql("UPDATE VEI SET MOTVEI = MOTXVEI")), "", True, False)
