@@ -88,7 +88,7 @@ Partial Public Class FR_MANT
                 W_Numcol = W_Numcol + 1
                 If W_Numcol <= UBound(W_Campos) Then
                     W_Col_Titulo = W_Campos(W_Numcol)
-                    If Valor(W_TitColumnas(W_Numcol)) = 0 Then W_Col_Titulo = ""
+                    If W_Numcol <= UBound(W_TitColumnas) AndAlso Valor(W_TitColumnas(W_Numcol)) = 0 Then W_Col_Titulo = ""
                 Else
                     W_Col_Titulo = ""
                 End If
@@ -111,7 +111,7 @@ Partial Public Class FR_MANT
                 ' leaves a cast type as the name. This rescan then walks on to the last " AS " in
                 ' the expression.
                 If Etc AndAlso (InStr(W_Txtcol.MappingName, "VARCHAR") > 0 Or InStr(W_Txtcol.MappingName, "INTEGER") > 0) Then
-                    Do While InStr(W_Posic, W_ColumnSize(W_Numcol), " AS ") > 0
+                    Do While W_Posic > 0 AndAlso InStr(W_Posic, W_ColumnSize(W_Numcol), " AS ") > 0
                         W_Posic = InStr(W_Posic + 1, W_ColumnSize(W_Numcol), " AS ")
                         If W_Posic = 0 Then Exit Do
                         W_Txtcol.MappingName = Trim(Mid(W_ColumnSize(W_Numcol), W_Posic + 4, 20))
@@ -125,13 +125,13 @@ Partial Public Class FR_MANT
                 Else
                     ' Suffix parsing applies only to aliased columns (W_Posic still holds the " AS
                     ' " position). The last two characters give type and format. The name is then
-                    ' cut at the first "_" from the third character on. For example, "IMPORTE_N2"
+                    ' cut at the last "_". For example, "IMPORTE_N2"
                     ' gives type N, format 2 and mapping "IMPORTE", and "COD_ART_N2" gives mapping
-                    ' "COD".
+                    ' "COD_ART".
                     If Etc And W_Posic > 0 And InStr(W_Txtcol.MappingName, "_") > 0 Then
                         W_Tip = Mid(W_Txtcol.MappingName, Len(W_Txtcol.MappingName) - 1, 1)
                         W_Formato = Mid(W_Txtcol.MappingName, Len(W_Txtcol.MappingName), 1)
-                        W_Posic = InStr(3, W_Txtcol.MappingName, "_")
+                        W_Posic = InStrRev(W_Txtcol.MappingName, "_")
                         If W_Posic > 0 Then W_Txtcol.MappingName = Trim(Mid(W_Txtcol.MappingName, 1, W_Posic - 1))
                     End If
                 End If
@@ -149,10 +149,10 @@ Partial Public Class FR_MANT
                     W_Col_Titulo = Idioma(W_Col_Titulo)
                 End If
                 If UBound(DsCFGPRE.Tables(0).Select("CLACFGPRE='INICIO-PANT-COSTES'")) <> -1 Then
-                    If Pantalla = "M-ART" And W_Campos(W_Numcamp) = "COSTE" Then
+                    If Pantalla = "M-ART" AndAlso W_Numcamp <= UBound(W_Campos) AndAlso W_Campos(W_Numcamp) = "COSTE" Then
                         ' This must run before the width is read below, because the zeroed TSELIS
                         ' entry becomes the width of the COSTE column.
-                        W_TitColumnas(W_Numcamp) = 0
+                        If W_Numcamp <= UBound(W_TitColumnas) Then W_TitColumnas(W_Numcamp) = 0
                         W_Col_Titulo = ""
                     End If
                 End If
@@ -245,9 +245,10 @@ Partial Public Class FR_MANT
 
             W_ConSel = Cadena(W_Datarow("CORLIS"))
             If W_ConSel <> "" Then
-                ' Only " D," is expanded, so "FECHA D,CODIGO" becomes " ORDER BY FECHA
-                ' DESC,CODIGO". A " D" at the very end is left as is.
+                ' " D," is expanded, so "FECHA D,CODIGO" becomes " ORDER BY FECHA
+                ' DESC,CODIGO". A " D" at the very end is expanded too.
                 W_ConSel = Replace(W_ConSel, " D,", " DESC,")
+                If W_ConSel.EndsWith(" D") Then W_ConSel = W_ConSel & "ESC"
                 W_ConSel = " ORDER BY " & W_ConSel
             End If
 
@@ -299,6 +300,7 @@ Partial Public Class FR_MANT
                 Grid(Gi(W_Datarow("NOMLIS"))).Sel = Replace(Grid(Gi(W_Datarow("NOMLIS"))).Sel, "_N6", "")
                 Grid(Gi(W_Datarow("NOMLIS"))).Sel = Replace(Grid(Gi(W_Datarow("NOMLIS"))).Sel, "_N7", "")
                 Grid(Gi(W_Datarow("NOMLIS"))).Sel = Replace(Grid(Gi(W_Datarow("NOMLIS"))).Sel, "_N8", "")
+                Grid(Gi(W_Datarow("NOMLIS"))).Sel = Replace(Grid(Gi(W_Datarow("NOMLIS"))).Sel, "_N9", "")
                 ' This warning is development-only and covers any "_N" suffix left after
                 ' stripping. "_NPAL" and "_NOPESADOS" are expected names, not suffixes.
                 W_Posic = InStr(Grid(Gi(W_Datarow("NOMLIS"))).Sel, "_N")
@@ -387,12 +389,12 @@ Partial Public Class FR_MANT
                     End If
                 End If
             End If
+            W_TipoFont = FontStyle.Regular
             If Nada(W_Datarow("FNOLIS"), False) = False Then
 
                 W_FonLis = W_Datarow("FNOLIS")
-                ' W_TipoFont is not reset per row. An FTILIS outside 1-9 keeps the style of the
-                ' previous list, or Regular for the first list. The default ARIAL fonts below also
-                ' use it.
+                ' W_TipoFont is reset per row, so an FTILIS outside 1-9 gives Regular. The
+                ' default ARIAL fonts below also use it.
                 If W_Datarow("FTILIS") = "1" Then W_TipoFont = FontStyle.Bold
                 If W_Datarow("FTILIS") = "2" Then W_TipoFont = FontStyle.Italic
                 If W_Datarow("FTILIS") = "3" Then W_TipoFont = FontStyle.Regular
