@@ -2,7 +2,7 @@ Partial Public Class FR_MANT
     Inherits System.Windows.Forms.Form
 
     ''' <summary>
-    ''' Adds the pictures of type "03" defined for this screen. Rows with fewer than four parts, or
+    ''' Adds the pictures of type "03" defined for this screen. Rows with fewer than seven parts, or
     ''' of any other type, are ignored.
     ''' </summary>
     Private Sub AddOtrosGraficos()
@@ -13,7 +13,7 @@ Partial Public Class FR_MANT
 
         For Ind = 0 To UBound(Fila)
             Partes = Get_Campos_Coma(Fila(Ind)("GRAGRA"))
-            If UBound(Partes) > 2 Then
+            If UBound(Partes) > 5 Then
                 Select Case Partes(1)
                     Case "03"
                         ' MIma and IndexIma are grown together so they stay the same length and
@@ -80,6 +80,7 @@ Partial Public Class FR_MANT
 
                     If Not Nada(.Item("FNOCUA"), False) Then
                         MiFont = .Item("FNOCUA")
+                        MiFontStyle = FontStyle.Regular
                         If .Item("FTICUA") = "1" Then MiFontStyle = FontStyle.Bold
                         If .Item("FTICUA") = "2" Then MiFontStyle = FontStyle.Italic
                         If .Item("FTICUA") = "3" Then MiFontStyle = FontStyle.Regular
