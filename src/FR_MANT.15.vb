@@ -84,7 +84,7 @@ Partial Public Class FR_MANT
                     Boton("PUNTEA").Act = "N"
                 End If
                 ' Each sorted grid is recorded once in a comma-terminated list, e.g. "EXTRA,".
-                If InStr(Listas_Ordenadas, Grid_Lista.Nombre & ",") = 0 Then Listas_Ordenadas = Listas_Ordenadas & Grid_Lista.Nombre & ","
+                If InStr("," & Listas_Ordenadas, "," & Grid_Lista.Nombre & ",") = 0 Then Listas_Ordenadas = Listas_Ordenadas & Grid_Lista.Nombre & ","
             End If
         End If
     End Sub

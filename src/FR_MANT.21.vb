@@ -77,9 +77,9 @@ Partial Public Class FR_MANT
     Private Sub Inserta_Linea(ByVal GridNum As Short)
         Dim Tecla As String
 
-        ' Listas_Ordenadas is searched for the grid name followed by a comma, so each entry in it
+        ' Listas_Ordenadas is searched for the grid name between commas, so each entry in it
         ' must end with a comma.
-        If (InStr(Listas_Ordenadas, Grid(GridNum).Nombre & ",")) > 0 Then Call Actualiza_Grid(GridNum, True, "", True)
+        If (InStr("," & Listas_Ordenadas, "," & Grid(GridNum).Nombre & ",")) > 0 Then Call Actualiza_Grid(GridNum, True, "", True)
 
         ' On forms of type M, lines can be added only while in new or edit mode.
         If Not Grid(GridNum).Enabled Or Not Permite_Insertar_Linea Or ((Cadena(Fila_Frm(0)("TIPFRM")) = "M") And Not Es_Alta And Not Es_Modi) Then Exit Sub

@@ -255,7 +255,7 @@ Partial Public Class FR_MANT
             End If
         End If
 
-        Listas_Ordenadas = Replace(Listas_Ordenadas, Grid(Num_Grid).Nombre & ",", "")
+        Listas_Ordenadas = Mid(Replace("," & Listas_Ordenadas, "," & Grid(Num_Grid).Nombre & ",", ","), 2)
 
         If Pantalla = "U-CINTA" Then
             Grid(Num_Grid).CurrentRowIndex = 9999 'Para que se ordene la cinta de oliva
