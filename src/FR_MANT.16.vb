@@ -98,7 +98,7 @@ Partial Public Class FR_MANT : Inherits System.Windows.Forms.Form
                             If Cam = "" And Mid(bt.Nombre, 1, 4) = "CONS" Then
                                 If Existe_Boton(Replace(bt.Nombre, "CONS", "ABRE")) Then Cam = Boton(Replace(bt.Nombre, "CONS", "ABRE")).Cam
                             End If
-                            If Cam = "" And Mid(bt.Nombre, 1, 4) = "CON" Then
+                            If Cam = "" And Mid(bt.Nombre, 1, 3) = "CON" Then
                                 If Existe_Boton(Replace(bt.Nombre, "CON", "ABR")) Then Cam = Boton(Replace(bt.Nombre, "CON", "ABR")).Cam
                             End If
                             ' InStr tests for a substring, so any name contained in this comma
