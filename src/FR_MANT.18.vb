@@ -287,7 +287,7 @@ Partial Public Class FR_MANT
                 Cond_Total_Sql = Condi_Crys
                 If Cond_Total_Sql = "" Then Cond_Total_Sql = Condicion_Crystal_Sql(Of1)
             Else
-                If Condi_Crys = "" Then
+                If Condi_Select = "" Then
                     Of1 = Cond_Selec
                     Cond_Total_Sql = Cond_Selec
                 Else
