@@ -51,6 +51,8 @@ Partial Public Class FR_MANT
             If InStr(Condicion, " IN (SELECT") > 0 Then
                 If Mid(Condicion, 1, 5) = "WHERE" Then
                     Wcondicion = Mid(Condicion, 6, Len(Condicion))
+                Else
+                    Wcondicion = Condicion
                 End If
             Else
                 Wcondicion = Replace(Condicion, "WHERE", "")
