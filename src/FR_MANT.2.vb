@@ -204,7 +204,7 @@ Partial Public Class FR_MANT
             If Version11(EstFrm) Then
                 MiPanel = New System.Windows.Forms.Panel()
                 MiPanel.Name = "MIPANEL"
-                If Mid(Pantalla, 1, 5) = "PRIN" And Val(.Item("TABFRM")) = 0 Then
+                If Mid(Pantalla, 1, 4) = "PRIN" And Val(.Item("TABFRM")) = 0 Then
                     MiPanel.Size = New System.Drawing.Size(Me.Size.Width, Resolu(CStr(113), "Y", PantaOriginalX, PantaOriginalY, "TEXTSIZE"))
                     ' Enlarges the header buttons below. Example: the close button becomes 36 x 72
                     ' instead of 30 x 60.
@@ -330,7 +330,8 @@ Partial Public Class FR_MANT
                 AddHandler MiPanel.DoubleClick, AddressOf MiPanel_DoubleClick
             End If
             ' Each timer block below sets Hay_Reloj. When more than one block matches the same
-            ' screen, each creates its own timer, and Reloj refers to the last one created.
+            ' screen, each creates its own timer, except the task block on the initial screen,
+            ' which keeps an existing one; Reloj refers to the last one created.
             Quitar_Reloj_AlSalir = False
             Hay_Reloj = False
             AddHandler Me.TextChanged, AddressOf Me_Text_TextChanged
@@ -499,7 +500,7 @@ Partial Public Class FR_MANT
 
             'PONE EL NOMBRE DE LA EMPRESA EN EL FORM O ICONO 
             If Fila_Frm(0)("NOMFRM") = Pantalla_Inicial Then
-                If Existen_Tareas Then
+                If Existen_Tareas And Not Hay_Reloj Then
                     Hay_Reloj = True
                     Reloj = New System.Windows.Forms.Timer
                     ' The initial screen checks tasks every 5 s when some run by seconds,
@@ -620,8 +621,8 @@ Partial Public Class FR_MANT
                     '
                     Tab.TabPages.Add(TabPag)
                     AddHandler TabPag.Paint, AddressOf TabPage_Paint
-                    AddHandler Tab.Click, AddressOf TabPage_Click
                 Next
+                AddHandler Tab.Click, AddressOf TabPage_Click
             Else
                 If Version11(EstFrm) Then Me.BackColor = MiColor("502", , Pantalla)
             End If
@@ -842,7 +843,7 @@ Partial Public Class FR_MANT
                     ' Every key column of Fic must appear in SELFRM (as a substring match) and
                     ' must have a text field. Otherwise the screen sets Saliendo and stops
                     ' loading. An empty key column name also stops it.
-                    If Fic <> "" Then
+                    If Fic <> "" AndAlso Clv.Tables.IndexOf(Fic) <> -1 Then
                         For i = 0 To Clv.Tables(Fic).Columns.Count - 1
                             If Not Nada(Clv.Tables(Fic).Columns(i).ColumnName) Then
                                 If InStr(Campos_Lista, Clv.Tables(Fic).Columns(i).ColumnName) = 0 Then
@@ -894,18 +895,18 @@ Partial Public Class FR_MANT
                         ElseIf ind_Salida > 0 Then 'Es un campo con alias y puse ! en el SELFRM (miro el formato)
                             ' For an alias with no text definition, the second-to-last character
                             ' is the type and the last is the format. Example: "TOTAL_N2" gives
-                            ' type "N" and format "2". The search for "_" starts at position 3, so
-                            ' the mapping name becomes "TOTAL". That matches the query column
-                            ' after the suffix was stripped above.
+                            ' type "N" and format "2". The last "_", at position 3 or later, is
+                            ' taken, so the mapping name becomes "TOTAL". That matches the query
+                            ' column after the suffix was stripped above.
                             TipoCampo = Mid(TSColumn.MappingName, Len(TSColumn.MappingName) - 1, 1)
                             FormatoCampo = Mid(TSColumn.MappingName, Len(TSColumn.MappingName), 1)
-                            ind_Salida = InStr(3, TSColumn.MappingName, "_")
-                            If ind_Salida > 0 Then TSColumn.MappingName = Trim(Mid(TSColumn.MappingName, 1, ind_Salida - 1))
+                            ind_Salida = InStrRev(TSColumn.MappingName, "_")
+                            If ind_Salida > 2 Then TSColumn.MappingName = Trim(Mid(TSColumn.MappingName, 1, ind_Salida - 1))
                         End If
                         If TipoCampo = "N" Then
                             TSColumn.Alignment = HorizontalAlignment.Right
                         End If
-                        If FormatoCampo >= "1" And FormatoCampo <= "9" Or FormatoCampo = "D" Or FormatoCampo = "K" Or FormatoCampo = "N" Or FormatoCampo = "C" Or FormatoCampo = "T" Then
+                        If FormatoCampo >= "1" And FormatoCampo <= "9" Or FormatoCampo = "D" Or FormatoCampo = "K" Or FormatoCampo = "N" Or FormatoCampo = "C" Or FormatoCampo = "T" Or FormatoCampo = "U" Then
                             ' Format "T" is shown as format "3".
                             If FormatoCampo = "T" Then FormatoCampo = "3"
                             If FormatoCampo = "U" Then FormatoCampo = "1"
