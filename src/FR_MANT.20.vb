@@ -142,6 +142,7 @@ Partial Public Class FR_MANT
                     Call Procesa_Acciones(Wacc)
                 End If
             Else
+                Permite_Insertar_Linea = True
                 MsgBox("No se pudo borrar " & Fi1Frm & " " & Clave_Txt_Textos(), MsgBoxStyle.SystemModal)
             End If
             Call Rnormal()
@@ -160,7 +161,7 @@ Partial Public Class FR_MANT
         Borrando_Grid = True
         Ha_Fallado_Linea = False
         Wfic = Grid(GridNum).Fic
-        If GridDs(GridNum).Tables.Count = 0 Then Exit Sub
+        If GridDs(GridNum).Tables.Count = 0 Then Borrando_Grid = False : Exit Sub
         If GridDs(GridNum).Tables(0).Rows.Count <> 0 Then
             Grid(GridNum).CurrentRowIndex = 0
         End If
@@ -339,11 +340,13 @@ Partial Public Class FR_MANT
         If Cancela_Accion Then
             Cancela_Accion = False
             Graba_Datos = False
+            Grabando_Datos = False
             Exit Function
         End If
         If Cancela_Bot Then
             Cancela_Bot = False
             Graba_Datos = False
+            Grabando_Datos = False
             Exit Function
         End If
 
@@ -394,6 +397,15 @@ Partial Public Class FR_MANT
         End If
 
         If Ok = False Then
+            If Ok = False And WLogica = "A" Then
+                If Existe_Clave() Then
+                    MTxt(ITxt(Ultimo_Campo_Clave)).Focus()
+                    Resalta_Msg2()
+                    Msg2.Text = "*** " & Fi1Frm & " " & Clave_Txt_Textos() & " ya existente ***"
+                    Grabando_Datos = False
+                    Exit Function
+                End If
+            End If
             Graba_Datos = False
             Resalta_Msg2()
             Msg2.Text = "<< AVISO >> *** " & Fi1Frm & " " & Clave_Txt_Textos() & " no se pudo grabar ***"
@@ -413,15 +425,6 @@ Partial Public Class FR_MANT
             Else
                 Call Controla("Graba (modif) " & Pantalla & ". Registro : " & Clave_Txt_Textos())
             End If
-            If Ok = False And WLogica = "A" Then
-                If Existe_Clave() Then
-                    MTxt(ITxt(Ultimo_Campo_Clave)).Focus()
-                    Resalta_Msg2()
-                    Msg2.Text = "*** " & Fi1Frm & " " & Clave_Txt_Textos() & " ya existente ***"
-                    Grabando_Datos = False
-                    Exit Function
-                End If
-            End If
             Graba_Datos = True
             If Es_Alta = True And InStr(Wacc, "SI-ES-FASE") > 0 Then
                 Wacc = Procesa_Acciones(Wacc)
@@ -429,6 +432,7 @@ Partial Public Class FR_MANT
                     Depura("Cancela_Bot en Graba", False)
                     Cancela_Bot = False
                     Graba_Datos = False
+                    Grabando_Datos = False
                     Exit Function
                 End If
                 If Wacc <> "FIN-FASES" And Wacc <> "(FIN-FASES)" Then

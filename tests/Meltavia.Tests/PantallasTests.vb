@@ -306,7 +306,7 @@ Public Class PantallasTests
 
         Panta.Texto("CODCLI").Text = "40" : Panta.Texto("NOMCLI").Text = "OTRO"
         Pulsa(Panta, "HER-GRA")
-        Assert.Contains("Cliente 40 no se pudo grabar", Panta.Msg2.Text)
+        Assert.Contains("Cliente 40 ya existente", Panta.Msg2.Text)
         Panta.Texto("CODCLI").Text = ""
         Pulsa(Panta, "HER-GRA")
         Assert.Contains("Cliente  no se pudo grabar", Panta.Msg2.Text)
