@@ -33,6 +33,7 @@ Partial Public Class FR_MANT
             If Grid(GridNum).CurrentRowIndex <> -1 Then
                 Grid(GridNum).UnSelect(Grid(GridNum).CurrentRowIndex)
                 Grid(GridNum).CurrentRowIndex += 1
+                Grid(GridNum).Select(Grid(GridNum).CurrentRowIndex)
                 Msg2.Text = "### " & Grid(GridNum).Nombre & " ### Línea " & Grid(GridNum).CurrentRowIndex + 1 & " de " & GridDs(GridNum).Tables(0).Rows.Count
             End If
         End If
@@ -249,6 +250,7 @@ Partial Public Class FR_MANT
                 'debe venir de la función Llena_Campos_Detalle
                 Ha_Sido_Cancela_Gr = True
                 Cancela_Gr = False
+                A_Grabar = True
                 Graba_Detalle = True
             Else
                 ' With no table name there is nothing to write, and the line counts as saved.
