@@ -128,9 +128,8 @@ Partial Public Class FR_MANT
         'col_edit grid, pro1
         If Pa1 <> "*" Then
 
-            ' NumGrid 0 means all grids from 1 to Tot_Grids. NumGrid is then reassigned, so in
-            ' that case Grid_Insert(NumGrid) and Grid(NumGrid) below read the last grid, not grid
-            ' j.
+            ' NumGrid 0 means all grids from 1 to Tot_Grids. NumGrid is then reassigned as the
+            ' loop's upper bound, and each grid j is read by its own index below.
             If NumGrid = 0 Then
                 NumGrid = Tot_Grids
                 Ind = 1
@@ -178,7 +177,7 @@ Partial Public Class FR_MANT
                                     Texto1.ReadOnly = True
                                 Else
                                     If ActCmp = "M" Then '' Si solo en este momento es Modificable y no lo estamos insertando descativo..
-                                        If Grid_Insert(NumGrid) Then
+                                        If Grid_Insert(j) Then
                                             Texto1.ReadOnly = False
                                         Else
                                             Texto1.ReadOnly = True
@@ -203,7 +202,7 @@ Partial Public Class FR_MANT
                                             End If
                                             ' Without permission ReadOnly is left as it was, not
                                             ' forced to True.
-                                            If Grid(NumGrid).Enabled And PermisoA Then
+                                            If Grid(j).Enabled And PermisoA Then
                                                 Texto1.ReadOnly = False
                                             End If
                                         End If
@@ -461,7 +460,7 @@ Partial Public Class FR_MANT
                             ' list order must match the ds column order. An empty value becomes ''
                             ' for text and 0 for numbers. Example: keys CODD "A1" and LIN 3 give "
                             ' AND CODD = 'A1'  AND LIN = 3 ".
-                            Sa = Sa & " AND " & GridDs(Num_Grid).Tables(0).Columns(Num - 1).ColumnName & " = '" & Valor_Str & "' "
+                            Sa = Sa & " AND " & GridDs(Num_Grid).Tables(0).Columns(Num - 1).ColumnName & " = '" & Replace(Valor_Str, "'", "''") & "' "
                         Else
                             If Nada(Valor_Str, False) Then Valor_Str = "0"
                             Sa = Sa & " AND " & GridDs(Num_Grid).Tables(0).Columns(Num - 1).ColumnName & " = " & Valor_Str & " "
