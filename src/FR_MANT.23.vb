@@ -52,7 +52,9 @@ Partial Public Class FR_MANT
             Wen4 = ""
             Traduce_Enlace(Wen1, Wen2, Wen3, Wen4, Que_Parte, Txt)
             Wen1 = Txt.En1
-            a_Campos = Get_Campos(Get_Partes(Wen1)(Que_Parte))
+            a_Campos = Get_Partes(Wen1)
+            If UBound(a_Campos) < Que_Parte Then ReDim Preserve a_Campos(Que_Parte)
+            a_Campos = Get_Campos(a_Campos(Que_Parte))
         End If
         ' "NO-OBLIGA" also matches "NO-OBLIGAB". A flag of "1" alone makes the link optional.
         If InStr(Wen3, "NO-OBLIGA") > 0 Or Texto("ENL_" & Que_Parte & a_Campos(1) & "_" & Txt.Nombre).Text = "1" Then
