@@ -181,7 +181,7 @@ Partial Public Class FR_MANT
                             Loop
                             ' In a conditional formula, part 1 becomes the assignment and the
                             ' other parts are added as extra actions of the referenced field.
-                            If InStr(Camp, "(REM-COND-VALOR=)") > 0 Then
+                            If InStr(Camp, "(REM-COND-VALOR=)") > 0 AndAlso Campos.Columns.IndexOf(Tip) <> -1 Then
                                 Par_TipAccCam = Get_Partes(Camp)
                                 Accion_Cal = "(FUN-ASIGNACION=" & .Nombre & "|" & Par_TipAccCam(1) & ")"
                                 ' The InStr test keeps an action from being added twice when a
