@@ -25,7 +25,7 @@ Partial Public Class FR_MANT
         End Try
 
         ' Use this screen when only it has the ACTUASEM button.
-        If Not Forms(Pant).Panta.Existe_Boton("ACTUASEM") And Existe_Boton("ACTUASEM") Then
+        If Pant <> -1 AndAlso Not Forms(Pant).Panta.Existe_Boton("ACTUASEM") And Existe_Boton("ACTUASEM") Then
             Pant = IdPantalla
         End If
 
