@@ -11,6 +11,7 @@ Partial Public Class FR_MANT
 
         ' Drawn one pixel past each edge so the last row and column get filled.
         gr_dest.DrawImage(bm_source, 0, 0, bm_dest.Width + 1, bm_dest.Height + 1)
+        gr_dest.Dispose()
         Return bm_dest
 
     End Function
