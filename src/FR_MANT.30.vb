@@ -170,8 +170,9 @@ Partial Public Class FR_MANT
                         If Not IsNumeric(Texto) Or Nada(Texto, False) Then Texto = "0"
                         Cond_Sql = Cond_Sql & " AND " & Campo & " = " & Texto
                     Case Else
-                        If Nada(Texto, False) Then Texto = "0"
-                        Cond_Sql = Cond_Sql & " AND " & Campo & " = " & Texto
+                        If Nada(Texto, False) Then Texto = ""
+                        Texto = Replace(Texto, Chr(34), Chr(34) & Chr(34))
+                        Cond_Sql = Cond_Sql & " AND " & Campo & " = " & Chr(34) & Texto & Chr(34)
                 End Select
             End If
         Next
@@ -245,7 +246,7 @@ Partial Public Class FR_MANT
                     Texto = MTxt(ITxt(Last_Texto_Tecleado))
                 End If
             Else
-                Texto.Text = Texto_Grd(Gi(Mid$(Nombre, 1, Pos_Punto - 1)), Mid$(Nombre, Pos_Punto + 1, 20))
+                Texto.Text = Texto_Grd(Gi(Mid$(Cfg_Nombre, 1, Pos_Punto - 1)), Mid$(Cfg_Nombre, Pos_Punto + 1, 20))
             End If
 
         Else
