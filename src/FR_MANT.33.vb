@@ -51,6 +51,8 @@ Partial Public Class FR_MANT
                     ' one pair (4,5), while UBound 6 would leave a field with no value.
                     If Not Impar(UBound(Partes)) Then
                         MsgBox("AVISO: Incorrecto número de campos")
+                        Procesando_Envio = False
+                        Glo_No_Enfoque_Envia = False
                         GoTo Fin_Envio
                     End If
                     For i = 4 To UBound(Partes) Step 2
