@@ -229,6 +229,7 @@ Partial Public Class FR_MANT
                     For Posicion = 0 To GridDs(Num_Grid).Tables(0).Columns.Count - 1
                         If Comun_Publico.SqlServer Then
                             If GridDs(Num_Grid).Tables(0).Columns.Item(Posicion).ColumnName <> "PESHCLI" Then
+                                RemoveHandler CType(coll.GridColumnStyles(Posicion), FormattableTextBoxColumn).TextBox.KeyDown, AddressOf Grid_KeyDown
                                 AddHandler CType(coll.GridColumnStyles(Posicion), FormattableTextBoxColumn).TextBox.KeyDown, AddressOf Grid_KeyDown
                             End If
                         End If
@@ -298,6 +299,7 @@ Partial Public Class FR_MANT
         coll = Grid(Num_Grid).TableStyles(0)
 
         For Posicion = 0 To GridDs(Num_Grid).Tables(0).Columns.Count - 1
+            RemoveHandler CType(coll.GridColumnStyles(Posicion), FormattableTextBoxColumn).TextBox.KeyDown, AddressOf Grid_KeyDown
             AddHandler CType(coll.GridColumnStyles(Posicion), FormattableTextBoxColumn).TextBox.KeyDown, AddressOf Grid_KeyDown
         Next
 

@@ -482,6 +482,27 @@ Public Class PantallasTests
     End Sub
 
     ''' <summary>
+    ''' J26: + in a field of the lines grid moves to the next order once, however often the lines
+    ''' were read before (going to an order reads them again).
+    ''' </summary>
+    <Fact>
+    Public Sub El_Mas_En_Las_Lineas_Pasa_Un_Solo_Pedido()
+        Ejecuta("PANTALLAS", "DELETE FROM DPC")
+        Ejecuta("PANTALLAS", "DELETE FROM CPC")
+        For Pedido = 511 To 514
+            Ejecuta("PANTALLAS", "INSERT INTO CPC (DOCCPC, TIPCPC, NUMCPC, FECCPC, CLICPC, DIECPC, FPACPC, AGECPC, ESTCPC) VALUES ('PED', '0', " & Pedido & ", '16/12/2026', 1, 1, 1, 1, 'P')")
+        Next
+        Dim Panta As FR_MANT = Tras_La_Licencia("M-CPC")
+        Pulsa(Panta, "HER-SIG")
+        Pulsa(Panta, "HER-PRI")
+        Assert.Equal("511", Panta.Texto("NUMCPC").Text)
+        Dim Caja As Control = CType(Campo(Of MiDataGrid())(Panta, "Grid")(1).TableStyles(0).GridColumnStyles(0), FormattableTextBoxColumn).TextBox
+        GetType(Control).GetMethod("OnKeyDown", Miembro).Invoke(Caja, {New KeyEventArgs(Keys.Add)})
+        Application.DoEvents()
+        Assert.Equal("512", Panta.Texto("NUMCPC").Text)
+    End Sub
+
+    ''' <summary>
     ''' J24: a lookup. In a new order the customer's button opens the customers' screen with the
     ''' request to send the code back; there a customer is chosen and sent (HER-ENV); the screen
     ''' closes and the order's screen, activated again, takes the code into CLICPC and its link
