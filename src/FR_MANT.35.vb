@@ -238,6 +238,7 @@ Partial Public Class FR_MANT
         ' File number 1 stays open until FileClose below. Notepad is started only after the file
         ' is closed.
         FileOpen(1, WsofysPath + "\WTEXTO_" + Fecha_Hora + ".TXT", OpenMode.Output)
+        Try
 
         ' MTxt is indexed by the column position in Campos, so both must stay in the same order.
         For Col = 0 To Campos.Columns.Count - 1
@@ -288,7 +289,7 @@ Partial Public Class FR_MANT
                                             If Mid(Para_Not, 1, 1) = "(" Then
                                                 Para_Not = Mid(Para_Not, 2, Len(Para_Not))
                                             End If
-                                            If Mid(Para_Not, Len(Para_Not), 1) = ")" Then
+                                            If Len(Para_Not) > 0 AndAlso Mid(Para_Not, Len(Para_Not), 1) = ")" Then
                                                 Para_Not = Mid(Para_Not, 1, Len(Para_Not) - 1)
                                             End If
                                         End If
@@ -317,7 +318,9 @@ Partial Public Class FR_MANT
             Edita_linea(Lista_Texto)
         Next
 
-        FileClose(1)
+        Finally
+            FileClose(1)
+        End Try
         Shell("NOTEPAD " + WsofysPath + "\WTEXTO_" + Fecha_Hora + ".TXT", AppWinStyle.MaximizedFocus)
     End Sub
 #End Region
