@@ -47,11 +47,11 @@ Partial Public Class FR_MANT
                 D_Es = Es_Comun
             End If
         End If
-        If Not Ejecutando_Tarea And Not Glo_Automatico Then
-            If D_Es.Tables.Count = 0 Then
+        If D_Es.Tables.Count = 0 Then
+            If Not Ejecutando_Tarea And Not Glo_Automatico Then
                 MsgBox("Selección de datos incorrecta para bucle")
-                Exit Sub
             End If
+            Exit Sub
         End If
         Fila_Comu2 = Nothing
         Procesando_Bucle = True
