@@ -116,8 +116,8 @@ Partial Public Class FR_MANT
                     Dc.Item("LINDFC") = 1 + Datos.Max_Campo("DFC", "LINDFC", "DOCDFC = '" & Doc & "' AND TIPDFC = '" & Tip & "' AND CDCDFC = " & Num)
                     Dc.Item("CODDFC") = "-"
                     Dc.Item("DESDFC") = "**** TOTAL KILOS ****"
-                    Dc.Item("CANDFC") = Dt2.Tables(0).Rows(0).Item(0) / 100
-                    Dc.Item("PREDFC") = Dt1.Tables(0).Rows(0).Item("BAICFC") / Dc.Item("CANDFC")
+                    Dc.Item("CANDFC") = If(IsDBNull(Dt2.Tables(0).Rows(0).Item(0)), 0, Dt2.Tables(0).Rows(0).Item(0)) / 100
+                    Dc.Item("PREDFC") = If(CDbl(Dc.Item("CANDFC")) = 0, 0, Dt1.Tables(0).Rows(0).Item("BAICFC") / Dc.Item("CANDFC"))
                     Dc.Item("TOTDFC") = Dt1.Tables(0).Rows(0).Item("BAICFC")
                     Dc.Item("ALMDFC") = Par("WAL")
                     QuitarNulos(Dc)
@@ -228,7 +228,7 @@ Partial Public Class FR_MANT
                     End If
                 Next
                 If Poner18 Then
-                    Datos.Graba(Ficp, Rs1, "S", "", True, , "IV1" + Ficp + "," + "IV2" + Ficp + "," + "IV3" + Ficp + "," + "RQ1" + Ficp + "," + "RQ2" + Ficp + "," + "RQ3" + Ficp)
+                    Datos.Graba(Ficp, Rs1, "S", "", True, , "IV1" + Ficp + "," + "IV2" + Ficp + "," + "IV3" + Ficp + "," + "IV5" + Ficp + "," + "RQ1" + Ficp + "," + "RQ2" + Ficp + "," + "RQ3" + Ficp + "," + "RQ5" + Ficp)
                     Rs1 = Version7.Actualiza_Totales_Doc(Eor_Fac, Doc, Tip, Num, Vd2, No_Hagas_Activated, EnIfs)
                 End If
             End If
