@@ -338,7 +338,7 @@ Partial Public Class FR_MANT
             ' Each character of Estados_fpa is one payment-method state. For example, "AB" gives
             ' ESTFPA = 'A' OR ESTFPA = 'B', closed by the "))" below.
             Sql = Sql & " AND EXISTS (SELECT * FROM FPA WHERE CODFPA = FPACDCTC AND (ESTFPA = '" & Replace(Mid(Estados_fpa, 1, 1), "'", "''") & "'"
-            Wsel_Imp = Wsel_Imp & "("
+            Wsel_Imp = Wsel_Imp & " AND (" & Quita_and(Construct("'" & Mid(Estados_fpa, 1, 1) & "'", "{CDCTC.ESTFPA}", "A", True))
             Lon = Len(Estados_fpa)
 
             For j = 2 To Lon

@@ -327,7 +327,7 @@ Partial Public Class FR_MANT
 
         If Not Nada(Estados_fpa) Then
             Query = Query & " AND EXISTS (SELECT * FROM FPA WHERE CODFPA = FPACDC AND (ESTFPA = '" & Replace(Mid(Estados_fpa, 1, 1), "'", "''") & "'"
-            Wsel_Imp = Wsel_Imp & "("
+            Wsel_Imp = Wsel_Imp & " AND (" & Quita_and(Construct("'" + Mid(Estados_fpa, 1, 1) + "'", "{CDC.ESTFPA}", "A", True))
             For I = 2 To Len(Estados_fpa)
                 Query = Query & " OR ESTFPA = '" & Replace(Mid(Estados_fpa, I, 1), "'", "''") & "'"
                 Wsel_Imp = Wsel_Imp & " OR " & Quita_and(Construct("'" + Mid(Estados_fpa, I, 1) + "'", "{CDC.ESTFPA}", "A", True))
