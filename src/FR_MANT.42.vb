@@ -128,7 +128,7 @@ Partial Public Class FR_MANT
                 If VWParcial_Lin <> 0 Then WParcial_Enl_Lin = True
 
                 ' The Enabled state of every button and text control is saved before they are all
-                ' disabled. The saved state is restored when the counter is zero and at the end.
+                ' disabled. The saved state is restored on every early exit and at the end.
                 ' Boton holds 101 entries and Texto_Ctrl holds 201, which bounds UBound(MBot) and
                 ' UBound(MTxt).
                 If Mensaje Then
@@ -150,6 +150,14 @@ Partial Public Class FR_MANT
                 If WParcial_Enl_Lin Then
                     If DsIni.Tables(0).Rows.Count = 0 Then
                         MsgBox("Documento origen no encontrado o no está pendiente", MsgBoxStyle.Critical)
+                        If Mensaje Then
+                            For I = 1 To UBound(MBot) - 1
+                                MBot(I).Enabled = Boton(I)
+                            Next
+                            For I = 1 To UBound(MTxt) - 1
+                                MTxt(I).Enabled = Texto_Ctrl(I)
+                            Next
+                        End If
                         Exit Sub
                     End If
 
@@ -380,6 +388,7 @@ Vuelve:
                                         Cambia = True
                                     End If
                                 Else
+                                    If Doc_fin = "FAC" Then VPor_Dcto_Pp = Valor(dr_Old("PAB" & Cdc_ini))
                                     Cambia = True
                                 End If
 
@@ -434,6 +443,15 @@ Vuelve:
                                                 ' or supplier is refused.
                                                 If DsTyc.Tables(0).Rows(0)(WAl_Fa_Cli & Cdc_fin) <> dr_Old(WAl_Fa_Cli & Cdc_ini) Then
                                                     MsgBox("AVISO: El " & WAuxiliar & " no coincide. No se puede realizar el enlace parcial.", MsgBoxStyle.Critical)
+                                                    If Mensaje Then
+                                                        Rnormal()
+                                                        For I = 1 To UBound(MBot) - 1
+                                                            MBot(I).Enabled = Boton(I)
+                                                        Next
+                                                        For I = 1 To UBound(MTxt) - 1
+                                                            MTxt(I).Enabled = Texto_Ctrl(I)
+                                                        Next
+                                                    End If
                                                     Exit Sub
                                                 End If
 
@@ -450,6 +468,18 @@ Vuelve:
                                             Else
                                                 Referencia_Linea = 0
                                             End If
+                                        Else
+                                            MsgBox("Documento destino no encontrado", MsgBoxStyle.Critical)
+                                            If Mensaje Then
+                                                Rnormal()
+                                                For I = 1 To UBound(MBot) - 1
+                                                    MBot(I).Enabled = Boton(I)
+                                                Next
+                                                For I = 1 To UBound(MTxt) - 1
+                                                    MTxt(I).Enabled = Texto_Ctrl(I)
+                                                Next
+                                            End If
+                                            Exit Sub
                                         End If
                                     Else
                                         ' For a new document, the header starts as a copy of the
@@ -658,6 +688,9 @@ Vuelve:
 
                                                 If Existe_Texto("FECENL") Then
                                                     Factura("FEC" & Cdc_fin) = Texto("FECENL").Text
+                                                    If DateDiff(DateInterval.Day, Factura("FEV" & Cdc_fin), Factura("FEC" & Cdc_fin)) > 0 Then
+                                                        Factura("FEV" & Cdc_fin) = Factura("FEC" & Cdc_fin)
+                                                    End If
                                                 End If
 
 
@@ -718,6 +751,18 @@ Vuelve:
 
                                                         End If
                                                         If Contador = 0 Then
+                                                            If Valor(Factura("PAB" & Cdc_fin)) <> 100 Then
+                                                                Factura = Fin_creacion_doc_Tyc(Eor_Fac, Sql_DirEnt, Factura("DOC" & Cdc_fin), Factura("TIP" & Cdc_fin), Factura("SER" & Cdc_fin), Factura("NUM" & Cdc_fin), dr_Old("NUM" & Cdc_ini), 0)
+                                                            End If
+                                                            If Mensaje Then
+                                                                Rnormal()
+                                                                For I = 1 To UBound(MBot) - 1
+                                                                    MBot(I).Enabled = Boton(I)
+                                                                Next
+                                                                For I = 1 To UBound(MTxt) - 1
+                                                                    MTxt(I).Enabled = Texto_Ctrl(I)
+                                                                Next
+                                                            End If
                                                             MsgBox("AVISO: El contador es 0. Indique el valor del contador", MsgBoxStyle.OkOnly)
                                                             Exit Sub
                                                         End If
@@ -858,7 +903,9 @@ Vuelve:
                                     If Eor_Fac = "E" Then
                                         DsTyc = Sel("SELECT DESDIE FROM DIE WHERE CLIDIE = " & dr_Old(WAl_Fa_Cli & Cdc_ini) & " AND CODDIE = " & dr_Old("DIE" & Cdc_ini), "", "", False, False, "", "", False)
 
-                                        Registro = Registro & " " & Cadena(DsTyc.Tables(0).Rows(0)("DESDIE")) & " "
+                                        If DsTyc.Tables(0).Rows.Count > 0 Then
+                                            Registro = Registro & " " & Cadena(DsTyc.Tables(0).Rows(0)("DESDIE")) & " "
+                                        End If
                                     End If
                                 Else
                                     Registro = Registro & "****** N/"
