@@ -544,12 +544,13 @@ Partial Public Class FR_MANT
         End If
 
         If Glo_Primeras_Tareas <> "" Then
-            ' The title is painted before the startup actions run. Those actions are cleared after
-            ' one run, so they run only once.
-            Me.Text = "(" & Glo_Catalogo & " - " & Glo_Usu & ")" & " > " & "Ejecutando Tareas " & Glo_Primeras_Tareas & "   Iniciada: " & (Today & " " & Replace(formato(MiHora(), "00.00"), ",", ":")) & "   " & "Meltavia"
-            Application.DoEvents()
-            Forms(1).Panta.Procesa_Acciones(Glo_Primeras_Tareas)
+            ' The title is painted before the startup actions run. Those actions are cleared before
+            ' they run, so they run only once.
+            Dim sPrimeras_Tareas As String = Glo_Primeras_Tareas
             Glo_Primeras_Tareas = ""
+            Me.Text = "(" & Glo_Catalogo & " - " & Glo_Usu & ")" & " > " & "Ejecutando Tareas " & sPrimeras_Tareas & "   Iniciada: " & (Today & " " & Replace(formato(MiHora(), "00.00"), ",", ":")) & "   " & "Meltavia"
+            Application.DoEvents()
+            Forms(1).Panta.Procesa_Acciones(sPrimeras_Tareas)
         End If
         If DsTAR.Tables(0).Rows.Count > 0 Then
             Dim dr As DataRow, sFeHoy As String, dFehoy As Date
@@ -562,7 +563,9 @@ Partial Public Class FR_MANT
                 ' The warning is shown on every tick that reaches this row, for as long as either
                 ' date stays invalid.
                 If Not IsDate(dr("FEICFGTAR")) Or Not IsDate(dr("FEFCFGTAR")) Then
+                    Ejecutando_Tarea = True
                     MsgBox("AVISO: Tarea " & Trim(dr("NOMCFGTAR")) & " fecha inicial y final incorrectas")
+                    Ejecutando_Tarea = False
                     bNOEjecutar = True
                 End If
 
@@ -616,14 +619,16 @@ Partial Public Class FR_MANT
                         ' Minutes left until the job is due. For example, a 600 s cadence with 450
                         ' s elapsed gives 2.5. The value is negative once the job is overdue.
                         dMins_Faltan = (dSeg_Cadencia - (dSeg_Ahora - dSeg_Ultima_Ejecucion)) / 60
-                        dMins_Faltan = Int(dMins_Faltan) + 100 * (dMins_Faltan - Int(dMins_Faltan)) / 60
+                        dMins_Faltan = Int(dMins_Faltan) + 60 * (dMins_Faltan - Int(dMins_Faltan)) / 100
                         ' Keeps the smallest wait over all rows for the title. Zero means no next
                         ' job has been picked yet.
                         If dMins_Faltan < Minutos_Faltan_Tarea Or Minutos_Faltan_Tarea = 0 Then
                             Minutos_Faltan_Tarea = dMins_Faltan
                             Proxima_Tarea = dr("NOMCFGTAR")
+                            Ejecutando_Tarea = True
                             Titulo_Pantalla()
                             Application.DoEvents()
+                            Ejecutando_Tarea = False
                         End If
                         ' The job is not due while less than one cadence has passed since its last
                         ' run. If its last run date is not today, it runs anyway, so the first
