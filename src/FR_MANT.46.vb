@@ -67,16 +67,19 @@ Partial Public Class FR_MANT
                 FileOpen(2, FicheroUnico, OpenMode.Append)
             End If
 
+            Dim NomFicBase As String = NomFic
+            Try
             For Each Fila_Comun In Ds_Comun.Tables(0).Rows
+                NomFic = NomFicBase
                 ' This switches to a language template when that file exists; for example,
-                ' ETIQ.TXT with IDIOMA "EN" becomes ETIQEN.TXT. NomFic keeps the change, so each
-                ' later row starts its lookup from the already switched name.
+                ' ETIQ.TXT with IDIOMA "EN" becomes ETIQEN.TXT. Each row starts its lookup from
+                ' the template chosen before the loop.
                 If Not Nada(Fila_Comun.Item("IDIOMA"), False) AndAlso Existe_fic(Replace(NomFic, ".TXT", Fila_Comun.Item("IDIOMA") & ".TXT")) Then
                     NomFic = Replace(NomFic, ".TXT", Fila_Comun.Item("IDIOMA") & ".TXT")
                 End If
                 If Empresa("LORDATEC") AndAlso Not Nada(Ds_Comun.Tables(0).Rows(0).Item("CLIETI"), True) Then 'SI EXISTE UN ARCHIVO ESPECIFICO DEL CLIENTE, SE COGE ESE
                     ' For example, CLIETI 123 gives C-123ETIQ.TXT in the same folder. CLIETI is
-                    ' always read from the first row, and the change carries over to later rows.
+                    ' always read from the first row, so the same client prefix is tried for every row.
                     Nuevo_Fichero = Path_Fichero(NomFic) & "C-" & Ds_Comun.Tables(0).Rows(0).Item("CLIETI") & Nombre_Fichero(NomFic)
                     If Existe_fic(Nuevo_Fichero) Then NomFic = Nuevo_Fichero
                 End If
@@ -136,8 +139,9 @@ Partial Public Class FR_MANT
                     ' The warning shows once for every row and template line that reaches it.
                     If InStr(Linea, "!D-CADUCICFA") > 0 Then
                         If Not Nada(Fila_Comun.Item("CADART"), True) Then
-                            If Par("CADUCIDAD") = "M" Or Par("CADUCIDAD") = "N" Then
-                                Fecha = CDate(Fila_Comun.Item("FECCFA")).AddMonths(Fila_Comun.Item("CADART"))
+                            If (Par("CADUCIDAD") = "M" Or Par("CADUCIDAD") = "N") AndAlso (IsDate(Fila_Comun.Item("FECCFA")) Or Not IsDate(Fila_Comun.Item("CAD"))) Then
+                                If Not IsDate(Fila_Comun.Item("FECCFA")) Then MsgBox("AVISO: No se encontró el CFA (parte de elaboración) correspondiente" & vbCrLf & "Se usará la fecha de hoy como elaboración", MsgBoxStyle.Critical)
+                                Fecha = CDate(If(IsDate(Fila_Comun.Item("FECCFA")), Fila_Comun.Item("FECCFA"), Glo_Hoy)).AddMonths(Fila_Comun.Item("CADART"))
                                 If Par("CADUCIDAD") = "M" Then Fecha = Ultimo_dia(Month(Fecha), Year(Fecha)) & "/" & Month(Fecha) & "/" & Year(Fecha)
                                 Fecha = mk_fec(Fecha)
                                 Linea = Replace(Linea, "!D-CADUCICFA", Fecha)
@@ -155,7 +159,7 @@ Partial Public Class FR_MANT
                                 Linea = Replace(Linea, "!D-CADUCICFA", Fila_Comun.Item("FECCFA"))
                             Else
                                 MsgBox("AVISO: No se encontró el CFA (parte de elaboración) correspondiente" & vbCrLf & "Se usará la fecha de hoy como elaboración", MsgBoxStyle.Critical)
-                                Linea = Replace(Linea, "!D-CADUCICFA", CDate(Glo_Hoy).AddDays(Fila_Comun.Item("CADART")))
+                                Linea = Replace(Linea, "!D-CADUCICFA", CDate(Glo_Hoy))
                             End If
                         End If
                     End If
@@ -226,7 +230,7 @@ Partial Public Class FR_MANT
                         Else
                             ' If either value is zero, 0 is printed instead of dividing.
                             ' Otherwise, for example, 120 kg over 8 packages gives 15.
-                            If Fila_Comun.Item("A_PESIARA") <> 0 And Fila_Comun.Item("A_BULIARA") <> 0 Then
+                            If Valor(Fila_Comun.Item("A_PESIARA")) <> 0 And Valor(Fila_Comun.Item("A_BULIARA")) <> 0 Then
                                 i = Valor(Fila_Comun.Item("A_PESIARA")) / Valor(Fila_Comun.Item("A_BULIARA"))
                             Else
                                 i = 0
@@ -276,7 +280,10 @@ Partial Public Class FR_MANT
                 Loop
                 FileClose(1)
             Next
-            FileClose(2)
+            Finally
+                FileClose(1)
+                FileClose(2)
+            End Try
         End If
 
         ' Fila_Comun and the flag are not local to this method, so they are reset to keep the last

@@ -138,7 +138,7 @@ Public Class Negocio2Tests
     End Sub
 
     ''' <summary>J46: the action IMPRIMEEAN fills the label format once per label the user has
-    ''' queued, with its article's data, in the customer's language where that format exists, and
+    ''' queued, with its article's data, in its own customer's language where that format exists, and
     ''' hands the file to the company's print command (Par IMPETIBAT; here a script that stands
     ''' in for the printer and keeps what it is sent).</summary>
     <Fact>
@@ -150,10 +150,11 @@ Public Class Negocio2Tests
         E("INSERT INTO ETX (CODETX, USUETX, ARTETX, CANETX, LOTETX, CLIETX) VALUES (1, 'ADMIN', 'A1', 2, 'L-77', 1)")
         E("INSERT INTO ETX (CODETX, USUETX, ARTETX, CANETX, LOTETX, CLIETX) VALUES (2, 'ADMIN', 'A1', 1, 'L-78', 2)")
         E("INSERT INTO ETX (CODETX, USUETX, ARTETX, CANETX, LOTETX, CLIETX) VALUES (3, 'OTRO', 'A1', 1, 'L-79', 1)")
+        E("INSERT INTO ETX (CODETX, USUETX, ARTETX, CANETX, LOTETX, CLIETX) VALUES (4, 'ADMIN', 'A1', 1, 'L-80', 1)")
         File.WriteAllLines(Glo_Path & "ETIQ.TXT", {"^XA", "^FD!D-DESART^FS", "^FD!D-LOTETX^FS", "^XZ"})
         File.WriteAllLines(Glo_Path & "ETIQEN.TXT", {"^XA", "^FDLOT !D-LOTETX^FS", "^XZ"})
         Dim Impresora As String = Path.Combine(Carpeta, "impresora.prn")
-        File.WriteAllText(Path.Combine(Carpeta, "imprime.sh"), "#!/bin/sh" & vbLf & "cat ""$(echo ""$1"" | tr '\\' /)"" >> " & Impresora & vbLf)
+        File.WriteAllText(Path.Combine(Carpeta, "imprime.sh"), "#!/bin/sh" & vbLf & "cat ""$(echo ""$1"" | tr '\\' /)"" > " & Impresora & ".tmp && mv " & Impresora & ".tmp " & Impresora & vbLf)
         Process.Start("chmod", "+x " & Path.Combine(Carpeta, "imprime.sh")).WaitForExit()
         E("INSERT INTO PAR (USUPAR, CODPAR, VALPAR) VALUES ('XTODOS', 'IMPETIBAT', '" & Path.Combine(Carpeta, "imprime.sh") & "')")
         Get_Par(False)
@@ -164,7 +165,7 @@ Public Class Negocio2Tests
         While Not File.Exists(Impresora) AndAlso Now < Espera
             Threading.Thread.Sleep(100)
         End While
-        Assert.Equal({"^XA", "^FDTOMATE^FS", "^FDL-77" & Space(16) & "^FS", "^XZ", "^XA", "^FDLOT L-78" & Space(16) & "^FS", "^XZ"}, File.ReadAllLines(Impresora))
+        Assert.Equal({"^XA", "^FDTOMATE^FS", "^FDL-77" & Space(16) & "^FS", "^XZ", "^XA", "^FDLOT L-78" & Space(16) & "^FS", "^XZ", "^XA", "^FDTOMATE^FS", "^FDL-80" & Space(16) & "^FS", "^XZ"}, File.ReadAllLines(Impresora))
     End Sub
 
     ''' <summary>A shell script of the test's folder that the program runs as its print or
