@@ -77,7 +77,7 @@ Partial Public Class FR_MANT
             If Not Nada(FecI) And Not Nada(FecF) Then
                 Ses &= Construct(FecI & ":" & FecF, "FEAART")
             End If
-            If Empresa("MELLENIA") Then Ses = " AND BLQART <> 'S' "
+            If Empresa("MELLENIA") Then Ses &= " AND BLQART <> 'S' "
             ' Para cada tipo de artículo+Talla
             Sql = "SELECT CODART,DESART,EANART,CO1ART,SALARA,ENTARA,LOTARA,BLQART FROM ART LEFT JOIN ARA ON ART.CODART = ARA.ARTARA WHERE INVART = 'S' AND ARA.ALMARA = " & Par("WAL") & Ses & " ORDER BY UFVART DESC, SALARA DESC"
             Res = Sel(Sql)
