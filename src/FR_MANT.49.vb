@@ -54,6 +54,7 @@ Partial Public Class FR_MANT
         ' The ST0 caption is "N" for the whole import and is set back from CFG_ST0 at the end, so
         ' every exit path must reach that final assignment.
         Par_Tab.Columns("ST0").Caption = "N"
+        Try
         CFG_CapCombo = Par("CAPCOM")
         ' An empty CAPCOM falls back to port "2".
         If Nada(CFG_CapCombo, False) Then CFG_CapCombo = "2"
@@ -103,6 +104,7 @@ Partial Public Class FR_MANT
         Graba_Grids("")
         If Existe_fic(AppDrive & "\WSOFYS-7\CAP-STO.TXT", False) Then
             FileOpen(1, AppDrive & "\WSOFYS-7\CAP-STO.TXT", OpenMode.Input)
+            Try
             ' A pending edit on the current line is saved, or cancelled if invalid, before any
             ' imported line is inserted.
             If Linea_ok(Gi.Item(Ddc)) Then
@@ -117,12 +119,12 @@ Partial Public Class FR_MANT
                 Lin = LineInput(1)
                 ' A line without a TAB is treated as a reading split over two lines and is joined
                 ' with the next one.
-                If InStr(Lin, vbTab) = 0 Then Lin = Lin & LineInput(1)
+                If InStr(Lin, vbTab) = 0 AndAlso Not EOF(1) Then Lin = Lin & LineInput(1)
                 Lin = Replace(Lin, Chr(14), "")
                 If CFG_Lote = "1" Then Campos = Get_Campos_Tab(Lin)
                 If CFG_Lote = "2" Then Campos = Get_Campos_Coma(Lin)
                 If CFG_Lote = "PRUEBAS" Then Campos = Get_Campos_Tab(Lin)
-                If UBound(Campos) >= 1 Then
+                If UBound(Campos) >= 2 Then
                     ' The decimal point becomes a comma before Valor_00, e.g. "  2.00" is read as
                     ' "  2,00".
                     Imp_00 = Valor_00(Replace(Campos(2), ".", ","))
@@ -156,6 +158,7 @@ Partial Public Class FR_MANT
                             ' The code field is read-only right after Inserta_Linea and assigning
                             ' to it does not take until it becomes writable.
                             Do While Texto("COD" & Ddc).ReadOnly
+                                Application.DoEvents()
                             Loop
                             ' A blocked article is only warned about; the line is still imported.
                             If Cadena(Ds_Art.Tables(0).Rows(0)("BLQART")) = "S" Or (Set_Eor(Ddc) = "E" And Cadena(Ds_Art.Tables(0).Rows(0)("BLQCLIART")) = "S") Or (Set_Eor(Ddc) = "R" And Cadena(Ds_Art.Tables(0).Rows(0)("BLQPROART")) = "S") Then
@@ -232,14 +235,18 @@ Partial Public Class FR_MANT
                     End If
                 End If
             Loop
+            Finally
             FileClose(1)
+            End Try
             ' The capture file is deleted after reading so the same readings are not imported
             ' twice; a blank line is left for further entry.
             Kill(AppDrive & "\WSOFYS-7\CAP-STO.TXT")
             Call Inserta_Linea(Gi.Item(Ddc))
         End If 'Fic Capturadas
         Ds_Art = Nothing
+        Finally
         Par_Tab.Columns("ST0").Caption = CFG_ST0 'Ya vuelvo a su estado normal
+        End Try
     End Sub
     ''' <summary>
     ''' Imports goods-receipt readings from CAP-ENT.TXT. Field 1 is the code, field 2 the
@@ -280,6 +287,7 @@ Partial Public Class FR_MANT
 
         CFG_ST0 = Par("ST0")
         Par_Tab.Columns("ST0").Caption = "N"
+        Try
         CFG_CapComBo = Par("CAPCOM")
         If Nada(CFG_CapComBo, False) Then CFG_CapComBo = "2"
 
@@ -312,13 +320,14 @@ Partial Public Class FR_MANT
         Graba_Grids("")
         If Existe_fic(AppDrive & "\WSOFYS-7\CAP-ENT.TXT", False) Then
             FileOpen(1, AppDrive & "\WSOFYS-7\CAP-ENT.TXT", OpenMode.Input)
+            Try
             ' The current line is saved without a prior validity check.
             If Graba_Detalle(Gi.Item(Ddc), True, True) = False Then
                 Call Cancela_Detalle(Gi.Item(Ddc), "")
             End If
             Do While Not EOF(1)
                 Lin = LineInput(1)
-                If InStr(Lin, vbTab) = 0 Then Lin = Lin & LineInput(1)
+                If InStr(Lin, vbTab) = 0 AndAlso Not EOF(1) Then Lin = Lin & LineInput(1)
                 Lin = Replace(Lin, Chr(14), "")
 
                 Campos = Get_Campos_Tab(Lin)
@@ -363,6 +372,7 @@ Partial Public Class FR_MANT
                     Call Inserta_Linea(Gi.Item(Ddc))
                     Do While Texto("COD" & Ddc).ReadOnly
                         'No se por que hay que quitar el readonly, pero la asignación no funciona. Creo que esta el readonly provocado por el sub inserta_lin.          
+                        Application.DoEvents()
                     Loop
                     Texto("COD" & Ddc).Text = Ds_Art.Tables(0).Rows(0)("CODART")
                     Texto("DES" & Ddc).Text = Ds_Art.Tables(0).Rows(0)("DESART")
@@ -423,12 +433,16 @@ Partial Public Class FR_MANT
                     MsgBox("AVISO: Código de artículo en blanco o no encontrado" & vbCrLf & "Artículo:" & Campos(1))
                 End If
             Loop
+            Finally
             FileClose(1)
+            End Try
 
             Kill(AppDrive & "\WSOFYS-7\CAP-ENT.TXT")
             Call Inserta_Linea(Gi.Item(Ddc))
         End If 'Fichero existe
         Ds_Art = Nothing
+        Finally
         Par_Tab.Columns("ST0").Caption = CFG_ST0 'Ya vuelvo a su estado normal
+        End Try
     End Sub
 End Class
