@@ -106,7 +106,9 @@ Partial Public Class FR_MANT
                             Col_Ini_Y = CShort(Val(Campos(3)))
                             LineSize = CShort(Val(Campos(4)))
                             LineSizeY = CShort(Val(Campos(5)))
-                            ctlTabPage.CreateGraphics.DrawLine(Lin_Tab, Resolu(Col_Ini_X, "X", PantaOriginalX, PantaOriginalY, "LINESIZE"), Resolu(Col_Ini_Y, "Y", PantaOriginalX, PantaOriginalY, "LINESIZE"), Resolu(LineSize, "X", PantaOriginalX, PantaOriginalY, "LINESIZE"), Resolu(LineSizeY, "Y", PantaOriginalX, PantaOriginalY, "LINESIZE"))
+                            Using Gra_Tab As Graphics = ctlTabPage.CreateGraphics
+                                Gra_Tab.DrawLine(Lin_Tab, Resolu(Col_Ini_X, "X", PantaOriginalX, PantaOriginalY, "LINESIZE"), Resolu(Col_Ini_Y, "Y", PantaOriginalX, PantaOriginalY, "LINESIZE"), Resolu(LineSize, "X", PantaOriginalX, PantaOriginalY, "LINESIZE"), Resolu(LineSizeY, "Y", PantaOriginalX, PantaOriginalY, "LINESIZE"))
+                            End Using
                         Case "02"
                             ' Rectangulo
                             Lin_Tab.Color = Version7.MiColor(.Item("COLGRA"), "GRAFICOS", Pantalla)
@@ -115,12 +117,16 @@ Partial Public Class FR_MANT
                             Col_Ini_Y = CShort(Val(Campos(3)))
                             LineSize = CShort(Val(Campos(4)))
                             LineSizeY = CShort(Val(Campos(5)))
-                            ctlTabPage.CreateGraphics.DrawRectangle(Lin_Tab, Resolu(Col_Ini_X, "X", PantaOriginalX, PantaOriginalY, "RECTANGLESIZE"), Resolu(Col_Ini_Y, "Y", PantaOriginalX, PantaOriginalY, "RECTANGLESIZE"), Resolu(LineSize, "X", PantaOriginalX, PantaOriginalY, "RECTANGLESIZE"), Resolu(LineSizeY, "Y", PantaOriginalX, PantaOriginalY, "RECTANGLESIZE"))
-                            ' The fill is drawn after the outline, so where the two overlap the
-                            ' fill covers the outline. It is only drawn when CORGRA is not empty.
-                            If Not Nada(.Item("CORGRA"), False) Then
-                                ctlTabPage.CreateGraphics.FillRectangle(New SolidBrush(Version7.MiColor(.Item("CORGRA"), "GRAFICOS", Pantalla)), Resolu(Col_Ini_X, "X", PantaOriginalX, PantaOriginalY, "RECTANGLESIZE"), Resolu(Col_Ini_Y, "Y", PantaOriginalX, PantaOriginalY, "RECTANGLESIZE"), Resolu(LineSize, "X", PantaOriginalX, PantaOriginalY, "RECTANGLESIZE"), Resolu(LineSizeY, "Y", PantaOriginalX, PantaOriginalY, "RECTANGLESIZE"))
-                            End If
+                            Using Gra_Tab As Graphics = ctlTabPage.CreateGraphics
+                                Gra_Tab.DrawRectangle(Lin_Tab, Resolu(Col_Ini_X, "X", PantaOriginalX, PantaOriginalY, "RECTANGLESIZE"), Resolu(Col_Ini_Y, "Y", PantaOriginalX, PantaOriginalY, "RECTANGLESIZE"), Resolu(LineSize, "X", PantaOriginalX, PantaOriginalY, "RECTANGLESIZE"), Resolu(LineSizeY, "Y", PantaOriginalX, PantaOriginalY, "RECTANGLESIZE"))
+                                ' The fill is drawn after the outline, so where the two overlap the
+                                ' fill covers the outline. It is only drawn when CORGRA is not empty.
+                                If Not Nada(.Item("CORGRA"), False) Then
+                                    Using Bru_Tab As New SolidBrush(Version7.MiColor(.Item("CORGRA"), "GRAFICOS", Pantalla))
+                                        Gra_Tab.FillRectangle(Bru_Tab, Resolu(Col_Ini_X, "X", PantaOriginalX, PantaOriginalY, "RECTANGLESIZE"), Resolu(Col_Ini_Y, "Y", PantaOriginalX, PantaOriginalY, "RECTANGLESIZE"), Resolu(LineSize, "X", PantaOriginalX, PantaOriginalY, "RECTANGLESIZE"), Resolu(LineSizeY, "Y", PantaOriginalX, PantaOriginalY, "RECTANGLESIZE"))
+                                    End Using
+                                End If
+                            End Using
                     End Select
                 End If
             End With
@@ -227,7 +233,7 @@ Partial Public Class FR_MANT
                                     End If
 
                                 Else
-                                    Me.Finalize()
+                                    Me.Close()
                                 End If
                             End If
                             ' Leaving the initial screen ends the whole application. No_Te_Salgas2
