@@ -59,25 +59,28 @@ Partial Public Class FR_MANT
         ReDim vCampos(0)
         If Existe_fic(AppDrive + "\WSOFYS-7\CAP-STO.TXT", False) Then
             FileOpen(1, AppDrive + "\WSOFYS-7\CAP-STO.TXT", OpenMode.Input)
+            Try
             Do While Not EOF(1)
                 Capturador = LineInput(1)
                 ' A record with no tab is taken as split across two lines and is joined with the
-                ' line that follows.
-                If InStr(Capturador, vbTab) = 0 Then Capturador = Capturador & LineInput(1)
+                ' line that follows, when there is one.
+                If InStr(Capturador, vbTab) = 0 AndAlso Not EOF(1) Then Capturador = Capturador & LineInput(1)
                 Capturador = Replace(Capturador, Chr(14), "")
 
                 If CapturadorTip = "1" Then vCampos = Get_Campos_Tab(Capturador)
                 If CapturadorTip = "2" Then vCampos = Get_Campos_Coma(Capturador)
                 If CapturadorTip = "PRUEBAS" Then vCampos = Get_Campos_Tab(Capturador)
                 ' Records that split into fewer fields are skipped.
-                If UBound(vCampos) >= 1 Then
+                If UBound(vCampos) >= 2 Then
                     Valor_00(Replace(vCampos(2), ".", ","))
                     fila = fila + 1
                     cAppExcel.Cells(fila, 1) = vCampos(1)
                     cAppExcel.Cells(fila, 2) = vCampos(2)
                 End If
             Loop
-            FileClose(1)
+            Finally
+                FileClose(1)
+            End Try
             ' The file is deleted after reading, so the next run waits for a fresh export.
             Kill(AppDrive + "\WSOFYS-7\CAP-STO.TXT")
         End If
@@ -130,6 +133,7 @@ Partial Public Class FR_MANT
 
         If Existe_fic(AppDrive + "\WSOFYS-7\CAP-STO.TXT", False) Then
             FileOpen(1, AppDrive + "\WSOFYS-7\CAP-STO.TXT", OpenMode.Input)
+            Try
             ' The detail line being edited is saved or cancelled before any captured lines are
             ' appended.
             If Not Graba_Detalle(Gi("DEN"), True, True) Then
@@ -137,10 +141,10 @@ Partial Public Class FR_MANT
             End If
             Do While Not EOF(1)
                 Capturador = LineInput(1)
-                If InStr(Capturador, vbTab) = 0 Then Capturador = Capturador & LineInput(1)
+                If InStr(Capturador, vbTab) = 0 AndAlso Not EOF(1) Then Capturador = Capturador & LineInput(1)
                 Capturador = Replace(Capturador, Chr(14), "")
                 vCampos = Get_Campos_Tab(Capturador)
-                If UBound(vCampos) >= 1 Then
+                If UBound(vCampos) >= 2 Then
                     Qi = Valor_00(Replace(vCampos(2), ".", ","))
                     ' Lot state is reset only for a nonzero quantity. A zero-quantity record keeps
                     ' the Lot, VALART and LotIni of the previous record.
@@ -179,6 +183,7 @@ Partial Public Class FR_MANT
                                 ' This spins until the inserted line makes ARTDEN editable. Only
                                 ' after that can the fields be filled.
                                 Do While Texto("ARTDEN").ReadOnly
+                                    Application.DoEvents()
                                 Loop
                                 ' Only the first row of the lookup result is used.
                                 Texto("ARTDEN").Text = Rs1.Tables(0).Rows(0).Item("CODART")
@@ -207,6 +212,7 @@ Partial Public Class FR_MANT
                         ' no article lookup.
                         Inserta_Linea(Me.Gi("DEN"))
                         Do While Texto("ARTDEN").ReadOnly = True
+                            Application.DoEvents()
                         Loop
                         Texto("ARTDEN").Text = vCampos(1)
                         Qi = Valor_00(Replace(vCampos(2), ".", ","))
@@ -218,7 +224,9 @@ Partial Public Class FR_MANT
                     End If
                 End If
             Loop
-            FileClose(1)
+            Finally
+                FileClose(1)
+            End Try
             Kill(AppDrive + "\WSOFYS-7\CAP-STO.TXT")
         End If
 
