@@ -117,6 +117,8 @@ Partial Public Class FR_MANT
                                 re!ASIDEN = re!ASIDEN + lp
                                 re!ASIPESDEN = re!ASIPESDEN + lc
                                 Datos.Graba("DEN", re, "S", "", Falso, "", "ASIDEN,ASIPESDEN")
+                                rp!CA1DPC = rp!CA1DPC + lp
+                                rp!PE1DPC = rp!PE1DPC + lc
                                 ExistePedPnd = True
                             End If
                             ' Graba_Docu runs for the current order whenever it differs from the
@@ -151,6 +153,7 @@ Partial Public Class FR_MANT
                 Dp = Datos.Get_Cli(Es_Publico, WCLICEN, "*", False)
                 If Dp.Tables(0).Rows.Count = 0 Then
                     MsgBox("CLIENTE No existente en Procesa_Entrega")
+                    Par_Tab.Columns("ST0").Caption = OQST
                     Exit Sub
                 End If
 
@@ -194,11 +197,15 @@ Partial Public Class FR_MANT
                         Acu = Datos.Sel(W)
                         If Acu.Tables(0).Rows.Count > 0 Then
                             ra0 = Acu.Tables(0).Rows(0)
+                        Else
+                            MsgBox("ALBARAN No existente en Procesa_Entrega")
+                            Par_Tab.Columns("ST0").Caption = OQST
+                            Exit Sub
                         End If
                     End If
                 Else
 
-                    W = "SELECT * FROM CAC WHERE CLICAC = " & Dp.Tables(0).Rows(0).Item("CODCLI") & " AND FECCAC = '" & Glo_Hoy & "'"
+                    W = "SELECT * FROM CAC WHERE DOCCAC = 'ALB' AND TIPCAC = '0' AND CLICAC = " & Dp.Tables(0).Rows(0).Item("CODCLI") & " AND FECCAC = '" & Glo_Hoy & "'"
                     Acu = Datos.Sel(W)
                     If Acu.Tables(0).Rows.Count > 0 Then
                         ra0 = Acu.Tables(0).Rows(0)
@@ -310,7 +317,7 @@ Partial Public Class FR_MANT
 
                     If Par("OBLDCODOCU") = "S" Then
                         Dim DS As DataSet
-                        DS = Datos.Sel("SELECT CCOART, FASART FROM ART WHERE CODART = '" & rc!CODDAC & "'")
+                        DS = Datos.Sel("SELECT CCOART, FASART FROM ART WHERE CODART = '" & Replace(rc!CODDAC, "'", "''") & "'")
                         rc!CCODAC = Cadena(DS.Tables(0).Rows(0).Item("CCOART"))
                         rc!FASDAC = Cadena(DS.Tables(0).Rows(0).Item("FASART"))
                         ' If either code is blank, both are set to "00000", never just one.
@@ -321,6 +328,10 @@ Partial Public Class FR_MANT
                     End If
 
                     Datos.Graba("DAC", rc, "A")
+
+                    re!ASIDEN = re!CANDEN
+                    re!ASIPESDEN = re!PESDEN
+                    Datos.Graba("DEN", re, "S", "", Falso, "", "ASIDEN,ASIPESDEN")
 
                 Next
 
@@ -393,7 +404,7 @@ Partial Public Class FR_MANT
 
             Do
                 ExistePedPnd = False
-                W = "SELECT * FROM DEN WHERE NUMDEN = " & Valor(Texto("NUMCEN").text) & " AND ASIDEN < CANDEN" + " ORDER BY LINDEN"
+                W = "SELECT * FROM DEN WHERE NUMDEN = " & Valor(WNUMCEN) & " AND ASIDEN < CANDEN" + " ORDER BY LINDEN"
                 DT = Datos.Sel(W)
                 For Each ra1 In DT.Tables(0).Rows
                     'AÑADIDO 22/11/2019
@@ -467,7 +478,7 @@ Partial Public Class FR_MANT
             '5/18: No pueden hacerse más entregas que las previstas con la herramienta.
             'GRABA ALBARAN SOLO CON LO QUE LE FALTA
 
-            W = "SELECT * FROM DEN WHERE NUMDEN = " & Valor(Texto("NUMCEN").text) & " AND ASIDEN < CANDEN" + " ORDER BY LINDEN"
+            W = "SELECT * FROM DEN WHERE NUMDEN = " & Valor(WNUMCEN) & " AND ASIDEN < CANDEN" + " ORDER BY LINDEN"
 
             ' Units left here exceed the pending orders. They all go on the note using warehouse
             ' WAL and price PV1MODE.
@@ -525,7 +536,7 @@ Partial Public Class FR_MANT
             Dim DA As DataSet
 
             DA = Datos.Sel("SELECT ARTARA, LOTARA, ALMARA FROM DEN INNER JOIN ARA ON ARTDEN = ARTARA AND LOTDEN = LOTARA AND ALMDEN = ALMARA WHERE " + _
-                             "NUMDEN = " & Valor(Texto("NUMCEN").text) & _
+                             "NUMDEN = " & Valor(WNUMCEN) & _
                             " AND (ENTARA-SALARA) = 0 AND CANDEN <> 0 AND LOTDEN <> ''" + _
                                " AND PESARA <> 0")
             For Each re In DA.Tables(0).Rows
