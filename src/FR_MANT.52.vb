@@ -164,7 +164,7 @@ Partial Public Class FR_MANT
                     End If
 
                     If kk("PREDAP") = 0 And Not X_Precios Then
-                        Ds_PRO_O = Datos.Sel("SELECT PREPRM, DT1PRM, DT2PRM, DT3PRM FROM PRM WHERE PROPRM = " & Ds_ART.Tables(0).Rows(0)("PROART") & " AND ARTPRM = '" & Ds_ART.Tables(0).Rows(0)("CODART") & "'")
+                        Ds_PRO_O = Datos.Sel("SELECT PREPRM, DT1PRM, DT2PRM, DT3PRM FROM PRM WHERE PROPRM = " & Ds_ART.Tables(0).Rows(0)("PROART") & " AND ARTPRM = '" & Replace(Ds_ART.Tables(0).Rows(0)("CODART"), "'", "''") & "'")
                         If Ds_PRO_O.Tables(0).Rows.Count > 0 Then
                             Dr_PRO = Ds_PRO_O.Tables(0).Rows(0)
                             QuitarNulos(Dr_PRO)
