@@ -46,6 +46,7 @@ Partial Public Class FR_MANT
 
         If Existe_fic(AppDrive & "\WSOFYS-7\CAP-STO.TXT", False) Then
             FileSystem.FileOpen(1, AppDrive & "\WSOFYS-7\CAP-STO.TXT", OpenMode.Input)
+            Try
 
             ' Any line already being edited is saved, or discarded if it is not valid or saving
             ' fails, before imported lines are added.
@@ -60,7 +61,7 @@ Partial Public Class FR_MANT
                 Fila = FileSystem.LineInput(1)
                 ' A record with no tab was split across two physical lines, so the next line is
                 ' joined to it.
-                If InStr(Fila, Chr(9)) = 0 Then Fila = Fila & FileSystem.LineInput(1)
+                If InStr(Fila, Chr(9)) = 0 AndAlso Not FileSystem.EOF(1) Then Fila = Fila & FileSystem.LineInput(1)
                 Fila = Replace(Fila, Chr(14), "")
                 ' Campos(1) is used as the article code and Campos(2) as the quantity.
                 Campos = Get_Campos_Tab(Fila)
@@ -116,7 +117,7 @@ Partial Public Class FR_MANT
                     Texto("CODDAP").Text = "-"
                 Else
                     Inserta_Linea(Gi("DAP"))
-                    Do While Texto("CODDAP").ReadOnly : Loop
+                    Do While Texto("CODDAP").ReadOnly : Application.DoEvents() : Loop
                     ' Looks for an existing line with the same article. Only the first match is
                     ' accumulated, because the jump to sigue leaves the loop.
                     For Nt = 0 To GridDs(Gi("DAP")).Tables(0).Rows.Count - 1
@@ -176,8 +177,10 @@ Partial Public Class FR_MANT
 sigue:
 
             Loop
-            ' The file is deleted after processing, so the next import waits for a new export.
+            Finally
             FileSystem.FileClose(1)
+            End Try
+            ' The file is deleted after processing, so the next import waits for a new export.
             Kill(AppDrive & "\WSOFYS-7\CAP-STO.TXT")
         End If
         Ls = Nothing
@@ -258,10 +261,11 @@ sigue:
                 End If
             End If
             FileSystem.FileOpen(1, AppDrive & "\WSOFYS-7\CAP-STO.TXT", OpenMode.Input)
+            Try
 
             Do Until FileSystem.EOF(1) = True
                 Fila = FileSystem.LineInput(1)
-                If InStr(Fila, Chr(9)) = 0 Then Fila = Fila & FileSystem.LineInput(1)
+                If InStr(Fila, Chr(9)) = 0 AndAlso Not FileSystem.EOF(1) Then Fila = Fila & FileSystem.LineInput(1)
                 Fila = Replace(Fila, Chr(14), "")
                 Campos = Get_Campos_Tab(Fila)
                 Lot = " "
@@ -308,7 +312,12 @@ sigue:
                     MsgBox("AVISO: Código de artículo en blanco o no encontrado." & vbCrLf & "Artículo:" & Campos(1))
                 End If
             Loop
+            Catch
+            Par_Tab.Columns("ST0").Caption = st0
+            Throw
+            Finally
             FileSystem.FileClose(1)
+            End Try
             Kill(AppDrive & "\WSOFYS-7\CAP-STO.TXT")
             ' A fresh line is inserted after the import.
             Inserta_Linea(Gi(Ddc))
