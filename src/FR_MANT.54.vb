@@ -57,6 +57,7 @@ repetir_captura:
 
         If Existe_fic(AppDrive + "\WSOFYS-7\CAP-STO.TXT", False) Then
             FileOpen(1, AppDrive + "\WSOFYS-7\CAP-STO.TXT", OpenMode.Input)
+            Try
             ' When the current line has no article, it is saved as "-" (or cancelled if the save
             ' fails) so the captured lines are inserted after it.
             If Nada(Texto("CODDMO").Text, False) Then
@@ -72,7 +73,7 @@ repetir_captura:
                 Lin_Cap = LineInput(1)
                 ' A line without a tab is treated as split over two physical lines and is joined
                 ' with the next one.
-                If InStr(Lin_Cap, Chr(9)) = 0 Then
+                If InStr(Lin_Cap, Chr(9)) = 0 AndAlso Not EOF(1) Then
                     Lin_Cap = Lin_Cap & LineInput(1)
                 End If
                 'Elimina el primer caracter introducido por el posible código de lecturatal hecho por el ptcomm.exe
@@ -118,8 +119,9 @@ repetir_captura:
                     Inserta_Linea(Gi("DMO"))
                 End If
             Loop
-
-            FileClose(1)
+            Finally
+                FileClose(1)
+            End Try
             ' The file is deleted so the next capture does not load the same movements again.
             Kill(AppDrive & "\WSOFYS-7\CAP-STO.TXT")
 
@@ -157,6 +159,7 @@ repetir_captura:
 
         If Empresa("FENVILIA") Or Empresa("TARIFAS") Then
             MsgBox("Opción no habilitada en FENVILIA o TARIFAS")
+            Rnormal()
             Exit Sub
         End If
 
@@ -255,6 +258,7 @@ repetir_captura:
                             ' Aborts the whole import. Rows already saved stay saved.
                             MsgBox("AVISO: Configuración incorrecta de parámetros EXCELCLA* o en fichero " + Fichero + Chr(10) + _
                                    "La columna " + CamCla(i) + " debe existir")
+                            Rnormal()
                             Exit Sub
                         End If
                     End If
@@ -358,7 +362,7 @@ repetir_captura:
                     End If
 
                     Ini = True
-                    If Nada(Dr_cla("ARICLA"), False) And Nada(Dr_cla("ARFCLA"), False) Or Nada(Dr_cla("CLICLA"), True) And Nada(Dr_cla("CLICLA"), True) Then Ini = False
+                    If Nada(Dr_cla("ARICLA"), False) And Nada(Dr_cla("ARFCLA"), False) Or Nada(Dr_cla("CLICLA"), True) And Nada(Dr_cla("CLFCLA"), True) Then Ini = False
                     If Ini Then
                         Version7.QuitarNulos(Dr_cla, True, False, "")
                         key = Quita_and(key)
