@@ -254,11 +254,12 @@ Partial Public Class FR_MANT
 
         Dim Li As Integer = 0
 
-        ' The cost trigger stays disabled for the whole load and is re-enabled only after the
-        ' loop; any early exit added in between would leave it disabled.
+        ' The cost trigger stays disabled for the whole load and is re-enabled when the loop
+        ' ends, whether it completes or fails.
         If Empresa("BELROTIX") Then Datos.Sql("ALTER TABLE " & _
         "DAP" & " DISABLE TRIGGER TR_DAP_AFT_COSTE", "", False, True)
 
+        Try
         Procesando_Bucle = True
         For Each Dr In Ds.Tables(0).Rows
             ' The error flag is reset for every row.
@@ -304,6 +305,7 @@ Partial Public Class FR_MANT
                 Inserta_Linea(Gi(Ddc))
 
                 Do While Texto("COD" & Ddc).ReadOnly
+                    Application.DoEvents()
                 Loop
 
                 Application.DoEvents()
@@ -413,7 +415,7 @@ Partial Public Class FR_MANT
 
             ' Each row with a customer reference stores the link between customer, article and
             ' reference in CLN.
-            If Eor = "E" AndAlso Ds.Tables(0).Columns.IndexOf("SRECLN") <> -1 And Ds.Tables(0).Columns.IndexOf("COD" & Ddc) <> -1 Then
+            If Eor = "E" AndAlso Ds.Tables(0).Columns.IndexOf("SRECLN") <> -1 And Ds.Tables(0).Columns.IndexOf("COD" & Ddc) <> -1 AndAlso Ds_Sel IsNot Nothing AndAlso Ds_Sel.Tables(0).Rows.Count > 0 Then
                 Dr_Cln = Datos.New_row("CLN")
                 Dr_Cln("CLICLN") = CliPro
                 Dr_Cln("ARTCLN") = Ds_Sel.Tables(0).Rows(0)("CODART")
@@ -422,10 +424,12 @@ Partial Public Class FR_MANT
             End If
 
         Next
+        Finally
         Procesando_Bucle = False
 
         If Empresa("BELROTIX") Then Datos.Sql("ALTER TABLE " & _
         "DAP" & " ENABLE TRIGGER TR_DAP_AFT_COSTE", "", False, True)
+        End Try
 
         Call Inserta_Linea(Gi(Ddc))
 
