@@ -121,6 +121,7 @@ Partial Public Class FR_MANT
                         Inserta_Linea(Gi(Ddc))
 
                         Do While Texto("MOD" & Ddc).ReadOnly
+                            Application.DoEvents()
                         Loop
                         Application.DoEvents()
 
@@ -147,7 +148,7 @@ Partial Public Class FR_MANT
                         ' it is the last value set for DES.
                         If Dr.Table.Columns.IndexOf("DES" & Ddc) <> -1 Then
                             Texto("DES" & Ddc).Text = CStr(Dr("DES" & Ddc))
-                        Else
+                        ElseIf Not ds1 Is Nothing Then
                             Texto("DES" & Ddc).Text = CStr(ds1.Tables(0).Rows(0).Item("DESMODE"))
                         End If
 
