@@ -37,10 +37,12 @@ Partial Public Class FR_MANT
         End If
         DsExcel = Excel_Ds(Fichero, HojaDatos, True)
         If DsExcel Is Nothing Then
+            Rnormal()
             Exit Sub
         End If
         If DsExcel.Tables.Count = 0 Then
             MsgBox("Error en fichero excel : " & Fichero)
+            Rnormal()
             Exit Sub
         End If
         AvisoPro1 = True
