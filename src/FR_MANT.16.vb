@@ -244,7 +244,7 @@ Partial Public Class FR_MANT : Inherits System.Windows.Forms.Form
                                             ' other than -1 is hidden or minimized instead of
                                             ' closed. Closing the initial screen calls Controla
                                             ' first.
-                                            If InStr(Comun_Publico.Pantallas_Ram, Pantalla) > 0 And Not IdPantalla = -1 Then
+                                            If Pantalla_En_Lista(Comun_Publico.Pantallas_Ram, Pantalla) And Not IdPantalla = -1 Then
                                                 If Not (Empresa("JALTEDOR") Or Empresa("NORRALIN")) Then
                                                     Me.Visible = False
                                                 Else
@@ -316,7 +316,7 @@ Partial Public Class FR_MANT : Inherits System.Windows.Forms.Form
                                             Acc = ""
                                         End If
                                         Comun_Publico.Last_Pantalla = Pantalla
-                                        If InStr(Comun_Publico.Pantallas_Ram, Pantalla) > 0 And Not IdPantalla = -1 Then
+                                        If Pantalla_En_Lista(Comun_Publico.Pantallas_Ram, Pantalla) And Not IdPantalla = -1 Then
                                             If Not (Empresa("JALTEDOR") Or Empresa("NORRALIN")) Then
                                                 ' This is cleared before the closing actions
                                                 ' (ACIFRM) run, so any of them can set it and keep

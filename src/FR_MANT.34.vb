@@ -511,7 +511,7 @@ Partial Public Class FR_MANT
         End If
 
         Last_Pantalla = Pantalla
-        If InStr(Pantallas_Ram, Pantalla) > 0 And IdPantalla <> -1 Then
+        If Pantalla_En_Lista(Pantallas_Ram, Pantalla) And IdPantalla <> -1 Then
             If Not (Empresa("JALTEDOR") Or Empresa("NORRALIN")) Then
                 Me.Visible = False
             Else

@@ -225,7 +225,7 @@ Partial Public Class FR_MANT
                                 ' Screens listed in Pantallas_Ram with an IdPantalla other than -1
                                 ' are hidden or minimised rather than finalised, so they stay
                                 ' loaded. SUALF and FRAYCAR get minimised.
-                                If InStr(Pantallas_Ram, Pantalla) > 0 And IdPantalla <> -1 Then
+                                If Pantalla_En_Lista(Pantallas_Ram, Pantalla) And IdPantalla <> -1 Then
                                     If Not Empresa("SUALF") And Not Empresa("FRAYCAR") Then
                                         Me.Visible = False
                                     Else
@@ -249,7 +249,7 @@ Partial Public Class FR_MANT
                     End With
                 Else
 
-                    If InStr(Pantallas_Ram, Pantalla) > 0 And IdPantalla <> -1 Then
+                    If Pantalla_En_Lista(Pantallas_Ram, Pantalla) And IdPantalla <> -1 Then
                         Me.WindowState = FormWindowState.Minimized
                     Else
                         ' Saliendo is set before Close so that TabPage_Paint stops drawing while

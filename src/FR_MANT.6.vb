@@ -180,14 +180,14 @@ Partial Public Class FR_MANT
                 Else
                     ' Screens listed in Pantallas_Ram are minimized instead of closed, unless
                     ' IdPantalla is -1.
-                    If InStr(Pantallas_Ram, Pantalla) > 0 And IdPantalla <> -1 Then
+                    If Pantalla_En_Lista(Pantallas_Ram, Pantalla) And IdPantalla <> -1 Then
                         Me.WindowState = FormWindowState.Minimized
                     ElseIf Saliendo Then
                         e.Cancel = False
                     End If
                 End If
             Else
-                If InStr(Pantallas_Ram, Pantalla) > 0 And IdPantalla <> -1 Then
+                If Pantalla_En_Lista(Pantallas_Ram, Pantalla) And IdPantalla <> -1 Then
                     Me.WindowState = FormWindowState.Minimized
                 Else
                     Saliendo = True
@@ -212,7 +212,7 @@ Partial Public Class FR_MANT
                 Dim BT As MiButton = Boton("HER-SAL")
                 If BT.Visible = True And BT.Enabled = True Then
                     Boton_Click(Boton("HER-SAL"), e)
-                    If Cancela_Bot Or (InStr(Pantallas_Ram, Pantalla) > 0 And IdPantalla <> -1) Then
+                    If Cancela_Bot Or (Pantalla_En_Lista(Pantallas_Ram, Pantalla) And IdPantalla <> -1) Then
                         e.Cancel = True
                     End If
                 Else
@@ -394,6 +394,19 @@ Partial Public Class FR_MANT
         End If
     End Sub
 #Enable Warning BC42105 ' La función no devuelve un valor en todas las rutas de acceso del código
+    Private Function Pantalla_En_Lista(ByVal Lista As String, ByVal Nombre As String) As Boolean
+        If String.IsNullOrEmpty(Nombre) Then Return InStr(Lista, Nombre) > 0
+        Dim Pos As Integer = InStr(Lista, Nombre)
+        Do While Pos > 0
+            Dim Fin As Integer = Pos + Len(Nombre)
+            If (Pos = 1 OrElse Not Es_Car_Pantalla(Lista(Pos - 2))) AndAlso (Fin > Len(Lista) OrElse Not Es_Car_Pantalla(Lista(Fin - 1))) Then Return True
+            Pos = InStr(Pos + 1, Lista, Nombre)
+        Loop
+        Return False
+    End Function
+    Private Function Es_Car_Pantalla(ByVal C As Char) As Boolean
+        Return Char.IsLetterOrDigit(C) OrElse C = "-"c OrElse C = "_"c
+    End Function
     Private Sub Fin_Programa_Acciones()
         If Par("BALPC") = "DIBAL" Then Dibal_Cierra_Dispositivos()
         If Par("CASHLOGY1") <> "" Then
