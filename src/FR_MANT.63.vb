@@ -56,12 +56,18 @@ Partial Public Class FR_MANT
                     If Version11(EstFrm) Then
                         b = MiBrocha("502", " COLOR DE PESTAÑA ", Pantalla)
                         ' Text is drawn at Y = 2 whatever the rectangle's Y.
-                        g.DrawString(tp.Text, New Font("ARIAL", Clave, FontStyle.Bold), b, itemRect.X + 4, 2)
+                        Using f As New Font("ARIAL", Clave, FontStyle.Bold)
+                            g.DrawString(tp.Text, f, b, itemRect.X + 4, 2)
+                        End Using
                     Else
-                        g.DrawString(tp.Text, New Font("ARIAL", Clave, FontStyle.Underline), b, itemRect.X + 4, 2)
+                        Using f As New Font("ARIAL", Clave, FontStyle.Underline)
+                            g.DrawString(tp.Text, f, b, itemRect.X + 4, 2)
+                        End Using
                     End If
                 Else
-                    g.DrawString(tp.Text, New Font("ARIAL", Clave, FontStyle.Regular), b, itemRect.X + 4, 2)
+                    Using f As New Font("ARIAL", Clave, FontStyle.Regular)
+                        g.DrawString(tp.Text, f, b, itemRect.X + 4, 2)
+                    End Using
                 End If
 
             End If
