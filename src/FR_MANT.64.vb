@@ -20,7 +20,7 @@ Partial Public Class FR_MANT
             Tabla = "CO1" : Tabref = "CAR" : Ref = "CDC" : Cli = "CLI" : Fic = "CFC"
             Con1 = 7
             Lit = "cobro"
-            If Eor = "D" Then Con1 = 92
+            If Est1 Then Con1 = 92
         Else
             'pagos
             Tabla = "PA1" : Tabref = "CPR" : Ref = "CDP" : Cli = "PRO" : Fic = "CFP"
@@ -66,7 +66,7 @@ Partial Public Class FR_MANT
 
         If Dat.Tables(0).Rows.Count > 100 AndAlso
                 MsgBoxResult.Yes <> MsgBox("Ha seleccionado cargar un gran número de documentos pendientes de " & Lit & vbCrLf & " ¿Desea continuar? " & vbCrLf & "   (Pinche en N para introducir filtros y reducir la búsqueda)",
-                                            MsgBoxStyle.Exclamation Or MsgBoxStyle.YesNo Or MsgBoxStyle.DefaultButton2, "MUCHOS REGISTROS") Then Exit Sub
+                                            MsgBoxStyle.Exclamation Or MsgBoxStyle.YesNo Or MsgBoxStyle.DefaultButton2, "MUCHOS REGISTROS") Then GoTo Salir2
         Dim Vez As Short
         For Vez = 1 To 2 ' dos pasadas (la segunda para anticipos)
             If Vez = 2 Then
@@ -149,7 +149,7 @@ Partial Public Class FR_MANT
 Siguiente: ' datos de cobro (por planilla)
         If Par("PORTA") = "S" Then
             MsgBox("Esta opción debe usarse sólo desde el servidor y no desde los portátiles")
-            Exit Sub
+            GoTo Salir2
         Else
             Dim Row1, Row2 As DataRow
 
