@@ -71,8 +71,9 @@ Partial Public Class FR_MANT
                                     Procesando_Txt_Acd_Nombre = Actua_As_Txt.Nombre
                                     If (Glo_Desarrollo Or (Glo_DesarrolloBraletro)) And Depura_Fic Then _
                                         Depura("     PROCESA ACCIONES " & Actua_As_Txt.Nombre & ".ACDTXTsig: " & Acc_Das, False)
-                                    Procesando_Txt_Acd_Nombre = ""
                                     Procesa_Acciones(Acc_Das)
+                                    Procesando_Txt_Acd = False
+                                    Procesando_Txt_Acd_Nombre = ""
                                 End If
                                 Acc_Das = Actua_As_Txt.Aca
                                 If Not Acc_Das = "" Then
