@@ -190,7 +190,7 @@ Partial Public Class FR_MANT
                     GoTo Pasa
                 End If
                 If TextoText("ACUMULA") = "N" Then
-                    If Valor(TextoText("VA3CDCTC")) = Valor(TMX.Tables(0).Rows(0).Item("NUMCDCTC")) Then
+                    If Valor(TextoText("VA3" & Dedo)) = Valor(TMX.Tables(0).Rows(0).Item("NUM" & Dedo)) Then
                         Texto("ACUMULA").Text = "S"
                         DR = TMX.Tables(0).Rows(0)
                         Generado = False
