@@ -70,8 +70,8 @@ Partial Public Class FR_MANT
             ' Any non-empty Lista cancels the suffix match.
             If Lista <> "" Then Es_Del_Fichero = False
             If Fic = "PRE" Or Fic = "INM" Or Fic = "HINM" Then
-                ' These files also match on characters 4 to 6, except names containing "INMM".
-                If Mid(Texto, 4, 3) = Fic And InStr(Texto, "INMM") = 0 Then
+                ' These files also match on the code starting at character 4, except names containing "INMM".
+                If Mid(Texto, 4, Len(Fic)) = Fic And InStr(Texto, "INMM") = 0 Then
                     Es_Del_Fichero = True
                 End If
             End If
@@ -92,7 +92,7 @@ Partial Public Class FR_MANT
             If Mid(Texto, Len(Texto) - Lar + 1, Lar) = Fichero Then Es_De_Este_Fichero = True
 
             If Fichero = "PRE" Or Fichero = "INM" Or Fichero = "HINM" Then
-                If Mid(Texto, 4, 3) = Fichero Then Es_De_Este_Fichero = True
+                If Mid(Texto, 4, Lar) = Fichero Then Es_De_Este_Fichero = True
             End If
 
         End If
