@@ -153,14 +153,23 @@ Partial Public Class FR_MANT
                         If TabPagina Then
                             If TabPagina > Tabs Then
                                 MsgBox("AVISO: La pestaña " & TabPagina & " del texto " & MiRtf.Name & " no existe.", MsgBoxStyle.Critical + MsgBoxStyle.SystemModal)
-                                TabPagina = 1
-                                ' A tab number above Tabs falls back to page 1. The row is updated
-                                ' too, so the page index read from TABTXT below agrees with it.
-                                .Item("TABTXT") = 1
+                                If Tabs > 0 Then
+                                    TabPagina = 1
+                                    ' A tab number above Tabs falls back to page 1. The row is updated
+                                    ' too, so the page index read from TABTXT below agrees with it.
+                                    .Item("TABTXT") = 1
+                                Else
+                                    TabPagina = 0
+                                    .Item("TABTXT") = 0
+                                End If
                             End If
                             If TabPagina = 1 And Hay_Lista Then Textos_En_Pestaña1 = True
-                            ii = .Item("TABTXT") - 1
-                            Tab.TabPages(ii).Controls.Add(MiRtf)
+                            If TabPagina = 0 Then
+                                Me.Controls.Add(MiRtf)
+                            Else
+                                ii = .Item("TABTXT") - 1
+                                Tab.TabPages(ii).Controls.Add(MiRtf)
+                            End If
                         Else
                             Me.Controls.Add(MiRtf)
                         End If
