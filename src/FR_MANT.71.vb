@@ -79,7 +79,7 @@ Partial Public Class FR_MANT
                 ' the total, so it is not multiplied.
                 sql = "SELECT CODDPC, DESDPC, CANDPC, ENTART, SALART FROM DPC INNER JOIN ART ON CODDPC = CODART " &
               "INNER JOIN WCFADPC ON DOCDPC = DOCWCFADPC AND TIPDPC = TIPWCFADPC AND CDCDPC = CDCWCFADPC AND LINRELDPC = LINWCFADPC AND TEXDPC = 'CODGRUPO='+CODWCFADPC " &
-              "WHERE DOCWCFADPC = '" & Literal_Sql(x("DOCWCFADPC")) & "' AND TIPWCFADPC = '" & Literal_Sql(x("TIPWCFADPC")) & "' " &
+              "WHERE USUWCFADPC = '" & Literal_Sql(Glo_Usu) & "' AND DOCWCFADPC = '" & Literal_Sql(x("DOCWCFADPC")) & "' AND TIPWCFADPC = '" & Literal_Sql(x("TIPWCFADPC")) & "' " &
               "AND CDCWCFADPC = " & x("CDCWCFADPC") & " AND LINWCFADPC = " & x("LINWCFADPC") & " AND INVART = 'S'"
                 ' This reassigns the outer variable. The outer For Each keeps enumerating the Rows
                 ' collection it started with.
