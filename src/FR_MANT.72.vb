@@ -130,7 +130,7 @@ Partial Public Class FR_MANT
             ' "XXX" closes the whole order instead of starting a task. Once ESTCFA is 'X',
             ' Carga_Wdf4 no longer lists any of the order's tasks.
             If dr0("FTRAWDF4") = "XXX" Then
-                Sql("UPDATE CFA SET ESTCFA = 'X' WHERE DOCCFA = '" & Texto_Sql(dr1("DOCDF4")) & "' AND TIPCFA = '" & Texto_Sql(dr1("TIPDF4")) & "' AND NUMCFA = " & dr1("CFADF4"), "", False, True)
+                Sql("UPDATE CFA SET ESTCFA = 'X' WHERE DOCCFA = '" & Texto_Sql(dr0("DOCDF4WDF4")) & "' AND TIPCFA = '" & Texto_Sql(dr0("TIPDF4WDF4")) & "' AND NUMCFA = " & dr0("CFADF4WDF4"), "", False, True)
             Else
                 'Aprovechamos esta linea que esta finalizada para crear la nueva si se precisa
                 Dt1 = Sel("SELECT * FROM DF4 WHERE DOCDF4 = '" & Texto_Sql(dr0("DOCDF4WDF4")) & "' AND TIPDF4 = '" & Texto_Sql(dr0("TIPDF4WDF4")) & "' AND CFADF4 = " & dr0("CFADF4WDF4") & " AND CODTRADF4 = '" & Texto_Sql(dr0("FTRAWDF4")) & "' AND ESTDF4 = 'P'", "", "", False, False, "", "", False)
