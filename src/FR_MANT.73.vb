@@ -46,7 +46,7 @@ Partial Public Class FR_MANT
                     Can_Fabri = Fila_Dpc.Item("CANDPC")
                 End If
                 If Empresa("DRARETO") Then
-                    If Mid(Fila_Dpc.Item("CODDPC"), 1, 2) = "01" Then
+                    If Mid(Fila_Dpc.Item("CODDPC"), 1, 2) = "01" AndAlso Fila_Dpc.Table.Columns.Contains("STOCK") Then
                         Can_Fabri = Can_Fabri - Fila_Dpc.Item("STOCK") + (Fila_Dpc.Item("PSCART") - Can_Fabri) - Fila_Dpc.Item("PSPART") + Fila_Dpc.Item("CANFABDPC")
                         Can_Fabri = F_Redon(Can_Fabri, 1, True)
                     End If
@@ -165,7 +165,7 @@ Partial Public Class FR_MANT
                              "INNER JOIN ART ON CODDPC = CODART " & _
                              "INNER JOIN CLI ON CLICPC = CODCLI " & Warttpv & _
                          " WHERE " & _
-                                 "ISNULL(AGRSNART,'N') <> 'S' AND " & _
+                                 "ISNULL(AGRSNART,'N') <> 'S' AND ISNULL(LINRELDPC,0) = 0 AND " & _
                                  "ISNULL(BLQCLI,'') <> 'S' AND " & _
                                  "ESTCPC <> 'X' AND " & _
                                  "ISNULL(DF1CDPC,0) = 0 " & Wcon & _
