@@ -18,6 +18,7 @@ Partial Public Class FR_MANT
         Dim Primera_Fab As Integer = 0
 
         Dim Crea_Fab As Boolean = False
+        Dim Fabs_Creadas As New System.Collections.Generic.List(Of System.Data.DataRow)
 
         Dim Ds, DsCli, Ds_Allotment_Dist, Ds_Allotment_Posición As System.Data.DataSet
         Dim Row_Cab_Fab, Row_Linea_Fab, Row_Alm_F, Row_Dpc As System.Data.DataRow
@@ -26,7 +27,7 @@ Partial Public Class FR_MANT
         Dim Existencia, Peso_Existencia, Cuanto, Peso_Dpc As Double
 
         Dim RowDist As System.Data.DataRow
-        Dim I, Ffff As Integer
+        Dim I, Ffff, Lin_Dpc As Integer
 
         ' The same counter selector must be used to draw a number ("G") and to give it back ("R").
         Const Marca As Integer = 96
@@ -66,6 +67,7 @@ Partial Public Class FR_MANT
                     Jj = MsgBox("¿Generar orden de fabricación del Artículo " & Trim(Row_Alm_F("CODART")) & vbCrLf & Trim(Row_Alm_F("DESART")) & " ?", MsgBoxStyle.DefaultButton2 + MsgBoxStyle.YesNo)
                 End If
                 If Jj = 6 Then
+                    Existe_Fab = False
                     ' GARDANO reuses an open order that already has this article, but only while
                     ' it has no DF3 or DF5 rows. New lines then continue from its highest line
                     ' number.
@@ -138,13 +140,14 @@ Partial Public Class FR_MANT
 
                         ' Lines of a new order start at 10.
                         Cual = 0
-                        ' The closing loop walks every number from Primera_Fab to Cuantas_Fab, so
+                        ' The summary message shows the range from Primera_Fab to Cuantas_Fab, so
                         ' Cuantas_Fab holds the last order number created, not a count.
                         If Primera_Fab = 0 Then
                             Primera_Fab = Row_Cab_Fab("NUMCFA")
                         End If
                         Cuantas_Fab = Row_Cab_Fab("NUMCFA")
                         Crea_Fab = True
+                        Fabs_Creadas.Add(Row_Cab_Fab)
 
                         Existe_Fab = True
                     End If
@@ -173,6 +176,7 @@ Partial Public Class FR_MANT
                         Row_Linea_Fab("PESDF1") = Peso_Dpc
 
                         If Par("LOT") = "S" And Nada(Row_Linea_Fab("LOTDF1")) Then
+                            Lin_Dpc = 0
 
 Sigue_Lote:
                             If Par("FABTIPORD") = "FAB" Then
@@ -184,26 +188,27 @@ Sigue_Lote:
                             End If
 
                             For Each RowDist In Ds_Allotment_Dist.Tables(0).Rows
-                                ' The first order line fits in this lot, so it only takes the lot
+                                ' The current order line fits in this lot, so it only takes the lot
                                 ' code, and its quantity and weight come off the shortfall.
-                                If RowDist("EXIS") >= Ds.Tables(0).Rows(0)("CANDPC") And RowDist("PESO") >= Ds.Tables(0).Rows(0)("PESDPC") Then
-                                    Existencia = Ds.Tables(0).Rows(0)("CANDPC")
-                                    Peso_Existencia = Ds.Tables(0).Rows(0)("PESDPC")
+                                If RowDist("EXIS") >= Ds.Tables(0).Rows(Lin_Dpc)("CANDPC") And RowDist("PESO") >= Ds.Tables(0).Rows(Lin_Dpc)("PESDPC") Then
+                                    Existencia = Ds.Tables(0).Rows(Lin_Dpc)("CANDPC")
+                                    Peso_Existencia = Ds.Tables(0).Rows(Lin_Dpc)("PESDPC")
                                     Cuanto = Cuanto - Existencia
                                     Peso_Dpc = Peso_Dpc - Peso_Existencia
-                                    Ds.Tables(0).Rows(0)("LOTDPC") = RowDist("LOTARA")
-                                    Graba("DPC", Ds.Tables(0).Rows(0), "S")
+                                    Ds.Tables(0).Rows(Lin_Dpc)("LOTDPC") = RowDist("LOTARA")
+                                    Graba("DPC", Ds.Tables(0).Rows(Lin_Dpc), "S")
+                                    Lin_Dpc = Lin_Dpc + 1
                                 Else
                                     ' The order line is bigger than this lot. The stored line is
                                     ' read again and copied into a new line that takes the lot's
-                                    ' whole stock and weight. The original line keeps the rest.
+                                    ' stock and weight, no more than the line asks for. The original line keeps the rest.
                                     ' For example, 100 units against a lot of 30 gives a new line
                                     ' of 30 and leaves 70 on the original.
                                     Sql = "SELECT * FROM DPC" _
-                                               & " WHERE DOCDPC = '" & Replace(Ds.Tables(0).Rows(0)("DOCDPC").ToString(), "'", "''") & "'" _
-                                                 & " AND TIPDPC = '" & Replace(Ds.Tables(0).Rows(0)("TIPDPC").ToString(), "'", "''") & "'" _
-                                                 & " AND CDCDPC = " & Ds.Tables(0).Rows(0)("CDCDPC") _
-                                                 & " AND LINDPC = " & Ds.Tables(0).Rows(0)("LINDPC")
+                                               & " WHERE DOCDPC = '" & Replace(Ds.Tables(0).Rows(Lin_Dpc)("DOCDPC").ToString(), "'", "''") & "'" _
+                                                 & " AND TIPDPC = '" & Replace(Ds.Tables(0).Rows(Lin_Dpc)("TIPDPC").ToString(), "'", "''") & "'" _
+                                                 & " AND CDCDPC = " & Ds.Tables(0).Rows(Lin_Dpc)("CDCDPC") _
+                                                 & " AND LINDPC = " & Ds.Tables(0).Rows(Lin_Dpc)("LINDPC")
                                     Ds_Allotment_Posición = Sel(Sql)
 
                                     Row_Dpc = New_row("DPC")
@@ -214,8 +219,8 @@ Sigue_Lote:
                                     Do While Existe_Det(Row_Dpc("DOCDPC"), Row_Dpc("TIPDPC"), Row_Dpc("CDCDPC"), Row_Dpc("LINDPC"), "E")
                                         Row_Dpc("LINDPC") = Row_Dpc("LINDPC") + 10
                                     Loop
-                                    Existencia = RowDist("EXIS")
-                                    Peso_Existencia = RowDist("PESO")
+                                    Existencia = Math.Min(CDbl(RowDist("EXIS")), CDbl(Ds.Tables(0).Rows(Lin_Dpc)("CANDPC")))
+                                    Peso_Existencia = Math.Min(CDbl(RowDist("PESO")), CDbl(Ds.Tables(0).Rows(Lin_Dpc)("PESDPC")))
                                     Row_Dpc("CANDPC") = Existencia
                                     Row_Dpc("PESDPC") = Peso_Existencia
                                     ' Boxes are recalculated from the new quantity divided by
@@ -235,10 +240,10 @@ Sigue_Lote:
                                     ' The in-memory line is brought level with the stored
                                     ' remainder, so the next comparison against a lot uses the
                                     ' reduced quantity and weight.
-                                    Ds.Tables(0).Rows(0)("CANDPC") = Ds_Allotment_Posición.Tables(0).Rows(0)("CANDPC")
-                                    Ds.Tables(0).Rows(0)("PESDPC") = Ds_Allotment_Posición.Tables(0).Rows(0)("PESDPC")
-                                    Ds.Tables(0).Rows(0)("CAJDPC") = Ds_Allotment_Posición.Tables(0).Rows(0)("CAJDPC")
-                                    Ds.Tables(0).Rows(0)("TOTDPC") = Ds_Allotment_Posición.Tables(0).Rows(0)("TOTDPC")
+                                    Ds.Tables(0).Rows(Lin_Dpc)("CANDPC") = Ds_Allotment_Posición.Tables(0).Rows(0)("CANDPC")
+                                    Ds.Tables(0).Rows(Lin_Dpc)("PESDPC") = Ds_Allotment_Posición.Tables(0).Rows(0)("PESDPC")
+                                    Ds.Tables(0).Rows(Lin_Dpc)("CAJDPC") = Ds_Allotment_Posición.Tables(0).Rows(0)("CAJDPC")
+                                    Ds.Tables(0).Rows(Lin_Dpc)("TOTDPC") = Ds_Allotment_Posición.Tables(0).Rows(0)("TOTDPC")
                                     Graba("DPC", Ds_Allotment_Posición.Tables(0).Rows(0), "S")
 
                                     ' With more than one lot, the lot list is read again and the
@@ -248,10 +253,11 @@ Sigue_Lote:
 
                                 End If
 
-                                ' Both quantity and weight must reach exactly zero before the lot
-                                ' search stops.
-                                If Cuanto = 0 And Peso_Dpc = 0 Then Exit For
+                                ' The lot search stops when both quantity and weight reach exactly
+                                ' zero, or when every order line has its lot.
+                                If (Cuanto = 0 And Peso_Dpc = 0) Or Lin_Dpc >= Ds.Tables(0).Rows.Count Then Exit For
                             Next
+                        End If
 
                             ' Only the part not covered by stock is recorded as the manufacturing
                             ' quantity.
@@ -276,21 +282,22 @@ Sigue_Lote:
                                 ' and gives its number back to the counter.
                                 MsgBox("Hay suficiente stock y no generará línea de fabricación")
                                 If Empresa("DRARETO") Then
-                                    MsgBox("Se eliminará el parte " & Primera_Fab)
+                                    MsgBox("Se eliminará el parte " & Row_Cab_Fab("NUMCFA"))
                                     Sql = "DELETE FROM CFA" _
                                                    & " WHERE DOCCFA = '" & Replace(Row_Cab_Fab("DOCCFA").ToString(), "'", "''") & "'" _
                                                    & " AND TIPCFA = '" & Replace(Row_Cab_Fab("TIPCFA").ToString(), "'", "''") & "'" _
                                                    & " AND NUMCFA = " & Row_Cab_Fab("NUMCFA")
                                     Datos.Sql(Sql, , , True)
                                     Contador_Acu(Nuto, "", "R", Marca, Row_Cab_Fab("NUMCFA"), "", Row_Cab_Fab("DOCCFA"), Row_Cab_Fab("TIPCFA"), Row_Cab_Fab("NUMCFA"), "", "")
-                                    Crea_Fab = False
+                                    Fabs_Creadas.Remove(Row_Cab_Fab)
+                                    Crea_Fab = Fabs_Creadas.Count > 0
                                 End If
                             End If
 
                             ' For DRARETO articles with a bill of materials, the manufacturing
                             ' line gets a calculated lot. The first order line receives the same
-                            ' lot and the link.
-                            If Cuanto > 0 And Empresa("DRARETO") Then
+                            ' lot and the link, under lot control.
+                            If Cuanto > 0 And Empresa("DRARETO") And Par("LOT") = "S" Then
                                 If Cadena(Row_Alm_F("GLOART")) <> "N" Then
                                     If Tiene_Escandallo(Row_Alm_F("CODART")) Then
                                         Row_Linea_Fab("LOTDF1") = Calcula_Lote("CFA", "DF2", Row_Cab_Fab("DOCCFA"), Row_Cab_Fab("TIPCFA"), Row_Cab_Fab("NUMCFA"),
@@ -310,16 +317,16 @@ Sigue_Lote:
                                     End If
                                 End If
                             End If
-                        End If
                     End If
                 End If
             End If
 
         Next
-        ' Each order number in the range gets its bill of materials loaded, unless DF1DF2 is "X",
-        ' and is then updated. Document and type come from the last header handled.
+        ' Each order created in this run gets its bill of materials loaded, unless DF1DF2 is "X",
+        ' and is then updated. Document and type come from its own header.
         If Crea_Fab Then
-            For Ffff = Primera_Fab To Cuantas_Fab
+            For Each Row_Cab_Fab In Fabs_Creadas
+                Ffff = Row_Cab_Fab("NUMCFA")
                 If Par("DF1DF2") <> "X" Then
                     Df1_Df2_Carga_Escandallo(Row_Cab_Fab("DOCCFA"), Row_Cab_Fab("TIPCFA"), Ffff, Row_Cab_Fab("ORICFA"),
                                              Row_Cab_Fab("CLICFA"))
@@ -338,8 +345,8 @@ Sigue_Lote:
         End If
 
         ' GALLATIA gets no summary message.
-        If Crea_Fab And Not Empresa("GALLATIA") Then
-            If Primera_Fab = 0 And Cuantas_Fab = 0 Then
+        If Not Empresa("GALLATIA") Then
+            If Not Crea_Fab Then
                 MsgBox("Pedidos del " & NumIni & " al " & NumFin & " : No se generó ninguna orden de fabricación")
             Else
                 MsgBox("Se ha generado desde la orden de fabricación número :" & Primera_Fab & " hasta la " & Cuantas_Fab)
