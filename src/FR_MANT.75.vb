@@ -24,6 +24,7 @@ Partial Public Class FR_MANT
         Dim Crear_Of As Boolean, Acu As Boolean, DesdeOf As Integer, HastaOf As Integer
         Dim Of_Existe As Boolean = False
         Dim DS1 As DataSet
+        Dim Ofs_Creadas As New List(Of DataRow)
         Crear_Of = False
 
         F1 = Nothing : DesdeOf = 0 : HastaOf = 0
@@ -32,6 +33,7 @@ Partial Public Class FR_MANT
         For Each C In Sel(Excer, "", "", False, False, "", "", False).Tables(0).Rows
             ' The default button is No, so pressing Enter skips the item.
             If MsgBoxResult.Yes = MsgBox("¿Generar orden de fabricación del Artículo " & Trim(C("ARTNECFAB")) & " : " & Trim(C("DESNECFAB")) & " ?", vbYesNo + vbDefaultButton2) Then
+                Of_Existe = False
                 If Empresa("GARDANO") Then               ' Para incluir Lote en las lineas de la Of. if exista a partir del documentro de origen
                     Excer = "SELECT CFA.* FROM CFA INNER JOIN DF1 ON DOCCFA = DOCDF1 AND TIPCFA = TIPDF1 AND NUMCFA = CFADF1 WHERE ESTCFA <> 'X' AND CODDF1 = '" & Replace(C("ARTNECFAB") & "", "'", "''") & "'"
                     DS1 = Sel(Excer, "", "", False, False, "", "", False)
@@ -43,6 +45,7 @@ Partial Public Class FR_MANT
                             If Sel(Db5, "", "", False, False, "", "", False).Tables(0).Rows(0)(0) = 0 Then
                                 Of_Existe = True
                                 F1 = DS1.Tables(0).Rows(0)
+                                i = Sel_Parametros("SELECT ISNULL(MAX(LINDF1), 0) FROM DF1 WHERE DOCDF1 = @P0 AND TIPDF1 = @P1 AND CFADF1 = @P2", F1("DOCCFA"), F1("TIPCFA"), F1("NUMCFA")).Tables(0).Rows(0)(0)
                             End If
                         End If
                     End If
@@ -72,6 +75,7 @@ Partial Public Class FR_MANT
                     If DesdeOf = 0 Then DesdeOf = F1("NUMCFA")
                     HastaOf = F1("NUMCFA")
                     Crear_Of = True
+                    Ofs_Creadas.Add(F1)
                     Of_Existe = True
                 End If
                 ' A partir de una sola linea de necesidades, añadimos todo el escandallo del Artículo
@@ -101,10 +105,9 @@ Partial Public Class FR_MANT
         ' Crear_Of is set only when a new order is created. A reused order gets its line but is
         ' not loaded or totalled here.
         If Crear_Of Then
-            For v = DesdeOf To HastaOf
+            For Each F1 In Ofs_Creadas
+                v = F1("NUMCFA")
                 If Par("DF1DF2") <> "X" Then
-                    ' This uses the doc type and kind of the last F1 for every number in the
-                    ' range.
                     Df1_Df2_Carga_Escandallo(F1("DOCCFA"), F1("TIPCFA"), v, Par("WAL"), F1("CLICFA"), "", 0)
                 End If
                 ' Totals are updated after the components are loaded, so they include them.
@@ -133,6 +136,7 @@ Partial Public Class FR_MANT
         Escandallo = Sel(Excer, "", "", False, False, "", "", False)
         If Escandallo.Tables(0).Rows.Count = 0 Then
             MsgBox("ARTÍCULO " & ArtCes & " NO EXISTE")
+            Rnormal()
             Exit Sub
         Else
             ArtMat = Escandallo.Tables(0).Rows(0)

@@ -112,8 +112,8 @@ Public Class NegocioTests
         Assert.Equal("41", Trim(CStr(E("SELECT NRECAC FROM CAC WHERE TIPCAC = '1' AND NUMCAC = 5"))))
     End Sub
 
-    ''' <summary>J43: a production need accepted by the user becomes an order numbered by counter
-    ''' 96, whose product line gets the materials of its bill (DES) and their cost.</summary>
+    ''' <summary>J43: each production need accepted by the user becomes an order of its own numbered
+    ''' by counter 96, whose product line gets the materials of its bill (DES) and their cost.</summary>
     <Fact>
     Public Sub J43_Orden_De_Fabricacion_Segun_Necesidades()
         E("UPDATE PAR SET VALPAR = 'FAB' WHERE CODPAR = 'FABTIPORD'")
@@ -123,12 +123,14 @@ Public Class NegocioTests
         E("INSERT INTO DES (ARTDES, CLIDES, TIPDES, LINDES, MATDES, CANDES, PESDES) VALUES ('P1', 0, '0', 1, 'M1', 2, 0)")
         E("INSERT INTO ACU (DRNACU, NUMACU, DESACU) VALUES (96, 9, 'FABRICACION')")
         E("INSERT INTO NECFAB (CODNECFAB, USUNECFAB, ARTNECFAB, DESNECFAB, ALMNECFAB, NECCNECFAB, FABCNECFAB, NECPNECFAB, FABPNECFAB) VALUES (1, 'ADMIN', 'P1', 'PRODUCTO', 1, 3, 3, 0, 0)")
+        E("INSERT INTO NECFAB (CODNECFAB, USUNECFAB, ARTNECFAB, DESNECFAB, ALMNECFAB, NECCNECFAB, FABCNECFAB, NECPNECFAB, FABPNECFAB) VALUES (2, 'ADMIN', 'P1', 'PRODUCTO', 1, 2, 2, 0, 0)")
         Using Dialogos As New Contestador, Panta As New FR_MANT
             Panta.Genera_Ordenes_Segun_NecFab()
         End Using
         Assert.Equal("P", Trim(CStr(E("SELECT ESTCFA FROM CFA WHERE DOCCFA = 'FAB' AND NUMCFA = 10"))))
         Assert.Equal(6D, CDec(E("SELECT CANDF2 FROM DF2 WHERE CFADF2 = 10 AND DF1DF2 = 'P1' AND CODDF2 = 'M1'")))
         Assert.Equal(3D, CDec(E("SELECT PVPDF1 FROM DF1 WHERE CFADF1 = 10 AND CODDF1 = 'P1'")))
+        Assert.Equal(4D, CDec(E("SELECT CANDF2 FROM DF2 WHERE CFADF2 = 11 AND DF1DF2 = 'P1' AND CODDF2 = 'M1'")))
         Assert.Equal(0, CInt(E("SELECT COUNT(*) FROM NECFAB")))
     End Sub
 
