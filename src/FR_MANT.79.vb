@@ -169,7 +169,7 @@ Partial Public Class FR_MANT
                         'Con ACUERDO se buscan los totales por si se ha modificado el importe en la DFP
                         If Dr_Clientes("PMATCCO") <> 0 Then
                             'Si el centro de coste tiene PMATCCO quiere decir que al obra les facturamos el % de materiales (al costo de los materiales)
-                            Dr1_Pre = (Dr.Item("TOTDFP") / Dr.Item("CANTIDAD")) * (1 + (Dr_Clientes("PMATCCO") / 100))
+                            Dr1_Pre = (Dr.Item("TOTDFP") / If(Dr.Item("KOUDFP") = "K", Dr.Item("PESO"), Dr.Item("CANTIDAD"))) * (1 + (Dr_Clientes("PMATCCO") / 100))
                             'Si no, buscamos el total si el articulo va a capitulo, si no es así quiere decir que el total de la linea es el que queremos buscar
                         ElseIf Dr.Item("DESDFP") <> DesArt_Art Then
                             'Si se le busca al Importe, si tiene precio al kilo, se le sumára MG al Precio al Kilo y seguramente despues se le suprima el descuento
