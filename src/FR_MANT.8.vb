@@ -141,7 +141,7 @@ Partial Public Class FR_MANT
                             End If
                         End If
                         If Bot.Nombre = "ACTSERLOC" Then
-                            If InStr(Get_Campos(Par("SERVIDOR1"))(2), "1466") > 0 Then
+                            If InStr(Get_Campos(Par("SERVIDOR2"))(2), "1466") > 0 Then
                                 Bot.Text = " *** CONEXIÓN " & Get_Campos(Par("SERVIDOR2"))(2) & " *** "
                             Else
                                 Bot.Text = " *** PREPARADO NUEVO LOCAL *** "
@@ -268,7 +268,7 @@ Partial Public Class FR_MANT
                                 ' 110, on the grid's top edge.
                                 Bot.Location = New Point(Despla + Grid(Gi(NumGri)).Location.X, Grid(Gi(NumGri)).Location.Y) 'LO NORMAL
                             Else
-                                Bot.Location = New Point(Grid(Gi(NumGri)).Width - 5 - (Despla + Grid(Gi(NumGri)).Location.X), Grid(Gi(NumGri)).Location.Y)
+                                Bot.Location = New Point(Grid(Gi(NumGri)).Location.X + Grid(Gi(NumGri)).Width - 5 - Despla, Grid(Gi(NumGri)).Location.Y)
                             End If
                             ' Ids are stored wrapped in commas so that searching ",1," does not
                             ' match inside ",12,". Each grid is listed only once.
@@ -1102,7 +1102,7 @@ Salir:
                     ' runs again for the next calendar button. A tab above 20 would be out of
                     ' range.
                     If BotC(0).ToString = BackColor.ToString Then
-                        For I1 = 0 To UBound(MBot) - 1
+                        For I1 = 0 To UBound(MBot)
                             If Mid$(MBot(I1).Nombre, 1, 4) = "ABRE" Then
                                 ' The tab of an existing button is recovered from the first two
                                 ' characters of its Botones caption.
@@ -1119,7 +1119,7 @@ Salir:
                 ElseIf Vuelta <= Tabs Then
                     Tab.TabPages(Vuelta - 1).Controls.Add(Bot)
                     If BotC(Vuelta).ToString = BackColor.ToString Then
-                        For I1 = 0 To UBound(MBot) - 1
+                        For I1 = 0 To UBound(MBot)
                             If Mid$(MBot(I1).Nombre, 1, 4) = "ABRE" Then
                                 If Val(Mid$(Botones.Columns(MBot(I1).Nombre).Caption, 1, 2)) = Vuelta Then
                                     BotC(Vuelta) = MBot(I1).BackColor
