@@ -111,10 +111,14 @@ Partial Public Class FR_MANT
                 DR2(c) = DR(c)
             Next
             DR2("TIPCAP") = "0" ' Lo definimos como albaran de proveedor
-            DR2("NUMCAP") = Contador_Acu(Cta, "", "G", 8, "", "", "", "", "", "", "")
             DS2 = Get_Pro(Cta, CStr(DR("PROCAP")), "*", False)
-            ' The VAT and surcharge flags come from the supplier record here, not "N". This
-            ' assumes Get_Pro returns at least one row; with none, Rows(0) throws.
+            ' The VAT and surcharge flags come from the supplier record here, not "N". If Get_Pro
+            ' returns no rows, the note is left pending and is not counted.
+            If DS2.Tables(0).Rows.Count = 0 Then
+                Reg = Reg - 1
+                Continue For
+            End If
+            DR2("NUMCAP") = Contador_Acu(Cta, "", "G", 8, "", "", "", "", "", "", "")
             DR2("IVACAP") = DS2.Tables(0).Rows(0)("IVAPRO") ' Ponemos los datos para que no de más vueltas
             DR2("REQCAP") = DS2.Tables(0).Rows(0)("REQPRO") ' Ponemos los datos para que no de más vueltas
 
@@ -214,9 +218,9 @@ Partial Public Class FR_MANT
             For Each DR In DS.Tables(0).Rows  ' Recorremos los pedidos de cliente
                 Reg = Reg + 1
 
-                ' Reuses today's open grouped order (type '1') for the same customer in series
-                ' Doc, so lines moved on one day gather in one order.
-                DS1 = Sel("SELECT * FROM CPC WHERE DOCCPC = '" & Replace(Doc, "'", "''") & "' AND TIPCPC = '1' AND CLICPC = " & DR("CLICPC") & " AND FECCPC = '" & Glo_Hoy & "' AND ESTCPC <> 'X'", "", "", False, False, "", "", False)
+                ' Reuses today's open grouped order (type '1') for the same customer in this
+                ' order's series, so lines moved on one day gather in one order.
+                DS1 = Sel("SELECT * FROM CPC WHERE DOCCPC = '" & Texto_Sql(DR("DOCCPC")) & "' AND TIPCPC = '1' AND CLICPC = " & DR("CLICPC") & " AND FECCPC = '" & Glo_Hoy & "' AND ESTCPC <> 'X'", "", "", False, False, "", "", False)
                 If DS1.Tables(0).Rows.Count > 0 Then
                     DR2 = DS1.Tables(0).Rows(0)
                 Else
