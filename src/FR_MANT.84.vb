@@ -92,10 +92,13 @@ Partial Public Class FR_MANT
                 row_d_c(i_cp) = row_c_c(i_cp)
             Next
             row_d_c.Item("TIPCPP") = "0"
-            row_d_c.Item("NUMCPP") = Contador_Acu(Cli_Anul, "", "G", 7, "", "", "", "", "", "", "")
             tbl_d_cp = Get_Pro(Cli_Anul, CStr(row_c_c.Item("PROCPP")), "*", False)
-            ' If Get_Pro returns no rows, Rows(0) throws, and orders converted earlier in this
-            ' loop stay converted.
+            ' If Get_Pro returns no rows, the order is left pending and is not counted.
+            If tbl_d_cp.Tables(0).Rows.Count = 0 Then
+                pasado = pasado - 1
+                Continue For
+            End If
+            row_d_c.Item("NUMCPP") = Contador_Acu(Cli_Anul, "", "G", 7, "", "", "", "", "", "", "")
             row_d_c.Item("IVACPP") = tbl_d_cp.Tables(0).Rows(0).Item("IVAPRO")
             row_d_c.Item("REQCPP") = tbl_d_cp.Tables(0).Rows(0).Item("REQPRO")
             Graba("CPP", row_d_c, "A", "", False, "", "", "", "", "")
