@@ -12,6 +12,7 @@ Partial Public Class FR_MANT
         Dim NomCli As String
         Dim valor As Object, Active As Boolean
         Dim Sentencia As String
+        Dim DocAnt As String
 
         ' The check runs only when parameter GAR is "S" and the company is not MAQUINA4.
         If par("GAR") <> "S" Or empresa("MAQUINA4") Then
@@ -75,6 +76,7 @@ Partial Public Class FR_MANT
             If DateDiff(DateInterval.Day, CDate(Dr("FECCFC")), Today) / 30 < Dr("GARCFC") Then
                 Textogarantias &= vbCrLf & "Factura " & Dr("NUMCFC") & " Fecha " & Dr("FECCFC") & " Garantía " & Dr("GARCFC") & " meses"
 
+                If Not Nada(Dr("VD2CFC"), False) Then
                 ' leemos el pedido para recuperar el NUMCAC
                 Sentencia = "SELECT NUMCAC,FECCAC FROM CAC WHERE DOCCAC = '" & Replace(Convert.ToString(Dr("VD0CFC")), "'", "''") & "' AND TIPCAC = '" & Replace(Convert.ToString(Dr("VD1CFC")), "'", "''") & "' AND NUMCAC = " & Dr("VD2CFC")
                 ' The same VD0CFC, VD1CFC and VD2CFC keys are tried against both CAC and CPC. Each
@@ -89,6 +91,7 @@ Partial Public Class FR_MANT
                 Ds2 = Sel(Sentencia, "", "", False, False, "", "", False)
                 If Ds2.Tables(0).Rows.Count > 0 Then
                     Textogarantias &= vbCrLf & " (pedido : " & Ds2.Tables(0).Rows(0).Item("NUMCPC") & " - " & Ds2.Tables(0).Rows(0).Item("FECCPC") & " )"
+                End If
                 End If
 
                 If Not Nada(Dr("SRECFC"), False) Then 'hay vehículo
@@ -111,17 +114,20 @@ Partial Public Class FR_MANT
             End If
         Next
 
-        ' DISTINCT keeps one row per warranted article code. A document with two such articles is
-        ' listed twice, each time with all its lines and that row's GARART.
+        ' DISTINCT keeps one row per warranted article code. The document heading is written once,
+        ' and each row adds only the lines of its own article with that row's GARART.
         Sentencia = "SELECT DISTINCT DOCCAC,TIPCAC,NUMCAC,SRECAC,FECCAC,GARART,CODDAC,VD0CAC,VD1CAC,VD2CAC FROM CAC,DAC,ART WHERE DOCCAC = DOCDAC AND TIPCAC = TIPDAC AND NUMCAC = CDCDAC AND CODDAC = CODART AND GARART > 0 AND CLICAC = " + Cliente
         ' Sorting keeps the rows of one document together in the text.
         Sentencia &= " ORDER BY DOCCAC, TIPCAC, NUMCAC"
+        DocAnt = ""
         Ds = Sel(Sentencia, "", "", False, False, "", "", False)
         For Each Dr In Ds.Tables(0).Rows
             ' Only this section checks the date. Rows whose FECCAC is not a date are skipped here
             ' rather than passed to CDate.
             If IsDate(Dr("FECCAC")) Then
                 If DateDiff(DateInterval.Day, CDate(Dr("FECCAC")), Today) / 30 < Dr("GARART") Then
+                    If DocAnt <> Dr("DOCCAC") & "|" & Dr("TIPCAC") & "|" & Dr("NUMCAC") Then
+                    DocAnt = Dr("DOCCAC") & "|" & Dr("TIPCAC") & "|" & Dr("NUMCAC")
                     Textogarantias &= vbCrLf & "Albarán " & Dr("NUMCAC") & " Fecha " & Dr("FECCAC")
                     If Not Nada(Dr("SRECAC"), False) Then 'hay vehículo
                         ' leemos el vehículo para recuperar los datos principales
@@ -146,10 +152,11 @@ Partial Public Class FR_MANT
                         End If
                     End If
 
+                    End If
                     Ds1 = Get_Det_All(Active, Dr("DOCCAC"), Dr("TIPCAC"), Dr("NUMCAC"), "E", "*", False)
                     For Each Dr1 In Ds1.Tables(0).Rows
                         QuitarNulos(Dr1, True, False, "")
-                        If (InStr(Dr1("DESDAC"), "****") = 0) Then
+                        If (InStr(Dr1("DESDAC"), "****") = 0) And Trim(Convert.ToString(Dr1("CODDAC"))) = Trim(Convert.ToString(Dr("CODDAC"))) Then
                             Textogarantias &= vbCrLf & "     " & Dr1("CODDAC") & " - " & Dr1("DESDAC") & " Garantía " & Dr("GARART") & " meses"
                         End If
                     Next
@@ -160,9 +167,12 @@ Partial Public Class FR_MANT
 
         Sentencia = "SELECT DISTINCT DOCCFC,TIPCFC,NUMCFC,SRECFC,FECCFC,GARART,CODDFC FROM CFC,DFC,ART WHERE ((VD0CFC <> 'ALB' AND VD0CFC <> 'TIC') OR VD0CFC IS NULL) AND DOCCFC = DOCDFC AND TIPCFC = TIPDFC AND NUMCFC = CDCDFC AND CODDFC = CODART AND GARART > 0 AND CLICFC = " + Cliente
         Sentencia &= " ORDER BY DOCCFC, TIPCFC, NUMCFC"
+        DocAnt = ""
         Ds = Sel(Sentencia, "", "", False, False, "", "", False)
         For Each Dr In Ds.Tables(0).Rows
             If DateDiff(DateInterval.Day, CDate(Dr("FECCFC")), Today) / 30 < Dr("GARART") Then
+                If DocAnt <> Dr("DOCCFC") & "|" & Dr("TIPCFC") & "|" & Dr("NUMCFC") Then
+                DocAnt = Dr("DOCCFC") & "|" & Dr("TIPCFC") & "|" & Dr("NUMCFC")
                 Textogarantias &= vbCrLf & "Factura " & Dr("NUMCFC") & " Fecha " & Dr("FECCFC")
                 If Not Nada(Dr("SRECFC"), False) Then 'hay vehículo
                     ' leemos el vehículo para recuperar los datos principales
@@ -172,11 +182,12 @@ Partial Public Class FR_MANT
                         Textogarantias &= vbCrLf & "Vehículo: " & Cadena(Ds3.Tables(0).Rows(0).Item("MODVEI")) & " Matrícula: " & Ds3.Tables(0).Rows(0).Item("MATVEI") & " Próx.Rev.: " & Ds3.Tables(0).Rows(0).Item("KPRVEI")
                     End If
                 End If
+                End If
 
                 Ds1 = Get_Det_All(Active, Dr("DOCCFC"), Dr("TIPCFC"), Dr("NUMCFC"), "E", "*", False)
                 For Each Dr1 In Ds1.Tables(0).Rows
                     QuitarNulos(Dr1, True, False, "")
-                    If (InStr(Dr1("DESDFC"), "****") = 0) Then
+                    If (InStr(Dr1("DESDFC"), "****") = 0) And Trim(Convert.ToString(Dr1("CODDFC"))) = Trim(Convert.ToString(Dr("CODDFC"))) Then
                         Textogarantias &= vbCrLf & "     " & Dr1("CODDFC") & " - " & Dr1("DESDFC") & " Garantía " & Dr("GARART") & " meses"
                     End If
                 Next
