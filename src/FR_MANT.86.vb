@@ -198,7 +198,9 @@ Partial Public Class FR_MANT
                         Exit Do
                     Else
                         '------------------------------------------------------------
-                        Imposte = InputBox("Indique importe a compensar:", "COMPENSAR ANTICIPO", Imposte) : Imposte = -Imposte
+                        Dim WEntrada As String = InputBox("Indique importe a compensar:", "COMPENSAR ANTICIPO", Imposte)
+                        If WEntrada = "" Then Exit Sub
+                        If IsNumeric(WEntrada) Then Imposte = -CDbl(WEntrada) Else Imposte = 0
                         ' Imposte was negated from the entry, so this accepts only Pendiente <=
                         ' Imposte < 0. With Pendiente = -500, typing 200 gives -200 and is taken.
                         ' Typing 600 gives -600 and the box is shown again. A rejected entry
