@@ -70,7 +70,7 @@ Partial Public Class FR_MANT
 						Else
 							Av = Cadena(Drw.Item("AVICPR"))
 						End If
-						Avi = Avi & vbCrLf & vbTab & Drw.Item("FECCPR") & vbTab & mk_edit("1", -Fal_Cpr(Drw), False) & vbTab & Av
+						Avi = Avi & vbCrLf & vbTab & Drw.Item("FECCPR") & vbTab & mk_edit("1", -ImpComp, False) & vbTab & Av
 					End If
 					Union_Recibos(True, "", "", Drw.Item("DOCCPR"), Drw.Item("TIPCPR"), Drw.Item("CDPCPR"), Drw.Item("NRCCPR"), Doc, Tip, Num, Nrc, "R", ImpComp, FechaAnotacion)
 
