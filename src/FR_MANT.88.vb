@@ -44,17 +44,24 @@ Partial Public Class FR_MANT
 
         Rarena()
 
-        Porcentaje = InputBox("Indique porcentaje de descuento:", "DESCUENTO", 0)
+        Dim Texto_Por As String = InputBox("Indique porcentaje de descuento:", "DESCUENTO", 0)
+        If Trim(Texto_Por) = "" Then
+            Rnormal()
+            Exit Sub
+        End If
+        Porcentaje = Texto_Por
 
         ' Porcentaje is pasted into the SQL as Porcentaje & ".00/100", so only a whole number
         ' gives a valid literal. For example, 10 becomes 1.00-10.00/100, which is 0.90.
         If Porcentaje <> Int(Porcentaje) Then
             MsgBox("AVISO: NO ADMITE DECIMALES EN EL PORCENTAJE")
+            Rnormal()
             Exit Sub
         End If
 
         If Porcentaje <> 0 Then
             If MsgBoxResult.Yes <> MsgBox("AVISO: Ha tecleado un porcentaje de descuento de " & Porcentaje & "% ¿Desea continuar?", MsgBoxStyle.YesNo + MsgBoxStyle.DefaultButton2) Then
+                Rnormal()
                 Exit Sub
             End If
         End If
@@ -75,6 +82,7 @@ Partial Public Class FR_MANT
         Condi = Condi & Comun_Publico.Construct(MaqIni & ":" & MaqFin, "SRECAC", "A")
         Condi = Condi & Comun_Publico.Construct(CliIni & ":" & CliFin, "CODCLI", "N")
         Datos.Sql("ALTER TABLE DFP DISABLE TRIGGER TR_DFP_INS")
+        Try
 
         Cli_Ant = 0
         Fac_Desc = 0
@@ -178,7 +186,7 @@ Partial Public Class FR_MANT
                     UltimaFra = Reg_Cfp("NUMCFP")
 
                     'Insertamos SERVICIO PAGO BILLETES (30)
-                    Sql = "SELECT CLICAC AS CLI, MATVEI, A_PORVEI, A_FIJVEI, CODDAC AS COD, ROUND(SUM(A_VENDAC)*(1.00-" & Porcentaje & ".00/100),0) AS CAN, SUM(TOTDAC) AS TOT FROM VI_CAC_DAC INNER JOIN VEI ON SRECAC = MATVEI INNER JOIN VI_A_TABACO ON CODDAC = VI_A_TABACO.CODART INNER JOIN CLI ON CLICAC = CODCLI INNER JOIN ART ON CODDAC = ART.CODART WHERE " & Sql0 & Condi & " AND ( ISNULL(LC4ART,0) = 0.30 ) AND CLICAC = " & reg_alb("CLI") & " AND SRECAC = '" & Replace(CStr(reg_alb("MATVEI")), "'", "''") & "' GROUP BY CLICAC, MATVEI, A_PORVEI, A_FIJVEI, CODDAC ORDER BY CLICAC, MATVEI, CODDAC"
+                    Sql = "SELECT CLICAC AS CLI, MATVEI, A_PORVEI, A_FIJVEI, CODDAC AS COD, ROUND(SUM(A_VENDAC)*(1.00-" & Porcentaje & ".00/100),0) AS CAN, SUM(TOTDAC) AS TOT FROM VI_CAC_DAC INNER JOIN VEI ON SRECAC = MATVEI INNER JOIN VI_A_TABACO ON CODDAC = VI_A_TABACO.CODART INNER JOIN CLI ON CLICAC = CODCLI INNER JOIN ART ON CODDAC = ART.CODART WHERE " & Sql0 & Condi & " AND ( ISNULL(LC4ART,0) = 0.30 ) AND CLICAC = " & reg_alb("CLI") & " GROUP BY CLICAC, MATVEI, A_PORVEI, A_FIJVEI, CODDAC ORDER BY CLICAC, MATVEI, CODDAC"
                     Dato_Art = Datos.Sel(Sql)
                     For Each reg_art In Dato_Art.Tables(0).Rows
                         Reg_Dfp = Datos.New_row("DFP")
@@ -198,7 +206,7 @@ Partial Public Class FR_MANT
                     Next
 
                     'Insertamos SERVICIO MAQUINA (35)
-                    Sql = "SELECT CLICAC AS CLI, MATVEI, A_PORVEI, A_FIJVEI, CODDAC AS COD, ROUND(SUM(A_VENDAC)*(1.00-" & Porcentaje & ".00/100),0) AS CAN, SUM(TOTDAC) AS TOT FROM VI_CAC_DAC INNER JOIN VEI ON SRECAC = MATVEI INNER JOIN VI_A_TABACO ON CODDAC = VI_A_TABACO.CODART INNER JOIN CLI ON CLICAC = CODCLI INNER JOIN ART ON CODDAC = ART.CODART WHERE " & Sql0 & Condi & " AND ( ISNULL(LC4ART,0) = 0.35 ) AND CLICAC = " & reg_alb("CLI") & " AND SRECAC = '" & Replace(CStr(reg_alb("MATVEI")), "'", "''") & "' GROUP BY CLICAC, MATVEI, A_PORVEI, A_FIJVEI, CODDAC ORDER BY CLICAC, MATVEI, CODDAC"
+                    Sql = "SELECT CLICAC AS CLI, MATVEI, A_PORVEI, A_FIJVEI, CODDAC AS COD, ROUND(SUM(A_VENDAC)*(1.00-" & Porcentaje & ".00/100),0) AS CAN, SUM(TOTDAC) AS TOT FROM VI_CAC_DAC INNER JOIN VEI ON SRECAC = MATVEI INNER JOIN VI_A_TABACO ON CODDAC = VI_A_TABACO.CODART INNER JOIN CLI ON CLICAC = CODCLI INNER JOIN ART ON CODDAC = ART.CODART WHERE " & Sql0 & Condi & " AND ( ISNULL(LC4ART,0) = 0.35 ) AND CLICAC = " & reg_alb("CLI") & " GROUP BY CLICAC, MATVEI, A_PORVEI, A_FIJVEI, CODDAC ORDER BY CLICAC, MATVEI, CODDAC"
                     Dato_Art = Datos.Sel(Sql)
                     For Each reg_art In Dato_Art.Tables(0).Rows
                         Reg_Dfp = Datos.New_row("DFP")
@@ -214,7 +222,7 @@ Partial Public Class FR_MANT
                         Datos.Graba("DFP", Reg_Dfp, "A")
                     Next
                     'Insertamos SERVICIO CAJA (40)
-                    Sql = "SELECT CLICAC AS CLI, MATVEI, A_PORVEI, A_FIJVEI, CODDAC AS COD, ROUND(SUM(A_VENDAC)*(1.00-" & Porcentaje & ".00/100),0) AS CAN, SUM(TOTDAC) AS TOT FROM VI_CAC_DAC INNER JOIN VEI ON SRECAC = MATVEI INNER JOIN VI_A_TABACO ON CODDAC = VI_A_TABACO.CODART INNER JOIN CLI ON CLICAC = CODCLI INNER JOIN ART ON CODDAC = ART.CODART WHERE " & Sql0 & Condi & " AND ( ISNULL(LC4ART,0) = 0.4 ) AND CLICAC = " & reg_alb("CLI") & " AND SRECAC = '" & Replace(CStr(reg_alb("MATVEI")), "'", "''") & "' GROUP BY CLICAC, MATVEI, A_PORVEI, A_FIJVEI, CODDAC ORDER BY CLICAC, MATVEI, CODDAC"
+                    Sql = "SELECT CLICAC AS CLI, MATVEI, A_PORVEI, A_FIJVEI, CODDAC AS COD, ROUND(SUM(A_VENDAC)*(1.00-" & Porcentaje & ".00/100),0) AS CAN, SUM(TOTDAC) AS TOT FROM VI_CAC_DAC INNER JOIN VEI ON SRECAC = MATVEI INNER JOIN VI_A_TABACO ON CODDAC = VI_A_TABACO.CODART INNER JOIN CLI ON CLICAC = CODCLI INNER JOIN ART ON CODDAC = ART.CODART WHERE " & Sql0 & Condi & " AND ( ISNULL(LC4ART,0) = 0.4 ) AND CLICAC = " & reg_alb("CLI") & " GROUP BY CLICAC, MATVEI, A_PORVEI, A_FIJVEI, CODDAC ORDER BY CLICAC, MATVEI, CODDAC"
                     Dato_Art = Datos.Sel(Sql)
                     For Each reg_art In Dato_Art.Tables(0).Rows
                         Reg_Dfp = Datos.New_row("DFP")
@@ -275,6 +283,9 @@ Partial Public Class FR_MANT
             Compensa_Anticipos_Pro(Reg_Elem!DOCCFP, Reg_Elem!TIPCFP, Reg_Elem!NUMCFP, "1", Reg_Elem!FECCFP, FecFin)
         Next
 
+        Finally
+            Datos.Sql("ALTER TABLE DFP ENABLE TRIGGER TR_DFP_INS")
+        End Try
 
         Rnormal()
         If NumFac = 0 Then
