@@ -151,12 +151,7 @@ Partial Public Class FR_MANT
                     If DsIni.Tables(0).Rows.Count = 0 Then
                         MsgBox("Documento origen no encontrado o no está pendiente", MsgBoxStyle.Critical)
                         If Mensaje Then
-                            For I = 1 To UBound(MBot) - 1
-                                MBot(I).Enabled = Boton(I)
-                            Next
-                            For I = 1 To UBound(MTxt) - 1
-                                MTxt(I).Enabled = Texto_Ctrl(I)
-                            Next
+                            Restaura_Controles(Boton, Texto_Ctrl)
                         End If
                         Exit Sub
                     End If
@@ -445,12 +440,7 @@ Vuelve:
                                                     MsgBox("AVISO: El " & WAuxiliar & " no coincide. No se puede realizar el enlace parcial.", MsgBoxStyle.Critical)
                                                     If Mensaje Then
                                                         Rnormal()
-                                                        For I = 1 To UBound(MBot) - 1
-                                                            MBot(I).Enabled = Boton(I)
-                                                        Next
-                                                        For I = 1 To UBound(MTxt) - 1
-                                                            MTxt(I).Enabled = Texto_Ctrl(I)
-                                                        Next
+                                                        Restaura_Controles(Boton, Texto_Ctrl)
                                                     End If
                                                     Exit Sub
                                                 End If
@@ -472,12 +462,7 @@ Vuelve:
                                             MsgBox("Documento destino no encontrado", MsgBoxStyle.Critical)
                                             If Mensaje Then
                                                 Rnormal()
-                                                For I = 1 To UBound(MBot) - 1
-                                                    MBot(I).Enabled = Boton(I)
-                                                Next
-                                                For I = 1 To UBound(MTxt) - 1
-                                                    MTxt(I).Enabled = Texto_Ctrl(I)
-                                                Next
+                                                Restaura_Controles(Boton, Texto_Ctrl)
                                             End If
                                             Exit Sub
                                         End If
@@ -549,12 +534,7 @@ Vuelve:
                                                     If Contador = 0 Then
                                                         If Mensaje Then
                                                             Rnormal()
-                                                            For I = 1 To UBound(MBot) - 1
-                                                                MBot(I).Enabled = Boton(I)
-                                                            Next
-                                                            For I = 1 To UBound(MTxt) - 1
-                                                                MTxt(I).Enabled = Texto_Ctrl(I)
-                                                            Next
+                                                            Restaura_Controles(Boton, Texto_Ctrl)
                                                         End If
                                                         MsgBox("El contador " & Sql_Qws & " está a cero. Indique una numeración", MsgBoxStyle.OkOnly)
                                                         Exit Sub
@@ -756,12 +736,7 @@ Vuelve:
                                                             End If
                                                             If Mensaje Then
                                                                 Rnormal()
-                                                                For I = 1 To UBound(MBot) - 1
-                                                                    MBot(I).Enabled = Boton(I)
-                                                                Next
-                                                                For I = 1 To UBound(MTxt) - 1
-                                                                    MTxt(I).Enabled = Texto_Ctrl(I)
-                                                                Next
+                                                                Restaura_Controles(Boton, Texto_Ctrl)
                                                             End If
                                                             MsgBox("AVISO: El contador es 0. Indique el valor del contador", MsgBoxStyle.OkOnly)
                                                             Exit Sub
@@ -1346,12 +1321,7 @@ SaltaVuelta:
 
                 If Mensaje Then
                     Rnormal()
-                    For I = 1 To UBound(MBot) - 1
-                        MBot(I).Enabled = Boton(I)
-                    Next
-                    For I = 1 To UBound(MTxt) - 1
-                        MTxt(I).Enabled = Texto_Ctrl(I)
-                    Next
+                    Restaura_Controles(Boton, Texto_Ctrl)
                 End If
 
                 ' When every row has been linked, and the link was neither partial nor automatic,
@@ -1373,6 +1343,17 @@ SaltaVuelta:
             End If
         End If
 
+    End Sub
+
+    ''' <summary>Gives every button and text control back the Enabled state Enlace_Doc_Tyc saved
+    ''' in Boton and Texto_Ctrl before it disabled them.</summary>
+    Private Sub Restaura_Controles(ByVal Boton() As Boolean, ByVal Texto_Ctrl() As Boolean)
+        For I As Integer = 1 To UBound(MBot) - 1
+            MBot(I).Enabled = Boton(I)
+        Next
+        For I As Integer = 1 To UBound(MTxt) - 1
+            MTxt(I).Enabled = Texto_Ctrl(I)
+        Next
     End Sub
 
 End Class
