@@ -153,6 +153,11 @@ Partial Public Class FR_MANT
                     Sta_Car = "SELECT * FROM CLI WHERE CODCLI = " & Valor_Str(Valor(CliProArt))
                     DTS_Crc = Datos.Sel(Sta_Car, "", "", False, False, "", "", False)
 
+                    If DTS_Crc.Tables(0).Rows.Count = 0 Then
+                        Fila_Comun = Nothing
+                        Exit Sub
+                    End If
+
                     Fila_Comun = DTS_Crc.Tables(0).Rows(0)
 
                 Case "PRO"
@@ -169,6 +174,7 @@ Partial Public Class FR_MANT
                     Sta_Car = "SELECT * FROM PRO WHERE CODPRO = " & Valor_Str(Valor(CliProArt))
                     DTS_Crc = Datos.Sel(Sta_Car, "", "", False, False, "", "", False)
 
+                    If DTS_Crc.Tables(0).Rows.Count = 0 Then Fila_Comun = Nothing : Exit Sub
                     Fila_Comun = DTS_Crc.Tables(0).Rows(0)
 
                 Case "ART"
@@ -182,6 +188,7 @@ Partial Public Class FR_MANT
                     Sta_Car = "SELECT * FROM ART WHERE CODART = '" & Replace(CliProArt, "'", "''") & "'"
                     DTS_Crc = Datos.Sel(Sta_Car, "", "", False, False, "", "", False)
 
+                    If DTS_Crc.Tables(0).Rows.Count = 0 Then Fila_Comun = Nothing : Exit Sub
                     Fila_Comun = DTS_Crc.Tables(0).Rows(0)
 
             End Select
@@ -195,7 +202,7 @@ Partial Public Class FR_MANT
             QuitarNulos(CA, True, False, "")
 
             '** Parche de bidones
-            If Tte = "E" Then
+            If Tte = "E" And Doc <> "" And Tip <> "" And Num <> "" Then
 
                 ' CLIP°
                 ' En los TL°
@@ -294,6 +301,7 @@ Partial Public Class FR_MANT
 
         End If
 
+        Try
         FileOpen(1, NomDocAux, OpenMode.Binary, OpenAccess.Read)
 
         FileOpen(2, Nom_Doc, OpenMode.Binary, OpenAccess.Write)
@@ -371,7 +379,7 @@ Partial Public Class FR_MANT
                             ' as blanks.
                             Do
 
-                                If W1 Then
+                                If W1 Or (J = -1 And NUEVO <> "CODDRC") Then
                                     ' Leer siguientes espacios
                                     FileGet(1, X)
                                     If X = "_" Then
@@ -470,7 +478,7 @@ Partial Public Class FR_MANT
                             Grabar = False
                             G1 = 1
 
-                            While Not Grabar
+                            While Not Grabar And Not EOF(1)
 
                                 FileGet(1, X)
 
@@ -486,14 +494,14 @@ Partial Public Class FR_MANT
 
                                             ' Si encotramos 3 #,seguidas y alguna no es #/. lo grabo tal cual. Bien si es CTRL-C, CTRL-CR etc..
                                         Else
-                                            G1 = G1 + 1
-                                            Des_Car = Des_Car & X
+                                            G1 = G1 + 3
+                                            Des_Car = Des_Car & "##" & X
                                         End If
 
                                     Else
 
-                                        G1 = G1 + 1
-                                        Des_Car = Des_Car & X
+                                        G1 = G1 + 2
+                                        Des_Car = Des_Car & "#" & X
                                     End If
                                 Else
                                     G1 = G1 + 1
@@ -509,11 +517,11 @@ Partial Public Class FR_MANT
 
                         Else
 
-                            ' ## followed by anything else is copied as it stands. X is written
-                            ' here because Continue While skips the common write below.
+                            ' ### followed by anything else is copied as it stands. X itself is
+                            ' written by the common write below.
                             FilePut(2, "#")
                             FilePut(2, "#")
-                            FilePut(2, X)
+                            FilePut(2, "#")
 
                         End If
 
@@ -531,8 +539,11 @@ Partial Public Class FR_MANT
 
         End While
 
+        Finally
         FileClose(1)
         FileClose(2)
+        System.Windows.Forms.Cursor.Current = System.Windows.Forms.Cursors.Arrow
+        End Try
 
         Abre_Fichero(Nom_Doc, "", False, "")
 
