@@ -180,9 +180,8 @@ Partial Public Class FR_MANT
                 ' grid position are reset here.
                 Dim droFam() As DataRow = GridDs(Gi("FAM")).Tables(0).Select("CODFAM=" & CInt(FamArt))
                 Dim NumBotones As Integer = droFam(0)("NUMBOTONES")
-                ' UBound gives the last index, not the count: N rows with a parent give N-1, and
-                ' none gives -1. The filter covers the whole table, not only this family.
-                If Dr.Table.Columns.IndexOf("ARTPADRE") <> -1 Then Cont2 = UBound(GridDs(Gi("ART")).Tables(0).Select("ARTPADRE<>''"))
+                ' Cont2 counts the rows of this family that have a parent.
+                If Dr.Table.Columns.IndexOf("ARTPADRE") <> -1 Then Cont2 = GridDs(Gi("ART")).Tables(0).Select("ARTPADRE<>'' AND FAMART=" & CInt(FamArt)).Length
                 ' A page holds the grid minus two cells kept for the "-" and "+" arrows. On a 5x4
                 ' grid that is 18 articles. Col is the page count used for wrapping the first "-"
                 ' and the last "+".
@@ -469,7 +468,7 @@ Partial Public Class FR_MANT
                 CmpDes = CmpDes & "(FUN-ASIGNACION=TE1ART|" & Dr("TE1ART") & ")"
                 CmpDes = CmpDes & "(FUN-ASIGNACION=AGRSNART|" & Dr("AGRSNART") & ")"
                 CmpDes = CmpDes & "(FUN-CCOLOR-BOT=ART" & VB.Format(FamArt, "0000000") & VB.Format(Fil, "00") & VB.Format(Cont1, "00") & "|503|501)"
-                CmpDes = CmpDes & "(FUN-TPV-TACFUN=ARTGRUPO|" & Dr("CODART")
+                CmpDes = CmpDes & "(FUN-TPV-TACFUN=ARTGRUPO|" & Dr("CODART") & ")"
             Else
                 CmpDes = CmpDes & "(FUN-TAC-BORCOL=ART)"
                 CmpDes = CmpDes & "(FUN-ASIGNACION=CODDAC|" & Dr("CODART") & ")"
@@ -914,7 +913,7 @@ Partial Public Class FR_MANT
             Else
                 miboton.Visible = True
             End If
-            miboton.Text = Dr("NOMUSU")
+            miboton.Text = Dr("NOMUSU").ToString()
             miboton.Datos = "USUPAG" & VB.Format(Fil, "00")
             miboton.Def = Dr("CODUSU")
             CmpDes = ""

@@ -449,7 +449,8 @@ Public Class RelojTests
     ''' <summary>
     ''' J50: the touch till TPV-TAC of a company restored from the template (its layout and price
     ''' settings), here OKAYCON, whose articles C03, C05, C06 and C07 take the pictures BpcBot02 to
-    ''' BpcBot05 that the program ships. Its load lays a tile for each family, user and article; the
+    ''' BpcBot05 that the program ships. Its load lays a tile for each family, user (one without a
+    ''' name too) and article; the
     ''' family's tile is seen on screen, and touched shows its articles on their pictures (not those
     ''' of the other family); the user's tile picks the employee, and a touch on an article makes
     ''' the first line of a new ticket of that employee at the till's price, which the ticket's list
@@ -466,6 +467,7 @@ Public Class RelojTests
             Ejecuta("OKAYCON", "INSERT INTO ART (CODART, DESART, FAMART, PV1ART, KOUART) VALUES ('" & Articulo & "', 'ARTICULO " & Articulo & "', 7, 1.5, 'U')")
         Next
         Ejecuta("OKAYCON", "INSERT INTO ART (CODART, DESART, FAMART, PV1ART, KOUART) VALUES ('B0101', 'BARRA', 1, 0.9, 'U')")
+        Ejecuta("OKAYCON", "INSERT INTO USU (CODUSU, PASUSU, INVUSU) VALUES ('CAJA2', 'CAJA2', 'N')")
         Glo_Catalogo = "OKAYCON"
         SqlDatos = Conexion("OKAYCON")
         Datos.Conecta(SqlDatos)
