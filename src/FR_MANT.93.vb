@@ -30,7 +30,7 @@ Partial Public Class FR_MANT
             ' Graphics.FromImage draws onto the caller's image itself, which is returned with the
             ' text added (a 24-bit one as a copy, below). An image with an indexed pixel format
             ' makes FromImage throw, and the catch then returns it untouched.
-            Dim Mg As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(Img)
+            Using Mg As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(Img)
             Dim Desc As String
             Dim I As Int16
             Dim I_Lin As Int16
@@ -40,7 +40,7 @@ Partial Public Class FR_MANT
             Select Case Formato
                 Case "1"
                     If TipoBoton = "ART" Then
-                        Mg.DrawString(Codigo, New Font("COURIER NEW", 7, FontStyle.Bold), Brushes.Black, New Point(0, 0))
+                        Escribe_Texto(Mg, Codigo, "COURIER NEW", 7, Brushes.Black, New Point(0, 0))
                         If Pantalla = "TPV-TAC-FR" Then
                             TamaDesc = 12
                         Else
@@ -52,9 +52,9 @@ Partial Public Class FR_MANT
                         ' already drawn.
                         TamaDesc = TamaDesc * Img.Height / 100
                         If Precio = -1 Then
-                            Mg.DrawString(">>>>", New Font("COURIER NEW", TamaDesc, FontStyle.Bold), Brushes.Black, New Point(50, 0))
+                            Escribe_Texto(Mg, ">>>>", "COURIER NEW", TamaDesc, Brushes.Black, New Point(50, 0))
                         Else
-                            Mg.DrawString(mk_edit("1", Precio, False), New Font("COURIER NEW", TamaDesc, FontStyle.Bold), Brushes.Black, New Point(50, 0))
+                            Escribe_Texto(Mg, mk_edit("1", Precio, False), "COURIER NEW", TamaDesc, Brushes.Black, New Point(50, 0))
                         End If
                     End If
                     I_Lin = 1
@@ -100,13 +100,13 @@ Partial Public Class FR_MANT
                         ' Lines start at 15%, 30% and 45% of the height from the top, with Avanza
                         ' added once to the second line and twice to the third. Family buttons 100
                         ' px high give 15, 40 and 65.
-                        Mg.DrawString(Linea(1), New Font("ARIAL", TamaDesc, FontStyle.Bold), Brushes.Black, New Point(5, Img.Height - (85 * Img.Height / 100)))
+                        Escribe_Texto(Mg, Linea(1), "ARIAL", TamaDesc, Brushes.Black, New Point(5, Img.Height - (85 * Img.Height / 100)))
                     End If
                     If Linea(2) <> "" Then
-                        Mg.DrawString(Linea(2), New Font("ARIAL", TamaDesc, FontStyle.Bold), Brushes.Black, New Point(5, Img.Height + Avanza - (70 * Img.Height / 100)))
+                        Escribe_Texto(Mg, Linea(2), "ARIAL", TamaDesc, Brushes.Black, New Point(5, Img.Height + Avanza - (70 * Img.Height / 100)))
                     End If
                     If Linea(3) <> "" Then
-                        Mg.DrawString(Linea(3), New Font("ARIAL", TamaDesc, FontStyle.Bold), Brushes.Black, New Point(5, Img.Height + Avanza + Avanza - (55 * Img.Height / 100)))
+                        Escribe_Texto(Mg, Linea(3), "ARIAL", TamaDesc, Brushes.Black, New Point(5, Img.Height + Avanza + Avanza - (55 * Img.Height / 100)))
                     End If
                 Case "2"
                     'Partimos de la base que si no he descargado la imagen teniendo presente el codigo y la descripcion grabualos aqui bajo la imagen
@@ -116,15 +116,15 @@ Partial Public Class FR_MANT
                     TamaDesc = 7 * Img.Width / Img.HorizontalResolution
                     If Precio = -1 Then
                         If Empresa("DEMO129") Then
-                            Mg.DrawString(Codigo + " >>>", New Font("COURIER NEW", TamaDesc, FontStyle.Bold), Brushes.Black, New Point(0, 0))
+                            Escribe_Texto(Mg, Codigo + " >>>", "COURIER NEW", TamaDesc, Brushes.Black, New Point(0, 0))
                         Else
-                            Mg.DrawString(Codigo + " >>>", New Font("COURIER NEW", TamaDesc, FontStyle.Bold), Brushes.White, New Point(0, 0))
+                            Escribe_Texto(Mg, Codigo + " >>>", "COURIER NEW", TamaDesc, Brushes.White, New Point(0, 0))
                         End If
                     Else
                         If Empresa("SOLNIEVE") Or Empresa("DEMO129") Then
-                            Mg.DrawString(Codigo + " " + mk_edit("1", Precio, False) + "€", New Font("COURIER NEW", TamaDesc, FontStyle.Bold), Brushes.Black, New Point(0, 0))
+                            Escribe_Texto(Mg, Codigo + " " + mk_edit("1", Precio, False) + "€", "COURIER NEW", TamaDesc, Brushes.Black, New Point(0, 0))
                         Else
-                            Mg.DrawString(Codigo + " " + mk_edit("1", Precio, False) + "€", New Font("COURIER NEW", TamaDesc, FontStyle.Bold), Brushes.White, New Point(0, 0))
+                            Escribe_Texto(Mg, Codigo + " " + mk_edit("1", Precio, False) + "€", "COURIER NEW", TamaDesc, Brushes.White, New Point(0, 0))
                         End If
 
                     End If
@@ -132,14 +132,13 @@ Partial Public Class FR_MANT
                     If Empresa("SOLNIEVE") Or Empresa("DEMO129") Then
                         ' The description's top is TamaDesc * dpi / 60 pixels: 14 at 96 dpi gives
                         ' 22.
-                        Mg.DrawString(Descripcion, New Font("ARIAL", TamaDesc, FontStyle.Bold), Brushes.Black, New Point(15, TamaDesc * Img.VerticalResolution / 60))
+                        Escribe_Texto(Mg, Descripcion, "ARIAL", TamaDesc, Brushes.Black, New Point(15, TamaDesc * Img.VerticalResolution / 60))
                     Else
-                        Mg.DrawString(Descripcion, New Font("ARIAL", TamaDesc, FontStyle.Bold), Brushes.White, New Point(15, TamaDesc * Img.VerticalResolution / 60))
+                        Escribe_Texto(Mg, Descripcion, "ARIAL", TamaDesc, Brushes.White, New Point(15, TamaDesc * Img.VerticalResolution / 60))
                     End If
             End Select
 
-            Mg.Dispose()
-            Mg = Nothing
+            End Using
         Catch EX As Exception
 
         End Try
@@ -150,6 +149,12 @@ Partial Public Class FR_MANT
     End Function
 
 
+
+    Private Sub Escribe_Texto(Mg As System.Drawing.Graphics, Cadena As String, Fuente As String, Tama As Single, Pincel As Brush, Punto As Point)
+        Using Letra As New Font(Fuente, Tama, FontStyle.Bold)
+            Mg.DrawString(Cadena, Letra, Pincel, Punto)
+        End Using
+    End Sub
 
     Private Sub Añade_Boton(ByRef Contador As Int16, ByRef NewBot As MiButton)
         Contador = Contador + 1
@@ -180,7 +185,9 @@ Partial Public Class FR_MANT
                         ' The stream is left open because an Image from FromStream needs its
                         ' stream for as long as the image lives.
                         Dim MemoryAuxiliar As New System.IO.MemoryStream(DatosBinarios)
+                        Dim Anterior As Image = MIma(1).Image
                         MIma(1).Image = Image.FromStream(MemoryAuxiliar)
+                        If Anterior IsNot Nothing Then Anterior.Dispose()
                     Else
                         MIma(1).Image = Nothing
                     End If
@@ -209,7 +216,9 @@ Partial Public Class FR_MANT
                         Dim DatosBinarios As Byte()
                         DatosBinarios = CType(GridDs(Gi("CRU")).Tables(0).rows(TextoText("ICRU"))("IMAART"), Byte())
                         Dim MemoryAuxiliar As New System.IO.MemoryStream(DatosBinarios)
+                        Dim Anterior As Image = MIma(2).Image
                         MIma(2).Image = Image.FromStream(MemoryAuxiliar)
+                        If Anterior IsNot Nothing Then Anterior.Dispose()
                     Else
                         MIma(2).Image = Nothing
                     End If
