@@ -541,17 +541,22 @@ FIN_DE_ESTA:
 
         Dim Timeout As Int32 = 0
 
-        ' The only way out of this loop is a CR or LF arriving after more than 10 printable
-        ' characters. Read timeouts and shorter lines keep it going. DoEvents keeps the form
+        ' The loop ends on a CR or LF arriving after more than 10 printable characters, or on a
+        ' read error other than a timeout. Read timeouts and shorter lines keep it going. DoEvents keeps the form
         ' responsive meanwhile, so other events of the form can run during the wait.
         Do
             Application.DoEvents()
             Try
                 Timeout += 1
                 Ch = com1.ReadChar
-            Catch ex As Exception
+            Catch ex As TimeoutException
                 InStr(ex.ToString, "Timeout")
                 Ch = 0
+            Catch ex As Exception
+                Msg = ex.Message
+                Is_Ok = False
+                Leyendo_Peso = False
+                Exit Sub
             End Try
 
             ' Characters below 32, CR and LF included, are dropped, so a short line joins the next
@@ -584,9 +589,8 @@ FIN_DE_ESTA:
         Abre_Fichero("", "ACROBAT", False, Ruta_A)
 
         oProcess.StartInfo.FileName = Ruta_A
-        ' inFile is appended as it is, without quotes, so a path with spaces reaches the reader as
-        ' several arguments.
-        oProcess.StartInfo.Arguments = "/p /h " & inFile
+        ' inFile is passed in quotes, so a path with spaces reaches the reader as one argument.
+        oProcess.StartInfo.Arguments = "/p /h """ & inFile & """"
         oProcess.StartInfo.UseShellExecute = True
         oProcess.StartInfo.WindowStyle = ProcessWindowStyle.Minimized
         oProcess.Start()
@@ -643,6 +647,8 @@ FIN_DE_ESTA:
             Firmar_lastx = e.X : Firmar_lasty = e.Y
 
         End If
+        p.Dispose()
+        objGraphics.Dispose()
     End Sub
 
     '---------------------------- SOLTAR PULSACION -----------------------------
@@ -658,9 +664,14 @@ FIN_DE_ESTA:
 
         ' The three lines sit 30 pixels apart, starting at (10, 10). Empty or Nothing lines are
         ' skipped, since VB compares Nothing equal to "".
-        If Firma_Linea1 <> "" Then objGraphics.DrawString(Firma_Linea1, New Font("Times New Roman", 20, FontStyle.Regular), New SolidBrush(Color.Black), New Point(10, 10))
-        If Firma_Linea2 <> "" Then objGraphics.DrawString(Firma_Linea2, New Font("Times New Roman", 20, FontStyle.Regular), New SolidBrush(Color.Black), New Point(10, 40))
-        If Firma_Linea3 <> "" Then objGraphics.DrawString(Firma_Linea3, New Font("Times New Roman", 20, FontStyle.Regular), New SolidBrush(Color.Black), New Point(10, 70))
+        Dim objFont As New Font("Times New Roman", 20, FontStyle.Regular)
+        Dim objBrush As New SolidBrush(Color.Black)
+        If Firma_Linea1 <> "" Then objGraphics.DrawString(Firma_Linea1, objFont, objBrush, New Point(10, 10))
+        If Firma_Linea2 <> "" Then objGraphics.DrawString(Firma_Linea2, objFont, objBrush, New Point(10, 40))
+        If Firma_Linea3 <> "" Then objGraphics.DrawString(Firma_Linea3, objFont, objBrush, New Point(10, 70))
+        objBrush.Dispose()
+        objFont.Dispose()
+        objGraphics.Dispose()
         FirmaPicture.Image = Firmar_bit
 
     End Sub
@@ -671,6 +682,7 @@ FIN_DE_ESTA:
         Dim objBitmap As New Bitmap(FirmaPicture.Size.Width, FirmaPicture.Size.Height)
         Dim objGraphics As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(objBitmap)
         objGraphics.Clear(Color.White)
+        objGraphics.Dispose()
 
         FirmaPicture.Image = objBitmap
         ' Firmar_bit and the box now share one bitmap, so drawing on Firmar_bit changes what the
