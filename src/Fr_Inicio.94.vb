@@ -157,7 +157,7 @@ Partial Public Class FR_INICIO
             ' the second. When nothing matches, the function returns ''.
             Sql("CREATE FUNCTION " & NomFun & " (@OPE INT, @CLI INT, @CLV VARCHAR(2), @TUO VARCHAR(1)) RETURNS VARCHAR(15) WITH ENCRYPTION AS" &
                 " BEGIN " &
-                " DECLARE @ART VARCHAR(15), @ART2 VARCHAR(15) " &
+                " DECLARE @ART VARCHAR(15), @ART2 VARCHAR(15), @ART3 VARCHAR(15) " &
                 "SELECT @ART = ISNULL(ARTARTOPE,''), @ART2 = ISNULL(ART2ARTOPE,'') FROM ARTOPE WHERE OPEARTOPE = @OPE AND CLIARTOPE = @CLI AND CLVARTOPE = @CLV " &
                 " IF @@ROWCOUNT > 0 BEGIN " &
                 "   IF @ART <> '' AND @TUO = 'T' " &
