@@ -92,7 +92,7 @@ Partial Public Class FR_MANT
                     Linea_Siguiente = True
                 End If
                 I = I + 3
-                Do While Mid(Tira, I, 1) <> "-"
+                Do While I <= Len(Tira) And Mid(Tira, I, 1) <> "-"
                     Ganc_Comun.Append(Mid(Tira, I, 1))
                     I = I + 1
                 Loop
@@ -213,7 +213,7 @@ Partial Public Class FR_MANT
             End If
 
             If I <= Len(Tira) Then
-                If Mid(Tira, I, 1) = "@" Then
+                If Mid(Tira, I, 1) = "@" Or Mid(Tira, I, 1) = "!" Then
                     I = I - 1
                 Else
                     Campos.Append(Mid(Tira, I, 1))
@@ -375,9 +375,9 @@ no_encontrado_campo:
                                 Else
                                     If Fila_Comu2.Item(Campo.ToString) Is System.DBNull.Value Then
                                         Select Case Fila_Comu2.Table.Columns.Item(Campo.ToString).DataType.ToString
-                                            Case "System.Double", "System.Int32", "System.Int16", "System.Single", "System.Decimal", "System.Byte"
+                                            Case "System.Double", "System.Int32", "System.Int16", "System.Single", "System.Decimal", "System.Byte", "System.Int64"
                                                 Fila_Comu2.Item(Campo.ToString) = 0
-                                            Case "System.String", "System.DateTime"
+                                            Case "System.String", "System.DateTime", "System.Boolean"
                                             Case Else
                                                 Fila_Comu2.Item(Campo.ToString) = ""
                                         End Select
@@ -408,9 +408,9 @@ no_encontrado_campo:
                         Else
                             If Fila_Comun.Item(Campo.ToString) Is System.DBNull.Value Then
                                 Select Case Fila_Comun.Table.Columns.Item(Campo.ToString).DataType.ToString
-                                    Case "System.Double", "System.Int32", "System.Int16", "System.Single", "System.Decimal", "System.Byte"
+                                    Case "System.Double", "System.Int32", "System.Int16", "System.Single", "System.Decimal", "System.Byte", "System.Int64"
                                         Fila_Comun.Item(Campo.ToString) = 0
-                                    Case "System.String", "System.DateTime"
+                                    Case "System.String", "System.DateTime", "System.Boolean"
                                     Case Else
                                         Fila_Comun.Item(Campo.ToString) = ""
                                 End Select

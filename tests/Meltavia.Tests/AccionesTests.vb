@@ -207,8 +207,8 @@ Public Class AccionesTests
 
     ''' <summary>
     ''' SQL on the company catalog: INSTRUCSQL adds the customer typed, SELECCIONA counts them,
-    ''' BUCLEDATOS runs its actions once per row with the row's data (!D-), CALCULAMAX gives the
-    ''' highest code.
+    ''' BUCLEDATOS runs its actions once per row with the row's data (!D-; an empty big integer
+    ''' reads as 0), CALCULAMAX gives the highest code.
     ''' </summary>
     <Fact>
     Public Sub El_Boton_De_Datos_Escribe_Lee_Y_Recorre_El_Catalogo()
@@ -221,6 +221,9 @@ Public Class AccionesTests
         Assert.Equal("3", Panta.TextoText("DATO"))
         Assert.Equal("CLIENTE UNO;CLIENTE DOS;TRES;", Panta.TextoText("RESULTADO"))
         Assert.Equal(3.0, Valor(Panta.TextoText("TOTAL")))
+
+        Panta.Procesa_Acciones("(FUN-BUCLEDATOS=SELECT CAST(NULL AS BIGINT) AS SALDO FROM CLI WHERE CODCLI = 1|(FUN-ASIGNACION=DATO|!D-SALDO))")
+        Assert.Equal("0", Panta.TextoText("DATO"))
     End Sub
 
     ''' <summary>
