@@ -34,12 +34,12 @@ Partial Public Class FR_MANT
 				Cond = Replace(Cond, "AGECLI = 70", "(AGECLI = 70 OR ISNULL(AG2CLI,0) = 70) ")
 				Cond = Replace(Cond, "AGECAR = 70", "(AGECAR = 70 OR CLICAR IN (SELECT CODCLI FROM CLI XHERE AG2CLI = 70) ) ")
 				Cond = Replace(Cond, "AGECOB = 70", "(AGECOB = 70 OR CLICOB IN (SELECT CODCLI FROM CLI XHERE AG2CLI = 70) ) ")
-				Cond = Replace(Cond, "AGECPC = 70", "(AGECPC = 70 OR AGECPC IN (SELECT CODCLI FROM CLI XHERE AG2CLI = 70) ) ")
+				Cond = Replace(Cond, "AGECPC = 70", "(AGECPC = 70 OR CLICPC IN (SELECT CODCLI FROM CLI XHERE AG2CLI = 70) ) ")
 			End If
 			Cond = Replace(Cond, "AGECLI = " & Par("TIE"), "(AGECLI = " & Par("TIE") & " OR ISNULL(AG2CLI,0) = " & Par("TIE") & ") ")
 			Cond = Replace(Cond, "AGECAR = " & Par("TIE"), "(AGECAR = " & Par("TIE") & " OR CLICAR IN (SELECT CODCLI FROM CLI XHERE AG2CLI = " & Par("TIE") & ") ) ")
 			Cond = Replace(Cond, "AGECOB = " & Par("TIE"), "(AGECOB = " & Par("TIE") & " OR CLICOB IN (SELECT CODCLI FROM CLI XHERE AG2CLI = " & Par("TIE") & ") ) ")
-			Cond = Replace(Cond, "AGECPC = " & Par("TIE"), "(AGECPC = " & Par("TIE") & " OR AGECPC IN (SELECT CODCLI FROM CLI XHERE AG2CLI = " & Par("TIE") & ") ) ")
+			Cond = Replace(Cond, "AGECPC = " & Par("TIE"), "(AGECPC = " & Par("TIE") & " OR CLICPC IN (SELECT CODCLI FROM CLI XHERE AG2CLI = " & Par("TIE") & ") ) ")
 			If Codigo = "CEN-TIE-CPC" Or Codigo = "CEN-TIE-DPC" Then
 				' Agent codes 1 to 1000 are created when missing, before the order data is
 				' received.
@@ -318,6 +318,8 @@ Partial Public Class FR_MANT
 				If Par("PORTA") <> "S" And Not Ejecutando_Tarea Then
 					MsgBox("PROCESA_TRASPASO" & vbCrLf & "Servidor o datos origen incorrectos" & vbCrLf & vbCrLf & MQue & vbCrLf & vbCrLf & MTexto)
 				End If
+				Usa_Conexion = CnWms
+				No_Carga_Ram = No_Carga_Ram_Anterior
 				Procesa_Traspaso = "NO"
 				Exit Function
 			End If
@@ -343,8 +345,9 @@ Partial Public Class FR_MANT
 					fColum = New DataColumn()
 					fColum.DataType = System.Type.GetType("System.String")
 					fColum.ColumnName = Mid(MPalabras(iPos), 1, 6)
-					Funciones.Columns.Add(fColum)
+					fTrasl.Columns.Add(fColum)
 				Next
+				RsOrigen = New DataSet()
 				RsOrigen.Tables.Add(fTrasl)
 			End If
 
@@ -450,6 +453,19 @@ Partial Public Class FR_MANT
 
 				If RsOrigen.Tables.Count = 0 Then
 					MsgBox("Definición incorrecta de datos")
+					SqlServer = Sql_ServerAnterior
+					Conecta(Genera_Cnn)
+					Usa_Conexion = CnWms
+					Conexion_Siempre_Config = Con_Config
+					Siempre_Abierta = SiempreAbierta
+					If SqlServer Then
+						Conexion_Cierra()
+					End If
+					If Conexion_Siempre_Config Then
+						Conecta(Genera_Cnn("CONFIG.MDB"))
+					End If
+					If Siempre_Abierta Then Conexion_Abre()
+					No_Carga_Ram = No_Carga_Ram_Anterior
 					Procesa_Traspaso = "NO"
 					Exit Function
 				End If
@@ -603,6 +619,8 @@ Partial Public Class FR_MANT
 
 				If RsDestino.Tables.Count = 0 Then
 					MsgBox("Servidor o datos destino incorrectos")
+					Usa_Conexion = CnWms
+					No_Carga_Ram = No_Carga_Ram_Anterior
 					Procesa_Traspaso = "NO"
 					Exit Function
 				End If
@@ -705,6 +723,7 @@ Partial Public Class FR_MANT
 								Conexion_Siempre_Config = Con_Config
 								Conecta(Genera_Cnn)
 								Conexion_Abre()
+								No_Carga_Ram = No_Carga_Ram_Anterior
 								Procesa_Traspaso = "NO"
 								Exit Function
 							End If
@@ -718,6 +737,7 @@ Partial Public Class FR_MANT
 								Conexion_Siempre_Config = Con_Config
 								Conecta(Genera_Cnn)
 								Conexion_Abre()
+								No_Carga_Ram = No_Carga_Ram_Anterior
 								Procesa_Traspaso = "NO"
 								Exit Function
 							End If
@@ -817,9 +837,15 @@ Partial Public Class FR_MANT
 			If InStr(MEn2, "FTP|") > 0 Then
 				' conecta con el fichero y lo envia al ftp 
 				MPalabras = Get_Campos(MEn2)
-				MsCampos = Quita_Especiales(Quita_Parentesis(Traduce_Campos(Cadena(RsDescripcion.Tables(0).Rows(0).Item("SA3CFGTRA")))))
+				If Reana Then
+					MsCampos = Quita_Especiales(Quita_Parentesis(Traduce_Campos(Cadena(RsDescripcion.Tables(0).Rows(0).Item("SA3CFGTRA")))))
+				Else
+					MsCampos = Quita_Especiales(Quita_Parentesis(Traduce_Campos(Cadena(MCamposDest))))
+				End If
 				Envia_1_Fichero(MTablaOri, MsCampos, Cond, MTablaDestFin, IdPantalla)
 				Envia_1_Fichero_ftp(MTablaDestFin, "ftp.transfer.example", "usuario@transfer.example", "<FTP_PASSWORD>", "/html/ficheros/zclientes", FuncionOk, "")
+				' FuncionOk takes Envia_1_Fichero_ftp's error flag: True when the upload failed.
+				If FuncionOk Then Procesa_Traspaso = "NO"
 			End If
 
 		End If
@@ -845,8 +871,8 @@ Partial Public Class FR_MANT
 
 		Rnormal()
 
-		' "SI" is returned only here, and every early exit returns "NO".
-		Procesa_Traspaso = "SI"
+		' "SI" is returned only here unless a failed FTP upload set "NO", and every early exit returns "NO".
+		If Procesa_Traspaso <> "NO" Then Procesa_Traspaso = "SI"
 
 	End Function
 
