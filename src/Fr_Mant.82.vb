@@ -151,10 +151,11 @@ Partial Public Class FR_MANT
                     Dr_Nuevo("REQCFC") = "N"
                     Datos.Graba("CFC", Dr_Nuevo, "A")
                 End If
-                ' The moved line keeps its number. A non-numeric Lin throws in Linea_Sql here,
+                Dim Lin_Nueva As Integer = Valor(Datos.Sel_Parametros("SELECT 10+ISNULL(MAX(LINDFC),0) FROM DFC WHERE DOCDFC = @P0 AND TIPDFC = '1' AND CDCDFC = @P1", Dr("DOCCFC"), Dr_Nuevo("NUMCFC")).Tables(0).Rows(0)(0))
+                ' The moved line is numbered after the target's last line. A non-numeric Lin throws in Linea_Sql here,
                 ' after any new header has been saved.
-                Sql = "UPDATE DFC SET TIPDFC = '1', CDCDFC = " & Dr_Nuevo("NUMCFC") & " WHERE DOCDFC = '" & Texto_Sql(Dr("DOCCFC")) & "' AND TIPDFC = '" & Texto_Sql(Dr("TIPCFC")) & "' AND CDCDFC = " & Dr("NUMCFC") & " AND LINDFC = " & Linea_Sql(Lin)
-                Datos.Sql(Sql)
+                Sql = "UPDATE DFC SET TIPDFC = '1', CDCDFC = " & Dr_Nuevo("NUMCFC") & ", LINDFC = @P0 WHERE DOCDFC = '" & Texto_Sql(Dr("DOCCFC")) & "' AND TIPDFC = '" & Texto_Sql(Dr("TIPCFC")) & "' AND CDCDFC = " & Dr("NUMCFC") & " AND LINDFC = " & Linea_Sql(Lin)
+                Datos.Sql_Parametros(Sql, Lin_Nueva)
                 Actualiza_Totales_Doc("E", Dr("DOCCFC"), Dr("TIPCFC"), Dr("NUMCFC"), -1, No_Hagas_Activated)
                 Actualiza_Totales_Doc("E", Dr_Nuevo("DOCCFC"), Dr_Nuevo("TIPCFC"), Dr_Nuevo("NUMCFC"), -1, No_Hagas_Activated)
             Next
