@@ -136,6 +136,8 @@ Partial Public Class FR_INICIO
             Sql(Arregla_Sql(Registro), "", False, True)
             Registro = "ALTER TABLE FAM ADD ISNFAM CHAR(1)"
             Sql(Arregla_Sql(Registro), "", False, True)
+            Registro = "ALTER TABLE FAM ADD DTECFAM MEMO"
+            Sql(Arregla_Sql(Registro), "", False, True)
             If SqlServer Then
                 Registro = "ALTER TABLE FAM ADD IMAFAM IMAGE"
                 Sql(Arregla_Sql(Registro), "", False, True)
