@@ -68,7 +68,7 @@ Partial Public Class FR_INICIO
         Sql(Arregla_Sql("ALTER TABLE MODE DROP COLUMN LABCODE"), "", False, True)
         Sql(Arregla_Sql("ALTER TABLE MODE ADD LABCODMODE VARCHAR(5)"), "", False, True)
 
-        If Sel("SELECT COUNT(*) FROM MODE", "", "", False, False, "", "", False).Tables(0).Rows.Count > 1 Then Version8.Views()
+        If CInt(Sel("SELECT COUNT(*) FROM MODE", "", "", False, False, "", "", False).Tables(0).Rows(0).Item(0)) > 0 Then Version8.Views()
         MiVersion = NvaVer
         Sql("UPDATE VERSION SET VER = '" & NvaVer & "'", "", False, True)
         Abriendo.Text = "Nueva versión " & NvaVer & " actualizada"
