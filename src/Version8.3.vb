@@ -209,7 +209,7 @@ Partial Module Version8
             End If
             HaztTabla = True
             If Haz_Susti_Tablas Then
-                If Se_Sustituye_Tabla("ALM") Then
+                If Se_Sustituye_Tabla("ART") Then
                     HaztTabla = False
                 End If
             End If
