@@ -267,12 +267,9 @@ Partial Module Version8
             Datos.Sql(Sql, "", False, True)
             ' Only CIFCLI is compared, so a statement that changes just RZSCLI passes. The outer
             ' test finds an updated customer whose CIF changed and who has an invoice that is 'OK'
-            ' or has a fingerprint. The inner test then blocks only if some customer in the
-            ' statement has a CFC invoice with VFESTCFC = 'OK'. A fingerprint alone therefore does
-            ' not stop a CIF change. The inner test does not check the CIF again. In an update of
-            ' several customers, once one CIF change meets the outer test, an 'OK' invoice
-            ' belonging to any customer in the same statement is enough to reject the whole
-            ' update.
+            ' or has a fingerprint. The inner test rejects the update only when a customer whose
+            ' CIF changed has an invoice that is 'OK' (sent and accepted), as the message says; a
+            ' fingerprint alone does not stop a CIF change.
             Sql = "CREATE TRIGGER " & NTrigger & " ON CLI WITH ENCRYPTION " &
                 "FOR UPDATE AS " &
                 "    SET NOCOUNT ON " &
@@ -285,7 +282,7 @@ Partial Module Version8
                 "		ISNULL(INSERTED.CIFCLI,'') <> ISNULL(DELETED.CIFCLI,'')     ) ) " &
                 "   BEGIN " &
                 "       IF EXISTS (SELECT TOP 1 INSERTED.CODCLI FROM INSERTED INNER JOIN DELETED ON INSERTED.CODCLI = DELETED.CODCLI INNER JOIN CFC ON INSERTED.CODCLI = CFC.CLICFC  " &
-                "          WHERE ISNULL(CFC.VFESTCFC,'') = 'OK' ) " &
+                "          WHERE ISNULL(CFC.VFESTCFC,'') = 'OK' AND ISNULL(INSERTED.CIFCLI,'') <> ISNULL(DELETED.CIFCLI,'') ) " &
                 "        BEGIN " &
                 "		      SET @MENJALMERA = 'Jalmera: ### Aviso VERIFACTU. NO PUEDE MODIFICAR CLI (CIFCLI) CON FACTURAS YA ENVIADAS OK. Operación invalidada. [" & NTrigger & "] ###'+CHAR(13)  " &
                 "		      RAISERROR (@MENJALMERA, 16, 1)  " &
