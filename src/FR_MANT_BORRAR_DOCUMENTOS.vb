@@ -176,6 +176,7 @@ Partial Public Class FR_MANT
             If Num_ini <> Num_fin Then
                 If vbYes = MsgBox("¿Desea buscar SÓLO PEDIDOS SIN FALTAS?", MsgBoxStyle.YesNo) Then
                     Cond_Adicional = Cond_Adicional & " AND NUMCDC NOT IN (SELECT NUMCPC FROM VI_CPC_DPC WHERE ESTCPC <> 'X' AND A_PESOKDPC = 'F' ) "
+                    Query = Query & " AND NUMCDC NOT IN (SELECT NUMCPC FROM VI_CPC_DPC WHERE ESTCPC <> 'X' AND A_PESOKDPC = 'F' ) "
                 End If
             End If
         End If
@@ -421,6 +422,7 @@ Partial Public Class FR_MANT
         End If
 
         'articulos y familias
+        If (ArtIni <> "" Or ArtFin <> "" Or FamIni <> "" Or FamFin <> "") And InStr(Query, "ORDER BY") = 0 Then Query = Query & " ORDER BY NUM" & Cdc_ini
         If ArtIni <> "" Or ArtFin <> "" Then
             Query = Replace(Query, "ORDER BY", " AND NUM" & Cdc_ini & " IN (SELECT DISTINCT " & Fic_det & Seleccion_Ini & " FROM " & Seleccion_Ini & " WHERE " & Quita_and(Construct(ArtIni & ":" & ArtFin, "COD" & Seleccion_Ini, "A", False)) & ") ORDER BY ")
         End If
@@ -495,8 +497,7 @@ Partial Public Class FR_MANT
         dc_adp.ColumnName = "DATOS"
         dc_adp.DefaultValue = ""
         DsIni.Tables(0).Columns.Add(dc_adp)
-Repite:
-        For Each Dr In DsIni.Tables(0).Rows
+        For Each Dr In DsIni.Tables(0).Select()
             If Fic = "E" Then
                 If Cdc_ini = "CPC" Then
                     If Glo_FrutasVerduras Then
@@ -511,7 +512,7 @@ Repite:
                                 If DsNue.Tables(0).Rows.Count > 0 Then
                                     For Each DC In DsNue.Tables(0).Rows
                                         Mensaje = True
-                                        If DsNue.Tables(0).Rows(0).Item("PREDPC") <> 0 And DsNue.Tables(0).Rows(0).Item("DT1DPC") <> 100 Then
+                                        If DC.Item("PREDPC") <> 0 And DC.Item("DT1DPC") <> 100 Then
                                             Query = "SELECT TOP 1 LLLDPCPREP FROM DPCPREP WHERE DOCDPCPREP = '" & dr("DOCCPC") & "' AND TIPDPCPREP = '" & dr("TIPCPC") & "' AND NUMDPCPREP = " & dr("NUMCPC") & " AND LLLDPCPREP = " & DC("LINDPC")
                                             Ds = Sel(Query)
                                             If Ds.Tables(0).Rows.Count > 0 Then
@@ -529,7 +530,7 @@ Repite:
                                         Peso += vbCrLf & "***** NO SE PERMITE EL ENLACE *****"
                                         MsgBox(Peso)
                                         DsIni.Tables(0).Rows.Remove(dr)
-                                        GoTo Repite
+                                        Continue For
                                     End If
                                 End If
                             End If
@@ -551,7 +552,7 @@ Repite:
                                     Peso += vbCrLf & "***** NO SE PERMITE EL ENLACE *****"
                                     MsgBox(Peso)
                                     DsIni.Tables(0).Rows.Remove(dr)
-                                    GoTo Repite
+                                    Continue For
                                 End If
                             End If
 
@@ -566,7 +567,7 @@ Repite:
                             If DsNue.Tables(0).Rows.Count > 0 Then
                                 For Each DC In DsNue.Tables(0).Rows
                                     Mensaje = True
-                                    If DsNue.Tables(0).Rows(0).Item("PREDPC") <> 0 And DsNue.Tables(0).Rows(0).Item("DT1DPC") <> 100 Then
+                                    If DC.Item("PREDPC") <> 0 And DC.Item("DT1DPC") <> 100 Then
                                         Query = "SELECT TOP 1 LLLDPCPREP FROM DPCPREP WHERE DOCDPCPREP = '" & dr("DOCCPC") & "' AND TIPDPCPREP = '" & dr("TIPCPC") & "' AND NUMDPCPREP = " & dr("NUMCPC") & " AND LLLDPCPREP = " & DC("LINDPC")
                                         Ds = Sel(Query)
                                         If Ds.Tables(0).Rows.Count > 0 Then
@@ -596,7 +597,7 @@ Repite:
                                     "Debe borrar el albarán para poder servir el pedido" & vbCrLf &
                                     "Compruebe pesos del pedido después de borrar el albarán de ubicación " & dr("UBICPC"))
                             DsIni.Tables(0).Rows.Remove(dr)
-                            GoTo Repite
+                            Continue For
                         End If
                     End If
                 End If
