@@ -210,7 +210,7 @@ Public Class PantallasTests
     ''' <summary>
     ''' Goes on past the check on a screen already open; Envio is the request to send a row back
     ''' that the screen was opened with, which the check discarded and the first paint would have
-    ''' kept (FR_MANT.4.vb, Loc_Envio).
+    ''' kept (FR_MANT.Dibujo.vb, Loc_Envio).
     ''' </summary>
     Private Function Tras_La_Licencia(ByVal Panta As FR_MANT, ByVal Envio As String) As FR_MANT
         If Envio <> "" Then

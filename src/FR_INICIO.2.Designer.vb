@@ -1,4 +1,0 @@
-Partial Class FR_INICIO
-    Inherits System.Windows.Forms.Form
-
-End Class
