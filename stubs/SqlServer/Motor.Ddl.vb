@@ -703,7 +703,6 @@ Partial Public Class Motor
         Dim ctx As New Contexto With {.Cat = c, .Resultados = New List(Of ResultadoSql), .Sesion = E.Sesion}
         For Each ev In {"INSERT", "UPDATE", "DELETE"}
             Dim casos As New List(Of String)
-            Dim fila = If(ev = "DELETE", "OLD", "NEW")
             Dim previas As New List(Of String)
             If ev <> "DELETE" Then
                 ' NOT NULL and lengths: the row's values go to tsql_comprueba, which knows the columns (kept short:

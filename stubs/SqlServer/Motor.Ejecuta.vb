@@ -341,7 +341,6 @@ Partial Public Class Motor
             If Long.TryParse(CType(x, IntegerLiteral).Value, l) Then Return If(l <= Integer.MaxValue, CInt(l), CObj(l))
         End If
         If TypeOf x Is NullLiteral Then tipo = Nothing : Return DBNull.Value
-        Dim t As TipoT = Nothing
         Dim tr = Traduce(E, ctx, x, Function(tt)
                                         Dim ex = tt.Suelta(x)
                                         Dim r = tt.Resultado("SELECT " & ex.Sql)
@@ -753,7 +752,6 @@ Partial Public Class Motor
         Dim def = DefinicionProcedimiento(o)
         If E.Profundidad >= 32 Then Throw New ErrorTsql(217, "Se superó el nivel máximo de anidamiento de procedimientos almacenados, funciones, desencadenadores o vistas (límite 32).", True)
         Dim c2 As New Contexto With {.Cat = o.Catalogo, .Resultados = ctx.Resultados, .EnProcedimiento = True, .Sesion = ctx.Sesion}
-        Dim usados As New List(Of Integer)
         Dim enlace(def.Parameters.Count - 1) As Argumento
         Dim pos = 0
         For Each a In args
