@@ -228,7 +228,7 @@ Partial Public Class Motor
             Dim dbid = 1
             Using cmd = cn.CreateCommand()
                 cmd.CommandText = "SELECT ifnull(max(dbid), 4) + 1 FROM sysdatabases"
-                dbid = CInt(CLng(cmd.ExecuteScalar()))
+                dbid = CInt(cmd.ExecuteScalar())
             End Using
             If esMaster Then dbid = 1
             Ejecuta1(cn, "INSERT INTO sysdatabases (name, dbid, mode, status, status2, crdate, category, cmptlevel, filename, version) VALUES (@n, @i, 0, 65544, 1090520064, @f, 0, 140, @a, 869)",

@@ -875,10 +875,10 @@ Partial Public Class Motor
     Private Sub Restaura(E As EstadoSesion, ctx As Contexto, st As RestoreStatement)
         If st.Kind <> RestoreStatementKind.Database AndAlso st.Kind <> RestoreStatementKind.None Then Return
         If E.TranCount > 0 Then Throw New ErrorTsql(3021, "No se puede realizar una operación de copia de seguridad o restauración dentro de una transacción.", True)
-        Dim nombre = ATexto(Evalua(E, ctx, If(CType(st.DatabaseName.ValueExpression, ScalarExpression), New StringLiteral With {.Value = st.DatabaseName.Value}), Nothing))
+        Dim nombre = ATexto(Evalua(E, ctx, If(st.DatabaseName.ValueExpression, New StringLiteral With {.Value = st.DatabaseName.Value}), Nothing))
         If st.DatabaseName.Identifier IsNot Nothing Then nombre = st.DatabaseName.Identifier.Value
         If st.Devices.Count = 0 Then Throw New ErrorTsql(3201, "No se puede abrir el dispositivo de copia de seguridad.", True)
-        Dim ruta = ATexto(Evalua(E, ctx, CType(st.Devices(0).PhysicalDevice, ScalarExpression), Nothing))
+        Dim ruta = ATexto(Evalua(E, ctx, st.Devices(0).PhysicalDevice, Nothing))
         Dim archivo = RutaLocal(ruta)
         If archivo Is Nothing Then
             Throw New ErrorTsql(3201, "No se puede abrir el dispositivo de copia de seguridad '" & ruta & "'. Error del sistema operativo 2(El sistema no puede encontrar el archivo especificado.).", True)
@@ -889,7 +889,7 @@ Partial Public Class Motor
         End If
         Dim datos As String = Nothing
         For Each o In st.Options.OfType(Of MoveRestoreOption)()
-            Dim destino = ATexto(Evalua(E, ctx, CType(o.OSFileName, ScalarExpression), Nothing))
+            Dim destino = ATexto(Evalua(E, ctx, o.OSFileName, Nothing))
             If datos Is Nothing AndAlso destino.EndsWith(".mdf", StringComparison.OrdinalIgnoreCase) Then datos = destino
         Next
         If Catalogos.ContainsKey(nombre) Then QuitaCatalogo(E, nombre)

@@ -246,7 +246,7 @@ Partial Public Class Motor
             t.Precision = If(p.Precision = 0, 38, p.Precision) : t.Escala = p.Escala
             If p.Precision = 0 AndAlso TypeOf p.Valor Is Decimal Then
                 Dim d = CDec(p.Valor)
-                t.Escala = CInt((Decimal.GetBits(d)(3) >> 16) And &HFF)
+                t.Escala = (Decimal.GetBits(d)(3) >> 16) And &HFF
             End If
         End If
         If t.EsTexto AndAlso p.Valor IsNot Nothing AndAlso Not (TypeOf p.Valor Is String) AndAlso p.Valor IsNot DBNull.Value Then
