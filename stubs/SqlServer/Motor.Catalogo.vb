@@ -369,7 +369,6 @@ Partial Public Class Motor
     Friend Sub GuardaObjeto(E As EstadoSesion, o As Objeto)
         Dim s = Q(o.Catalogo.Nombre) & "."
         Dim st = If(o.Habilitado, 0, 1024)
-        Dim xt = o.Tipo
         ' INFO keeps the column a column-level CHECK or DEFAULT belongs to (SQL Server keeps it in sysconstraints).
         Dim colid = 0
         If (o.Tipo = "C" OrElse o.Tipo = "D") AndAlso o.Padre IsNot Nothing AndAlso o.ColsRestr IsNot Nothing AndAlso o.ColsRestr.Count = 1 Then
@@ -377,7 +376,7 @@ Partial Public Class Motor
             If col IsNot Nothing Then colid = col.Colid
         End If
         Sqlite(E, "INSERT OR REPLACE INTO " & s & "sysobjects (name, id, xtype, uid, info, status, parent_obj, crdate, type, userstat, sysstat, refdate, deltrig, instrig, updtrig, category) VALUES (@n, @i, @x, 1, @c, @s, @p, @f, @x, 0, 0, @f, 0, 0, 0, 0)",
-               "@n", o.Nombre, "@i", o.Id, "@x", xt, "@c", colid, "@s", st, "@p", If(o.Padre Is Nothing, 0, o.Padre.Id), "@f", FechaTexto(o.Fecha))
+               "@n", o.Nombre, "@i", o.Id, "@x", o.Tipo, "@c", colid, "@s", st, "@p", If(o.Padre Is Nothing, 0, o.Padre.Id), "@f", FechaTexto(o.Fecha))
         Sqlite(E, "DELETE FROM " & s & "syscomments WHERE id = @i", "@i", o.Id)
         If o.Definicion IsNot Nothing Then
             Dim texto As Object = If(o.Cifrado, DBNull.Value, CObj(If(o.Definicion.Length > 4000, o.Definicion.Substring(0, 4000), o.Definicion)))

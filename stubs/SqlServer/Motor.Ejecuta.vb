@@ -27,8 +27,7 @@ Partial Public Class Motor
             End If
             Dim cerca = ""
             If pe.Offset >= 0 AndAlso pe.Offset < texto.Length Then
-                Dim m = Text.RegularExpressions.Regex.Match(texto.Substring(pe.Offset), "^(\w+|\S)")
-                cerca = m.Value
+                cerca = Text.RegularExpressions.Regex.Match(texto.Substring(pe.Offset), "^(\w+|\S)").Value
             End If
             If cerca = "" Then cerca = Text.RegularExpressions.Regex.Match(texto.TrimEnd(), "(\w+|\S)$").Value
             Throw New ErrorTsql(102, "Sintaxis incorrecta cerca de '" & cerca & "'.", True) With {.Severidad = 15, .Linea = pe.Line}
@@ -162,8 +161,7 @@ Partial Public Class Motor
                 Dim ps = CType(st, PredicateSetStatement)
                 If (ps.Options And SetOptions.NoCount) <> 0 Then E.NoCount = ps.IsOn
             Case TypeOf st Is SetRowCountStatement
-                Dim v = Evalua(E, ctx, CType(st, SetRowCountStatement).NumberRows, Nothing)
-                E.LimiteFilas = CInt(AEntero(v))
+                E.LimiteFilas = CInt(AEntero(Evalua(E, ctx, CType(st, SetRowCountStatement).NumberRows, Nothing)))
             Case TypeOf st Is DbccStatement
                 ' DBCC SHRINKFILE: the SQLite files need nothing of it.
             Case TypeOf st Is ExecuteStatement : Exec(E, ctx, CType(st, ExecuteStatement))

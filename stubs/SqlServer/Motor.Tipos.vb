@@ -369,8 +369,7 @@ Partial Public Class Motor
             Case "bigint" : Return AEntero(v, t)
             Case "bit" : Return AEntero(v, t) <> 0
             Case "decimal", "numeric", "money", "smallmoney"
-                Dim dd = ADecimal(v, t)
-                Return Math.Round(dd, Math.Min(Math.Max(t.Escala, 0), 28), MidpointRounding.AwayFromZero)
+                Return Math.Round(ADecimal(v, t), Math.Min(Math.Max(t.Escala, 0), 28), MidpointRounding.AwayFromZero)
             Case "float", "real" : Return ADoble(v, t)
             Case "datetime", "smalldatetime", "date", "datetime2", "time"
                 Dim d = AFecha(v)

@@ -360,16 +360,15 @@ Partial Public Class Motor
                     Next
                     sb.Append(" ORDER BY ").Append(String.Join(", ", partes))
                 End If
-                Dim lim = limite
                 If qs.TopRowFilter IsNot Nothing Then
                     If qs.TopRowFilter.Percent Then Throw New ErrorTsql(102, "TOP PERCENT no está disponible.", True)
                     Dim x = Ex(qs.TopRowFilter.Expression)
                     sb.Append(" LIMIT ").Append(x.Sql)
-                ElseIf lim > 0 Then
-                    sb.Append(" LIMIT ").Append(lim)
+                ElseIf limite > 0 Then
+                    sb.Append(" LIMIT ").Append(limite)
                 End If
                 Return New Consulta With {.Sql = sb.ToString(), .Columnas = cols, .Asignaciones = If(hayAsign, asign, Nothing),
-                    .Simple = orden Is Nothing AndAlso qs.TopRowFilter Is Nothing AndAlso lim = 0}
+                    .Simple = orden Is Nothing AndAlso qs.TopRowFilter Is Nothing AndAlso limite = 0}
             Finally
                 Ambitos.RemoveAt(Ambitos.Count - 1)
             End Try

@@ -39,8 +39,7 @@ Partial Public Class Motor
                 If parametros IsNot Nothing Then
                     For Each p In parametros
                         Dim t = TipoDeParametro(p)
-                        Dim nom = NombreParametro(p)
-                        ctx.Vars(nom) = New Variable With {.Tipo = t, .Valor = Convierte(p.Valor, t)}
+                        ctx.Vars(NombreParametro(p)) = New Variable With {.Tipo = t, .Valor = Convierte(p.Valor, t)}
                     Next
                 End If
                 EjecutaTexto(E, lote, ctx)
@@ -245,8 +244,7 @@ Partial Public Class Motor
         If t.EsDecimal AndAlso t.Nombre <> "money" Then
             t.Precision = If(p.Precision = 0, 38, p.Precision) : t.Escala = p.Escala
             If p.Precision = 0 AndAlso TypeOf p.Valor Is Decimal Then
-                Dim d = CDec(p.Valor)
-                t.Escala = (Decimal.GetBits(d)(3) >> 16) And &HFF
+                t.Escala = (Decimal.GetBits(CDec(p.Valor))(3) >> 16) And &HFF
             End If
         End If
         If t.EsTexto AndAlso p.Valor IsNot Nothing AndAlso Not (TypeOf p.Valor Is String) AndAlso p.Valor IsNot DBNull.Value Then
