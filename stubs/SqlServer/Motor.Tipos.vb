@@ -364,7 +364,7 @@ Partial Public Class Motor
                 Return CShort(l)
             Case "tinyint"
                 Dim l = AEntero(v, t)
-                If l < 0 OrElse l > 255 Then Throw Desborda(t)
+                If l < Byte.MinValue OrElse l > Byte.MaxValue Then Throw Desborda(t)
                 Return CByte(l)
             Case "bigint" : Return AEntero(v, t)
             Case "bit" : Return AEntero(v, t) <> 0

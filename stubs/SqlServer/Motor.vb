@@ -444,7 +444,7 @@ Partial Public Class Motor
             Dim cat = If(tabla IsNot Nothing, tabla.Catalogo.Nombre, "")
             Return New ErrorTsql(515, "No se puede insertar el valor NULL en la columna '" & cn & "', tabla '" & cat & ".dbo." & tn & "'. La columna no admite valores NULL. Error de " & If(operacion = "", "INSERT", operacion) & ".")
         End If
-        If ex.SqliteErrorCode = 5 OrElse ex.SqliteErrorCode = 6 Then
+        If ex.SqliteErrorCode = SQLitePCL.raw.SQLITE_BUSY OrElse ex.SqliteErrorCode = SQLitePCL.raw.SQLITE_LOCKED Then
             Return New ErrorTsql(1222, "Se superó el tiempo de espera de la solicitud de bloqueo.")
         End If
         If m.Contains("no such table") Then
