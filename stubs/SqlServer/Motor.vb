@@ -253,7 +253,7 @@ Partial Public Class Motor
         Return t
     End Function
 
-    ''' <summary>A value as the client gets it back (dates and numbers in their .NET form).</summary>
+    ''' <summary>A value as the client gets it back: the engine's values are already in their .NET form; Nothing becomes DBNull.Value.</summary>
     Private Shared Function ValorCliente(v As Object) As Object
         If v Is Nothing Then Return DBNull.Value
         Return v
