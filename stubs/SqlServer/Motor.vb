@@ -239,7 +239,7 @@ Partial Public Class Motor
         If t Is Nothing Then t = New TipoT("nvarchar", 4000)
         If t.EsTexto OrElse t.EsBinario Then t.Longitud = If(p.Longitud <> 0, p.Longitud, If(t.EsTexto, 4000, -1))
         If t.Nombre = "nvarchar" OrElse t.Nombre = "nchar" Then
-            If t.Longitud > 0 AndAlso t.Longitud > 4000 Then t.Longitud = -1
+            If t.Longitud > 4000 Then t.Longitud = -1
         End If
         If t.EsDecimal AndAlso t.Nombre <> "money" Then
             t.Precision = If(p.Precision = 0, 38, p.Precision) : t.Escala = p.Escala
