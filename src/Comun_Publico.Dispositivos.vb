@@ -165,7 +165,7 @@ Partial Module Comun_Publico
 
     ' Brings the touch till's screen to the front (a PC scale shows it after a message).
     Public Sub Activa_Pantalla_Tpv_Tac()
-        For I As Integer = 1 To UBound(CType(Forms, Array))
+        For I As Integer = 1 To UBound(Forms)
             Dim F As Formulario = Forms(I)
             If F.Panta IsNot Nothing AndAlso F.Estado <> "X" AndAlso UCase(Mid(Cadena(F.Nombre), 1, 7)) = "TPV-TAC" Then
                 Try
