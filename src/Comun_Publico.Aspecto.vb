@@ -65,8 +65,7 @@ Partial Module Comun_Publico
     End Function
 
     Public Function Base64_Imagen(ByVal Base64 As String) As Image
-        Dim Flujo As New IO.MemoryStream(Convert.FromBase64String(Base64))
-        Return Image.FromStream(Flujo)
+        Return Image.FromStream(New IO.MemoryStream(Convert.FromBase64String(Base64)))
     End Function
 
     ''' <summary>Texto in the company's language (Par IDIOMA): the IDITRA row whose ORIIDITRA is Texto.</summary>

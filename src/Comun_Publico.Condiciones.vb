@@ -13,7 +13,6 @@ Partial Module Comun_Publico
     ''' says that Campo is a report field such as {CLI.CODCLI}; the condition reads the same.
     ''' </summary>
     Public Function Construct(ByVal Texto As String, ByVal Campo As String, Optional ByVal Tipo As String = "A", Optional ByVal Crystal As Boolean = False) As String
-        Dim Partes() As String
         Dim Cond As String = ""
         Dim Pos As Integer
         Dim Desde, Hasta As String
@@ -22,8 +21,7 @@ Partial Module Comun_Publico
         If Texto = "" Then Return ""
 
         If InStr(Texto, "|") > 0 Then
-            Partes = Split(Texto, "|")
-            For Each Parte As String In Partes
+            For Each Parte As String In Split(Texto, "|")
                 If Trim(Parte) <> "" Then
                     If Cond <> "" Then Cond = Cond & " OR "
                     Cond = Cond & Quita_and(Construct(Parte, Campo, Tipo, Crystal))

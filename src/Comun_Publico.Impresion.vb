@@ -89,8 +89,7 @@ Partial Module Comun_Publico
         If Tabla = "" Then Return New DataTable
         Dim Cond As String = Quita_and(Cadena(Cond_Sql))
         If Cond = "" OrElse InStr(Cond, "{") > 0 Then Cond = Quita_and(Condicion_Crystal_Sql(Cond_Crystal))
-        Dim Ds As DataSet = Datos.Sel_Parametros("SELECT * FROM " & Tabla & If(Trim(Cond) <> "", " WHERE " & Cond, ""))
-        Return Ds.Tables(0)
+        Return Datos.Sel_Parametros("SELECT * FROM " & Tabla & If(Trim(Cond) <> "", " WHERE " & Cond, "")).Tables(0)
     End Function
 
     ' Writes a table as CSV (";" separated, header line first) to Fichero.
