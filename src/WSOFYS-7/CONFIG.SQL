@@ -513,7 +513,7 @@ INSERT INTO BOT (FRMBOT, NOMBOT, TXTBOT, POXBOT, POYBOT, TAXBOT, TAYBOT, ORDBOT)
 INSERT INTO FRM (NOMFRM, TITFRM, POSFRM, TAXFRM, TAYFRM) VALUES ('U-CONFIG', 'Configuración', '1', 480, 240)
 INSERT INTO BOT (FRMBOT, NOMBOT, TXTBOT, ENLBOT, POXBOT, POYBOT, TAXBOT, TAYBOT, ORDBOT) VALUES ('U-CONFIG', 'CFG', 'Pantallas', 'U-CFG', 30, 140, 220, 30, 2)
 INSERT INTO BOT (FRMBOT, NOMBOT, TXTBOT, POXBOT, POYBOT, TAXBOT, TAYBOT, ORDBOT) VALUES ('U-CONFIG', 'HER-SAL', 'Salir', 360, 140, 90, 30, 1)
--- Screens the program opens by name whose own definitions are not part of this catalog yet: they
+-- Screens the program opens by name whose own definitions this catalog does not hold: they
 -- open with their title and an exit button.
 INSERT INTO FRM (NOMFRM, TITFRM, POSFRM, TAXFRM, TAYFRM) VALUES ('TPV-TAC-ME', 'Terminal punto de venta', '1', 480, 240)
 INSERT INTO BOT (FRMBOT, NOMBOT, TXTBOT, POXBOT, POYBOT, TAXBOT, TAYBOT, ORDBOT) VALUES ('TPV-TAC-ME', 'HER-SAL', 'Salir', 360, 140, 90, 30, 1)
@@ -898,7 +898,7 @@ INSERT INTO COL (FICCOL, NOMCOL) VALUES ('ART', 'DESART')
 INSERT INTO COL (FICCOL, NOMCOL) VALUES ('ART', 'PV1ART')
 GO
 
--- The screens of the keyboard, printing, clock, calendar, message and screen-copy jobs: the touch keyboard's keys, the printing
+-- The screens of the keyboard, printing, clock, calendar, messages and screen copy: the touch keyboard's keys, the printing
 -- buttons of the customers' screen, the traffic lights of the start screen, the clock-in screens
 -- (touch and barcode gun), the task monitor, the users' messages and the customers' visit calendar.
 -- The tables DIV and CSS that a screen copy clears and copies; the keys (FIC) of the messages and
