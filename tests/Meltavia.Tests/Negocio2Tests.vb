@@ -43,7 +43,7 @@ Public Class Negocio2Tests
     ''' note numbered by counter 2, one line per article and price with the summed quantity, its
     ''' reference naming the period; a second run finds that reference and makes no other.</summary>
     <Fact>
-    Public Sub J42_Albaran_Desde_Mediciones()
+    Public Sub Albaran_Desde_Mediciones()
         Alta_Cliente(1)
         E("INSERT INTO ACU (DRNACU, NUMACU, DESACU) VALUES (2, 40, 'ALBARANES')")
         Alta_Articulo("A1", "LADRILLO")
@@ -75,7 +75,7 @@ Public Class Negocio2Tests
     ''' and advances stay out of the first pass. HAZ-PAGOS- loads the pending payments into PA1
     ''' the same way; a paid one stays out.</summary>
     <Fact>
-    Public Sub J44_Carga_Los_Cobros_Y_Pagos_Pendientes()
+    Public Sub Carga_Los_Cobros_Y_Pagos_Pendientes()
         Alta_Cliente(1)
         Alta_Cliente(2)
         E("INSERT INTO MAE (CLVMAE, NOMMAE) VALUES ('4300000001', 'CLIENTES')")
@@ -111,7 +111,7 @@ Public Class Negocio2Tests
     ''' table here; a code with no transfer gets the code's notice and NO. J48: a transfer to an
     ''' FTP file writes the rows into the file it sends, with no error box.</summary>
     <Fact>
-    Public Sub J45_Traspaso_Desde_Otra_Empresa()
+    Public Sub Traspaso_Desde_Otra_Empresa()
         Otra_Empresa()
         Alta_Cliente(1)
         E("INSERT INTO CFGTRA (CODCFGTRA, DESCFGTRA, EN1CFGTRA, EN2CFGTRA, EN3CFGTRA, SA1CFGTRA, SA2CFGTRA, SA3CFGTRA, GRACFGTRA, TIPCFGTRA, INICFGTRA, OBSCFGTRA) VALUES ('CLI-OTRA', 'CLIENTES DE LA OTRA', " &
@@ -142,7 +142,7 @@ Public Class Negocio2Tests
     ''' hands the file to the company's print command (Par IMPETIBAT; here a script that stands
     ''' in for the printer and keeps what it is sent).</summary>
     <Fact>
-    Public Sub J46_Etiquetas_Del_Usuario_A_La_Impresora()
+    Public Sub Etiquetas_Del_Usuario_A_La_Impresora()
         Alta_Cliente(1)
         Alta_Cliente(2)
         E("UPDATE CLI SET IDICLI = 'EN' WHERE CODCLI = 2")
@@ -183,7 +183,7 @@ Public Class Negocio2Tests
     ''' signals it and runs the exchange program (here a script in the scale's place that takes the
     ''' files), and notes on the scale's row what was sent.</summary>
     <Fact>
-    Public Sub J47_Envia_Los_Articulos_A_La_Balanza_Bizerba()
+    Public Sub Envia_Los_Articulos_A_La_Balanza_Bizerba()
         Dim Balanzas As String = Carpeta & "/BIZERBA/BALANZAS"
         Directory.CreateDirectory(Balanzas & "/TO BIZERBA")
         Dim Recibido As String = Path.Combine(Carpeta, "balanza01.txt")
@@ -251,7 +251,7 @@ Public Class Negocio2Tests
     ''' name (those of the company's mail settings !P-EMA...): sender, address, subject and body,
     ''' its #NL# a line break, reach the server, and the action answers SI.</summary>
     <Fact>
-    Public Sub J49_Enviar_Email_Desde_Una_Accion()
+    Public Sub Enviar_Email_Desde_Una_Accion()
         Dim Correo As New Servidor_Correo
         E("UPDATE PAR SET VALPAR = '127.0.0.1:" & Correo.Puerto & "' WHERE CODPAR = 'EMASMTP'")
         E("UPDATE PAR SET VALPAR = 'ventas@empresa.example' WHERE CODPAR = 'EMAEMAIL'")
@@ -324,7 +324,7 @@ Public Class Negocio2Tests
     ''' table and key it belongs to and its extension, and comes back byte for byte (the extension
     ''' added to a name given without one).</summary>
     <Fact>
-    Public Sub J51_Archivo_Guardado_En_La_Base_Y_Recuperado()
+    Public Sub Archivo_Guardado_En_La_Base_Y_Recuperado()
         Dim Contenido As Byte() = Enumerable.Range(0, 300).Select(Function(I) CByte(I Mod 256)).ToArray()
         File.WriteAllBytes(Path.Combine(Carpeta, "contrato.pdf"), Contenido)
         E("INSERT INTO ARC (CODARC, FICARC, CLVARC, FECARC) VALUES (4, 'ART', 'A1', '01/02/2025')")
@@ -366,7 +366,7 @@ Public Class Negocio2Tests
     ''' /tmp/meltavia-ftp, started by .ci/test). ARJ is Debian's arj, behind a script that takes
     ''' the Windows paths the program hands it.</summary>
     <Fact>
-    Public Sub J48_Copia_De_Los_Datos_Por_El_Canal_Ftp()
+    Public Sub Copia_De_Los_Datos_Por_El_Canal_Ftp()
         Glo_EmpDir = "NEGOCIO"
         Glo_PathSin = Carpeta & "\SOFYSDAT\NEGOCIO"
         File.WriteAllText(Glo_Path & "DATOS.TXT", "hola")
@@ -418,7 +418,7 @@ Public Class Negocio2Tests
     ''' refilled with the other company's rows; the others stay as they were. A table the other
     ''' company lacks is told and keeps its rows.</summary>
     <Fact>
-    Public Sub J52_Trasvase_De_Tablas_Desde_Otra_Empresa()
+    Public Sub Trasvase_De_Tablas_Desde_Otra_Empresa()
         Otra_Empresa()
         Alta_Cliente(1)
         Alta_Articulo("A1", "PROPIO")

@@ -83,7 +83,7 @@ Public Class NegocioTests
     ''' commercial discount, VAT 21 of the company's parameters) and frees the user's edit lock;
     ''' a note that was not made gets the code's notice and no header.</summary>
     <Fact>
-    Public Sub J40_Fin_Creacion_Doc_Calcula_Totales_Y_Desbloquea()
+    Public Sub Fin_Creacion_Doc_Calcula_Totales_Y_Desbloquea()
         Albaranes("0", 7, "S")
         E("INSERT INTO BLQ (FICBLQ, DOCBLQ, TIPBLQ, NUMBLQ, USUBLQ) VALUES ('CAC', 'ALB', '0', 7, 'ADMIN')")
         Using Dialogos As New Contestador, Panta As New FR_MANT
@@ -100,7 +100,7 @@ Public Class NegocioTests
     ''' <summary>J41: a pending type-1 delivery note becomes type 0 with the next number of
     ''' counter 2, takes its lines and totals, and the old one is closed pointing at it.</summary>
     <Fact>
-    Public Sub J41_Cambia_Tipo_Albaran_De_1_A_0()
+    Public Sub Cambia_Tipo_Albaran_De_1_A_0()
         E("INSERT INTO ACU (DRNACU, NUMACU, DESACU) VALUES (2, 40, 'ALBARANES')")
         Albaranes("1", 5, "S")
         Using Panta As New FR_MANT
@@ -115,7 +115,7 @@ Public Class NegocioTests
     ''' <summary>J43: each production need accepted by the user becomes an order of its own numbered
     ''' by counter 96, whose product line gets the materials of its bill (DES) and their cost.</summary>
     <Fact>
-    Public Sub J43_Orden_De_Fabricacion_Segun_Necesidades()
+    Public Sub Orden_De_Fabricacion_Segun_Necesidades()
         E("UPDATE PAR SET VALPAR = 'FAB' WHERE CODPAR = 'FABTIPORD'")
         Get_Par(False)
         Alta_Articulo("M1", "MATERIAL", ", UPCART", ", 1.5")
@@ -137,7 +137,7 @@ Public Class NegocioTests
     ''' <summary>J45: a spreadsheet whose first row names the columns loads its rows into the
     ''' table it is for, numbers as numbers.</summary>
     <Fact>
-    Public Sub J45_Hoja_De_Calculo_A_Tabla()
+    Public Sub Hoja_De_Calculo_A_Tabla()
         Dim Fichero As String = IO.Path.Combine(IO.Path.GetTempPath(), "NEGOCIO_ART.xlsx")
         Using Libro As New ClosedXML.Excel.XLWorkbook
             Dim Hoja = Libro.AddWorksheet("Hoja1")
