@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Reflection
 
 ''' <summary>
-''' The action language (J25) on the test screen U-PRU-ACC (tests/Meltavia.Tests/Datos/CONFIG.ACCIONES.SQL): its
+''' The action language on the test screen U-PRU-ACC (tests/Meltavia.Tests/Datos/CONFIG.ACCIONES.SQL): its
 ''' buttons run through Procesa_Acciones as the program presses them. The licence server refuses
 ''' every screen, so the tests begin behind the check: they enable the button they press. The
 ''' company catalog ACCIONES holds the customers CLI; the stand-in is on 127.0.0.1, port

@@ -3,8 +3,8 @@ Imports System.Reflection
 Imports System.Runtime.InteropServices
 
 ''' <summary>
-''' The start form FR_INICIO and its login (J1-J4, J6-J9, J11-J13), driven through the form's own
-''' handlers. The program's folder is /MELTAVIA_PRUEBAS (the program writes its paths in upper
+''' The start form FR_INICIO and its login, driven through the form's own handlers. The
+''' program's folder is /MELTAVIA_PRUEBAS (the program writes its paths in upper
 ''' case, so the folder is an upper-case one at the root); company INICIO is a catalog of the SQL
 ''' Server stand-in (127.0.0.1, port MELTAVIA_SQL_PORT, 1433 when unset) with the tables the login
 ''' reads, at the last version, so no upgrade step runs. The program's dialogs are answered by
@@ -124,7 +124,7 @@ Public Class InicioTests
     End Function
 
     ''' <summary>
-    ''' J2: the company button opens the company with the user and password typed: the user is
+    ''' The company button opens the company with the user and password typed: the user is
     ''' checked, the form closes with the user's start screen, and SOFYSSQL.TXT keeps the password
     ''' encoded. Next time Enter in the password opens the first company with the encoded line.
     ''' </summary>
@@ -161,7 +161,7 @@ Public Class InicioTests
     End Sub
 
     ''' <summary>
-    ''' J2: a wrong password gets the login's message and leaves the form usable: the fields enabled,
+    ''' A wrong password gets the login's message and leaves the form usable: the fields enabled,
     ''' a new click accepted, and closing the form still ends the program. An unknown company gets
     ''' its "Empresa no encontrada" message.
     ''' </summary>
@@ -190,7 +190,7 @@ Public Class InicioTests
     End Sub
 
     ''' <summary>
-    ''' J2: the login loads what the upgrade steps and the screens need before Check_Version: the
+    ''' The login loads what the upgrade steps and the screens need before Check_Version: the
     ''' table keys of CONFIG's FIC (New_row and Graba read them), the company's logo from its
     ''' backslash path, and the program's drive as the company folder's drive.
     ''' </summary>
@@ -217,7 +217,7 @@ Public Class InicioTests
     End Sub
 
     ''' <summary>
-    ''' J9: with Par SEGPASUSU=S and the password older than its days (CAMPASUSU), the login asks
+    ''' With Par SEGPASUSU=S and the password older than its days (CAMPASUSU), the login asks
     ''' for a new one twice (4 to 8 characters, not the current one) and stores it with today's date.
     ''' </summary>
     <Fact>
@@ -239,7 +239,7 @@ Public Class InicioTests
     End Sub
 
     ''' <summary>
-    ''' J3: an Access company (its folder holds BRALETRO.MDB) whose file can't be read (here Mono has
+    ''' An Access company (its folder holds BRALETRO.MDB) whose file can't be read (here Mono has
     ''' no OLE DB provider) gets the data layer's message for each query of the user check, then the
     ''' login's "Empresa no encontrada"; the form stays usable and the program goes on.
     ''' </summary>
@@ -263,7 +263,7 @@ Public Class InicioTests
     End Sub
 
     ''' <summary>
-    ''' J4: Buscar Empresa logs in as ADMIN when nothing is typed and looks in AppDrive\SOFYSDAT; the
+    ''' Buscar Empresa logs in as ADMIN when nothing is typed and looks in AppDrive\SOFYSDAT; the
     ''' BRALETRO*.TXT picked (the dialog gives it with "/") opens its folder's company, named on the
     ''' program's drive as CONFIG.TXT names it.
     ''' </summary>
@@ -291,7 +291,7 @@ Public Class InicioTests
     End Sub
 
     ''' <summary>
-    ''' J6: Crear Conexión SQL writes the new folder's SOFYSSQL.TXT with the line given and lists the
+    ''' Crear Conexión SQL writes the new folder's SOFYSSQL.TXT with the line given and lists the
     ''' folder in CONFIG.TXT; the next start shows its button.
     ''' </summary>
     <Fact>
@@ -308,7 +308,7 @@ Public Class InicioTests
     End Sub
 
     ''' <summary>
-    ''' J8: the keypad types into the last box that had focus: digits, A-Z up and down from the
+    ''' The keypad types into the last box that had focus: digits, A-Z up and down from the
     ''' character before the caret, repeat, delete, clear; Ver shows the password.
     ''' </summary>
     <Fact>
@@ -342,7 +342,7 @@ Public Class InicioTests
     End Sub
 
     ''' <summary>
-    ''' J7: Activar Config SQLServer takes the screens' configuration from the shared CONFIGCLI
+    ''' Activar Config SQLServer takes the screens' configuration from the shared CONFIGCLI
     ''' catalog only after its key; a wrong key leaves it as it was.
     ''' </summary>
     <Fact>
@@ -361,7 +361,7 @@ Public Class InicioTests
     End Sub
 
     ''' <summary>
-    ''' J11 and J12: at login the checks remind of a stock recalculation older than Par AVIRECEXI
+    ''' At login the checks remind of a stock recalculation older than Par AVIRECEXI
     ''' days (from the program's log CTS) and offer the update downloaded to ZACT7 when its program
     ''' is newer; answered No, the login goes on.
     ''' </summary>
@@ -430,7 +430,7 @@ Public Class InicioTests
     End Function
 
     ''' <summary>
-    ''' J13: closing the start form before a login ends the program (the program runs as its own
+    ''' Closing the start form before a login ends the program (the program runs as its own
     ''' process here, since it ends its process).
     ''' </summary>
     <Fact>

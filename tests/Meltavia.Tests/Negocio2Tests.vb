@@ -1,7 +1,9 @@
 ''' <summary>
-''' The business jobs J42, J44, J45 (transfers), J46-J49, J51 and J52 through the program's own
-''' routines, as its screens and actions reach them, on company NEGOCIO restored from the template
-''' (the set-up of module Negocio); the program's folders in a folder of the test's own.
+''' More business routines (measurements, collections and payments, transfers, labels, the scale,
+''' mail, the FTP data copy, files and images in the database, tables from another company) through
+''' the program's own routines, as its screens and actions reach them, on company NEGOCIO
+''' restored from the template (the set-up of module Negocio); the program's folders in a folder of
+''' the test's own.
 ''' </summary>
 Public Class Negocio2Tests
     Implements IDisposable
@@ -39,7 +41,7 @@ Public Class Negocio2Tests
         Directory.Delete(Carpeta, True)
     End Sub
 
-    ''' <summary>J42: the measurements of a customer's works in a period become one delivery
+    ''' <summary>The measurements of a customer's works in a period become one delivery
     ''' note numbered by counter 2, one line per article and price with the summed quantity, its
     ''' reference naming the period; a second run finds that reference and makes no other.</summary>
     <Fact>
@@ -68,7 +70,7 @@ Public Class Negocio2Tests
         Assert.Equal(75.63D, CDec(E("SELECT TOTCAC FROM CAC WHERE NUMCAC = 41")))
     End Sub
 
-    ''' <summary>J44: the action HAZ-COBROS loads the pending collections that meet its condition
+    ''' <summary>The action HAZ-COBROS loads the pending collections that meet its condition
     ''' into the user's CO1 with what is still owed (amount less what was paid, plus the charges
     ''' when they go to the customer, SGA S), their notice and their invoice's exchange rate, then
     ''' the pending advances of those customers; what the user had left pending is cleared first,
@@ -105,10 +107,10 @@ Public Class Negocio2Tests
         Assert.Equal("4|50|1.2|F-4", CStr(E("SELECT CAST(CDPPA1 AS VARCHAR) + '|' + CAST(CAST(IREPA1 AS FLOAT) AS VARCHAR) + '|' + CAST(CAST(CAMPA1 AS FLOAT) AS VARCHAR) + '|' + RTRIM(JUSPA1) FROM PA1")))
     End Sub
 
-    ''' <summary>J45: the action PROCESATRA runs the company's transfer of that code (CFGTRA) for
+    ''' <summary>The action PROCESATRA runs the company's transfer of that code (CFGTRA) for
     ''' the administrator the login marked: its start instructions on this company, then the rows
     ''' its source query reads in another company under the action's condition, saved into its
-    ''' table here; a code with no transfer gets the code's notice and NO. J48: a transfer to an
+    ''' table here; a code with no transfer gets the code's notice and NO. A transfer to an
     ''' FTP file writes the rows into the file it sends, with no error box.</summary>
     <Fact>
     Public Sub Traspaso_Desde_Otra_Empresa()
@@ -137,7 +139,7 @@ Public Class Negocio2Tests
         Assert.Equal("ANTES", Trim(CStr(E("SELECT NOMCLI FROM CLI WHERE CODCLI = 1"))))
     End Sub
 
-    ''' <summary>J46: the action IMPRIMEEAN fills the label format once per label the user has
+    ''' <summary>The action IMPRIMEEAN fills the label format once per label the user has
     ''' queued, with its article's data, in its own customer's language where that format exists, and
     ''' hands the file to the company's print command (Par IMPETIBAT; here a script that stands
     ''' in for the printer and keeps what it is sent).</summary>
@@ -178,7 +180,7 @@ Public Class Negocio2Tests
         Return Fichero
     End Function
 
-    ''' <summary>J47: sending the products to a Bizerba scale writes the exchange file, one line
+    ''' <summary>Sending the products to a Bizerba scale writes the exchange file, one line
     ''' per article with a scale PLU (price with its VAT, in the fixed-digit form the scale reads),
     ''' signals it and runs the exchange program (here a script in the scale's place that takes the
     ''' files), and notes on the scale's row what was sent.</summary>
@@ -247,7 +249,7 @@ Public Class Negocio2Tests
         End Function
     End Class
 
-    ''' <summary>J49: the action ENVIAR-EMA sends the mail through the server its parameters
+    ''' <summary>The action ENVIAR-EMA sends the mail through the server its parameters
     ''' name (those of the company's mail settings !P-EMA...): sender, address, subject and body,
     ''' its #NL# a line break, reach the server, and the action answers SI.</summary>
     <Fact>
@@ -320,7 +322,7 @@ Public Class Negocio2Tests
         Assert.Equal(1, CInt(E("SELECT COUNT(*) FROM CAC WHERE DOCCAC = 'TIC' AND SRECAC = 'T0002'")))
     End Sub
 
-    ''' <summary>J51: a file attached to a record is kept in ARC under the next code, with the
+    ''' <summary>A file attached to a record is kept in ARC under the next code, with the
     ''' table and key it belongs to and its extension, and comes back byte for byte (the extension
     ''' added to a name given without one).</summary>
     <Fact>
@@ -359,7 +361,7 @@ Public Class Negocio2Tests
         Assert.Equal("SIN GO", Trim(CStr(E("SELECT NOMFAM FROM FAM WHERE CODFAM = 10"))))
     End Sub
 
-    ''' <summary>J48: the company's data go to the FTP channel's /datos as one ARJ archive made
+    ''' <summary>The company's data go to the FTP channel's /datos as one ARJ archive made
     ''' by the program folder's ARJ, and come back from it into the company folder. The vendor's
     ''' FTP server can't be had: the routines use the FTP session they find open (ConectaFtp
     ''' keeps one), here one to the test FTP server (127.0.0.1:2121, tv/tv, root
@@ -413,7 +415,7 @@ Public Class Negocio2Tests
         Assert.True(Werr)
     End Sub
 
-    ''' <summary>J52: bringing tables from another company's database (a login other than sa
+    ''' <summary>Bringing tables from another company's database (a login other than sa
     ''' copies row by row through the program's own save): the tables named are emptied and
     ''' refilled with the other company's rows; the others stay as they were. A table the other
     ''' company lacks is told and keeps its rows.</summary>

@@ -56,8 +56,9 @@ Friend Module Negocio
 End Module
 
 ''' <summary>
-''' The business routines (J40, J41, J43, J45) through the program's own code on a company restored
-''' from the template, and the rules they rest on: prices, counters and document totals.
+''' The business routines (finishing a document, a delivery note's type change, production orders,
+''' a spreadsheet into a table) through the program's own code on a company restored from the
+''' template, and the rules they rest on: prices, counters and document totals.
 ''' </summary>
 Public Class NegocioTests
 
@@ -79,7 +80,7 @@ Public Class NegocioTests
         Albaran(Tip, Num, Iva)
     End Sub
 
-    ''' <summary>J40: finishing a new delivery note works out its totals from its lines (10 %
+    ''' <summary>Finishing a new delivery note works out its totals from its lines (10 %
     ''' commercial discount, VAT 21 of the company's parameters) and frees the user's edit lock;
     ''' a note that was not made gets the code's notice and no header.</summary>
     <Fact>
@@ -97,7 +98,7 @@ Public Class NegocioTests
         Assert.Equal(0, CInt(E("SELECT COUNT(*) FROM BLQ")))
     End Sub
 
-    ''' <summary>J41: a pending type-1 delivery note becomes type 0 with the next number of
+    ''' <summary>A pending type-1 delivery note becomes type 0 with the next number of
     ''' counter 2, takes its lines and totals, and the old one is closed pointing at it.</summary>
     <Fact>
     Public Sub Cambia_Tipo_Albaran_De_1_A_0()
@@ -112,7 +113,7 @@ Public Class NegocioTests
         Assert.Equal("41", Trim(CStr(E("SELECT NRECAC FROM CAC WHERE TIPCAC = '1' AND NUMCAC = 5"))))
     End Sub
 
-    ''' <summary>J43: each production need accepted by the user becomes an order of its own numbered
+    ''' <summary>Each production need accepted by the user becomes an order of its own numbered
     ''' by counter 96, whose product line gets the materials of its bill (DES) and their cost.</summary>
     <Fact>
     Public Sub Orden_De_Fabricacion_Segun_Necesidades()
@@ -134,7 +135,7 @@ Public Class NegocioTests
         Assert.Equal(0, CInt(E("SELECT COUNT(*) FROM NECFAB")))
     End Sub
 
-    ''' <summary>J45: a spreadsheet whose first row names the columns loads its rows into the
+    ''' <summary>A spreadsheet whose first row names the columns loads its rows into the
     ''' table it is for, numbers as numbers.</summary>
     <Fact>
     Public Sub Hoja_De_Calculo_A_Tabla()

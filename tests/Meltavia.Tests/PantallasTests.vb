@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Reflection
 
 ''' <summary>
-''' Screens built from the CONFIG catalog's rows (J20): the opener, the screen registry, the loaders
+''' Screens built from the CONFIG catalog's rows: the opener, the screen registry, the loaders
 ''' with the user's presets and permissions, the licence check, and a field's link to another
 ''' table. CONFIG.SQL is loaded into catalog CONFIG of the SQL Server stand-in (127.0.0.1, port
 ''' MELTAVIA_SQL_PORT, 1433 when unset); company PANTALLAS comes from the company template.
@@ -80,7 +80,7 @@ Public Class PantallasTests
     End Function
 
     ''' <summary>
-    ''' J20: the start screen opens through Abre_Form from its CONFIG rows: its title, a button per
+    ''' The start screen opens through Abre_Form from its CONFIG rows: its title, a button per
     ''' BOT row with its caption, its labels; it takes a slot of the registry; and, the licence
     ''' server refusing, every button but exit and about is disabled, as the screen's load says.
     ''' </summary>
@@ -195,7 +195,7 @@ Public Class PantallasTests
         Assert.Equal("X", Forms(Id).Estado)
     End Sub
 
-    '--- Record jobs (J21-J24). The licence server refuses every screen, so a screen opens with its
+    '--- Records. The licence server refuses every screen, so a screen opens with its
     '--- work stopped at the licence check; these tests begin behind it: they run what the screen's
     '--- load runs after the check, then press the buttons through the screen's own Boton_Click.
 
@@ -248,7 +248,7 @@ Public Class PantallasTests
     End Sub
 
     ''' <summary>
-    ''' J21: searching with the > : * | conditions fills the list with the rows that meet them and
+    ''' Searching with the > : * | conditions fills the list with the rows that meet them and
     ''' shows the first; the buttons and the + key move through them; a search that finds nothing
     ''' says so.
     ''' </summary>
@@ -285,7 +285,7 @@ Public Class PantallasTests
     End Sub
 
     ''' <summary>
-    ''' J22: new records are saved, with the agent and way of payment the template gives them (the
+    ''' New records are saved, with the agent and way of payment the template gives them (the
     ''' screen's hidden fields; FK_CLI_AGE, FK_CLI_FPA); one with the same key, or with no code, is
     ''' refused with the screen's message (and the company rule's, CLI_RESTRICCIONES); a change saves
     ''' the field changed; cancelling a change keeps the record; a delete asks first and does nothing
@@ -380,7 +380,7 @@ Public Class PantallasTests
     End Sub
 
     ''' <summary>
-    ''' J22/J23 on a company as the template leaves it: two articles added on M-ART (the template's
+    ''' On a company as the template leaves it: two articles added on M-ART (the template's
     ''' family 1) and one's price changed; an order added on M-CPC (the template's agent and way of
     ''' payment, the customer's first address) and then, changing it, two lines typed as the user
     ''' does, each saved by Enter on its last field, which opens the next line: the grid keeps the
@@ -482,7 +482,7 @@ Public Class PantallasTests
     End Sub
 
     ''' <summary>
-    ''' J26: + in a field of the lines grid moves to the next order once, however often the lines
+    ''' + in a field of the lines grid moves to the next order once, however often the lines
     ''' were read before (going to an order reads them again).
     ''' </summary>
     <Fact>
@@ -503,7 +503,7 @@ Public Class PantallasTests
     End Sub
 
     ''' <summary>
-    ''' J24: a lookup. In a new order the customer's button opens the customers' screen with the
+    ''' A lookup. In a new order the customer's button opens the customers' screen with the
     ''' request to send the code back; there a customer is chosen and sent (HER-ENV); the screen
     ''' closes and the order's screen, activated again, takes the code into CLICPC and its link
     ''' fills the name. F4 in CLICPC presses the same button.

@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Reflection
 
 ''' <summary>
-''' The screen engine's other jobs (J26-J30): the keyboard map, the function keys and the touch
+''' The rest of the screen engine: the keyboard map, the function keys and the touch
 ''' keyboard; printing; the clock of the screens with the scheduled tasks, the clock-in screens and
 ''' the task monitor; the calendar, the traffic lights and the messages between screens; the copy
 ''' of a screen. Screens come from CONFIG.SQL in catalog CONFIG, the company is
@@ -137,7 +137,7 @@ Public Class RelojTests
     End Sub
 
     ''' <summary>
-    ''' J26: the keyboard map. FUN-CARGATECLA gives keys actions in the screen's own copy of the
+    ''' The keyboard map. FUN-CARGATECLA gives keys actions in the screen's own copy of the
     ''' login's map (Teclado); a key pressed alone or with Ctrl runs its own, and the login's map
     ''' and the other screens keep theirs.
     ''' </summary>
@@ -227,7 +227,7 @@ Public Class RelojTests
     End Sub
 
     ''' <summary>
-    ''' J27: printing a customer. Ctrl+I (HER-IM1) prints the record on screen with report CLI_010:
+    ''' Printing a customer. Ctrl+I (HER-IM1) prints the record on screen with report CLI_010:
     ''' its row goes to the company's LISTADOS folder; Ctrl+P (HER-IMP) prints what a search finds,
     ''' and FUN-IMPRIMELIS a report with the condition its actions build.
     ''' </summary>
@@ -273,7 +273,7 @@ Public Class RelojTests
     End Sub
 
     ''' <summary>
-    ''' J28: a task user's start screen runs his due task on its clock's tick: the actions run with
+    ''' A task user's start screen runs his due task on its clock's tick: the actions run with
     ''' FULCFGTAR replaced by the last day it ran, the task records today, the hour and one run
     ''' more, and the title shows the tasks done.
     ''' </summary>
@@ -387,7 +387,7 @@ Public Class RelojTests
     End Sub
 
     ''' <summary>
-    ''' J29: the calendar. A screen asks U-CAL for a date (FUN-PREP-ENVIO, FUN-ABRE-PANTA); the date
+    ''' The calendar. A screen asks U-CAL for a date (FUN-PREP-ENVIO, FUN-ABRE-PANTA); the date
     ''' picked goes to FECHA, a double click sends it, and the asking screen's field receives it
     ''' when it is active again, as the calendar leaves.
     ''' </summary>
@@ -447,7 +447,7 @@ Public Class RelojTests
     End Sub
 
     ''' <summary>
-    ''' J50: the touch till TPV-TAC of a company restored from the template (its layout and price
+    ''' The touch till TPV-TAC of a company restored from the template (its layout and price
     ''' settings), here OKAYCON, whose articles C03, C05, C06 and C07 take the pictures BpcBot02 to
     ''' BpcBot05 that the program ships. Its load lays a tile for each family, user (one without a
     ''' name too) and article; the
@@ -505,7 +505,7 @@ Public Class RelojTests
     End Sub
 
     ''' <summary>
-    ''' J30: a screen copied from the configuration screen U-CFG, which U-CONFIG opens in design
+    ''' A screen copied from the configuration screen U-CFG, which U-CONFIG opens in design
     ''' mode (its button runs FUN-COPIARPANT): after the warning, the source and target screens and
     ''' tables and one more change are asked for; the target gets every row of the source with the names changed, and opens with them.
     ''' Copying over a screen that exists asks first; "No" leaves it as it was.

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The company template and the upgrade at login (J5, J10): a catalog restored from the template
+''' The company template and the upgrade at login: a catalog restored from the template
 ''' (VERSION 7.1112) reaches the last version through Check_Version, one step after another; a version
 ''' left marked X by an interrupted step is offered again; a login that finds the database up to date
 ''' runs no step; the base before the first step (Datos/VACIA7000.sql) goes through the whole chain in
@@ -8,7 +8,7 @@
 ''' </summary>
 Public Class VersionTests
 
-    ' The steps the first commit lacks: the chain passes from n to n + 1 without them.
+    ' The steps the program lacks: the chain passes from n to n + 1 without them.
     Private Shared ReadOnly Sin_Paso As Integer() = {408, 409, 410, 411, 412, 413, 414, 440, 642, 643, 644, 645, 646, 647, 648, 649, 650, 651, 652, 653, 1149}
 
     Public Sub New()
@@ -66,7 +66,7 @@ Public Class VersionTests
     End Sub
 
     ''' <summary>
-    ''' J10: a company restored from the template whose first upgrade step was interrupted (VERSION
+    ''' A company restored from the template whose first upgrade step was interrupted (VERSION
     ''' X7.1112) is offered the step again; accepted, every step runs once, in order, passing over
     ''' the step the program lacks, with its progress in the Abriendo label, and VERSION ends at
     ''' 7.1181 with no failed statement. The next login finds nothing to do.
@@ -115,7 +115,7 @@ Public Class VersionTests
     End Sub
 
     ''' <summary>
-    ''' J10: a step left marked X is offered again (Open_Version, as Check_Version calls it) and, run
+    ''' A step left marked X is offered again (Open_Version, as Check_Version calls it) and, run
     ''' over columns already there, shows no dialog: its ALTER TABLE ... ADD lines go through Sql with
     ''' "-N" (the company's connection, a failure not reported), and the step records its version.
     ''' </summary>
@@ -133,7 +133,7 @@ Public Class VersionTests
         Assert.Equal("7.205", Trim(CStr(Ejecuta("VERSIONN", "SELECT VER FROM VERSION"))))
     End Sub
 
-    ''' <summary>J10: step 272 to 273 leaves a send-receive server already set (PAR SERVIDOR) as it is.</summary>
+    ''' <summary>Step 272 to 273 leaves a send-receive server already set (PAR SERVIDOR) as it is.</summary>
     <Fact>
     Public Sub El_Paso_272_273_Conserva_El_Servidor_Puesto()
         Empresa_Nueva("VERSIONSER")
@@ -150,7 +150,7 @@ Public Class VersionTests
     End Sub
 
     ''' <summary>
-    ''' J10: Version_618_619 gives the rows of warehouse 1 without a location their article's
+    ''' Version_618_619 gives the rows of warehouse 1 without a location their article's
     ''' location; a location a row has stays, also where its article has none.
     ''' </summary>
     <Fact>
@@ -192,7 +192,7 @@ Public Class VersionTests
     End Sub
 
     ''' <summary>
-    ''' J5: Crear Empresa offers the server of a company (its SOFYSSQL.TXT as start.sh writes it before
+    ''' Crear Empresa offers the server of a company (its SOFYSSQL.TXT as start.sh writes it before
     ''' any login, plain password and a line break); accepted, it restores the template (through osql)
     ''' into a new catalog named after the folder asked for, marks it in its PAR (osql's report shows the mark),
     ''' makes the folder with its SOFYSSQL.TXT, the server's password encoded for the new catalog, and
