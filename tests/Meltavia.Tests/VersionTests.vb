@@ -73,14 +73,14 @@ Public Class VersionTests
     ''' </summary>
     <Fact>
     Public Sub La_Plantilla_Llega_A_La_Ultima_Version_Paso_A_Paso()
-        Empresa_Nueva("VERSIONJ10")
-        Ejecuta("VERSIONJ10", "UPDATE VERSION SET VER = 'X7.1112'")
+        Empresa_Nueva("VERSIONPASOS")
+        Ejecuta("VERSIONPASOS", "UPDATE VERSION SET VER = 'X7.1112'")
         Dim Inicio As New FR_INICIO
         Dim Nuevas As New List(Of Integer)
         Using Dialogos As Contestador = Usuario()
             Sigue_Pasos(Inicio, Nuevas)
             Inicio.Check_Version()
-            Assert.Equal("7.1181", Trim(CStr(Ejecuta("VERSIONJ10", "SELECT VER FROM VERSION"))))
+            Assert.Equal("7.1181", Trim(CStr(Ejecuta("VERSIONPASOS", "SELECT VER FROM VERSION"))))
             Dim Esperadas = Enumerable.Range(1112, 1181 - 1112).Where(Function(n) Not Sin_Paso.Contains(n)).Select(Function(n) n + 1).ToList()
             Assert.Equal(Esperadas, Nuevas)
             Assert.Empty(Errores)
@@ -88,7 +88,7 @@ Public Class VersionTests
             Nuevas.Clear()
             Inicio.Check_Version()
             Assert.Empty(Nuevas)
-            Assert.Equal("7.1181", Trim(CStr(Ejecuta("VERSIONJ10", "SELECT VER FROM VERSION"))))
+            Assert.Equal("7.1181", Trim(CStr(Ejecuta("VERSIONPASOS", "SELECT VER FROM VERSION"))))
         End Using
         Inicio.Dispose()
     End Sub
@@ -200,9 +200,9 @@ Public Class VersionTests
     ''' </summary>
     <Fact>
     Public Sub Crear_Empresa_Deja_La_Empresa_Lista()
-        Dim Nombre As String = "VJ5" & (Environment.TickCount Mod 10000).ToString("0000")
+        Dim Nombre As String = "VCE" & (Environment.TickCount Mod 10000).ToString("0000")
         Dim Antes = New With {AppDrive, WsofysPath, .Ruta = Environment.GetEnvironmentVariable("PATH")}
-        Dim Raiz As String = IO.Path.Combine(IO.Path.GetTempPath(), "VERSIONJ5" & Nombre)
+        Dim Raiz As String = IO.Path.Combine(IO.Path.GetTempPath(), "VERSIONCE" & Nombre)
         Try
             AppDrive = Raiz
             WsofysPath = AppDrive & "\WSOFYS-7"
