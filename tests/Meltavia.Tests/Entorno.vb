@@ -145,7 +145,7 @@ Public Module Servidor
         GetType(FR_MANT).GetMethod(Rutina, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(Panta, Argumentos)
     End Sub
 
-    ''' <summary>Catalog CONFIG with the screens of all the jobs, made once a run.</summary>
+    ''' <summary>Catalog CONFIG with the screens of all the tests, made once a run.</summary>
     Public Sub Prepara_Config()
         If Config_Hecho Then Return
         Ejecuta("master", "RESTORE DATABASE CONFIG FROM DISK = '" & Fichero_Programa("CONFIG.SQL") & "' WITH REPLACE")

@@ -41,7 +41,7 @@ Public Class RelojTests
     End Function
 
     ''' <summary>
-    ''' CONFIG with this part's screens, the company
+    ''' CONFIG with these tests' screens, the company
     ''' catalog RELOJ restored from the company template with a second user, and the state a
     ''' login into it as ADMIN leaves (its keyboard map loaded).
     ''' </summary>
