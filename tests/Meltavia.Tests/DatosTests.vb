@@ -18,8 +18,8 @@ Public Class DatosTests
     Public Sub New()
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
         Ejecuta("master", "RESTORE DATABASE DATOS FROM DISK = '" & Fichero_Programa("VACIA12.bak") & "' WITH REPLACE")
-        Lee("CREATE TABLE TST (CODTST INT NOT NULL, NOMTST VARCHAR(30), IMPTST DECIMAL(10,2), FECTST DATETIME, ESTTST CHAR(1) DEFAULT 'N', IMATST IMAGE)")
-        Lee("INSERT INTO TST (CODTST, NOMTST, IMPTST) VALUES (1, 'UNO', 10.5)")
+        Ejecuta("DATOS", "CREATE TABLE TST (CODTST INT NOT NULL, NOMTST VARCHAR(30), IMPTST DECIMAL(10,2), FECTST DATETIME, ESTTST CHAR(1) DEFAULT 'N', IMATST IMAGE)")
+        Ejecuta("DATOS", "INSERT INTO TST (CODTST, NOMTST, IMPTST) VALUES (1, 'UNO', 10.5)")
         SqlServer = True
         Glo_Catalogo = "DATOS"
         Glo_Usu = "ADMIN"
