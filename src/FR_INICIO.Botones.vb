@@ -203,7 +203,7 @@ Partial Public Class FR_INICIO
         Dim Nomb As String = ""
         Dim i As Integer
         Dim bar As Integer = 0
-        ' The dialog may give the path with "/" (as on this machine); the folders are cut at "\", and a
+        ' The dialog may give the path with "/" (as under Mono); the folders are cut at "\", and a
         ' leading "/" stays, so the folder keeps the AppDrive spelling that CONFIG.TXT lists.
         Dim Fichero As String = Mid(BuscaEmpresa.FileName, 1, 1) & Replace(Mid(BuscaEmpresa.FileName, 2), "/", "\")
         For i = Len(Fichero) To 1 Step -1
