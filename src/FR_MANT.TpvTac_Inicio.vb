@@ -181,7 +181,7 @@ Partial Public Class FR_MANT
                 Dim droFam() As DataRow = GridDs(Gi("FAM")).Tables(0).Select("CODFAM=" & CInt(FamArt))
                 Dim NumBotones As Integer = droFam(0)("NUMBOTONES")
                 ' Cont2 counts the rows of this family that have a parent.
-                If Dr.Table.Columns.IndexOf("ARTPADRE") <> -1 Then Cont2 = GridDs(Gi("ART")).Tables(0).Select("ARTPADRE<>'' AND FAMART=" & CInt(FamArt)).Length
+                If Dr.Table.Columns.IndexOf("ARTPADRE") <> -1 Then Cont2 = GridDs(Gi("ART")).Tables(0).Select("ARTPADRE<>'' AND FAMART=" & FamArt).Length
                 ' A page holds the grid minus two cells kept for the "-" and "+" arrows. On a 5x4
                 ' grid that is 18 articles. Col is the page count used for wrapping the first "-"
                 ' and the last "+".
