@@ -243,11 +243,9 @@ Partial Public Class FR_INICIO
         'CYNONIA.2
         On Error Resume Next
         If SqlServer = True Then
-            Dim rs As DataSet
             ' A unique index on (USUPAR, CODPAR) cannot be built while PAR holds duplicate pairs,
             ' so then I_PAR is kept as it is rather than dropped.
-            rs = Sel("SELECT USUPAR, CODPAR FROM PAR GROUP BY USUPAR, CODPAR HAVING COUNT(*) > 1", "", "", False, False, "", "", False)
-            If rs.Tables(0).Rows.Count = 0 Then
+            If Sel("SELECT USUPAR, CODPAR FROM PAR GROUP BY USUPAR, CODPAR HAVING COUNT(*) > 1", "", "", False, False, "", "", False).Tables(0).Rows.Count = 0 Then
                 SqlAux = "DROP INDEX PAR.[I_PAR]"
                 Sql(Arregla_Sql(SqlAux), "", False, True)
                 Sql("CREATE UNIQUE INDEX [I_PAR] ON [PAR]([USUPAR],[CODPAR])", "", False, True)
