@@ -13,7 +13,7 @@ Public Class MiTabControl
                 Dim Formato As New StringFormat
                 Formato.Alignment = StringAlignment.Center
                 Formato.LineAlignment = StringAlignment.Center
-                e.Graphics.DrawString(Pagina.Text, Font, Letra, RectangleF.op_Implicit(e.Bounds), Formato)
+                e.Graphics.DrawString(Pagina.Text, Font, Letra, e.Bounds, Formato)
             End Using
         End If
         MyBase.OnDrawItem(e)
