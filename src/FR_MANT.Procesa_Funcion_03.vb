@@ -181,7 +181,7 @@ Partial Public Class FR_MANT
                 ReDim Preserve SCampos(3)
                 ' What is replaced may be a blank, so the fields are taken as written.
                 Funcion_03 = Procesa_Funcion(Cadena(SCampos(1)))
-                If CStr(If(SCampos(2), "")) <> "" Then Funcion_03 = Replace(Funcion_03, SCampos(2), CStr(If(SCampos(3), "")))
+                If SCampos(2) <> "" Then Funcion_03 = Replace(Funcion_03, SCampos(2), If(SCampos(3), ""))
 
             Case "CONSTRUYE-=", "CONSTRUYEW="
                 ' S or N (a report's condition or not), then groups field|what was typed|type
