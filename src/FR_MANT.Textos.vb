@@ -69,16 +69,16 @@ Partial Public Class FR_MANT
     End Sub
 
     ''' <summary>
-    ''' Keys 1 to 9 (main row 49-57 or keypad 97-105) select that tab, when the screen has it and the
-    ''' focus is not in a field being edited.
+    ''' Keys 1 to 9 (main row D1-D9 or keypad NumPad1-NumPad9) select that tab, when the screen has
+    ''' it and the focus is not in a field being edited.
     ''' </summary>
     Private Sub Activa_Tab_Tecla(ByVal Tecla As Integer)
         Dim Pestaña As Integer
         If Not Permite_ActivaTab_Teclado Or Tabs = 0 Or Tab Is Nothing Then Exit Sub
-        If Tecla >= 97 And Tecla <= 105 Then
-            Pestaña = Tecla - 96
-        ElseIf Tecla >= 49 And Tecla <= 57 Then
-            Pestaña = Tecla - 48
+        If Tecla >= Keys.NumPad1 And Tecla <= Keys.NumPad9 Then
+            Pestaña = Tecla - Keys.NumPad0
+        ElseIf Tecla >= Keys.D1 And Tecla <= Keys.D9 Then
+            Pestaña = Tecla - Keys.D0
         Else
             Exit Sub
         End If
