@@ -390,6 +390,7 @@ siguiente:
             Console.WriteLine("Error al conectar con Sftp")
             Console.WriteLine("Error: {0}", ex)
             MsgBox("AVISO: Error al enviar el fichero " & Fichero & " a " & Sftp & vbCrLf & vbCrLf & ex.ToString)
+            SFTPError = True
             Exit Sub
         End Try
 
@@ -1543,6 +1544,8 @@ borrar:
                     Exit Sub
                 End If
             End If
+        Else
+            FtpError = True
         End If
     End Sub
     Private Sub rcd(ByRef pszDir As String, ByRef servidor As String, ByRef FtpError As Boolean, Optional ByVal LocAvisaError As Boolean = True)

@@ -109,6 +109,11 @@ Public Class ExterioresTests
         FtpBraletro.Abre_Internet(False)
         FtpBraletro.ConectaFtp(SERVIDOR, "tv", "mala", Abierta, False)
         Assert.False(Abierta)
+
+        ' An upload whose connection failed reports the error.
+        FtpError = False
+        FtpBraletro.Envia_1_Fichero_ftp(Fichero_Local("y.txt"), SERVIDOR, "tv", "mala", Carpeta, FtpError)
+        Assert.True(FtpError)
     End Sub
 
     <Fact>
@@ -121,6 +126,12 @@ Public Class ExterioresTests
         Finally
             File.Delete(RAIZ_SFTP & "/" & Nombre)
         End Try
+
+        ' An upload whose connection failed reports the error.
+        Using Dialogos As New Contestador
+            FtpBraletro.Envia_1_Fichero_SFTP(Fichero_Local(Nombre), SERVIDOR & ":2222", "meltavia", "mala", RAIZ_SFTP, SftpError)
+        End Using
+        Assert.True(SftpError)
     End Sub
 
     ''' <summary>
