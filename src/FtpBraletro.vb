@@ -153,7 +153,7 @@ Module FtpBraletro
             End If
 
             If ConfigEn = "1" Then
-                While Existe_fic(Comun_Publico.AppDrive & "\FTPSOFYS\CONFIG.ARJ") = False
+                While Comun_Publico.Glo_Desarrollo And Existe_fic(Comun_Publico.AppDrive & "\FTPSOFYS\CONFIG.ARJ") = False
                     For n = 1 To 100000
                         For p As Integer = 1 To 10000
                         Next
