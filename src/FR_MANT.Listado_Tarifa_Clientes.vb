@@ -465,8 +465,9 @@ Partial Public Class FR_MANT
 
                     If Empresa("NORBEFEN") Or Empresa("DALLETRO") Then
                         ' In these company branches, the customer's articles come from VI_CLI_AR
-                        ' instead of CLN. The TTACLI lines are not merged here.
-                        W_Sql = "SELECT CODART,EANART,DESART,ENVART,PROART,FAMART,PV1ART,PV2ART,PV3ART,PV4ART,PV5ART,PV6ART,IVAART,UNCART,ISNULL(DT1ART,0) AS DT1ART,IOFART,FOFART FROM ART WHERE CODART IN (SELECT CODART FROM VI_CLI_ART WHERE CODCLI = " & DTrCli("CODCLI") & ") AND " & Quita_and(Construct(ArtIni & ":" & ArtFin, "CODART", "A", False)) & Construct(FamIni & ":" & FamFin, "FAMART", "N", False) & Cadena_Sub & F_Cadena_Cla & Cadena_Cla
+                        ' instead of CLN, so the CLN date filter of Vigencia "2" has nothing to
+                        ' apply to. The TTACLI lines are not merged here.
+                        W_Sql = "SELECT CODART,EANART,DESART,ENVART,PROART,FAMART,PV1ART,PV2ART,PV3ART,PV4ART,PV5ART,PV6ART,IVAART,UNCART,ISNULL(DT1ART,0) AS DT1ART,IOFART,FOFART FROM ART WHERE CODART IN (SELECT CODART FROM VI_CLI_ART WHERE CODCLI = " & DTrCli("CODCLI") & ") AND " & Quita_and(Construct(ArtIni & ":" & ArtFin, "CODART", "A", False)) & Construct(FamIni & ":" & FamFin, "FAMART", "N", False) & Cadena_Sub & Cadena_Cla
                         DTsArt = Meltavia.Datos.Sel(W_Sql, "", "", False, False, "", "", False)
                     Else
                         W_Sql = "SELECT CODART,EANART,DESART,ENVART,PROART,FAMART,PV1ART,PV2ART,PV3ART,PV4ART,PV5ART,PV6ART,IVAART,UNCART,DT1ART,IOFART,FOFART FROM CLN INNER JOIN ART ON ARTCLN = CODART WHERE CLICLN = " & DTrCli("CODCLI") & Construct(ArtIni & ":" & ArtFin, "ARTCLN", "A", False) & Construct(FamIni & ":" & FamFin, "FAMART", "N", False) & Cadena_Sub & F_Cadena_Cla & Cadena_Cla
