@@ -181,7 +181,7 @@ Partial Public Class FR_MANT
             End If
             ' A new header is made for every line unless grouping articles exist. In that case,
             ' every line after the first goes on the first order.
-            If NUMCFA = 0 Or InStr(Accesos_Varios, "AGRSNART=S") = 0 Then
+            If Reg_CFA Is Nothing Or InStr(Accesos_Varios, "AGRSNART=S") = 0 Then
                 Reg_CFA = Datos.New_row("CFA")
                 Reg_CFA("DOCCFA") = Par("FABTIPORD")
                 Reg_CFA("TIPCFA") = "0"
@@ -214,12 +214,15 @@ Partial Public Class FR_MANT
                 Linea = 0
             End If
 Siguiente:
-            ' NUMCFA keeps the first order number and NUMCFA_Hasta the latest one. Together they
-            ' give the range shown and printed.
-            If NUMCFA = 0 Then
-                NUMCFA = Reg_CFA("NUMCFA")
+            ' NUMCFA keeps the first order number made here and NUMCFA_Hasta the latest one (Linea
+            ' is 0 only on a header just made). Together they give the range shown and printed; an
+            ' older order reused for a line stays out of it.
+            If Linea = 0 Then
+                If NUMCFA = 0 Then
+                    NUMCFA = Reg_CFA("NUMCFA")
+                End If
+                NUMCFA_Hasta = Reg_CFA("NUMCFA")
             End If
-            NUMCFA_Hasta = Reg_CFA("NUMCFA")
             ' Lines are numbered in steps of 10. A new header resets Linea to 0, so its first line
             ' is 10.
             Linea += 10
@@ -292,7 +295,7 @@ Siguiente:
         Datos.Sql(sql, "", False, True)
         sql = "DELETE FROM WCFAMAT WHERE USUWCFAMAT = '" & Literal_Sql(Glo_Usu) & "'"
         Datos.Sql(sql, "", False, True)
-        ' Both values still 0 means the loop created no order lines.
+        ' Both values still 0 means the loop created no order.
         If NUMCFA = 0 And NUMCFA_Hasta = 0 Then
             MsgBox("No se generó ninguna orden de fabricación")
         Else
