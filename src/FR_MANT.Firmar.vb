@@ -542,7 +542,8 @@ FIN_DE_ESTA:
         Dim Timeout As Int32 = 0
 
         ' The loop ends on a CR or LF arriving after more than 10 printable characters, or on a
-        ' read error other than a timeout. Read timeouts and shorter lines keep it going. DoEvents keeps the form
+        ' read error other than a timeout. Read timeouts and shorter lines keep it going for up to
+        ' 100 reads (about 10 seconds at 100 ms each), then it gives up with no line. DoEvents keeps the form
         ' responsive meanwhile, so other events of the form can run during the wait.
         Do
             Application.DoEvents()
@@ -564,6 +565,11 @@ FIN_DE_ESTA:
             ' one 18-character string.
             If Ch >= 32 Then RecvStr = RecvStr & Chr(Ch)
             If Len(RecvStr) > 10 And (Ch = 10 Or Ch = 13) Then Exit Do
+            If Timeout >= 100 Then
+                Msg = "La etiquetadora no responde"
+                Leyendo_Peso = False
+                Exit Sub
+            End If
 
         Loop
 
