@@ -573,6 +573,7 @@ FIN_DE_ESTA:
 
         Loop
 
+        Is_Ok = True
         Linea = Linea + RecvStr
 
         If Prueba = "PRUEBA" Then
