@@ -92,7 +92,8 @@ Partial Public Class FR_INICIO
             ' dropped and the CREATE then fails.
             sq = "IF EXISTS (SELECT NAME FROM SYSOBJECTS WHERE NAME = '" + nomFUN + "' AND TYPE = 'FN') DROP FUNCTION " + nomFUN
             Datos.Sql(sq, "", False, True)
-            ' Glo_Dns, Glo_SqlUser and Glo_SqlPass are pasted into the function text at creation,
+            ' Glo_Dns, Glo_SqlUser and Glo_SqlPass are pasted into the function text at creation
+            ' (a quote doubled inside the literal),
             ' so the stored function keeps those values until it is recreated. The current date is
             ' read through a separate OPENROWSET query, not by calling GETDATE() in the body. The
             ' function sums PAGCAR of the client's CAR rows whose bank has RDEVBCO = 'S' and whose
@@ -100,7 +101,7 @@ Partial Public Class FR_INICIO
             ' ESTCAR 'X' are skipped, and it returns 0 when nothing matches.
             sq = "CREATE FUNCTION " + nomFUN + "(@CLI INT) RETURNS DECIMAL(16,9) AS " _
                + "BEGIN DECLARE @TOT DECIMAL(16,9), @FECHA DATETIME " _
-               + "SELECT @FECHA = A.FECHA FROM OPENROWSET('SQLOLEDB','" + Glo_Dns + "';'" + Glo_SqlUser + "';'" + Glo_SqlPass + "', 'SELECT GETDATE() FECHA') AS a " _
+               + "SELECT @FECHA = A.FECHA FROM OPENROWSET('SQLOLEDB','" + Replace(Glo_Dns, "'", "''") + "';'" + Replace(Glo_SqlUser, "'", "''") + "';'" + Replace(Glo_SqlPass, "'", "''") + "', 'SELECT GETDATE() FECHA') AS a " _
                + "SELECT @TOT = ISNULL(SUM(PAGCAR),0) " _
                + "FROM CAR INNER JOIN BCO ON CAR.BDECAR = BCO.CODBCO " _
                + "   WHERE CLICAR = @CLI " _
@@ -140,7 +141,7 @@ Partial Public Class FR_INICIO
             ' string comparison that leaves out 'X' and anything sorting after it.
             sq = "CREATE FUNCTION " + nomFUN + "(@CLI INT, @PER1 INT, @PER2 INT) RETURNS DECIMAL(16,9) AS " _
                + "BEGIN DECLARE @TOT DECIMAL(16,9), @FECHA DATETIME " _
-               + "SELECT @FECHA = a.FECHA FROM OPENROWSET('SQLOLEDB','" + Glo_Dns + "';'" + Glo_SqlUser + "';'" + Glo_SqlPass + "', 'SELECT GETDATE() FECHA') AS a " _
+               + "SELECT @FECHA = a.FECHA FROM OPENROWSET('SQLOLEDB','" + Replace(Glo_Dns, "'", "''") + "';'" + Replace(Glo_SqlUser, "'", "''") + "';'" + Replace(Glo_SqlPass, "'", "''") + "', 'SELECT GETDATE() FECHA') AS a " _
                + "SELECT @TOT = SUM(DBO.FN_FAL(CAR.IMPCAR,CAR.PAGCAR,CAR.SGACAR,CAR.GASCAR)) FROM CAR " _
                + "    WHERE CLICAR = @CLI AND DATEDIFF(DAY,FEVCAR,@FECHA) >= @PER1 AND DATEDIFF(DAY,FEVCAR,@FECHA) < @PER2 AND ESTCAR < 'X' " _
                + "RETURN @TOT END "
@@ -249,7 +250,7 @@ Partial Public Class FR_INICIO
             Datos.Sql(sq, "", False, True)
             sq = "CREATE FUNCTION " + nomFUN + "(@CLI INT) RETURNS DECIMAL(16,9) AS " _
                + "BEGIN DECLARE @TOT DECIMAL(16,9), @FECHA DATETIME " _
-               + "SELECT @FECHA = a.FECHA FROM OPENROWSET('SQLOLEDB','" + Glo_Dns + "';'" + Glo_SqlUser + "';'" + Glo_SqlPass + "', 'SELECT GETDATE() FECHA') AS a " _
+               + "SELECT @FECHA = a.FECHA FROM OPENROWSET('SQLOLEDB','" + Replace(Glo_Dns, "'", "''") + "';'" + Replace(Glo_SqlUser, "'", "''") + "';'" + Replace(Glo_SqlPass, "'", "''") + "', 'SELECT GETDATE() FECHA') AS a " _
                + "SELECT @TOT = ISNULL(SUM(PAGCAR),0) " _
                + "FROM CAR INNER JOIN BCO ON CAR.BDECAR = BCO.CODBCO    WHERE " _
                + "BCO.RDEVBCO = 'S' AND ( DATEDIFF(DAY,FEVCAR,@FECHA) <= DBO.FN_PAR('RIE') OR DATEDIFF(DAY,UFMCAR,@FECHA) <= DBO.FN_PAR('RIE') )  " _

@@ -39,8 +39,8 @@ Partial Public Class FR_INICIO
             Sql("IF EXISTS (SELECT NAME FROM SYSOBJECTS WHERE NAME = '" & Nombre & "' AND TYPE = 'FN') DROP FUNCTION " & Nombre, "", False, True)
             ' The current date comes from a separate OPENROWSET connection, which needs ad hoc
             ' OPENROWSET allowed on the server. Glo_Dns, Glo_SqlUser and Glo_SqlPass are written
-            ' into the function text as they are now. If they change later, the functions must be
-            ' recreated. A FEVCAR or UFMCAR in the future gives a negative DATEDIFF, which still
+            ' into the function text as they are now, a quote doubled inside the literal. If they
+            ' change later, the functions must be recreated. A FEVCAR or UFMCAR in the future gives a negative DATEDIFF, which still
             ' passes the <= test. A NULL CONCAR is treated as '' and the row is kept.
             Sql("CREATE FUNCTION " & Nombre & "(@CLI INT) " &
                 "RETURNS DECIMAL(16,9) " &
@@ -48,7 +48,7 @@ Partial Public Class FR_INICIO
                 "BEGIN " &
                 "DECLARE @TOT DECIMAL(16,9) " &
                 "DECLARE @FECHA DATETIME " &
-                "SELECT @FECHA = A.FECHA FROM OPENROWSET('SQLOLEDB','" & Glo_Dns & "';'" & Glo_SqlUser & "';'" & Glo_SqlPass & "', 'SELECT GETDATE() FECHA') AS A " &
+                "SELECT @FECHA = A.FECHA FROM OPENROWSET('SQLOLEDB','" & Replace(Glo_Dns, "'", "''") & "';'" & Replace(Glo_SqlUser, "'", "''") & "';'" & Replace(Glo_SqlPass, "'", "''") & "', 'SELECT GETDATE() FECHA') AS A " &
                 "SELECT @TOT = ISNULL(SUM(PAGCAR),0) FROM CAR INNER JOIN BCO ON CAR.BDECAR = BCO.CODBCO    " &
                 "WHERE CLICAR = @CLI " &
                 "         AND BCO.RDEVBCO = 'S' AND ( DATEDIFF(DAY,FEVCAR,@FECHA) <= DBO.FN_PAR('RIE') OR " &
@@ -119,7 +119,7 @@ Partial Public Class FR_INICIO
                 "BEGIN " &
                 "DECLARE @TOT DECIMAL(16,9) " &
                 "DECLARE @FECHA DATETIME " &
-                "SELECT @FECHA = A.FECHA FROM OPENROWSET('SQLOLEDB','" & Glo_Dns & "';'" & Glo_SqlUser & "';'" & Glo_SqlPass & "', 'SELECT GETDATE() FECHA') AS A " &
+                "SELECT @FECHA = A.FECHA FROM OPENROWSET('SQLOLEDB','" & Replace(Glo_Dns, "'", "''") & "';'" & Replace(Glo_SqlUser, "'", "''") & "';'" & Replace(Glo_SqlPass, "'", "''") & "', 'SELECT GETDATE() FECHA') AS A " &
                 "SELECT @TOT = ISNULL(SUM(DBO.FN_FAL(CAR.IMPCAR,CAR.PAGCAR,CAR.SGACAR,CAR.GASCAR)),0) FROM CAR     " &
                 "WHERE CLICAR = @CLI AND DATEDIFF(DAY,FEVCAR,@FECHA) >= @PER1 AND DATEDIFF(DAY,FEVCAR,@FECHA) < @PER2 AND ESTCAR < 'X' " &
                 "RETURN @TOT " &
@@ -132,7 +132,7 @@ Partial Public Class FR_INICIO
                 "BEGIN " &
                 "DECLARE @TOT DECIMAL(16,9) " &
                 "DECLARE @FECHA DATETIME " &
-                "SELECT @FECHA = A.FECHA FROM OPENROWSET('SQLOLEDB','" & Glo_Dns & "';'" & Glo_SqlUser & "';'" & Glo_SqlPass & "', 'SELECT GETDATE() FECHA') AS A " &
+                "SELECT @FECHA = A.FECHA FROM OPENROWSET('SQLOLEDB','" & Replace(Glo_Dns, "'", "''") & "';'" & Replace(Glo_SqlUser, "'", "''") & "';'" & Replace(Glo_SqlPass, "'", "''") & "', 'SELECT GETDATE() FECHA') AS A " &
                 "SELECT @TOT = ISNULL(SUM(DBO.FN_FAL(CAR.IMPCAR,CAR.PAGCAR,CAR.SGACAR,CAR.GASCAR)),0) FROM CAR     " &
                 "WHERE TIPCAR = '1' AND CLICAR = @CLI AND DATEDIFF(DAY,FEVCAR,@FECHA) >= @PER1 AND DATEDIFF(DAY,FEVCAR,@FECHA) < @PER2 AND ESTCAR < 'X' " &
                 "RETURN @TOT " &
@@ -148,7 +148,7 @@ Partial Public Class FR_INICIO
                 "BEGIN " &
                 "DECLARE @TOT DECIMAL(16,9), @ANO INT, @MES INT " &
                 "DECLARE @FECHA DATETIME " &
-                "SELECT @ANO = YEAR(A.FECHA), @MES = MONTH(A.FECHA), @FECHA = A.FECHA FROM OPENROWSET('SQLOLEDB','" & Glo_Dns & "';'" & Glo_SqlUser & "';'" & Glo_SqlPass & "', 'SELECT GETDATE() FECHA') AS A " &
+                "SELECT @ANO = YEAR(A.FECHA), @MES = MONTH(A.FECHA), @FECHA = A.FECHA FROM OPENROWSET('SQLOLEDB','" & Replace(Glo_Dns, "'", "''") & "';'" & Replace(Glo_SqlUser, "'", "''") & "';'" & Replace(Glo_SqlPass, "'", "''") & "', 'SELECT GETDATE() FECHA') AS A " &
                 "SET @TOT = 0 " &
                 "SELECT @TOT = @TOT + ISNULL(SUM(IMPCAR),0) FROM CAR " &
                 "WHERE DOCCAR = 'FAC' AND CLICAR = @CLI AND YEAR(FECCAR) = @ANO AND MONTH(FECCAR) < @MES " &
@@ -165,7 +165,7 @@ Partial Public Class FR_INICIO
                 "BEGIN " &
                 "DECLARE @TOT DECIMAL(16,9), @ANO INT, @MES INT " &
                 "DECLARE @FECHA DATETIME " &
-                "SELECT @ANO = YEAR(A.FECHA), @MES = MONTH(A.FECHA), @FECHA = A.FECHA FROM OPENROWSET('SQLOLEDB','" & Glo_Dns & "';'" & Glo_SqlUser & "';'" & Glo_SqlPass & "', 'SELECT GETDATE() FECHA') AS A " &
+                "SELECT @ANO = YEAR(A.FECHA), @MES = MONTH(A.FECHA), @FECHA = A.FECHA FROM OPENROWSET('SQLOLEDB','" & Replace(Glo_Dns, "'", "''") & "';'" & Replace(Glo_SqlUser, "'", "''") & "';'" & Replace(Glo_SqlPass, "'", "''") & "', 'SELECT GETDATE() FECHA') AS A " &
                 "SET @TOT = 0 " &
                 "SELECT @TOT = @TOT + ISNULL(SUM(IMPCAR),0) FROM CAR " &
                 "WHERE TIPCAR = '1' AND DOCCAR = 'FAC' AND CLICAR = @CLI AND YEAR(FECCAR) = @ANO AND MONTH(FECCAR) < @MES " &

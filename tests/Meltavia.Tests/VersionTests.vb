@@ -174,6 +174,31 @@ Public Class VersionTests
     End Sub
 
     ''' <summary>
+    ''' The steps that write the login into their functions' OPENROWSET (331 to 332, 336 to 337)
+    ''' create them with a password that holds a quote.
+    ''' </summary>
+    <Fact>
+    Public Sub Las_Funciones_Se_Crean_Con_Una_Comilla_En_La_Clave()
+        Empresa_Nueva("VERSIONFUN")
+        Dim Antes As String = Glo_SqlPass
+        Dim Inicio As New FR_INICIO
+        Try
+            Glo_SqlPass = "cla've"
+            Using Dialogos As Contestador = Usuario()
+                MiVersion = "7.331"
+                Inicio.Version_331_332()
+                MiVersion = "7.336"
+                Inicio.Version_336_337()
+                Assert.Empty(Errores)
+            End Using
+        Finally
+            Glo_SqlPass = Antes
+            Inicio.Dispose()
+        End Try
+        Assert.Equal(5, CInt(Ejecuta("VERSIONFUN", "SELECT COUNT(*) FROM SYSOBJECTS WHERE TYPE = 'FN' AND NAME IN ('FN_RIESGO_DEV', 'FN_PTE_PERIODO', 'FN_PTE1_PERIODO', 'FN_VEN12', 'FN_VEN1_12')")))
+    End Sub
+
+    ''' <summary>
     ''' A step that stops before its end ends the upgrade: Version_306_307 stops when it can't add
     ''' CO1.ORDCO1, which a company at the template's version already has, so it leaves VERSION marked
     ''' X7.306 and no later step runs.
