@@ -264,10 +264,18 @@ Partial Public Class FR_INICIO
         MiSql = Arregla_Sql(MiSql)
         Sql(MiSql, "", False, True)
 
+        ' The values an OPE row holds in these columns become its line 1 in OPECC.
+        MiSql = "INSERT INTO OPECC (OPEOPECC, LINOPECC, TRLOPECC, TRMOPECC, TRXOPECC, TRJOPECC, TRVOPECC, TRSOPECC, TRDOPECC, FEC1IOPECC, T1IOPECC, T1FOPECC, T2IOPECC, T2FOPECC, TRFIOPECC, FECFIOPECC, TURCOPECC, CCOOPECC, FASOPECC) " &
+                "SELECT CODOPE, 1, TRLOPE, TRMOPE, TRXOPE, TRJOPE, TRVOPE, TRSOPE, TRDOPE, FEC1IOPE, T1IOPE, T1FOPE, T2IOPE, T2FOPE, TRFIOPE, FECFIOPE, TURCOPE, CCOOPE, FASOPE FROM OPE " &
+                "WHERE TRLOPE IS NOT NULL OR TRMOPE IS NOT NULL OR TRXOPE IS NOT NULL OR TRJOPE IS NOT NULL OR TRVOPE IS NOT NULL OR TRSOPE IS NOT NULL OR TRDOPE IS NOT NULL " &
+                "OR FEC1IOPE IS NOT NULL OR T1IOPE IS NOT NULL OR T1FOPE IS NOT NULL OR T2IOPE IS NOT NULL OR T2FOPE IS NOT NULL OR TRFIOPE IS NOT NULL " &
+                "OR FECFIOPE IS NOT NULL OR TURCOPE IS NOT NULL OR CCOOPE IS NOT NULL OR FASOPE IS NOT NULL"
+        Sql(MiSql, "", False, True)
+
         MiSql = "ALTER TABLE OPE DROP COLUMN TRLOPE "
         MiSql = Arregla_Sql(MiSql)
-        ' From here the per-operation columns are removed from OPE, and the values they held are
-        ' gone once each drop succeeds.
+        ' From here the per-operation columns are removed from OPE; the values they held were
+        ' copied into OPECC above.
         Sql(MiSql, "", False, True)
 
         MiSql = "ALTER TABLE OPE DROP COLUMN TRMOPE "

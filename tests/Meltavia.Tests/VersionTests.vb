@@ -199,6 +199,25 @@ Public Class VersionTests
     End Sub
 
     ''' <summary>
+    ''' Version_554_555 moves the per-operation values of OPE (the columns Version_525_526 added)
+    ''' into OPECC, as line 1 of the operator, before it drops them.
+    ''' </summary>
+    <Fact>
+    Public Sub El_Paso_554_555_Pasa_Los_Valores_De_OPE_A_OPECC()
+        Empresa_Nueva("VERSIONOPE")
+        Dim Inicio As New FR_INICIO
+        Using Dialogos As Contestador = Usuario()
+            MiVersion = "7.525"
+            Inicio.Version_525_526()
+            Ejecuta("VERSIONOPE", "INSERT INTO OPE (CODOPE, TRLOPE, T1IOPE, CCOOPE) VALUES (7, 'S', 8.5, 'C1')")
+            MiVersion = "7.554"
+            Inicio.Version_554_555()
+        End Using
+        Inicio.Dispose()
+        Assert.Equal("1 S 8.50 C1", CStr(Ejecuta("VERSIONOPE", "SELECT CAST(LINOPECC AS VARCHAR(5)) + ' ' + TRLOPECC + ' ' + CAST(CAST(T1IOPECC AS DECIMAL(9,2)) AS VARCHAR(10)) + ' ' + RTRIM(CCOOPECC) FROM OPECC WHERE OPEOPECC = 7")))
+    End Sub
+
+    ''' <summary>
     ''' A step that stops before its end ends the upgrade: Version_306_307 stops when it can't add
     ''' CO1.ORDCO1, which a company at the template's version already has, so it leaves VERSION marked
     ''' X7.306 and no later step runs.
