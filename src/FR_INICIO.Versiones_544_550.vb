@@ -384,6 +384,15 @@ Partial Public Class FR_INICIO
         End If
         SQL = "ALTER TABLE DCO ALTER COLUMN FASDCO CHAR(5) NOT NULL"
         Datos.Sql(SQL, "", False, True)
+        If Not SqlServer Then
+            ' The unique indexes dropped above on Access are rebuilt as Version_540_541 made them.
+            SQL = "CREATE UNIQUE INDEX [I_DVCCO] ON [DVCCO]([NUMDVCCO],[LINDVCCO])"
+            Datos.Sql(SQL, "", False, True)
+            SQL = "CREATE UNIQUE INDEX [I_DASC] ON [DASC]([TIPDASC],[ASIDASC],[LINDASC])"
+            Datos.Sql(SQL, "", False, True)
+            SQL = "CREATE UNIQUE INDEX [I_MAECCO] ON [MAECCO]([CLVMAECCO],[LINMAECCO])"
+            Datos.Sql(SQL, "", False, True)
+        End If
 
         'Cambiar las tablas diarias
         If Not DiferentesDecimales Then

@@ -134,6 +134,15 @@ Partial Public Class FR_INICIO
         MiSql = "CREATE UNIQUE INDEX [I_DCO] ON [DCO]([CCODCO],[LINDCO])"
         ' Rebuilt as a two-column key, so CCODCO may repeat as long as LINDCO differs.
         Sql(MiSql, "", False, True)
+        If Not SqlServer Then
+            ' The unique indexes dropped above on Access are rebuilt as Version_540_541 made them.
+            MiSql = "CREATE UNIQUE INDEX [I_DVCCO] ON [DVCCO]([NUMDVCCO],[LINDVCCO])"
+            Sql(MiSql, "", False, True)
+            MiSql = "CREATE UNIQUE INDEX [I_DASC] ON [DASC]([TIPDASC],[ASIDASC],[LINDASC])"
+            Sql(MiSql, "", False, True)
+            MiSql = "CREATE UNIQUE INDEX [I_MAECCO] ON [MAECCO]([CLVMAECCO],[LINMAECCO])"
+            Sql(MiSql, "", False, True)
+        End If
 
         If Not RegistrosDrc Then
 
