@@ -41,14 +41,12 @@ Partial Public Class FR_INICIO
             Datos.Sql(Arregla_Sql("ALTER TABLE HOPE ADD NUMRHOPE INT NOT NULL DEFAULT 0"))
         Else
             ' On this engine the columns are nullable with no default, so existing rows hold NULL.
-            ' Their names also differ from the SQL Server branch, so queries must use the name the
-            ' current engine has.
-            Datos.Sql(Arregla_Sql("ALTER TABLE HOPE ADD DOCHEOPE CHAR(3)"))
-            Datos.Sql(Arregla_Sql("ALTER TABLE HOPE ADD TIPHEOPE CHAR(1)"))
-            Datos.Sql(Arregla_Sql("ALTER TABLE HOPE ADD NUMHEOPE INT"))
-            Datos.Sql(Arregla_Sql("ALTER TABLE HOPE ADD DOCHROPE CHAR(3)"))
-            Datos.Sql(Arregla_Sql("ALTER TABLE HOPE ADD TIPHROPE CHAR(1)"))
-            Datos.Sql(Arregla_Sql("ALTER TABLE HOPE ADD NUMHROPE INT"))
+            Datos.Sql(Arregla_Sql("ALTER TABLE HOPE ADD DOCEHOPE CHAR(3)"))
+            Datos.Sql(Arregla_Sql("ALTER TABLE HOPE ADD TIPEHOPE CHAR(1)"))
+            Datos.Sql(Arregla_Sql("ALTER TABLE HOPE ADD NUMEHOPE INT"))
+            Datos.Sql(Arregla_Sql("ALTER TABLE HOPE ADD DOCRHOPE CHAR(3)"))
+            Datos.Sql(Arregla_Sql("ALTER TABLE HOPE ADD TIPRHOPE CHAR(1)"))
+            Datos.Sql(Arregla_Sql("ALTER TABLE HOPE ADD NUMRHOPE INT"))
         End If
 
         ' The next step derives its own target from MiVersion, so this must be set before the step
