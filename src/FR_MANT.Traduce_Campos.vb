@@ -161,6 +161,8 @@ Partial Public Class FR_MANT
                                 Valor_Dev = Replace(Valor_Dev, ")", "#b#")
                             End If
                         End If
+                        ' Inside a single-quoted literal, the text's quotes are doubled.
+                        If (Len(Campos.ToString) - Len(Replace(Campos.ToString, "'", ""))) Mod 2 = 1 Then Valor_Dev = Replace(Valor_Dev, "'", "''")
                         Campos.Append(Valor_Dev)
                     End If
                 Else

@@ -227,10 +227,10 @@ Public Class AccionesTests
     End Sub
 
     ''' <summary>
-    ''' Rows: INSTRUCSQX runs its actions for a statement that ran, and the others for one that
-    ''' failed; ASIGNASELX fills the fields listed; GRABA-FILA writes back the row of a loop that the
-    ''' actions changed (!D-); in a loop within a loop (BUCLEDATO2) !D- reads the outer row's
-    ''' columns, then the inner row's.
+    ''' Rows: INSTRUCSQX runs its actions for a statement that ran (with a quote typed in a field
+    ''' it quotes too), and the others for one that failed; ASIGNASELX fills the fields listed;
+    ''' GRABA-FILA writes back the row of a loop that the actions changed (!D-); in a loop within a
+    ''' loop (BUCLEDATO2) !D- reads the outer row's columns, then the inner row's.
     ''' </summary>
     <Fact>
     Public Sub Las_Filas_Se_Recorren_Y_Se_Graban()
@@ -248,6 +248,9 @@ Public Class AccionesTests
         Ejecutando_Tarea = True
         Pon(Panta, "DATO", "O'NEILL")
         Pulsa(Panta, "FILAS")
+        Assert.Equal("HECHO", Panta.TextoText("RESULTADO"))
+        Assert.Equal("O'NEILL", CStr(Lee("SELECT POBCLI FROM CLI WHERE CODCLI = 2").Rows(0)(0)))
+        Panta.Procesa_Acciones("(FUN-INSTRUCSQX=UPDATE NOHAY SET POBCLI = '@DATO'|(FUN-ASIGNACION=RESULTADO|)|(FUN-ASIGNACION=RESULTADO|HECHO)|(FUN-ASIGNACION=RESULTADO|FALLIDO))")
         Assert.Equal("FALLIDO", Panta.TextoText("RESULTADO"))
     End Sub
 
