@@ -19,6 +19,11 @@ Partial Public Class FR_MANT
         End If
         ' Nothing happens when either screen name is empty.
         If Not Nada(Pi) And Not Nada(Pf) Then
+            ' The target is deleted before the source is read, so a screen is not copied onto itself.
+            If UCase(Trim(Pi)) = UCase(Trim(Pf)) Then
+                MsgBox("La pantalla final debe ser distinta de la inicial")
+                Exit Sub
+            End If
             Me.Msg1.Text = Pi & " ---> " & Pf
             Mensaje_Ayuda = ""
             iMensaje_Ayuda = 0
@@ -35,8 +40,7 @@ Partial Public Class FR_MANT
             ' otherwise, so reading Rows(0) for its title is safe there. A new target, an
             ' Automatic run or a user starting with "TAREAS" overwrites without asking.
             If Ds_Rec.Tables(0).Rows.Count = 0 Or Automatic Or Mid(Glo_Usu, 1, 6) = "TAREAS" OrElse MsgBoxResult.Yes = MsgBox("AVISO IMPORTANTE. La pantalla " & Pf & "  " & Trim(Ds_Rec.Tables(0).Rows(0).Item("TITFRM")) & " ya existe. ¿Desea eliminarla? ", MsgBoxStyle.YesNo Or MsgBoxStyle.DefaultButton2) Then
-                ' The target rows are deleted before the source is read. If Pi equals Pf, the
-                ' source rows are gone before they can be copied.
+                ' The target rows are deleted before the source is read.
                 Sql("DELETE FROM FRM WHERE NOMFRM = """ & Replace(Pf, """", """""") & """", Genera_Cnn("CONFIG.MDB", ""), , True)
                 Ds_Rec = Sel("SELECT * FROM FRM WHERE NOMFRM = """ & Replace(Pi, """", """""") & """", , Cnn_Datos)
                 For Each Dr_Rec In Ds_Rec.Tables(0).Rows

@@ -195,6 +195,23 @@ Public Class PantallasTests
         Assert.Equal("X", Forms(Id).Estado)
     End Sub
 
+    ''' <summary>
+    ''' A screen copied under a new name gets the source's rows; copied onto itself, even when the
+    ''' user agrees to overwrite it, it is refused and keeps its rows.
+    ''' </summary>
+    <Fact>
+    Public Sub Una_Pantalla_Copiada_Sobre_Si_Misma_Se_Conserva()
+        Dim Panta As FR_MANT = Abre("U-ACERCADE")
+        Dim Filas_De As Func(Of String, String) = Function(Nombre) String.Join(",", {"FRM", "LBL", "TXT", "BOT"}.Select(Function(T) Filas("SELECT COUNT(*) FROM " & T & " WHERE " & If(T = "FRM", "NOMFRM", "FRM" & T) & " = '" & Nombre & "'").Rows(0)(0).ToString()))
+        Llama(Panta, "Copiar_Pantalla", "U-ACERCADE", "", "U-PRU-COP", "", False, False, True, "", "", "", "", "", "")
+        Assert.Equal(Filas_De("U-ACERCADE"), Filas_De("U-PRU-COP"))
+
+        Dialogos.Respuesta = DialogResult.Yes
+        Llama(Panta, "Copiar_Pantalla", "U-PRU-COP", "", "U-PRU-COP", "", False, False, False, "", "", "", "", "", "")
+        Assert.Equal(Filas_De("U-ACERCADE"), Filas_De("U-PRU-COP"))
+        Assert.Contains("La pantalla final debe ser distinta de la inicial", Dialogos.Avisos)
+    End Sub
+
     '--- Records. The licence server refuses every screen, so a screen opens with its
     '--- work stopped at the licence check; these tests begin behind it: they run what the screen's
     '--- load runs after the check, then press the buttons through the screen's own Boton_Click.
