@@ -16,6 +16,7 @@ Partial Public Class FR_MANT
         Dim MiColor As String
         Dim Cadenita As String = ""
         Dim MiOrden, micol As Integer
+        Dim Regla As String
         Dim Campos() As String
 
         ReDim Partes(0)
@@ -34,16 +35,18 @@ Partial Public Class FR_MANT
 
                 If Campos(1) = sender.NombreGrid Then
 
+                    Regla = Partes(J)
+                    MiOrden = 0
                     Do
-                        MiOrden = InStr(Partes(J), "!X-COL")
+                        MiOrden = InStr(MiOrden + 1, Regla, "!X-COL")
                         If MiOrden <= 0 Then
                             Exit Do
                         End If
-                        micol = Val(Mid(Partes(J), MiOrden + 6, 2))
-                        ' Replaces every "!X-COLnn" token with the text of column nn in the
-                        ' row being formatted and strips parentheses; the loop ends once no
-                        ' token remains. For example, "!X-COL03" becomes the value of column 3
-                        ' of e.Row.
+                        micol = Val(Mid(Regla, MiOrden + 6, 2))
+                        ' Replaces every "!X-COLnn" token of the rule as written with the text of
+                        ' column nn in the row being formatted and strips parentheses; the loop
+                        ' ends once the rule has no token left. For example, "!X-COL03" becomes the
+                        ' value of column 3 of e.Row.
                         Partes(J) = Replace(Replace(Replace(Partes(J), "!X-COL" & Format(micol, "00"), Cadena(REG(e.Row, micol))), ")", ""), "(", "")
                     Loop
 

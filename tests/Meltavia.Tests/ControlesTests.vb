@@ -132,6 +132,22 @@ Public Class ControlesTests
     End Sub
 
     <Fact>
+    Public Sub Lista_Pinta_Una_Regla_Con_Columna_Mal_Escrita()
+        Using Panta As New FR_MANT
+            ' A column written with one digit is no token: it stays as text, while the rule's
+            ' other token takes the cell's value; column 1 differs from it in every row.
+            Pinta_Lista(Panta, "(LISTA|!X-COL01|<>|!X-COL1|COL-01-803)", 0, New Object()() {
+                New Object() {"C1", "Uno", 50.0, DBNull.Value},
+                New Object() {"C2", "Dos", 150.0, DBNull.Value}})
+            For Fila = 0 To 1
+                For Columna = 0 To 2
+                    Assert.Equal(Columna = 1, Coloreada(Fila, Columna))
+                Next
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Inicio_Carga_Sus_Recursos()
         Using Inicio As New FR_INICIO
             Dim Iconos As ImageList = GetType(FR_INICIO).GetProperty("Iconos", Privado).GetValue(Inicio)
